@@ -1,0 +1,3 @@
+Module Globals
+	Public Const glbExtension As String = ".resources"
+End Module
