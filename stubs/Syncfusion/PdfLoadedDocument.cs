@@ -1,0 +1,49 @@
+// Stand-in for Syncfusion.Pdf.Parsing.PdfLoadedDocument and Syncfusion.Pdf.PdfPageBase: opening a PDF
+// file and extracting each page's text, the members the module calls, reading through PdfPig.
+using System;
+using System.Collections.Generic;
+using UglyToad.PdfPig;
+using UglyToad.PdfPig.Content;
+using UglyToad.PdfPig.DocumentLayoutAnalysis.TextExtractor;
+
+namespace Syncfusion.Pdf
+{
+    public class PdfPageBase
+    {
+        private readonly Page page;
+
+        internal PdfPageBase(Page page)
+        {
+            this.page = page;
+        }
+
+        public string ExtractText() => ContentOrderTextExtractor.GetText(page);
+    }
+}
+
+namespace Syncfusion.Pdf.Parsing
+{
+    public class PdfLoadedDocument : IDisposable
+    {
+        private readonly PdfDocument document;
+
+        public PdfLoadedDocument(string file)
+        {
+            document = PdfDocument.Open(file);
+        }
+
+        /// <summary>The pages in order, each read when it is reached.</summary>
+        public IEnumerable<PdfPageBase> Pages
+        {
+            get
+            {
+                foreach (Page page in document.GetPages())
+                    yield return new PdfPageBase(page);
+            }
+        }
+
+        public void Close() => document.Dispose();
+
+        public void Dispose() => Close();
+    }
+}
