@@ -144,6 +144,7 @@
           tmp.innerHTML = html;
           var src = tmp.querySelector('ul');
           if (!ul) { ul = document.createElement('ul'); li.appendChild(ul); }
+          each(src ? src.querySelectorAll('li.ca-selected') : null, function (n) { n.classList.remove('ca-selected'); });
           each(src ? kids(src, 'ca-node') : [], function (n) { ul.appendChild(n); });
           setState(li);
           t.sync();
@@ -322,8 +323,8 @@
         if (cmd) { e.preventDefault(); (new Function(cmd)).call(a); }
       });
     },
-    showContextMenu: function (x, y) { var el = this.element; el.style.left = x + 'px'; el.style.top = y + 'px'; CA.openPopup(el); },
-    showContextMenuAtEvent: function (e) { this.showContextMenu(e.pageX, e.pageY); },
+    showContextMenu: function (x, y) { var el = this.element; el.style.position = 'fixed'; el.style.left = x + 'px'; el.style.top = y + 'px'; CA.openPopup(el); },
+    showContextMenuAtEvent: function (e) { this.showContextMenu(e.clientX, e.clientY); },
     hide: function () { CA.closePopup(this.element); },
     findItemById: function (id) {
       var r = null;
@@ -437,8 +438,9 @@
       align = align || (this.expander && document.getElementById(this.expander));
       if (align) {
         var r = align.getBoundingClientRect();
-        this.element.style.left = (r.left + window.pageXOffset) + 'px';
-        this.element.style.top = (r.bottom + window.pageYOffset) + 'px';
+        this.element.style.position = 'fixed';
+        this.element.style.left = r.left + 'px';
+        this.element.style.top = r.bottom + 'px';
       }
       CA.openPopup(this.element, align);
       this.PopUpObjectShowing = true;
