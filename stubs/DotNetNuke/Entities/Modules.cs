@@ -307,6 +307,14 @@ namespace DotNetNuke.Entities.Modules
             }
         }
 
+        // Helpers the module controls call unqualified.
+        public string NavigateURL() => Globals.NavigateURL();
+        public string NavigateURL(int tabID) => Globals.NavigateURL(tabID);
+        public string NavigateURL(int tabID, string controlKey, params string[] additionalParameters) => Globals.NavigateURL(tabID, controlKey, additionalParameters);
+        public string AddHTTP(string url) => Globals.AddHTTP(url);
+        public DataTable ConvertDataReaderToDataTable(IDataReader reader) => Globals.ConvertDataReaderToDataTable(reader);
+        public void LogException(Exception exc) => Services.Exceptions.Exceptions.LogException(exc);
+
         public string EditUrl() => ModuleContext.EditUrl();
         public string EditUrl(string controlKey) => ModuleContext.EditUrl(controlKey);
         public string EditUrl(string keyName, string keyValue) => ModuleContext.EditUrl(keyName, keyValue);

@@ -242,6 +242,38 @@ namespace DotNetNuke.Entities.Users
             context.User = new System.Security.Principal.GenericPrincipal(new System.Security.Principal.GenericIdentity(user.Username, "Forms"), user.Roles);
         }
 
+        // Adds the user (password from Membership.Password, kept as a salted hash); a portal user joins
+        // the portal and its registered-users role.
+        public static UserCreateStatus CreateUser(ref UserInfo user)
+        {
+            if (string.IsNullOrEmpty(user.Username)) return UserCreateStatus.InvalidUserName;
+            if (string.IsNullOrEmpty(user.Membership.Password)) return UserCreateStatus.InvalidPassword;
+            if (Db.Scalar("SELECT 1 FROM dbo.Users WHERE Username = @Username", "@Username", user.Username) != null) return UserCreateStatus.DuplicateUserName;
+            var salt = Convert.ToBase64String(Guid.NewGuid().ToByteArray());
+            user.UserID = Convert.ToInt32(Db.Scalar(
+                "INSERT INTO dbo.Users (Username, FirstName, LastName, DisplayName, Email, IsSuperUser, AffiliateId, IsApproved, IsLockedOut, PasswordSalt, PasswordHash, PreferredLocale)" +
+                " VALUES (@Username, @FirstName, @LastName, @DisplayName, @Email, @IsSuperUser, @AffiliateId, @IsApproved, 0, @Salt, @Hash, @PreferredLocale) RETURNING UserID",
+                "@Username", user.Username, "@FirstName", user.FirstName, "@LastName", user.LastName, "@DisplayName", user.DisplayName, "@Email", user.Email,
+                "@IsSuperUser", (short)(user.IsSuperUser ? 1 : 0), "@AffiliateId", user.AffiliateID < 0 ? null : (object)user.AffiliateID,
+                "@IsApproved", (short)(user.Membership.Approved ? 1 : 0), "@Salt", salt, "@Hash", HashPassword(salt, user.Membership.Password),
+                "@PreferredLocale", user.Profile.PreferredLocale));
+            if (user.PortalID > -1)
+            {
+                Db.Execute("INSERT INTO dbo.UserPortals (UserId, PortalId) VALUES (@UserId, @PortalId)", "@UserId", user.UserID, "@PortalId", user.PortalID);
+                Db.Execute("INSERT INTO dbo.UserRoles (UserID, RoleID) SELECT @UserId, RegisteredRoleId FROM dbo.Portals WHERE PortalID = @PortalId AND RegisteredRoleId IS NOT NULL",
+                    "@UserId", user.UserID, "@PortalId", user.PortalID);
+            }
+            return UserCreateStatus.Success;
+        }
+
+        // Removes the user with its portal memberships and roles.
+        public static bool DeleteUser(ref UserInfo user, bool notify, bool deleteAdmin)
+        {
+            Db.Execute("DELETE FROM dbo.UserRoles WHERE UserID = @UserID", "@UserID", user.UserID);
+            Db.Execute("DELETE FROM dbo.UserPortals WHERE UserId = @UserID", "@UserID", user.UserID);
+            return Db.Execute("DELETE FROM dbo.Users WHERE UserID = @UserID", "@UserID", user.UserID) > 0;
+        }
+
         // Passwords are stored as salted hashes and cannot be read back.
         public static string GetPassword(UserInfo user, string passwordAnswer)
         {

@@ -95,6 +95,15 @@ namespace DotNetNuke.Security.Membership
         LOGIN_INSECUREHOSTPASSWORD = 6,
     }
 
+    public enum UserCreateStatus
+    {
+        Success = 0,
+        InvalidUserName = 1,
+        InvalidPassword = 2,
+        DuplicateUserName = 3,
+        UnexpectedError = 4,
+    }
+
     public static class MembershipProviderConfig
     {
         // Passwords are kept as salted hashes, so they cannot be read back.
