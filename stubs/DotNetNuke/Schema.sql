@@ -4,6 +4,7 @@
 -- tab-module settings, host settings, event log, schedule, folder mappings, packages, portal languages).
 -- Schema dbo, unquoted identifiers (PostgreSQL folds them, as the module's SQL writes them unquoted),
 -- citext for text that is compared or searched, smallint 0/1 flags. Re-runnable. No data.
+-- Rows given with explicit ids need setval on the identity sequence afterwards.
 -- Passwords: Users.PasswordHash = base64(sha256(utf8(PasswordSalt || password))), e.g.
 --   encode(sha256(convert_to(salt || 'secret', 'UTF8')), 'base64')
 

@@ -14,7 +14,11 @@ namespace DotNetNuke.Data
         {
             var cmd = new NpgsqlCommand(sql, connection);
             for (int i = 0; i + 1 < args.Length; i += 2)
-                cmd.Parameters.AddWithValue((string)args[i], args[i + 1] ?? DBNull.Value);
+            {
+                // Text goes untyped, so the server takes the column's type (citext compares without case).
+                if (args[i + 1] is string text) cmd.Parameters.Add(new NpgsqlParameter((string)args[i], NpgsqlTypes.NpgsqlDbType.Unknown) { Value = text });
+                else cmd.Parameters.AddWithValue((string)args[i], args[i + 1] ?? DBNull.Value);
+            }
             return cmd;
         }
 
