@@ -1,0 +1,55 @@
+-- The rows a portal needs before the module runs in it: its entry permission types and the entry types
+-- each applies to, its entry types (extensions), and a log type for every action the module logs.
+-- Admin/Scripts/PreparePortal.resources calls it on the module's first use in a portal; because the
+-- script runner reaches the database only through System.Data.SqlClient (SQL Server), every portal also
+-- gets it here: those present now, and new ones as DNN adds them. Adds only what is missing.
+CREATE FUNCTION dbo.dmx_prepareportal(p_portalid int) RETURNS void
+LANGUAGE sql AS $$
+    INSERT INTO dbo.dmx_addons (addonkey, availability, description, features, installed, name)
+    SELECT 'Core', 'All', 'Document Exchange', 0, LOCALTIMESTAMP, 'Core'
+    WHERE NOT EXISTS (SELECT 1 FROM dbo.dmx_addons WHERE addonkey = 'Core');
+
+    INSERT INTO dbo.dmx_permissions (portalid, addon, permissionkey, resourcefile)
+    SELECT p_portalid, 'Core', k, 'DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources'
+    FROM unnest(ARRAY['VIEW', 'EDIT', 'ADD', 'APPROVE']) k
+    WHERE NOT EXISTS (SELECT 1 FROM dbo.dmx_permissions p WHERE p.portalid = p_portalid AND p.permissionkey = k);
+
+    -- Folders take every entry permission; documents and links have no ADD.
+    INSERT INTO dbo.dmx_permissionentrytypes (entrytype, permissionid)
+    SELECT t.entrytype, p.permissionid
+    FROM (VALUES ('Collection', 'VIEW'), ('Collection', 'EDIT'), ('Collection', 'ADD'), ('Collection', 'APPROVE'),
+                 ('File', 'VIEW'), ('File', 'EDIT'), ('File', 'APPROVE'),
+                 ('Hyperlink', 'VIEW'), ('Hyperlink', 'EDIT'), ('Hyperlink', 'APPROVE')) t (entrytype, permissionkey)
+    JOIN dbo.dmx_permissions p ON p.portalid = p_portalid AND p.permissionkey = t.permissionkey
+    ON CONFLICT DO NOTHING;
+
+    -- The entry types the code names; a file type lists its file name extensions in Custom.
+    INSERT INTO dbo.dmx_extensions (portalid, accessrights, addon, controltoload, custom, extensionkey, isprivate, mimetype,
+                                    resourcefile, viewbydefault)
+    SELECT p_portalid, '-1;', 'Core', '{defaultview}', x.custom, x.extensionkey, 0, x.mimetype,
+           'DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources', x.viewbydefault
+    FROM (VALUES ('Collection', NULL, NULL, 0), ('Collection.SyncFolder', NULL, NULL, 0), ('Hyperlink', NULL, NULL, 0),
+                 ('File', NULL, 'application/octet-stream', 0), ('File.Unknown', NULL, 'application/octet-stream', 0),
+                 ('File.Jpg', 'jpg;jpeg', 'image/jpeg', 1), ('File.Png', 'png', 'image/png', 1), ('File.Gif', 'gif', 'image/gif', 1),
+                 ('File.Tiff', 'tif;tiff', 'image/tiff', 0), ('File.Pdf', 'pdf', 'application/pdf', 1),
+                 ('File.Zip', 'zip', 'application/zip', 0)) x (extensionkey, custom, mimetype, viewbydefault)
+    WHERE NOT EXISTS (SELECT 1 FROM dbo.dmx_extensions e WHERE e.portalid = p_portalid AND e.extensionkey = x.extensionkey);
+
+    INSERT INTO dbo.dmx_logtypes (portalid, logtypekey, resourcefile)
+    SELECT p_portalid, k, 'DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources'
+    FROM unnest(ARRAY['Add', 'Edit', 'Delete', 'Undelete', 'HardDelete', 'Move', 'Lock', 'Unlock', 'Download', 'Approve',
+                      'Import', 'MailDoc', 'MailLink', 'MailMe', 'ReceiveDoc', 'ReceiveLink', 'SyncIn', 'SyncOut', 'Synchronize']) k
+    WHERE NOT EXISTS (SELECT 1 FROM dbo.dmx_logtypes t WHERE t.portalid = p_portalid AND t.logtypekey = k);
+$$;
+
+CREATE FUNCTION dbo.dmx_fn_portaladded() RETURNS trigger
+LANGUAGE plpgsql AS $$
+BEGIN
+    PERFORM dbo.dmx_prepareportal(NEW.portalid);
+    RETURN NEW;
+END $$;
+
+DROP TRIGGER IF EXISTS dmx_portaladded ON dbo.portals;
+CREATE TRIGGER dmx_portaladded AFTER INSERT ON dbo.portals FOR EACH ROW EXECUTE FUNCTION dbo.dmx_fn_portaladded();
+
+DO $$ BEGIN PERFORM dbo.dmx_prepareportal(portalid) FROM dbo.portals; END $$;
