@@ -20,7 +20,7 @@ Public Module CollectionReadExtensions
 
 #Region "Hashtable"
 
-    Public Sub ReadValue(ByRef ValueTable As Hashtable, _
+    <Extension()> Public Sub ReadValue(ByRef ValueTable As Hashtable, _
          ByVal ValueName As String, _
          ByRef Variable As Integer)
 
@@ -38,7 +38,7 @@ Public Module CollectionReadExtensions
         Return
     End Sub
 
-    Public Sub ReadValue(ByRef ValueTable As Hashtable, _
+    <Extension()> Public Sub ReadValue(ByRef ValueTable As Hashtable, _
          ByVal ValueName As String, _
          ByRef Variable As Long)
 
@@ -52,7 +52,7 @@ Public Module CollectionReadExtensions
         Return
     End Sub
 
-    Public Sub ReadValue(ByRef ValueTable As Hashtable, _
+    <Extension()> Public Sub ReadValue(ByRef ValueTable As Hashtable, _
        ByVal ValueName As String, _
        ByRef Variable As String)
 
@@ -67,7 +67,7 @@ Public Module CollectionReadExtensions
     End Sub
 
 
-    Public Sub ReadValue(ByRef ValueTable As Hashtable, _
+    <Extension()> Public Sub ReadValue(ByRef ValueTable As Hashtable, _
        ByVal ValueName As String, _
        ByRef Variable As Boolean)
 
@@ -81,7 +81,7 @@ Public Module CollectionReadExtensions
         Return
     End Sub
 
-    Public Sub ReadValue(ByRef ValueTable As Hashtable, _
+    <Extension()> Public Sub ReadValue(ByRef ValueTable As Hashtable, _
      ByVal ValueName As String, _
      ByRef Variable As DateTime)
 
@@ -97,7 +97,7 @@ Public Module CollectionReadExtensions
         Return
     End Sub
 
-    Public Sub ReadValue(ByRef ValueTable As Hashtable, _
+    <Extension()> Public Sub ReadValue(ByRef ValueTable As Hashtable, _
     ByVal ValueName As String, _
     ByRef Variable As TimeSpan)
 
@@ -113,7 +113,7 @@ Public Module CollectionReadExtensions
         Return
     End Sub
 
-    Public Sub ReadValue(ByRef ValueTable As Hashtable, _
+    <Extension()> Public Sub ReadValue(ByRef ValueTable As Hashtable, _
      ByVal ValueName As String, _
      ByRef Variable As [Nullable](Of DateTime))
 
@@ -133,7 +133,7 @@ Public Module CollectionReadExtensions
 
 #Region "NameValueCollection"
 
-    Public Sub ReadValue(ByRef ValueTable As NameValueCollection, _
+    <Extension()> Public Sub ReadValue(ByRef ValueTable As NameValueCollection, _
         ByVal ValueName As String, _
         ByRef Variable As Integer)
 
@@ -149,7 +149,7 @@ Public Module CollectionReadExtensions
         Return
     End Sub
 
-    Public Sub ReadValue(ByRef ValueTable As NameValueCollection, _
+    <Extension()> Public Sub ReadValue(ByRef ValueTable As NameValueCollection, _
      ByVal ValueName As String, _
      ByRef Variable As Long)
 
@@ -163,7 +163,7 @@ Public Module CollectionReadExtensions
         Return
     End Sub
 
-    Public Sub ReadValue(ByRef ValueTable As NameValueCollection, _
+    <Extension()> Public Sub ReadValue(ByRef ValueTable As NameValueCollection, _
        ByVal ValueName As String, _
        ByRef Variable As String)
 
@@ -177,7 +177,7 @@ Public Module CollectionReadExtensions
         Return
     End Sub
 
-    Public Sub ReadValue(ByRef ValueTable As NameValueCollection, _
+    <Extension()> Public Sub ReadValue(ByRef ValueTable As NameValueCollection, _
        ByVal ValueName As String, _
        ByRef Variable As Boolean)
 
@@ -201,7 +201,7 @@ Public Module CollectionReadExtensions
         Return
     End Sub
 
-    Public Sub ReadValue(ByRef ValueTable As NameValueCollection, _
+    <Extension()> Public Sub ReadValue(ByRef ValueTable As NameValueCollection, _
  ByVal ValueName As String, _
  ByRef Variable As DateTime)
 
@@ -215,7 +215,7 @@ Public Module CollectionReadExtensions
         Return
     End Sub
 
-    Public Sub ReadValue(ByRef ValueTable As NameValueCollection, _
+    <Extension()> Public Sub ReadValue(ByRef ValueTable As NameValueCollection, _
  ByVal ValueName As String, _
  ByRef Variable As TimeSpan)
 
@@ -233,7 +233,7 @@ Public Module CollectionReadExtensions
 
 #Region "CustomSettings"
 
-    Public Sub ReadValue(ByVal ValueTable As Settings.CustomSettings, _
+    <Extension()> Public Sub ReadValue(ByVal ValueTable As Settings.CustomSettings, _
                          ByVal ValueName As String, _
                          ByRef Variable As Integer)
 
@@ -248,7 +248,7 @@ Public Module CollectionReadExtensions
 
         Return
     End Sub
-    Public Sub ReadValue(ByVal ValueTable As Settings.CustomSettings, _
+    <Extension()> Public Sub ReadValue(ByVal ValueTable As Settings.CustomSettings, _
                          ByVal ValueName As String, _
                          ByRef Variable As String)
 
@@ -262,7 +262,7 @@ Public Module CollectionReadExtensions
         Return
     End Sub
 
-    Public Sub ReadValue(ByVal ValueTable As Settings.CustomSettings, _
+    <Extension()> Public Sub ReadValue(ByVal ValueTable As Settings.CustomSettings, _
                          ByVal ValueName As String, _
                          ByRef Variable As Boolean)
 
@@ -276,7 +276,7 @@ Public Module CollectionReadExtensions
         Return
     End Sub
 
-    Public Sub ReadValue(ByVal ValueTable As Settings.CustomSettings, _
+    <Extension()> Public Sub ReadValue(ByVal ValueTable As Settings.CustomSettings, _
                          ByVal ValueName As String, _
                          ByRef Variable As DateTime)
 
@@ -289,7 +289,7 @@ Public Module CollectionReadExtensions
 
         Return
     End Sub
-    Public Sub ReadValue(ByVal ValueTable As Settings.CustomSettings, _
+    <Extension()> Public Sub ReadValue(ByVal ValueTable As Settings.CustomSettings, _
                          ByVal ValueName As String, _
                          ByRef Variable As TimeSpan)
 
@@ -307,7 +307,7 @@ Public Module CollectionReadExtensions
 
 #Region "Dictionary(Of String, String)"
 
-    Public Sub ReadValue(ByVal ValueTable As Generic.Dictionary(Of String, String), _
+    <Extension()> Public Sub ReadValue(ByVal ValueTable As Generic.Dictionary(Of String, String), _
                         ByVal ValueName As String, _
                         ByRef Variable As Integer)
 
@@ -323,7 +323,7 @@ Public Module CollectionReadExtensions
         Return
     End Sub
 
-    Public Sub ReadValue(ByVal ValueTable As Generic.Dictionary(Of String, String), _
+    <Extension()> Public Sub ReadValue(ByVal ValueTable As Generic.Dictionary(Of String, String), _
                          ByVal ValueName As String, _
                          ByRef Variable As String)
 
@@ -337,7 +337,7 @@ Public Module CollectionReadExtensions
         Return
     End Sub
 
-    Public Sub ReadValue(ByVal ValueTable As Generic.Dictionary(Of String, String), _
+    <Extension()> Public Sub ReadValue(ByVal ValueTable As Generic.Dictionary(Of String, String), _
                          ByVal ValueName As String, _
                          ByRef Variable As Boolean)
 
@@ -351,7 +351,7 @@ Public Module CollectionReadExtensions
         Return
     End Sub
 
-    Public Sub ReadValue(ByVal ValueTable As Generic.Dictionary(Of String, String), _
+    <Extension()> Public Sub ReadValue(ByVal ValueTable As Generic.Dictionary(Of String, String), _
                          ByVal ValueName As String, _
                          ByRef Variable As DateTime)
 
@@ -364,7 +364,7 @@ Public Module CollectionReadExtensions
 
         Return
     End Sub
-    Public Sub ReadValue(ByVal ValueTable As Generic.Dictionary(Of String, String), _
+    <Extension()> Public Sub ReadValue(ByVal ValueTable As Generic.Dictionary(Of String, String), _
                          ByVal ValueName As String, _
                          ByRef Variable As TimeSpan)
 

@@ -209,7 +209,7 @@ Public Class Configuration
     ''' Changing the timestamp alone makes ASP.NET restart the application without editing the file.
     ''' </summary>
     Public Shared Sub Touch()
-        File.SetLastWriteTime(DotNetNuke.Common.Globals.ApplicationMapPath & "\web.config", Date.Now)
+        File.SetLastWriteTime(DotNetNuke.Common.Globals.ApplicationMapPath & "/web.config", Date.Now)
     End Sub
 
 End Class

@@ -252,11 +252,11 @@ Namespace Common
             For Each fi As FileInfo In di.GetFiles()
                 ' File.Copy is called without overwrite, so an existing file with the same name in
                 ' the destination throws.
-                File.Copy(fi.FullName, DestinationPath & "\" & fi.Name)
+                File.Copy(fi.FullName, DestinationPath & "/" & fi.Name)
             Next
 
             For Each diSourceDir As DirectoryInfo In di.GetDirectories()
-                XCopy(diSourceDir.FullName, DestinationPath & "\" & diSourceDir.Name)
+                XCopy(diSourceDir.FullName, DestinationPath & "/" & diSourceDir.Name)
             Next
 
         End Sub

@@ -975,15 +975,7 @@ Public Class SqlDataProvider
         If Permissions.Count = 0 Then
             Permissions = Nothing
         End If
-        Using connection As New SqlClient.SqlConnection(ConnectionString)
-            connection.Open()
-            Dim command As New SqlClient.SqlCommand(DatabaseOwner & ObjectQualifier & "DMX_SetEntryPermissions", connection) With {.CommandType = CommandType.StoredProcedure}
-            command.Parameters.AddWithValue("@PortalId", PortalId)
-            command.Parameters.AddWithValue("@EntryId", EntryId)
-            command.Parameters.AddWithValue("@Permissions", Permissions.RemoveNoAccess()).SqlDbType = SqlDbType.Structured
-            command.ExecuteNonQuery()
-            connection.Close()
-        End Using
+        SqlHelper.ExecuteNonQuery(ConnectionString, DatabaseOwner & ObjectQualifier & "DMX_SetEntryPermissions", New Object() {PortalId, EntryId, If(Permissions Is Nothing, Nothing, Permissions.RemoveNoAccess())})
     End Sub
 
     Public Overrides Function GetExtensionsByAddon(AddonKey As String) As IDataReader

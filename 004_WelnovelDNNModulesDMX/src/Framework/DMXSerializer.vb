@@ -51,7 +51,7 @@ Namespace Framework
                 ' everything through //DMX paths.
                 writer.WriteStartElement("DMX")
 
-                Dim module_ As ModuleInfo = (New ModuleController).GetModule(ModuleID, -1)
+                Dim module_ As ModuleInfo = (New DotNetNuke.Entities.Modules.ModuleController).GetModule(ModuleID, -1)
                 portalid = module_.PortalID
                 Dim objPS As PortalSettings = PortalSettings.GetPortalSettings(module_.PortalID)
 
@@ -128,7 +128,7 @@ Namespace Framework
         ''' </summary>
         Public Shared Sub ImportModule(ByVal ModuleID As Integer, ByVal [Content] As String, ByVal Version As String, ByVal UserID As Integer)
             Dim currentCulture As String = Thread.CurrentThread.CurrentCulture.Name
-            Dim objModule As ModuleInfo = (New ModuleController).GetModule(ModuleID, -1)
+            Dim objModule As ModuleInfo = (New DotNetNuke.Entities.Modules.ModuleController).GetModule(ModuleID, -1)
             Dim portalId As Integer = objModule.PortalID
 
             Using reader As XmlReader = XmlReader.Create(New StringReader(Content))

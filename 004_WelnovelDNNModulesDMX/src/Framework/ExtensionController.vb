@@ -19,7 +19,7 @@ Public Class ExtensionController
     End Function
     Public Shared Sub AddExtension(objExtension As ExtensionInfo)
         Dim objResult As Int32
-        objResult = Data.DataProvider.Instance().AddExtension(objExtension.PortalId, objExtension.AccessRights, objExtension.Addon, objExtension.ControlToLoad, objExtension.Custom, objExtension.DownloadUrl, objExtension.EditControl, objExtension.EntryTypes, objExtension.ExtensionKey, objExtension.Icon16, objExtension.Icon32, objExtension.IsPrivate, objExtension.MimeType, objExtension.NodePattern, objExtension.ResourceFile, objExtension.SettingsControl, objExtension.ViewByDefault, objExtension.ViewControl)
+        Data.DataProvider.Instance().AddExtension(objExtension.PortalId, objExtension.AccessRights, objExtension.Addon, objExtension.ControlToLoad, objExtension.Custom, objExtension.DownloadUrl, objExtension.EditControl, objExtension.EntryTypes, objExtension.ExtensionKey, objExtension.Icon16, objExtension.Icon32, objExtension.IsPrivate, objExtension.MimeType, objExtension.NodePattern, objExtension.ResourceFile, objExtension.SettingsControl, objExtension.ViewByDefault, objExtension.ViewControl)
 
     End Sub
     Public Shared Sub UpdateExtension(objExtension As ExtensionInfo)

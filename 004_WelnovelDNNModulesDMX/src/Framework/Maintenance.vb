@@ -117,7 +117,7 @@ Public Class Maintenance
                         files.Add(file)
                     End If
                 Next
-                Dim fx As String = String.Concat(HostLogFolder, "\Archive\")
+                Dim fx As String = String.Concat(HostLogFolder, "/Archive/")
                 If Not Directory.Exists(fx) Then Directory.CreateDirectory(fx)
                 Compression.AddFilesToZip(String.Concat(fx, ThresholdDate.ToString("yyyy-MM"), ".resources"), files, True)
 
@@ -136,7 +136,7 @@ Public Class Maintenance
                         Next
                         fx = Path.Combine(di.FullName, "Archive")
                         If Not Directory.Exists(fx) Then Directory.CreateDirectory(fx)
-                        Compression.AddFilesToZip(String.Concat(fx, "\", ThresholdDate.ToString("yyyy-MM"), ".resources"), files, True)
+                        Compression.AddFilesToZip(String.Concat(fx, "/", ThresholdDate.ToString("yyyy-MM"), ".resources"), files, True)
                     Catch ex As Exception
                         msg.AppendLine(String.Format("Error occurred cleaning log files in portal {0:d}: {1}, {2}", p.PortalID, ex.Message, ex.StackTrace))
                     End Try

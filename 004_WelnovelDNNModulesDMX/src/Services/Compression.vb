@@ -202,9 +202,9 @@ Public Class Compression
 
                     For Each f In files
                         Try
-                            ' The source is read from basePath & f but stored under the name f.
-                            ' Failures per file are swallowed.
-                            ZipFileExtensions.CreateEntryFromFile(z, basePath & f, f)
+                            ' The source is read from f and stored under its name relative to
+                            ' basePath. Failures per file are swallowed.
+                            ZipFileExtensions.CreateEntryFromFile(z, f, Mid(f, basePath.Length + 1).TrimStart("\"c, "/"c))
                             If deleteOriginal Then File.Delete(f)
 
                         Catch ex As Exception
@@ -216,7 +216,7 @@ Public Class Compression
                 Using z = New ZipArchive(File.Create(zipFilePath), ZipArchiveMode.Create)
                     For Each f In files
                         Try
-                            ZipFileExtensions.CreateEntryFromFile(z, basePath & f, f)
+                            ZipFileExtensions.CreateEntryFromFile(z, f, Mid(f, basePath.Length + 1).TrimStart("\"c, "/"c))
                             If deleteOriginal Then File.Delete(f)
                         Catch ex As Exception
 
@@ -241,7 +241,7 @@ Public Class Compression
     Public Shared Sub UnzipFile(zipFilePath As String, targetDir As String, deleteAfterUnpack As Boolean, checkExtensions As Boolean)
         ' The trailing backslash makes baseDir a folder prefix. For example, "C:\a\b\" does not
         ' match "C:\a\bc\x".
-        If Not targetDir.EndsWith("\") Then targetDir = targetDir & "\"
+        If Not targetDir.EndsWith(Path.DirectorySeparatorChar) Then targetDir = targetDir & Path.DirectorySeparatorChar
         Dim targetName As String
         Dim baseDir As String = System.IO.Path.GetFullPath(targetDir)
 
@@ -254,7 +254,7 @@ Public Class Compression
                 If String.IsNullOrEmpty(allowed) Then allowed = ""
                 allowed = allowed.ToUpper
 
-                targetName = entry.FullName.Replace("/", "\")
+                targetName = entry.FullName.Replace("/", Path.DirectorySeparatorChar)
                 If Not targetName = "" Then
                     targetName = System.IO.Path.GetFullPath(targetDir & targetName)
                     ' GetFullPath resolves ".." segments, so an entry resolving outside targetDir
@@ -298,7 +298,7 @@ Public Class Compression
 
         ' The folder is unique per upload: a prefix, 5 to 7 random characters and the current
         ' ticks.
-        Dim path = System.IO.Path.Combine(homeDirectoryMapPath, "_unziptmp_" & Globals.RandomString(5, 7) & Now.Ticks.ToString) & "\"
+        Dim path = System.IO.Path.Combine(homeDirectoryMapPath, "_unziptmp_" & Globals.RandomString(5, 7) & Now.Ticks.ToString) & System.IO.Path.DirectorySeparatorChar
 
         System.IO.Directory.CreateDirectory(path)
         Dim zipFilePath = path & "unzip.zip"
@@ -454,7 +454,7 @@ Public Class Compression
 
                                     ' Processor failures are logged but do not undo the import.
                                     Try
-                                        Dim extensions As Data.DataView = Framework.ExtensionController.GetExtensions(portalId, userId, False, newEntry.EntryType, "EntryProcessor.%")
+                                        Dim extensions As System.Data.DataView = Framework.ExtensionController.GetExtensions(portalId, userId, False, newEntry.EntryType, "EntryProcessor.%")
                                         For Each exRow As DataRowView In extensions
                                             Dim path = CType(exRow.Item("ControlToLoad"), String)
                                             Dim eObject As Welnovel.DNN.Modules.DMX.Framework.IEntryProcessor = DotNetNuke.Framework.Reflection.CreateObject(path, path)

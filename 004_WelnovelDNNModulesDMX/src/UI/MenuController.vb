@@ -233,7 +233,7 @@ Public Class MenuController
             For Each dir As DirectoryInfo In dirs
 
                 Dim addonMenuPath As String = HttpContext.Current.Server.MapPath("~/DesktopModules/Welnovel/DMX/Addons/" & dir.Name & "/Menu.resources")
-                Dim menuFileCopy As String = Paths.GetMappedPath(Paths.PathTypes.Menu) & dir.Name & "\Menu.resources"
+                Dim menuFileCopy As String = Paths.GetMappedPath(Paths.PathTypes.Menu) & dir.Name & "/Menu.resources"
                 'does the original exist?
                 If File.Exists(addonMenuPath) Then
                     ' An add-on menu with no central copy, or one that is not yet included, forces
@@ -278,7 +278,7 @@ Public Class MenuController
                 Dim dirs() As DirectoryInfo = rootdir.GetDirectories
                 For Each dir As DirectoryInfo In dirs
                     Dim addonMenuPath As String = HttpContext.Current.Server.MapPath("~/DesktopModules/Welnovel/DMX/Addons/" & dir.Name & "/Menu.resources")
-                    Dim menuFileCopy As String = Paths.GetMappedPath(Paths.PathTypes.Menu) & dir.Name & "\Menu.resources"
+                    Dim menuFileCopy As String = Paths.GetMappedPath(Paths.PathTypes.Menu) & dir.Name & "/Menu.resources"
                     'does the original exist?
                     If File.Exists(addonMenuPath) Then
                         ' Copies when the central copy is missing or older than the add-on's file,
@@ -287,7 +287,7 @@ Public Class MenuController
                             'No central copy exists, so need to copy the file
 
                             Directory.CreateDirectory(Paths.GetMappedPath(Paths.PathTypes.Menu) & dir.Name)
-                            File.Copy(addonMenuPath, Paths.GetMappedPath(Paths.PathTypes.Menu) & dir.Name & "\Menu.resources", True)
+                            File.Copy(addonMenuPath, Paths.GetMappedPath(Paths.PathTypes.Menu) & dir.Name & "/Menu.resources", True)
 
                         End If
                         ' The include is re-added for every add-on that has a Menu.resources,
@@ -416,7 +416,7 @@ Public Class MenuController
                 Dim addonMenuPath As String = HttpContext.Current.Server.MapPath("~/DesktopModules/Welnovel/DMX/Addons/" & dir.Name & "/Menu.resources")
 
                 'Does it exist the copy inside child folder?
-                Dim menuFileCopy As String = mappedPath & dir.Name & "\Menu.resources"
+                Dim menuFileCopy As String = mappedPath & dir.Name & "/Menu.resources"
                 ' Deleting the central add-on copies forces each rewritten stylesheet to recopy
                 ' them and include them again.
                 If File.Exists(menuFileCopy) Then

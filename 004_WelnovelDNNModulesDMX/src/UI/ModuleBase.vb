@@ -92,9 +92,9 @@ Public MustInherit Class ModuleBase
                     ' script.
                     Select Case DotNetNuke.Application.DotNetNukeContext.Current.Application.Version.Major
                         Case 6
-                            _PageGuideBlurb = Common.Globals.ReadFile(Common.Paths.GetModuleMapPath() & "\js\pageguide.dnn6.js")
+                            _PageGuideBlurb = Common.Globals.ReadFile(Common.Paths.GetModuleMapPath() & "/js/pageguide.dnn6.js")
                         Case Else
-                            _PageGuideBlurb = Common.Globals.ReadFile(Common.Paths.GetModuleMapPath() & "\js\pageguide.dnn7.js")
+                            _PageGuideBlurb = Common.Globals.ReadFile(Common.Paths.GetModuleMapPath() & "/js/pageguide.dnn7.js")
                     End Select
 
                     ' The placeholders are replaced before caching, so the cached copy is already

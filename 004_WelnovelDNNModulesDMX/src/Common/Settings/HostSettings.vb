@@ -121,7 +121,7 @@ Namespace Common.Settings
 
 		' Always rebuilt from the application path and never read from the store, so the log
 		' folder is created on every fresh construction.
-		HostLogPath = DotNetNuke.Common.Globals.ApplicationMapPath + "\Portals\_default\DMX\Log\"
+		HostLogPath = Common.Paths.HostLogMapPath & IO.Path.DirectorySeparatorChar
 		If Not IO.Directory.Exists(HostLogPath) Then
 			IO.Directory.CreateDirectory(HostLogPath)
 		End If

@@ -112,7 +112,7 @@ Namespace Common.Settings
 
         Public Sub New(ByVal ModuleId As Integer)
 
-            Dim objModules As New ModuleController
+            Dim objModules As New DotNetNuke.Entities.Modules.ModuleController
             Dim objModule As ModuleInfo = objModules.GetModule(ModuleId)
             _allSettings = objModule.ModuleSettings
             _moduleId = ModuleId
@@ -220,7 +220,7 @@ Namespace Common.Settings
         ''' snapshot and IsCoreModule are not refreshed.
         ''' </summary>
         Public Overridable Sub UpdateSettings()
-            Dim objModules As New ModuleController
+            Dim objModules As New DotNetNuke.Entities.Modules.ModuleController
             ' The configured root is saved, never the per-request value from RootId.
             objModules.UpdateModuleSetting(_moduleId, "RootId", _RootId.ToString)
             objModules.UpdateModuleSetting(_moduleId, "RootPattern", RootPattern)
@@ -302,7 +302,7 @@ Namespace Common.Settings
 
         Public Sub ReadXml(reader As XmlReader) Implements IXmlSerializable.ReadXml
             Try
-                Dim objModules As New ModuleController
+                Dim objModules As New DotNetNuke.Entities.Modules.ModuleController
                 Dim objModule As ModuleInfo = objModules.GetModule(_moduleId, Null.NullInteger)
                 Dim PortalId As Integer = objModule.PortalID
 
@@ -490,7 +490,7 @@ Namespace Common.Settings
         ''' </summary>
         Public Sub WriteXml(writer As XmlWriter) Implements IXmlSerializable.WriteXml
 
-            Dim objModules As New ModuleController
+            Dim objModules As New DotNetNuke.Entities.Modules.ModuleController
             Dim objModule As ModuleInfo = objModules.GetModule(_moduleId, Null.NullInteger)
             Dim PortalId As Integer = objModule.PortalID
 
@@ -564,7 +564,7 @@ Namespace Common.Settings
 
 #Region "IPropertyAccess Members"
 
-        Public Function GetProperty(strPropertyName As String, strFormat As String, formatProvider As Globalization.CultureInfo, AccessingUser As UserInfo, AccessLevel As Scope, ByRef PropertyNotFound As Boolean) As String Implements IPropertyAccess.GetProperty
+        Public Function GetProperty(strPropertyName As String, strFormat As String, formatProvider As System.Globalization.CultureInfo, AccessingUser As UserInfo, AccessLevel As Scope, ByRef PropertyNotFound As Boolean) As String Implements IPropertyAccess.GetProperty
 
             Dim OutputFormat As String = String.Empty
             ' Only numbers use the "D" default. Strings get strFormat unchanged, and booleans

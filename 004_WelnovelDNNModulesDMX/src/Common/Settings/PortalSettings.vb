@@ -50,7 +50,7 @@ Namespace Common.Settings
             _HomeDirectoryMapPath = DotNetNuke.Common.Globals.ApplicationMapPath
             ' Example: application map path "C:\site" and home directory "Portals/0/" give
             ' "C:\site\Portals\0\".
-            _HomeDirectoryMapPath = Path.Combine(_HomeDirectoryMapPath, _HomeDirectoryPath.Replace("/", "\"))
+            _HomeDirectoryMapPath = Path.Combine(_HomeDirectoryMapPath, _HomeDirectoryPath.Replace("/"c, Path.DirectorySeparatorChar))
             ' Makes the path app-relative, so "Portals/0/" becomes "~/Portals/0/". The map path
             ' above was already built from the raw value.
             If Not _HomeDirectoryPath.StartsWith("~/") Then _HomeDirectoryPath = "~/" & _HomeDirectoryPath
@@ -128,7 +128,7 @@ Namespace Common.Settings
 
             ' set upload path
 
-            _UploadMapPath = Path.Combine(HomeDirectoryMapPath, "DMX\Upload")
+            _UploadMapPath = Path.Combine(HomeDirectoryMapPath, "DMX", "Upload")
             ' Construction creates the upload folder on disk, so building the settings needs write
             ' access to the portal home directory. CreateDirectory also creates any missing parent
             ' folders.
@@ -863,7 +863,7 @@ Namespace Common.Settings
                 ' backslash is appended once and kept in the field, so "...\DMX\Upload" becomes
                 ' "...\DMX\Upload\". UploadPath is built separately and is not affected.
                 If Not Directory.Exists(_UploadMapPath) Then Directory.CreateDirectory(_UploadMapPath)
-                If Not _UploadMapPath.EndsWith("\") Then _UploadMapPath &= "\"
+                If Not _UploadMapPath.EndsWith(Path.DirectorySeparatorChar.ToString) Then _UploadMapPath &= Path.DirectorySeparatorChar
                 Return _UploadMapPath
             End Get
         End Property

@@ -163,7 +163,7 @@ Namespace Entities.Attributes
                     objCol.Add(objAttribute)
                 End While
             Catch exc As Exception
-                Exceptions.LogException(exc)
+                DotNetNuke.Services.Exceptions.Exceptions.LogException(exc)
             Finally
                 If Not dr Is Nothing Then
                     dr.Close()
@@ -185,7 +185,7 @@ Namespace Entities.Attributes
                     objCol.Add(objAttribute.Addon & "." & objAttribute.Key, objAttribute)
                 End While
             Catch exc As Exception
-                Exceptions.LogException(exc)
+                DotNetNuke.Services.Exceptions.Exceptions.LogException(exc)
             Finally
                 If Not dr Is Nothing Then
                     dr.Close()

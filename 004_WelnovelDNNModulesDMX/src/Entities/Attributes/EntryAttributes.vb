@@ -179,8 +179,8 @@ Public Class EntryAttributeInfo
 ByVal strFormat As String, _
 ByVal formatProvider As System.Globalization.CultureInfo, _
 ByVal AccessingUser As Users.UserInfo, _
-ByVal AccessLevel As Services.Tokens.Scope, _
-ByRef PropertyNotFound As Boolean) As String Implements Services.Tokens.IPropertyAccess.GetProperty
+ByVal AccessLevel As DotNetNuke.Services.Tokens.Scope, _
+ByRef PropertyNotFound As Boolean) As String Implements DotNetNuke.Services.Tokens.IPropertyAccess.GetProperty
         Dim OutputFormat As String = String.Empty
         ' An empty format becomes "D" for the integer properties. String properties get strFormat
         ' unchanged.
@@ -226,9 +226,9 @@ ByRef PropertyNotFound As Boolean) As String Implements Services.Tokens.IPropert
         Return Null.NullString
     End Function
 
-    Public ReadOnly Property Cacheability() As Services.Tokens.CacheLevel Implements Services.Tokens.IPropertyAccess.Cacheability
+    Public ReadOnly Property Cacheability() As DotNetNuke.Services.Tokens.CacheLevel Implements DotNetNuke.Services.Tokens.IPropertyAccess.Cacheability
         Get
-            Return Services.Tokens.CacheLevel.fullyCacheable
+            Return DotNetNuke.Services.Tokens.CacheLevel.fullyCacheable
         End Get
     End Property
 
@@ -396,9 +396,9 @@ Public Class EntryAttributesCollection
 
 #Region "IPropertyAccess"
 
-    Public ReadOnly Property Cacheability() As Services.Tokens.CacheLevel Implements Services.Tokens.IPropertyAccess.Cacheability
+    Public ReadOnly Property Cacheability() As DotNetNuke.Services.Tokens.CacheLevel Implements DotNetNuke.Services.Tokens.IPropertyAccess.Cacheability
         Get
-            Return Services.Tokens.CacheLevel.fullyCacheable
+            Return DotNetNuke.Services.Tokens.CacheLevel.fullyCacheable
         End Get
     End Property
 
@@ -406,7 +406,7 @@ Public Class EntryAttributesCollection
         ByVal strFormat As String, _
         ByVal formatProvider As System.Globalization.CultureInfo, _
         ByVal AccessingUser As Users.UserInfo, _
-        ByVal AccessLevel As Services.Tokens.Scope, _
+        ByVal AccessLevel As DotNetNuke.Services.Tokens.Scope, _
         ByRef PropertyNotFound As Boolean) As String Implements DotNetNuke.Services.Tokens.IPropertyAccess.GetProperty
 
         Dim OutputFormat As String = String.Empty

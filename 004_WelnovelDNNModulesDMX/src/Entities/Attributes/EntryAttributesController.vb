@@ -139,7 +139,7 @@ Namespace Entities.Attributes
                     objCol.Add(objEntryAttribute)
                 End While
             Catch exc As Exception
-                Exceptions.LogException(exc)
+                DotNetNuke.Services.Exceptions.Exceptions.LogException(exc)
             Finally
                 If Not dr Is Nothing Then
                     dr.Close()
@@ -160,7 +160,7 @@ Namespace Entities.Attributes
                     objCol.Add(objEntryAttribute.AttributeId, objEntryAttribute)
                 End While
             Catch exc As Exception
-                Exceptions.LogException(exc)
+                DotNetNuke.Services.Exceptions.Exceptions.LogException(exc)
             Finally
                 If Not dr Is Nothing Then
                     dr.Close()

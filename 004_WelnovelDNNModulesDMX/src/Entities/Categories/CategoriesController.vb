@@ -176,7 +176,7 @@ Namespace Entities.Categories
 
         Public Shared Function GetSubCategories(PortalId As Integer, CategoryId As Integer) As DataTable
             ' The locale is taken from the current thread culture.
-            Return Globals.ConvertDataReaderToDataTable(DataProvider.Instance().GetSubCategories(PortalId, CategoryId, Threading.Thread.CurrentThread.CurrentCulture.Name))
+            Return DotNetNuke.Common.Globals.ConvertDataReaderToDataTable(DataProvider.Instance().GetSubCategories(PortalId, CategoryId, Threading.Thread.CurrentThread.CurrentCulture.Name))
         End Function
 
         Public Shared Function GetSubCategories(PortalId As Integer, CategoryId As Integer, Locale As [String]) As List(Of CategoryInfo)
@@ -204,7 +204,7 @@ Namespace Entities.Categories
         End Function
 
         Public Shared Function GetPortalCategoryTable(PortalId As Integer, Locale As String) As DataTable
-            Return Globals.ConvertDataReaderToDataTable(DataProvider.Instance().GetCategoriesByPortal(PortalId, Locale))
+            Return DotNetNuke.Common.Globals.ConvertDataReaderToDataTable(DataProvider.Instance().GetCategoriesByPortal(PortalId, Locale))
         End Function
 
         Public Shared Function GetStructuredCategoryList(PortalId As Integer, Locale As [String]) As DataTable
@@ -380,7 +380,7 @@ Namespace Entities.Categories
 
 #Region " IContentProvider Members "
 
-        Public Function GetGridContents(ByRef Portal As PortalSettings, TabId As Integer, ModuleId As Integer, ByRef ModuleSettings As ModuleSettings, User As DMXUser, UserIsAdmin As Boolean, NodeId As String) As Object Implements IContentProvider.GetGridContents
+        Public Function GetGridContents(ByRef Portal As DotNetNuke.Entities.Portals.PortalSettings, TabId As Integer, ModuleId As Integer, ByRef ModuleSettings As ModuleSettings, User As DMXUser, UserIsAdmin As Boolean, NodeId As String) As Object Implements IContentProvider.GetGridContents
             Dim entryView As DataView
             Try
                 If ModuleSettings.LimitCategoriesToCollection Then
@@ -397,7 +397,7 @@ Namespace Entities.Categories
             Return entryView
         End Function
 
-        Public Function GetRootNodes(ByRef Portal As PortalSettings, TabId As Integer, ModuleId As Integer, RootId As Integer, ByRef ModuleSettings As ModuleSettings, User As DMXUser, UserIsAdmin As Boolean) As List(Of TreeViewNode) Implements IContentProvider.GetRootNodes
+        Public Function GetRootNodes(ByRef Portal As DotNetNuke.Entities.Portals.PortalSettings, TabId As Integer, ModuleId As Integer, RootId As Integer, ByRef ModuleSettings As ModuleSettings, User As DMXUser, UserIsAdmin As Boolean) As List(Of TreeViewNode) Implements IContentProvider.GetRootNodes
             ' A RootId below 1 falls back to the module setting. If that value is also below 1,
             ' the "cat0" node with the localized caption is used.
             If RootId < 1 Then
@@ -436,7 +436,7 @@ Namespace Entities.Categories
             Return supNodes
         End Function
 
-        Public Sub AddContentsToTreeNode(ByRef Portal As PortalSettings, TabId As Integer, ModuleId As Integer, ByRef ModuleSettings As ModuleSettings, User As DMXUser, UserIsAdmin As Boolean, ParentId As String, ByRef parentTree As TreeView, ByRef parentNode As TreeViewNode, ByRef selectedNodeChain As Hashtable) Implements IContentProvider.AddContentsToTreeNode
+        Public Sub AddContentsToTreeNode(ByRef Portal As DotNetNuke.Entities.Portals.PortalSettings, TabId As Integer, ModuleId As Integer, ByRef ModuleSettings As ModuleSettings, User As DMXUser, UserIsAdmin As Boolean, ParentId As String, ByRef parentTree As TreeView, ByRef parentNode As TreeViewNode, ByRef selectedNodeChain As Hashtable) Implements IContentProvider.AddContentsToTreeNode
             Try
                 ' The Node ID = cat + the CategoryId
                 Dim DMXCategoryId As Integer = 0
@@ -474,7 +474,7 @@ Namespace Entities.Categories
                         If selectedNodeChain IsNot Nothing AndAlso selectedNodeChain.ContainsValue("cat" & CStr(objCategory("CategoryId"))) Then
                             AddContentsToTreeNode(Portal, TabId, ModuleId, ModuleSettings, User, UserIsAdmin, CStr(objCategory("CategoryId")), parentTree, objTreeViewNode, selectedNodeChain)
                         Else
-                            .ContentCallbackUrl = Globals.ResolveUrl("~/DesktopModules/Welnovel/DMX/GetTreeviewContents.aspx") + "?NodeId=cat" + objCategory("CategoryId").ToString() + "&TabId=" + TabId.ToString() + "&ModuleId=" + ModuleId.ToString()
+                            .ContentCallbackUrl = DotNetNuke.Common.Globals.ResolveUrl("~/DesktopModules/Welnovel/DMX/GetTreeviewContents.aspx") + "?NodeId=cat" + objCategory("CategoryId").ToString() + "&TabId=" + TabId.ToString() + "&ModuleId=" + ModuleId.ToString()
                         End If
 
                     End With

@@ -74,18 +74,18 @@ Namespace Entities.Categories
             Return Nothing
         End Function
 
-        Private Function readElement(ByVal reader As Xml.XmlReader, ByVal ElementName As String) As String
+        Private Function readElement(ByVal reader As System.Xml.XmlReader, ByVal ElementName As String) As String
             ' Only moves ahead when the reader is not already on the wanted element. Returns "" if
             ' no such element follows.
-            If reader.NodeType <> Xml.XmlNodeType.Element OrElse reader.Name <> ElementName Then reader.ReadToFollowing(ElementName)
-            If reader.NodeType = Xml.XmlNodeType.Element Then
+            If reader.NodeType <> System.Xml.XmlNodeType.Element OrElse reader.Name <> ElementName Then reader.ReadToFollowing(ElementName)
+            If reader.NodeType = System.Xml.XmlNodeType.Element Then
                 Return (reader.ReadElementContentAsString)
             Else
                 Return ""
             End If
         End Function
 
-        Public Sub ReadXml(ByVal reader As Xml.XmlReader)
+        Public Sub ReadXml(ByVal reader As System.Xml.XmlReader)
 
             Try
                 ' The reader only moves forward, so these reads must follow the order WriteXml
@@ -103,7 +103,7 @@ Namespace Entities.Categories
             End Try
         End Sub
 
-        Public Sub WriteXml(ByVal writer As Xml.XmlWriter)
+        Public Sub WriteXml(ByVal writer As System.Xml.XmlWriter)
 
             writer.WriteStartElement("Category")
             writer.WriteElementString("CategoryId", Me.CategoryId.ToString)

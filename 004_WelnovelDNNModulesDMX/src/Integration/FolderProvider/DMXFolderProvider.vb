@@ -16,7 +16,7 @@ Imports DotNetNuke.Services.FileSystem
 
 Namespace Integration.FolderProvider
     Public Class DMXFolderProvider
-        Inherits FolderProvider
+        Inherits DotNetNuke.Services.FileSystem.FolderProvider
 
         Private Property Settings As DMXFolderSettings = Nothing
         Public Overrides ReadOnly Property IsStorageSecure As Boolean

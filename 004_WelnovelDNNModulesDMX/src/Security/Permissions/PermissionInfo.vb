@@ -120,12 +120,12 @@ Namespace Security.Permissions
         ''' </summary>
         Public Shared Function readElement(reader As System.Xml.XmlReader, ElementName As String) As String
 
-            If Not (reader.NodeType = Xml.XmlNodeType.Element AndAlso reader.Name = ElementName) Then
+            If Not (reader.NodeType = System.Xml.XmlNodeType.Element AndAlso reader.Name = ElementName) Then
                 reader.ReadToFollowing(ElementName)
             End If
 
 
-            If (reader.NodeType = Xml.XmlNodeType.Element) Then
+            If (reader.NodeType = System.Xml.XmlNodeType.Element) Then
                 ' This consumes the element, leaving the reader past it for the next lookup.
                 Return reader.ReadElementContentAsString
             Else : Return ""

@@ -155,7 +155,7 @@ Namespace Services.Approval
       If HasContentToApprove(Portal.PortalId, User.UserID) Then
         'Create mandatory items node
         Dim nodNonApprovedItems As New ComponentArt.Web.UI.TreeViewNode
-        nodNonApprovedItems.Text = Localization.GetString("NonApprovedItems", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources")
+        nodNonApprovedItems.Text = DotNetNuke.Services.Localization.Localization.GetString("NonApprovedItems", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources")
         nodNonApprovedItems.ImageUrl = "spacer.gif"
         nodNonApprovedItems.RowCssClass = "TreeNode dmxicon-16-unapproveditems-png"
         nodNonApprovedItems.Expanded = True
@@ -174,7 +174,7 @@ Namespace Services.Approval
         If HasUnapprovedContent(Portal.PortalId, User.UserID) Then
           'Create mandatory items node
           Dim nodNonApprovedItems As New ComponentArt.Web.UI.TreeViewNode
-          nodNonApprovedItems.Text = Localization.GetString("NonApprovedOwnedItems", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources")
+          nodNonApprovedItems.Text = DotNetNuke.Services.Localization.Localization.GetString("NonApprovedOwnedItems", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources")
           nodNonApprovedItems.ImageUrl = "spacer.gif"
           nodNonApprovedItems.RowCssClass = "TreeNode dmxicon-16-unapproveditems-png"
           nodNonApprovedItems.Expanded = True

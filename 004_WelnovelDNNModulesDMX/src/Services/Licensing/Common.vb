@@ -16,7 +16,7 @@ Namespace Services.Licensing
             If DSA Is Nothing Then
                 Try
                     Dim cp As New System.Security.Cryptography.CspParameters
-                    cp.Flags = Security.Cryptography.CspProviderFlags.UseMachineKeyStore
+                    cp.Flags = System.Security.Cryptography.CspProviderFlags.UseMachineKeyStore
                     DSA = New System.Security.Cryptography.DSACryptoServiceProvider(cp)
                     DSA.FromXmlString(pubKey)
                 Catch ex As Exception
@@ -27,7 +27,7 @@ Namespace Services.Licensing
             If DSA Is Nothing Then
                 Try
                     Dim cp As New System.Security.Cryptography.CspParameters
-                    cp.Flags = Security.Cryptography.CspProviderFlags.UseDefaultKeyContainer
+                    cp.Flags = System.Security.Cryptography.CspProviderFlags.UseDefaultKeyContainer
                     DSA = New System.Security.Cryptography.DSACryptoServiceProvider(cp)
                     DSA.FromXmlString(pubKey)
                 Catch ex As Exception
@@ -38,7 +38,7 @@ Namespace Services.Licensing
             If DSA Is Nothing Then
                 Try
                     Dim cp As New System.Security.Cryptography.CspParameters
-                    cp.Flags = Security.Cryptography.CspProviderFlags.UseExistingKey
+                    cp.Flags = System.Security.Cryptography.CspProviderFlags.UseExistingKey
                     DSA = New System.Security.Cryptography.DSACryptoServiceProvider(cp)
 
                     DSA.FromXmlString(pubKey)

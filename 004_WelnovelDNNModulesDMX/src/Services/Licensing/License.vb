@@ -271,7 +271,7 @@ Namespace Services.Licensing
         End Property
         Public ReadOnly Property InstallationIdentification() As String
             Get
-                Return Convert.ToString(Globals.GetDotNetNukeHostSetting("GUID")) & "-" & Settings.Configuration.GetConfiguration.InstallationKey
+                Return Convert.ToString(Globals.GetDotNetNukeHostSetting("GUID")) & "-" & Welnovel.DNN.Modules.DMX.Common.Settings.Configuration.GetConfiguration.InstallationKey
             End Get
         End Property
         Public ReadOnly Property StatusMessage() As String

@@ -52,7 +52,7 @@ Public Class LoggingController
                 If LogTypeRow.Item("ResourceFile") Is DBNull.Value Then LogTypeRow.Item("ResourceFile") = "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources"
                 ' The localized name is looked up under the type key plus ".Phrase", e.g.
                 ' "Download.Phrase".
-                LogTypeRow.Item("LogtypeName") = Localization.GetString(CType(LogTypeRow.Item("LogTypeKey"), String) & ".Phrase", CType(LogTypeRow.Item("ResourceFile"), String), Locale)
+                LogTypeRow.Item("LogtypeName") = DotNetNuke.Services.Localization.Localization.GetString(CType(LogTypeRow.Item("LogTypeKey"), String) & ".Phrase", CType(LogTypeRow.Item("ResourceFile"), String), Locale)
             Next
 
             DataCache.SetCache(CacheKey, ds)
@@ -93,10 +93,10 @@ Public Class LoggingController
 
             ' One file per application and month, e.g. "<HostLogMapPath>\DMX-yyyy-MM.log". A new
             ' month produces a new name.
-            Dim LogFilename As String = Paths.HostLogMapPath & "\" & Application & Now.ToString("-yyyy-MM") & ".log"
+            Dim LogFilename As String = System.IO.Path.Combine(Paths.HostLogMapPath, Application & Now.ToString("-yyyy-MM") & ".log")
             If Not Loggers.ContainsKey(Application) Then
-                If Not System.IO.Directory.Exists(Paths.HostLogMapPath & "\") Then
-                    System.IO.Directory.CreateDirectory(Paths.HostLogMapPath & "\")
+                If Not System.IO.Directory.Exists(Paths.HostLogMapPath) Then
+                    System.IO.Directory.CreateDirectory(Paths.HostLogMapPath)
                 End If
                 Logger = New SimpleLogger(LogFilename, True, IsInDebugMode)
                 Logger.Start()
@@ -109,8 +109,8 @@ Public Class LoggingController
                 ' and replaced. Writing then continues in the new file with the new level mask.
                 If Logger.LogFilename <> LogFilename Or Logger.DebugMode <> IsInDebugMode Then
                     Logger.Stop()
-                    If Not System.IO.Directory.Exists(Paths.HostLogMapPath & "\") Then
-                        System.IO.Directory.CreateDirectory(Paths.HostLogMapPath & "\")
+                    If Not System.IO.Directory.Exists(Paths.HostLogMapPath) Then
+                        System.IO.Directory.CreateDirectory(Paths.HostLogMapPath)
                     End If
                     Logger = New SimpleLogger(LogFilename, True, IsInDebugMode)
                     Logger.Start()

@@ -137,7 +137,7 @@ Namespace Services.Mail
             Return Nothing
         End Function
 
-        Private Function readElement(reader As Xml.XmlReader, ElementName As String) As String
+        Private Function readElement(reader As System.Xml.XmlReader, ElementName As String) As String
             ' If the reader is not on the named element, it moves forward to the next one.
             ' ReadElementContentAsString moves past the element, so reads must follow document
             ' order. A missing element yields "".
@@ -148,7 +148,7 @@ Namespace Services.Mail
             Return ""
         End Function
 
-        Public Sub ReadXml(reader As Xml.XmlReader) Implements IXmlSerializable.ReadXml
+        Public Sub ReadXml(reader As System.Xml.XmlReader) Implements IXmlSerializable.ReadXml
             Try
                 ' Parse the file in order
                 Dim tmpStr As String

@@ -397,7 +397,7 @@ Public Class Notification
                     .IsBodyHtml = True
                     Dim alternate As System.Net.Mail.AlternateView = System.Net.Mail.AlternateView.CreateAlternateViewFromString(BodyTemplate, Nothing, System.Net.Mime.MediaTypeNames.Text.Html)
                     .AlternateViews.Add(alternate)
-                    Dim plainBody As String = Mail.ConvertToText(BodyTemplate)
+                    Dim plainBody As String = DotNetNuke.Services.Mail.Mail.ConvertToText(BodyTemplate)
                     .Body = plainBody
                 Else
                     .IsBodyHtml = False

@@ -15,6 +15,7 @@ Partial Public Class Scripts
 	Private _locale As String
 	Private _portalId As Integer = -1
 	Private _applicationMapPath As String = ""
+	Private _settings As Common.Settings.PortalSettings
 
 	Private _params As Specialized.NameValueCollection = Nothing
 
@@ -34,9 +35,9 @@ Partial Public Class Scripts
 						For Each adir As DirectoryInfo In adirs
 							Try
 								Utilities.WriteFeedbackLine(output, 1, "Looking for portal init file for addon " & adir.Name & ":")
-								If File.Exists(adir.FullName & "\Portal.InitSQL.Resources") Then
+								If File.Exists(adir.FullName & "/Portal.InitSQL.Resources") Then
 									Utilities.WriteFeedbackLine(output, 1, "Loading script ...")
-									Dim sr As StreamReader = File.OpenText(adir.FullName & "\Portal.InitSQL.Resources")
+									Dim sr As StreamReader = File.OpenText(adir.FullName & "/Portal.InitSQL.Resources")
 									Dim sql As String = sr.ReadToEnd
 									sr.Close()
 									sr.Dispose()

@@ -11,6 +11,20 @@ Namespace Services.Search
         Between
         FreeText
         Phrase
+        ' Names of the older providers, by the value they stand for.
+        AllWords = All
+        AnyWord = Any
+        AnyWords = Any
+        ExactPhrase = Exact
+        RegExp = Without
+        Must = All
+        MayBe = Any
+        MustNot = Exact
+        Special = Without
+        None = Without
+        NotWords = Without
+        PartialOK = Between
+        Intelligent = FreeText
     End Enum
 
     Public Structure SearchResult

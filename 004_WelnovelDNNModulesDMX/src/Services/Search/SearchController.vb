@@ -68,8 +68,8 @@ Namespace Services.Search
             ' localized words, lower-cased. A localized word is skipped when it is empty or the
             ' same as the English one.
             If Locale <> "en-US" Then
-                andString = Localization.GetString("And", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources").ToLower
-                orString = Localization.GetString("Or", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources").ToLower
+                andString = DotNetNuke.Services.Localization.Localization.GetString("And", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources").ToLower
+                orString = DotNetNuke.Services.Localization.Localization.GetString("Or", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources").ToLower
 
 
                 If andString <> "" AndAlso andString <> "and" Then
@@ -163,12 +163,12 @@ Namespace Services.Search
         ''' </summary>
         Public Shared Function SearchTerms(ByVal PortalId As Integer, ByVal Locale As String) As ListItemCollection
             Dim configure As New ListItemCollection
-            configure.Add(New ListItem(Localization.GetString("title.Searchterm", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources", Locale), "title"))
-            configure.Add(New ListItem(Localization.GetString("contents.Searchterm", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources", Locale), "contents"))
-            configure.Add(New ListItem(Localization.GetString("author.Searchterm", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources", Locale), "author"))
-            configure.Add(New ListItem(Localization.GetString("keywords.Searchterm", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources", Locale), "keywords"))
-            configure.Add(New ListItem(Localization.GetString("remarks.Searchterm", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources", Locale), "remarks"))
-            configure.Add(New ListItem(Localization.GetString("originalfilename.Searchterm", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources", Locale), "originalfilename"))
+            configure.Add(New ListItem(DotNetNuke.Services.Localization.Localization.GetString("title.Searchterm", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources", Locale), "title"))
+            configure.Add(New ListItem(DotNetNuke.Services.Localization.Localization.GetString("contents.Searchterm", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources", Locale), "contents"))
+            configure.Add(New ListItem(DotNetNuke.Services.Localization.Localization.GetString("author.Searchterm", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources", Locale), "author"))
+            configure.Add(New ListItem(DotNetNuke.Services.Localization.Localization.GetString("keywords.Searchterm", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources", Locale), "keywords"))
+            configure.Add(New ListItem(DotNetNuke.Services.Localization.Localization.GetString("remarks.Searchterm", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources", Locale), "remarks"))
+            configure.Add(New ListItem(DotNetNuke.Services.Localization.Localization.GetString("originalfilename.Searchterm", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources", Locale), "originalfilename"))
             Using dr As IDataReader = DataProvider.Instance.GetAttributesByPortal(PortalId, Locale)
                 If dr IsNot Nothing Then
                     Do While dr.Read
@@ -178,7 +178,7 @@ Namespace Services.Search
                             Dim Name As String = CStr(dr("AttributeName"))
                             Dim ResourceKey As String = Common.Globals.GetAString(dr("ResourceFile"))
                             If ResourceKey <> "" Then
-                                Name = Localization.GetString(AttributeKey, ResourceKey, Locale)
+                                Name = DotNetNuke.Services.Localization.Localization.GetString(AttributeKey, ResourceKey, Locale)
                             End If
                             configure.Add(New ListItem(Name, AttributeKey))
                         Catch ex As Exception
@@ -261,7 +261,7 @@ Namespace Services.Search
                     Catch ex As Exception
                     End Try
                     ''Try using itextsharp library if available
-                    If String.IsNullOrEmpty(returnedContents) AndAlso System.IO.File.Exists(DotNetNuke.Common.Globals.ApplicationMapPath & "\bin\itextsharp.dll") Then
+                    If String.IsNullOrEmpty(returnedContents) AndAlso System.IO.File.Exists(DotNetNuke.Common.Globals.ApplicationMapPath & "/bin/itextsharp.dll") Then
                         returnedContents = ITextSharpController.GetText(filePath)
                     End If
                 End If
@@ -295,7 +295,7 @@ Namespace Services.Search
             ' be selected, dragged onto or dragged.
             If ModuleSettings.ShowSearchButton Then
                 Dim RootNode As New TreeViewNode
-                RootNode.Text = Localization.GetString("SearchResults", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources")
+                RootNode.Text = DotNetNuke.Services.Localization.Localization.GetString("SearchResults", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources")
                 RootNode.ImageUrl = "spacer.gif"
                 RootNode.RowCssClass = "TreeNode " & "" & "dmxicon-is-zoom_16-png"
                 RootNode.Expanded = True

@@ -87,7 +87,7 @@ Namespace Services.Storage
 
         ' Written even for non-file entries or a failed copy, so entry metadata is always kept
         ' when the graveyard is on.
-        Globals.SaveTextToFile(filebackupname & ".config", Entry.ToXml(2))
+        Globals.SaveTextToFile(filebackupname & ".config", Entry.ToXml(-2, Nothing, True, True, True, True))
 
       Else
         DeleteFileWithoutProtection(Entry.PortalId, Entry.Entry, Entry.StorageProviderID)
@@ -96,7 +96,7 @@ Namespace Services.Storage
       'Delete thumbnail
       If Entry.Thumbnail <> "" AndAlso Entry.Thumbnail.EndsWith(".jpg") Then
         Try
-          File.Delete(Paths.GetMappedPath(Paths.PathTypes.Thumbnails, portalId) & Entry.Thumbnail.Replace("/", "\"))
+          File.Delete(Paths.GetMappedPath(Paths.PathTypes.Thumbnails, portalId) & Entry.Thumbnail.Replace("\", "/"))
         Catch ex As Exception
 
         End Try

@@ -79,7 +79,7 @@ Namespace Services.SyncFolders
 				If delim = -1 Then
 					delim = Len(entry.Entry)
 				End If
-				Return Localization.GetString("opt" & Left(entry.Entry, delim), "DesktopModules/Welnovel/DMX/Controls/App_LocalResources/SyncFolderAtts")
+				Return DotNetNuke.Services.Localization.Localization.GetString("opt" & Left(entry.Entry, delim), "DesktopModules/Welnovel/DMX/Controls/App_LocalResources/SyncFolderAtts")
 			End If
 			Return ""
 		End Function

@@ -29,11 +29,11 @@ Namespace Services.SysInfo
                 End If
                 'config
                 If settings.Configs Then
-                    Common.AddXmlFile(writer, "Compression", ApplicationMapPath & "\Compression.config")
+                    Common.AddXmlFile(writer, "Compression", ApplicationMapPath & "/Compression.config")
                     ' The pattern matches the quoted value after validationKey, decryptionKey, the
                     ' SiteSqlServer key, or connectionString, ignoring case, up to the next quote.
                     ' Each match is replaced with asterisks before the file goes into the report.
-                    Common.AddXmlFile(writer, "WebConfig", ApplicationMapPath & "\web.config",
+                    Common.AddXmlFile(writer, "WebConfig", ApplicationMapPath & "/web.config",
                                                "(?i)(?<=validationkey=""|decryptionkey=""|key=""sitesqlserver"" value=""|connectionstring="")[^""]+(?-i)", "*******")
                 End If
                 If settings.GeneralUsage Then
@@ -45,13 +45,12 @@ Namespace Services.SysInfo
                 End If
                 If settings.FileSystem Then
                     writer.WriteStartElement("FileSystem")
-                    Common.AddFileSystemDetails(writer, ApplicationMapPath & "\bin", True, False)
+                    Common.AddFileSystemDetails(writer, ApplicationMapPath & "/bin", True, False)
                     For Each objPortal As PortalInfo In (New PortalController()).GetPortals()
                         ' Only portals whose home directory starts with "portals/", in any case,
-                        ' have their DMX folder listed. The forward slashes become backslashes to
-                        ' form a Windows path under the application root.
+                        ' have their DMX folder listed, as a path under the application root.
                         If objPortal.HomeDirectory.ToLower.StartsWith("portals/") Then
-                            Common.AddFileSystemDetails(writer, ApplicationMapPath & "\" & objPortal.HomeDirectory.Replace("/", "\") & "\DMX", False, True)
+                            Common.AddFileSystemDetails(writer, ApplicationMapPath & "/" & objPortal.HomeDirectory & "/DMX", False, True)
                         End If
                     Next
 

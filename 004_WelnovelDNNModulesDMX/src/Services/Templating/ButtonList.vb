@@ -126,9 +126,9 @@ Public Class ButtonList
                     Case "text"
                         ' All labels and tooltips come from the shared Menu resource file, keyed
                         ' "<Key>.Text" and "<Key>.ToolTip".
-                        returnValue = Localization.GetString("New.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("New.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("New.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("New.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
 
             Case "newversion"
@@ -162,9 +162,9 @@ Public Class ButtonList
                         End If
                         returnValue = FormatBoolean(_query.RequestedEntry.CanEdit(AccessingUser.UserID) Or _query.IsDocAdmin, strFormat)
                     Case "text"
-                        returnValue = Localization.GetString("NewVersion.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("NewVersion.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("NewVersion.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("NewVersion.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
             Case "edit"
                 Select Case PropertyName
@@ -187,9 +187,9 @@ Public Class ButtonList
                         End If
                         returnValue = FormatBoolean(_query.RequestedEntry.LockedBy = AccessingUser.UserID Or _query.IsDocAdmin, strFormat)
                     Case "text"
-                        returnValue = Localization.GetString("EditAttributes.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("EditAttributes.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("EditAttributes.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("EditAttributes.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
             Case "download"
                 Select Case PropertyName
@@ -221,15 +221,15 @@ Public Class ButtonList
                         ' Collections get the "download selection" label instead of the
                         ' single-file label.
                         If _query.RequestedEntry.IsCollection Then
-                            returnValue = Localization.GetString("DownloadSelection.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                            returnValue = DotNetNuke.Services.Localization.Localization.GetString("DownloadSelection.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                         Else
-                            returnValue = Localization.GetString("Download.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                            returnValue = DotNetNuke.Services.Localization.Localization.GetString("Download.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                         End If
                     Case "tooltip"
                         If _query.RequestedEntry.IsCollection Then
-                            returnValue = Localization.GetString("DownloadSelection.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                            returnValue = DotNetNuke.Services.Localization.Localization.GetString("DownloadSelection.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                         Else
-                            returnValue = Localization.GetString("Download.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                            returnValue = DotNetNuke.Services.Localization.Localization.GetString("Download.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                         End If
 
                 End Select
@@ -252,9 +252,9 @@ Public Class ButtonList
                         returnValue = FormatBoolean(_query.RequestedEntry.CanView(AccessingUser.UserID) Or _query.IsDocAdmin, strFormat)
                     Case "text"
 
-                        returnValue = Localization.GetString("DownloadSelection.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("DownloadSelection.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("DownloadSelection.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("DownloadSelection.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
 
             Case "mailme"
@@ -282,10 +282,10 @@ Public Class ButtonList
                         returnValue = FormatBoolean(_query.RequestedEntry.CanView(AccessingUser.UserID) Or _query.IsDocAdmin, strFormat)
                     Case "text"
 
-                        returnValue = Localization.GetString("MailMe.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("MailMe.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
 
-                        returnValue = Localization.GetString("MailMe.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("MailMe.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
             Case "cut"
                 Select Case PropertyName
@@ -304,9 +304,9 @@ Public Class ButtonList
                         ' lock state.
                         returnValue = FormatBoolean(_query.RequestedEntry.CanEdit(AccessingUser.UserID) Or _query.IsDocAdmin, strFormat)
                     Case "text"
-                        returnValue = Localization.GetString("CutX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("CutX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("CutX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("CutX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
             Case "copy"
 
@@ -325,9 +325,9 @@ Public Class ButtonList
                         ' the root and the category view.
                         returnValue = FormatBoolean(True, strFormat)
                     Case "text"
-                        returnValue = Localization.GetString("CopyX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("CopyX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("CopyX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("CopyX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
             Case "paste"
                 Select Case PropertyName
@@ -354,9 +354,9 @@ Public Class ButtonList
                         ' a doc admin.
                         returnValue = FormatBoolean(_query.RequestedEntry.EntryType.StartsWith("Collection") And (_query.RequestedEntry.CanAdd(AccessingUser.UserID) Or _query.IsDocAdmin), strFormat)
                     Case "text"
-                        returnValue = Localization.GetString("Paste1.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("Paste1.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("Paste1.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("Paste1.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
             ' These command names still resolve. They are always invisible, and their url, text
             ' and tooltip are the literal "deprecated".
@@ -400,9 +400,9 @@ Public Class ButtonList
                         ' pass.
                         returnValue = FormatBoolean(_query.IsDocAdmin, strFormat)
                     Case "text"
-                        returnValue = Localization.GetString("Import1.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("Import1.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("Import1.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("Import1.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
             Case "lock"
                 Select Case PropertyName
@@ -429,9 +429,9 @@ Public Class ButtonList
                         ' never visible together for the same user.
                         returnValue = FormatBoolean((_query.RequestedEntry.CanEdit(AccessingUser.UserID) Or _query.IsDocAdmin) And Not _query.RequestedEntry.IsLocked, strFormat)
                     Case "text"
-                        returnValue = Localization.GetString("LockX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("LockX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("LockX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("LockX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
             Case "unlock"
                 Select Case PropertyName
@@ -458,9 +458,9 @@ Public Class ButtonList
                         ' entry is locked.
                         returnValue = FormatBoolean((_query.RequestedEntry.LockedBy = AccessingUser.UserID Or _query.IsDocAdmin) And _query.RequestedEntry.IsLocked, strFormat)
                     Case "text"
-                        returnValue = Localization.GetString("UnlockX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("UnlockX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("UnlockX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("UnlockX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
             Case "delete"
                 Select Case PropertyName
@@ -486,9 +486,9 @@ Public Class ButtonList
                         ' deleted, so it is never visible together with Undelete.
                         returnValue = FormatBoolean((_query.RequestedEntry.CanEdit(AccessingUser.UserID) Or _query.IsDocAdmin) And Not _query.RequestedEntry.IsLocked And Not _query.RequestedEntry.Deleted, strFormat)
                     Case "text"
-                        returnValue = Localization.GetString("DeleteX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("DeleteX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("DeleteX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("DeleteX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
             Case "undelete"
                 Select Case PropertyName
@@ -512,9 +512,9 @@ Public Class ButtonList
                         ' edit-or-admin right as Delete.
                         returnValue = FormatBoolean((_query.RequestedEntry.CanEdit(AccessingUser.UserID) Or _query.IsDocAdmin) And _query.RequestedEntry.Deleted, strFormat)
                     Case "text"
-                        returnValue = Localization.GetString("UnDeleteX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("UnDeleteX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("UnDeleteX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("UnDeleteX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
             Case "harddelete"
                 Select Case PropertyName
@@ -535,9 +535,9 @@ Public Class ButtonList
                         returnValue = FormatBoolean(_query.IsDocAdmin, strFormat)
 
                     Case "text"
-                        returnValue = Localization.GetString("HardDeleteX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("HardDeleteX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("HardDeleteX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("HardDeleteX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
             Case "subscribe"
                 Select Case PropertyName
@@ -559,9 +559,9 @@ Public Class ButtonList
                         ' them is visible.
                         returnValue = FormatBoolean((_query.RequestedEntry.CanView(AccessingUser.UserID) Or _query.IsDocAdmin) And Not _query.Subscribed, strFormat)
                     Case "text"
-                        returnValue = Localization.GetString("SubscribeX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("SubscribeX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("SubscribeX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("SubscribeX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
             Case "unsubscribe"
                 Select Case PropertyName
@@ -581,9 +581,9 @@ Public Class ButtonList
                         End If
                         returnValue = FormatBoolean((_query.RequestedEntry.CanView(AccessingUser.UserID) Or _query.IsDocAdmin) And _query.Subscribed, strFormat)
                     Case "text"
-                        returnValue = Localization.GetString("UnSubscribeX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("UnSubscribeX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("UnSubscribeX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("UnSubscribeX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
             Case "approve"
                 Select Case PropertyName
@@ -614,9 +614,9 @@ Public Class ButtonList
                         returnValue = FormatBoolean((_query.RequestedEntry.CanApprove(AccessingUser.UserID) Or _query.IsDocAdmin) And Not _query.RequestedEntry.IsLocked And Not _query.RequestedEntry.Deleted, strFormat)
 
                     Case "text"
-                        returnValue = Localization.GetString("ApproveX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("ApproveX.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                     Case "tooltip"
-                        returnValue = Localization.GetString("ApproveX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
+                        returnValue = DotNetNuke.Services.Localization.Localization.GetString("ApproveX.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                 End Select
             Case Else
 

@@ -13,7 +13,7 @@ Imports System.Web
 Imports Welnovel.DNN.Modules.DMX.Framework.Providers
 Imports Welnovel.DNN.Modules.DMX.Data
 Imports Welnovel.DNN.Modules.DMX.Services.Scripts
-Imports Welnovel.DNN.Modules.DMX.Common.Agility
+Imports Welnovel.DNN.Modules.DMX.UI.Utilities
 
 Namespace Services.Thumbnails
     Public Class ThumbnailController
@@ -142,7 +142,7 @@ Namespace Services.Thumbnails
 
 #End Region
 
-        Public Shared Sub RemoveAnyUploadedThumbnails(UploadedFiles As List(Of Upload))
+        Public Shared Sub RemoveAnyUploadedThumbnails(UploadedFiles As List(Of Upload.Upload))
             If Not UploadedFiles Is Nothing Then
                 For Each uploadItem In UploadedFiles
                     RemoveAnyUploadedThumbnails(uploadItem.UploadedFile)
@@ -198,9 +198,9 @@ Namespace Services.Thumbnails
             'no directory to dump to, let's create one
             If dirName = "" Then
                 dirName = Common.Globals.RandomString(5, 10)
-                System.IO.Directory.CreateDirectory(dir.FullName & "\" & dirName)
+                System.IO.Directory.CreateDirectory(dir.FullName & "/" & dirName)
             End If
-            dirName = dirName & "\" & Guid.NewGuid.ToString("N")
+            dirName = dirName & "/" & Guid.NewGuid.ToString("N")
             Return dirName
         End Function
 
@@ -229,7 +229,7 @@ Namespace Services.Thumbnails
                     EntriesController.HardDeleteEntry(Entry.PortalId, Integer.Parse(Entry.Thumbnail), Nothing)
                 Else
                     Try
-                        System.IO.File.Delete(Paths.GetMappedPath(Paths.PathTypes.Thumbnails) & Entry.Thumbnail.Replace("/", "\"))
+                        System.IO.File.Delete(Paths.GetMappedPath(Paths.PathTypes.Thumbnails) & Entry.Thumbnail.Replace("\", "/"))
                     Catch ex As Exception
                     End Try
                 End If
