@@ -271,8 +271,11 @@ namespace DotNetNuke.Entities.Modules
             set { _localResourceFile = value; }
         }
 
-        // Before rendering, controls marked resourcekey="key" take their text from key.Text in this
-        // module's resources, and data grid headers from HeaderText.Header (nested modules do their own).
+        public string LocalizeString(string key) => Services.Localization.Localization.GetString(key, LocalResourceFile);
+
+        // Before rendering, controls and list items marked resourcekey="key" take key.Text (validators
+        // key.ErrorMessage) and key.ToolTip from this module's resources where present, and data grid
+        // headers HeaderText.Header (nested modules do their own).
         protected override void Render(HtmlTextWriter writer)
         {
             LocalizeControls(this);
@@ -285,12 +288,21 @@ namespace DotNetNuke.Entities.Modules
             {
                 if (control is PortalModuleBase) continue;
                 if (control is System.Web.UI.WebControls.DataGrid grid) Services.Localization.Localization.LocalizeDataGrid(ref grid, LocalResourceFile);
+                if (control is System.Web.UI.WebControls.ListControl list)
+                    foreach (System.Web.UI.WebControls.ListItem item in list.Items)
+                        if (item.Attributes["resourcekey"] is string itemKey && LocalizeString(itemKey + ".Text") is var itemText && itemText != "") item.Text = itemText;
                 var key = (control as System.Web.UI.WebControls.WebControl)?.Attributes["resourcekey"]
                           ?? (control as System.Web.UI.HtmlControls.HtmlControl)?.Attributes["resourcekey"];
                 if (!string.IsNullOrEmpty(key))
                 {
-                    var text = Services.Localization.Localization.GetString(key + ".Text", LocalResourceFile);
-                    if (text != "")
+                    var text = LocalizeString(key + ".Text");
+                    if (control is System.Web.UI.WebControls.BaseValidator validator)
+                    {
+                        var message = LocalizeString(key + ".ErrorMessage");
+                        if (message != "") validator.ErrorMessage = message;
+                        if (text != "") validator.Text = text;
+                    }
+                    else if (text != "")
                         switch (control)
                         {
                             case System.Web.UI.WebControls.Label c: c.Text = text; break;
@@ -302,6 +314,8 @@ namespace DotNetNuke.Entities.Modules
                             case System.Web.UI.WebControls.Image c: c.AlternateText = text; break;
                             case System.Web.UI.HtmlControls.HtmlGenericControl c: c.InnerText = text; break;
                         }
+                    var toolTip = LocalizeString(key + ".ToolTip");
+                    if (toolTip != "" && control is System.Web.UI.WebControls.WebControl web) web.ToolTip = toolTip;
                 }
                 if (control.HasControls()) LocalizeControls(control);
             }

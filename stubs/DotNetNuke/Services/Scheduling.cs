@@ -116,4 +116,14 @@ namespace DotNetNuke.Services.Scheduling
             return item;
         }
     }
+
+    // Named in web.config (system.web/httpModules): starts the scheduler with the application.
+    public class SchedulerModule : System.Web.IHttpModule
+    {
+        public void Init(System.Web.HttpApplication context) => SchedulingProvider.Start();
+
+        public void Dispose()
+        {
+        }
+    }
 }
