@@ -17,9 +17,9 @@ namespace DotNetNuke.Services.Log.EventLog
         // Writes one event: its type key, portal, user and a text of name: value lines.
         public void AddLog(string logTypeKey, int portalId, string properties)
         {
-            var user = HttpContext.Current == null ? new UserInfo() : UserController.GetCurrentUserInfo();
             try
             {
+                var user = HttpContext.Current == null ? new UserInfo() : UserController.GetCurrentUserInfo();
                 Db.Execute("INSERT INTO dbo.EventLog (LogGUID, LogTypeKey, LogUserID, LogUserName, LogPortalID, LogCreateDate, LogServerName, LogProperties)" +
                            " VALUES (@LogGUID, @LogTypeKey, @LogUserID, @LogUserName, @LogPortalID, now(), @LogServerName, @LogProperties)",
                     "@LogGUID", Guid.NewGuid().ToString(), "@LogTypeKey", logTypeKey, "@LogUserID", user.UserID, "@LogUserName", user.Username,
@@ -66,7 +66,9 @@ namespace DotNetNuke.Services.Exceptions
                 text.AppendLine("Type: " + e.GetType().FullName);
                 text.AppendLine("StackTrace: " + e.StackTrace);
             }
-            var portalId = HttpContext.Current == null ? -1 : PortalSettings.Current?.PortalId ?? -1;
+            var portalId = -1;
+            try { portalId = HttpContext.Current == null ? -1 : PortalSettings.Current?.PortalId ?? -1; }
+            catch (Exception) { }
             new EventLogController().AddLog("GENERAL_EXCEPTION", portalId, text.ToString());
         }
 
