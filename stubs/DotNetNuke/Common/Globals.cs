@@ -28,6 +28,10 @@ namespace DotNetNuke.Common
 
         private static string _applicationMapPath;
 
+        // Inside an ASP.NET host. Outside one, HttpRuntime is left alone: under Mono its first touch
+        // puts in the web configuration system, and the program's own config sections are lost.
+        internal static bool IsHosted => AppDomain.CurrentDomain.GetData(".appPath") != null;
+
         // The web root on disk: the web application's folder, else the appSetting "ApplicationMapPath",
         // else the program's folder. Tests may set it.
         public static string ApplicationMapPath
@@ -35,7 +39,7 @@ namespace DotNetNuke.Common
             get
             {
                 if (_applicationMapPath != null) return _applicationMapPath;
-                string path = HttpRuntime.AppDomainAppId != null ? HttpRuntime.AppDomainAppPath : null;
+                string path = IsHosted ? HttpRuntime.AppDomainAppPath : null;
                 if (string.IsNullOrEmpty(path)) path = ConfigurationManager.AppSettings["ApplicationMapPath"];
                 if (string.IsNullOrEmpty(path)) path = AppDomain.CurrentDomain.BaseDirectory;
                 return path.TrimEnd('/', '\\');
@@ -48,9 +52,7 @@ namespace DotNetNuke.Common
         {
             get
             {
-                string path = HttpRuntime.AppDomainAppId != null ? HttpRuntime.AppDomainAppVirtualPath : null;
-                if (path == null && HttpContext.Current != null) path = HttpContext.Current.Request.ApplicationPath;
-                return (path ?? "").TrimEnd('/');
+                return IsHosted ? HttpRuntime.AppDomainAppVirtualPath.TrimEnd('/') : "";
             }
         }
 

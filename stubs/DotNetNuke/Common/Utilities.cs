@@ -1,5 +1,5 @@
 // Stand-in for DotNetNuke.Common.Utilities (DNN host): Null values, CBO object filling, web.config access,
-// the data cache (HttpRuntime.Cache), HTML/XML helpers; only the members the module calls.
+// the data cache, HTML/XML helpers; only the members the module calls.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -12,6 +12,7 @@ using System.Text.RegularExpressions;
 using System.Web;
 using System.Web.Caching;
 using System.Xml;
+using System.Linq;
 using DotNetNuke.Entities.Modules;
 
 namespace DotNetNuke.Common.Utilities
@@ -123,7 +124,7 @@ namespace DotNetNuke.Common.Utilities
         {
             get
             {
-                if (HttpRuntime.AppDomainAppId != null) return Path.Combine(Globals.ApplicationMapPath, "web.config");
+                if (Globals.IsHosted) return Path.Combine(Globals.ApplicationMapPath, "web.config");
                 return AppDomain.CurrentDomain.SetupInformation.ConfigurationFile;
             }
         }
@@ -171,36 +172,44 @@ namespace DotNetNuke.Common.Utilities
         }
     }
 
+    // The web application's cache (HttpRuntime.Cache) in a web host, the process's MemoryCache otherwise.
     public static class DataCache
     {
-        private static Cache Cache => HttpRuntime.Cache;
+        private static System.Runtime.Caching.MemoryCache Memory => System.Runtime.Caching.MemoryCache.Default;
 
         public static object GetCache(string key)
         {
-            return Cache[key];
+            return Globals.IsHosted ? HttpRuntime.Cache[key] : Memory.Get(key);
         }
 
         public static void SetCache(string key, object value)
         {
-            if (value == null) { Cache.Remove(key); return; }
-            Cache.Insert(key, value);
+            SetCache(key, value, null, DateTime.MaxValue);
         }
 
         public static void SetCache(string key, object value, Services.Cache.DNNCacheDependency dependency)
         {
-            if (value == null) { Cache.Remove(key); return; }
-            Cache.Insert(key, value, dependency?.SystemCacheDependency);
+            SetCache(key, value, dependency, DateTime.MaxValue);
         }
 
         public static void SetCache(string key, object value, DateTime absoluteExpiration)
         {
-            if (value == null) { Cache.Remove(key); return; }
-            Cache.Insert(key, value, null, absoluteExpiration, Cache.NoSlidingExpiration);
+            SetCache(key, value, null, absoluteExpiration);
+        }
+
+        private static void SetCache(string key, object value, Services.Cache.DNNCacheDependency dependency, DateTime absoluteExpiration)
+        {
+            if (value == null) { RemoveCache(key); return; }
+            if (Globals.IsHosted)
+                HttpRuntime.Cache.Insert(key, value, dependency?.SystemCacheDependency, absoluteExpiration == DateTime.MaxValue ? Cache.NoAbsoluteExpiration : absoluteExpiration, Cache.NoSlidingExpiration);
+            else
+                Memory.Set(key, value, absoluteExpiration == DateTime.MaxValue ? DateTimeOffset.MaxValue : new DateTimeOffset(absoluteExpiration));
         }
 
         public static void RemoveCache(string key)
         {
-            Cache.Remove(key);
+            if (Globals.IsHosted) HttpRuntime.Cache.Remove(key);
+            else Memory.Remove(key);
         }
 
         public static void ClearCache()
@@ -212,9 +221,11 @@ namespace DotNetNuke.Common.Utilities
         public static void ClearCache(string cachePrefix)
         {
             var keys = new List<string>();
-            foreach (DictionaryEntry entry in Cache)
-                if (((string)entry.Key).StartsWith(cachePrefix ?? "", StringComparison.Ordinal)) keys.Add((string)entry.Key);
-            foreach (var key in keys) Cache.Remove(key);
+            if (Globals.IsHosted)
+                foreach (DictionaryEntry entry in HttpRuntime.Cache) keys.Add((string)entry.Key);
+            else
+                foreach (var entry in Memory) keys.Add(entry.Key);
+            foreach (var key in keys.Where(k => k.StartsWith(cachePrefix ?? "", StringComparison.Ordinal))) RemoveCache(key);
         }
     }
 

@@ -88,7 +88,7 @@ namespace DotNetNuke.Framework
             return Types.GetOrAdd(typeName, name =>
             {
                 var type = Type.GetType(name, false, true);
-                if (type == null && HttpRuntime.AppDomainAppId != null)
+                if (type == null && Common.Globals.IsHosted)
                 {
                     try { type = BuildManager.GetType(name, false, true); } catch (HttpException) { }
                 }

@@ -8,7 +8,6 @@ using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Threading;
-using System.Web.Caching;
 using System.Web.UI.WebControls;
 using System.Xml;
 using DotNetNuke.Common;
@@ -76,24 +75,23 @@ namespace DotNetNuke.Services.Localization
             if (string.IsNullOrEmpty(language)) language = Thread.CurrentThread.CurrentUICulture.Name;
             var basePath = MapResourceFile(resourceFileRoot ?? "");
             var key = "dnn:resx:" + basePath + "|" + language;
-            if (Common.Utilities.DataCache.GetCache(key) is Dictionary<string, string> cached) return cached;
-
             var files = new List<string> { basePath + ".resx" };
             if (language.Contains("-")) files.Add(basePath + "." + language.Substring(0, language.IndexOf('-')) + ".resx");
             if (language != "") files.Add(basePath + "." + language + ".resx");
+            files = files.Distinct().ToList();
+            // Kept until one of the files changes (stamp: each file's last write time, 0 when missing).
+            var stamp = string.Join("|", files.Select(f => File.Exists(f) ? File.GetLastWriteTimeUtc(f).Ticks : 0));
+            if (Common.Utilities.DataCache.GetCache(key) is Tuple<string, Dictionary<string, string>> cached && cached.Item1 == stamp) return cached.Item2;
+
             var texts = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
-            var existing = new List<string>();
-            foreach (var file in files.Distinct())
+            foreach (var file in files.Where(File.Exists))
             {
-                if (!File.Exists(file)) continue;
-                existing.Add(file);
                 var doc = new XmlDocument();
                 doc.Load(file);
                 foreach (XmlElement data in doc.SelectNodes("/root/data"))
                     texts[data.GetAttribute("name")] = data.SelectSingleNode("value")?.InnerText ?? "";
             }
-            if (existing.Count > 0)
-                System.Web.HttpRuntime.Cache.Insert(key, texts, new CacheDependency(existing.ToArray()));
+            Common.Utilities.DataCache.SetCache(key, Tuple.Create(stamp, texts));
             return texts;
         }
 

@@ -187,7 +187,7 @@ namespace DotNetNuke.Web.Api
 
         private static IEnumerable<Assembly> Assemblies()
         {
-            if (HttpRuntime.AppDomainAppId != null)
+            if (Common.Globals.IsHosted)
                 return BuildManager.GetReferencedAssemblies().Cast<Assembly>();
             return AppDomain.CurrentDomain.GetAssemblies();
         }
