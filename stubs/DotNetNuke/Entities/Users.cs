@@ -168,12 +168,14 @@ namespace DotNetNuke.Entities.Users
 
         public UserInfo GetUser(int portalId, int userId) => GetUserById(portalId, userId);
 
-        // A user of the portal, or a superuser (who belongs to every portal).
+        // A user of the portal, or a superuser (who belongs to every portal, so is read as the portal's).
         private static UserInfo Find(int portalId, string where, params object[] args)
         {
             var all = new List<object>(args) { "@PortalId", portalId };
-            return Db.First(UserInfo.Select + " WHERE " + where + " AND (up.PortalId = @PortalId OR u.IsSuperUser = 1) AND u.IsDeleted = 0 ORDER BY up.PortalId NULLS LAST",
-                UserInfo.FromRow, all.ToArray());
+            var user = Db.First(UserInfo.Select + " WHERE " + where + " AND (up.PortalId = @PortalId OR u.IsSuperUser = 1) AND u.IsDeleted = 0" +
+                                " ORDER BY (up.PortalId = @PortalId) DESC NULLS LAST", UserInfo.FromRow, all.ToArray());
+            if (user != null && user.IsSuperUser) user.PortalID = portalId;
+            return user;
         }
 
         public static UserInfo GetUserById(int portalId, int userId)
