@@ -101,7 +101,7 @@ namespace DotNetNuke.Entities.Tabs
     {
         public TabInfo GetTab(int tabId, int portalId)
         {
-            return RequestCache.Get("tab" + tabId, () => Db.First("SELECT * FROM dbo.Tabs WHERE TabID = @TabID AND (PortalID = @PortalID OR @PortalID < 0)",
+            return RequestCache.Get("tab" + tabId + ":" + portalId, () => Db.First("SELECT * FROM dbo.Tabs WHERE TabID = @TabID AND (PortalID = @PortalID OR @PortalID < 0)",
                 TabInfo.FromRow, "@TabID", tabId, "@PortalID", portalId));
         }
     }

@@ -170,10 +170,6 @@ namespace DotNetNuke.Entities.Portals
         public PortalAliasInfo PortalAlias { get; set; }
         public TabInfo ActiveTab { get; set; } = new TabInfo();
 
-        public PortalSettings() { }
-
-        public PortalSettings(int portalId) : this(-1, portalId) { }
-
         public PortalSettings(int tabId, int portalId)
         {
             Load(new PortalController().GetPortal(portalId), tabId);
