@@ -445,6 +445,12 @@ LANGUAGE sql AS $$
     DELETE FROM dbo.dmx_attributes a WHERE a.collectionid > 0 AND NOT EXISTS (SELECT 1 FROM dbo.dmx_entries e WHERE e.entryid = a.collectionid);
 $$;
 
+-- A blob of the SQL storage provider goes.
+CREATE FUNCTION dbo.dmx_deletefromrepository(p_blobid int) RETURNS void
+LANGUAGE sql AS $$
+    DELETE FROM dbo.dmx_repository WHERE blobid = p_blobid
+$$;
+
 -- System report and DNN procedures -------------------------------------------------------------------
 
 CREATE FUNCTION dbo.dmx_getportal(p_portalid int, p_locale citext) RETURNS SETOF dbo.portals
@@ -511,4 +517,15 @@ $$;
 CREATE FUNCTION dbo.getdatabaseversion() RETURNS TABLE (major int, minor int, build int)
 LANGUAGE sql STABLE AS $$
     SELECT v.major, v.minor, v.build FROM dbo.version v ORDER BY v.major DESC, v.minor DESC, v.build DESC LIMIT 1
+$$;
+
+-- DNN's schedule (Server '' or any: all items) and its history (ScheduleId -1: all), newest first.
+CREATE FUNCTION dbo.getschedule(p_server citext) RETURNS SETOF dbo.schedule
+LANGUAGE sql STABLE AS $$
+    SELECT * FROM dbo.schedule s ORDER BY s.scheduleid
+$$;
+
+CREATE FUNCTION dbo.getschedulehistory(p_scheduleid int) RETURNS SETOF dbo.schedulehistory
+LANGUAGE sql STABLE AS $$
+    SELECT * FROM dbo.schedulehistory h WHERE p_scheduleid = -1 OR h.scheduleid = p_scheduleid ORDER BY h.startdate DESC
 $$;
