@@ -21,6 +21,7 @@ Namespace Common
         Public Enum Components
             ComponentArtUpload = 0
             WebDAV = 1
+            ContentAdvisor = ComponentArtUpload
         End Enum
 
         ''' <summary>

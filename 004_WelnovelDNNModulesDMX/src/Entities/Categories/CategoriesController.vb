@@ -552,6 +552,7 @@ Namespace Entities.Categories
 
         Public Enum CategoryTreeTransformationType As Integer
             Unorderlist = 0
+            Standard = Unorderlist
         End Enum
 
     End Class

@@ -567,6 +567,8 @@ Namespace Entities.Entries
 			Delete = 0
 			Undelete = 1
 			Toggle = 2
+			Softdelete = Delete
+			Recover = Undelete
 		End Enum
 
 		''' <summary>

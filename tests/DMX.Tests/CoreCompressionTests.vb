@@ -1,0 +1,56 @@
+Imports System.IO
+Imports System.IO.Compression
+Imports Welnovel.DNN.Modules.DMX.Services
+Imports Xunit
+
+Public Class CoreCompressionTests
+    Implements IDisposable
+
+    Private ReadOnly _folders As New List(Of String)
+
+    Private Function NewFolder() As String
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "dmxcore-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(folder)
+        _folders.Add(folder)
+        Return folder
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each folder As String In _folders
+            If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AZippedFolderUnzipsToTheSameTree()
+        Dim source As String = NewFolder()
+        Directory.CreateDirectory(Path.Combine(source, "css"))
+        File.WriteAllText(Path.Combine(source, "View.resources"), "<xsl/>")
+        File.WriteAllText(Path.Combine(source, "css", "view.css"), "a{}")
+        Dim zipFile As String = Path.Combine(NewFolder(), "template.zip")
+
+        Compression.ZipUpDirectory(zipFile, source)
+        Dim target As String = NewFolder()
+        Compression.UnzipFile(zipFile, target, True, False)
+
+        Assert.Equal("<xsl/>", File.ReadAllText(Path.Combine(target, "View.resources")))
+        Assert.Equal("a{}", File.ReadAllText(Path.Combine(target, "css", "view.css")))
+        Assert.False(File.Exists(zipFile))
+    End Sub
+
+    <Fact>
+    Public Sub AnEntryLeavingTheTargetFolderIsRefusedAndTheZipKept()
+        Dim zipFile As String = Path.Combine(NewFolder(), "evil.zip")
+        Using zip As New ZipArchive(File.Create(zipFile), ZipArchiveMode.Create)
+            Using w As New StreamWriter(zip.CreateEntry("../escaped.txt").Open())
+                w.Write("x")
+            End Using
+        End Using
+        Dim target As String = NewFolder()
+
+        Assert.ThrowsAny(Of Exception)(Sub() Compression.UnzipFile(zipFile, target, True, False))
+        Assert.False(File.Exists(Path.Combine(Path.GetDirectoryName(target), "escaped.txt")))
+        Assert.True(File.Exists(zipFile))
+    End Sub
+
+End Class
