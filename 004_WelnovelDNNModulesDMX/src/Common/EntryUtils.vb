@@ -104,8 +104,8 @@ Public Class EntryUtils
    End Function
 
    ''' <summary>
-   ''' Target must end with a backslash because names are appended to it directly, and the recursion
-   ''' passes targetSubDir + "\". Collections become directories and files are written under their
+   ''' Target must end with a separator because names are appended to it directly, and the recursion
+   ''' passes targetSubDir + "/". Collections become directories and files are written under their
    ''' original names. Failures are only reported through feedbackWriter, which may be Nothing.
    ''' </summary>
    Public Shared Sub ExportContent(ByVal PortalId As Integer, ByVal CollectionId As Integer, ByVal Target As String, Recurse As Boolean, feedbackWriter As HttpResponse)
@@ -121,7 +121,7 @@ Public Class EntryUtils
                End If
                Windows.FileHandling.LongPathDirectory.Create(targetSubDir)
             End If
-            If Recurse Then ExportContent(PortalId, objEntry.EntryId, targetSubDir + "\", Recurse, feedbackWriter)
+            If Recurse Then ExportContent(PortalId, objEntry.EntryId, targetSubDir + "/", Recurse, feedbackWriter)
          ElseIf objEntry.EntryType.StartsWith("File") Then
             Dim fileName As String = GetEntryFileName(objEntry.OriginalFileName)
             If fileName = "" Then Continue For

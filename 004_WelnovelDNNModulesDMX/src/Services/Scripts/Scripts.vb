@@ -58,7 +58,7 @@ Partial Public Class Scripts
 					Common.Configuration.Touch()
 				Case "export"
 					Utilities.WriteFeedbackLine(output, 1, "Starting Export")
-					Dim exportPath As String = Common.Paths.GetMappedPath(Common.Paths.PathTypes.DMXRoot) & "Export\"
+					Dim exportPath As String = Common.Paths.GetMappedPath(Common.Paths.PathTypes.DMXRoot) & "Export/"
 					If Not IO.Directory.Exists(exportPath) Then IO.Directory.CreateDirectory(exportPath)
 					Utilities.WriteFeedbackLine(output, 1, "Export to " & exportPath)
 					Common.EntryUtils.ExportContent(_portalId, 0, exportPath, True, output)
