@@ -375,7 +375,7 @@ LANGUAGE sql STABLE AS $$
     SELECT COALESCE(string_agg(xmlelement(name "Entry",
             xmlattributes(e.collectionid AS "CollectionId", e.deleted AS "Deleted", e.entry AS "Entry", e.entryid AS "EntryId",
                           e.entrytype AS "EntryType", e.filesize AS "FileSize", e.lastversionid AS "LastVersionId",
-                          e.portalid AS "PortalId", e.owner AS "Owner", e.version AS "Version",
+                          e.portalid AS "PortalId", e.owner AS "Owner", e.version AS "Version", e.isapproved AS "IsApproved",
                           CASE WHEN e.lockeduntil > LOCALTIMESTAMP THEN 1 ELSE 0 END AS "IsLocked"),
             (SELECT xmlagg(xmlelement(name "Permission", xmlattributes(k.permissionkey AS "PermissionKey")) ORDER BY k.permissionkey)
              FROM (SELECT DISTINCT pt.permissionkey FROM dbo.dmx_permissions pt

@@ -1,8 +1,10 @@
 -- The rows a portal needs before the module runs in it: its entry permission types and the entry types
--- each applies to, its entry types (extensions), and a log type for every action the module logs.
+-- each applies to, its entry types, content providers and commands (extensions), and a log type for
+-- every action the module logs.
 -- Admin/Scripts/PreparePortal.resources calls it on the module's first use in a portal; because the
 -- script runner reaches the database only through System.Data.SqlClient (SQL Server), every portal also
--- gets it here: those present now, and new ones as DNN adds them. Adds only what is missing.
+-- gets it here: those present now, and new ones as DNN adds them. Adds only what is missing; run again
+-- when the portal names its administrator role.
 CREATE FUNCTION dbo.dmx_prepareportal(p_portalid int) RETURNS void
 LANGUAGE sql AS $$
     INSERT INTO dbo.dmx_addons (addonkey, availability, description, features, installed, name)
@@ -35,6 +37,28 @@ LANGUAGE sql AS $$
                  ('File.Zip', 'zip', 'application/zip', 0)) x (extensionkey, custom, mimetype, viewbydefault)
     WHERE NOT EXISTS (SELECT 1 FROM dbo.dmx_extensions e WHERE e.portalid = p_portalid AND e.extensionkey = x.extensionkey);
 
+    -- The tree and grid's content providers (Custom orders them, NodePattern picks the tree nodes they
+    -- serve) and the commands the menus call (Command=Core_X); the administration screens only for the
+    -- portal's administrators (superusers until the portal names its administrator role).
+    INSERT INTO dbo.dmx_extensions (portalid, accessrights, addon, controltoload, custom, extensionkey, isprivate, nodepattern,
+                                    resourcefile, viewbydefault)
+    SELECT p_portalid, CASE WHEN x.adminonly THEN COALESCE((SELECT po.administratorroleid FROM dbo.portals po WHERE po.portalid = p_portalid)::text, '-2') || ';' ELSE '-1;' END,
+           'Core', x.controltoload, x.custom, x.extensionkey, 0, x.nodepattern,
+           'DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources', 0
+    FROM (VALUES
+        ('Contents.Entries', 'Welnovel.DNN.Modules.DMX.Entities.Entries.EntriesController, Welnovel.DNN.Modules.DMX.Core', '1', '^(ent\d+|recyclebin)$', false),
+        ('Contents.Categories', 'Welnovel.DNN.Modules.DMX.Entities.Categories.CategoriesController, Welnovel.DNN.Modules.DMX.Core', '2', '^cat\d+$', false),
+        ('Contents.Search', 'Welnovel.DNN.Modules.DMX.Services.Search.SearchController, Welnovel.DNN.Modules.DMX.Core', '3', '^searchresults$', false),
+        ('Contents.Approval', 'Welnovel.DNN.Modules.DMX.Services.Approval.ApprovalController, Welnovel.DNN.Modules.DMX.Core', '4', '^nonapproved', false),
+        ('Command.Edit', '{defaultedit}', NULL, NULL, false),
+        ('Command.Mail', 'Welnovel/DMX/Apps/Mail.ascx', NULL, NULL, false),
+        ('Command.SubscriptionMgr', 'Welnovel/DMX/Admin/SubscriptionMgr.ascx', NULL, NULL, true),
+        ('Command.ViewTemplateEdit', 'Welnovel/DMX/Admin/ViewTemplateEdit.ascx', NULL, NULL, true),
+        ('Command.WebConfig', 'Welnovel/DMX/Admin/WebConfiger.ascx', NULL, NULL, true)
+    ) x (extensionkey, controltoload, custom, nodepattern, adminonly)
+    ON CONFLICT (portalid, extensionkey) DO UPDATE SET accessrights = excluded.accessrights
+    WHERE dmx_extensions.accessrights = '-2;' AND excluded.accessrights <> '-2;';
+
     INSERT INTO dbo.dmx_logtypes (portalid, logtypekey, resourcefile)
     SELECT p_portalid, k, 'DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources'
     FROM unnest(ARRAY['Add', 'Edit', 'Delete', 'Undelete', 'HardDelete', 'Move', 'Lock', 'Unlock', 'Download', 'Approve',
@@ -50,6 +74,7 @@ BEGIN
 END $$;
 
 DROP TRIGGER IF EXISTS dmx_portaladded ON dbo.portals;
-CREATE TRIGGER dmx_portaladded AFTER INSERT ON dbo.portals FOR EACH ROW EXECUTE FUNCTION dbo.dmx_fn_portaladded();
+CREATE TRIGGER dmx_portaladded AFTER INSERT OR UPDATE OF administratorroleid ON dbo.portals
+    FOR EACH ROW EXECUTE FUNCTION dbo.dmx_fn_portaladded();
 
 DO $$ BEGIN PERFORM dbo.dmx_prepareportal(portalid) FROM dbo.portals; END $$;
