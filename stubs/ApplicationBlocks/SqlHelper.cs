@@ -11,7 +11,6 @@
 //   Nothing / DBNull -> NULL (untyped, so PostgreSQL takes the function's parameter type)
 // CommandType.Text runs the given T-SQL after the rewrite in TSql.cs.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
@@ -123,8 +122,8 @@ namespace Microsoft.ApplicationBlocks.Data
             if (rows is DataTable table)
                 foreach (DataRow row in table.Rows)
                     Row(json, table.Columns.Count, i => table.Columns[i].ColumnName, i => row[i]);
-            else if (rows is IEnumerable records)
-                foreach (IDataRecord record in records)
+            else if (rows is IEnumerable<SqlDataRecord> records)
+                foreach (var record in records)
                     Row(json, record.FieldCount, record.GetName, record.GetValue);
             return json.Append(']').ToString();
         }
