@@ -1,0 +1,1 @@
+<%@ Page AutoEventWireup="false" Inherits="Welnovel.DNN.Modules.DMX.Controls.Admin.ImportExecute" EnableViewState="false" %>

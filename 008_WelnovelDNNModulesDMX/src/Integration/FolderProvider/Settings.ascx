@@ -1,0 +1,1 @@
+<%@ Control AutoEventWireup="false" Inherits="Welnovel.DNN.Modules.DMX.Integration.FolderProvider.Settings" %>

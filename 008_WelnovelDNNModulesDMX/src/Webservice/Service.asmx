@@ -1,0 +1,1 @@
+<%@ WebService Class="Welnovel.DNN.Modules.DMX.Webservice.Service" %>
