@@ -6,7 +6,7 @@
 <table class="dmxForm">
         <tr>
             <td class="SubHead"><dnn:LabelControl ID="plVersions" runat="server" ControlName="txtVersions" ResourceKey="plVersions" Suffix=":" /></td>
-            <td><asp:TextBox ID="txtVersions" runat="server" Width="60" /> <asp:Label ID="lblVersions" runat="server" CssClass="Normal" resourcekey="lblVersions" /> <asp:CompareValidator ID="valcompVersions" runat="server" ControlToValidate="txtVersions" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber.ErrorMessage" ErrorMessage="Enter a whole number." /> <asp:RequiredFieldValidator ID="valreqVersions" runat="server" ControlToValidate="txtVersions" Display="Dynamic" CssClass="NormalRed" resourcekey="valRequired.ErrorMessage" ErrorMessage="A value is required." /></td>
+            <td><asp:TextBox ID="txtVersions" runat="server" Width="60" /> <asp:Label ID="lblVersions" runat="server" CssClass="Normal" resourcekey="lblVersions" /> <asp:CompareValidator ID="valcompVersions" runat="server" ControlToValidate="txtVersions" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber" ErrorMessage="Enter a whole number." /> <asp:RequiredFieldValidator ID="valreqVersions" runat="server" ControlToValidate="txtVersions" Display="Dynamic" CssClass="NormalRed" resourcekey="valRequired" ErrorMessage="A value is required." /></td>
         </tr>
         <tr>
             <td class="SubHead"><dnn:LabelControl ID="plLockDuration" runat="server" ControlName="ddLockDuration" ResourceKey="plLockDuration" Suffix=":" /></td>
@@ -14,7 +14,7 @@
         </tr>
         <tr>
             <td class="SubHead"><dnn:LabelControl ID="plMaxZipSizeMb" runat="server" ControlName="txtMaxZipSizeMb" ResourceKey="plMaxZipSizeMb" Suffix=":" /></td>
-            <td><asp:TextBox ID="txtMaxZipSizeMb" runat="server" Width="60" /> <asp:Label ID="lblMaxZipSizeMb" runat="server" CssClass="Normal" resourcekey="lblMaxZipSizeMb" /> <asp:CompareValidator ID="valcompMaxZipSizeMb" runat="server" ControlToValidate="txtMaxZipSizeMb" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber.ErrorMessage" ErrorMessage="Enter a whole number." /> <asp:RequiredFieldValidator ID="valreqMaxZipSizeMb" runat="server" ControlToValidate="txtMaxZipSizeMb" Display="Dynamic" CssClass="NormalRed" resourcekey="valRequired.ErrorMessage" ErrorMessage="A value is required." /></td>
+            <td><asp:TextBox ID="txtMaxZipSizeMb" runat="server" Width="60" /> <asp:Label ID="lblMaxZipSizeMb" runat="server" CssClass="Normal" resourcekey="lblMaxZipSizeMb" /> <asp:CompareValidator ID="valcompMaxZipSizeMb" runat="server" ControlToValidate="txtMaxZipSizeMb" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber" ErrorMessage="Enter a whole number." /> <asp:RequiredFieldValidator ID="valreqMaxZipSizeMb" runat="server" ControlToValidate="txtMaxZipSizeMb" Display="Dynamic" CssClass="NormalRed" resourcekey="valRequired" ErrorMessage="A value is required." /></td>
         </tr>
         <tr>
             <td class="SubHead"><dnn:LabelControl ID="plPermissionsOnlyByAdmin" runat="server" ControlName="chkPermissionsOnlyByAdmin" ResourceKey="plPermissionsOnlyByAdmin" Suffix=":" /></td>
@@ -123,7 +123,7 @@
         </tr>
         <tr>
             <td class="SubHead"><dnn:LabelControl ID="plThumbnailSize" runat="server" ControlName="txtThumbnailWidth" ResourceKey="plThumbnailSize" Suffix=":" /></td>
-            <td><asp:Label ID="lblWidth" runat="server" CssClass="Normal" resourcekey="lblWidth" /> <asp:TextBox ID="txtThumbnailWidth" runat="server" Width="50" /> <asp:CompareValidator ID="valThumbnailWidth" runat="server" ControlToValidate="txtThumbnailWidth" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber.ErrorMessage" ErrorMessage="Enter a whole number." /> <asp:Label ID="lblHeight" runat="server" CssClass="Normal" resourcekey="lblHeight" /> <asp:TextBox ID="txtThumbnailHeight" runat="server" Width="50" /> <asp:CompareValidator ID="valThumbnailHeight" runat="server" ControlToValidate="txtThumbnailHeight" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber.ErrorMessage" ErrorMessage="Enter a whole number." /></td>
+            <td><asp:Label ID="lblWidth" runat="server" CssClass="Normal" resourcekey="lblWidth" /> <asp:TextBox ID="txtThumbnailWidth" runat="server" Width="50" /> <asp:CompareValidator ID="valThumbnailWidth" runat="server" ControlToValidate="txtThumbnailWidth" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber" ErrorMessage="Enter a whole number." /> <asp:Label ID="lblHeight" runat="server" CssClass="Normal" resourcekey="lblHeight" /> <asp:TextBox ID="txtThumbnailHeight" runat="server" Width="50" /> <asp:CompareValidator ID="valThumbnailHeight" runat="server" ControlToValidate="txtThumbnailHeight" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber" ErrorMessage="Enter a whole number." /></td>
         </tr>
         <tr>
             <td class="SubHead"><dnn:LabelControl ID="plThumbnailType" runat="server" ControlName="ddThumbnailType" ResourceKey="plThumbnailType" Suffix=":" /></td>
@@ -154,7 +154,7 @@
         </tr>
         <tr>
             <td class="SubHead"><dnn:LabelControl ID="plDuration" runat="server" ControlName="txtDuration" ResourceKey="plDuration" Suffix=":" /></td>
-            <td><asp:TextBox ID="txtDuration" runat="server" Width="60" /> <asp:CompareValidator ID="valDuration" runat="server" ControlToValidate="txtDuration" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber.ErrorMessage" ErrorMessage="Enter a whole number." /> <asp:RequiredFieldValidator ID="reqDuration" runat="server" ControlToValidate="txtDuration" Display="Dynamic" CssClass="NormalRed" resourcekey="valRequired.ErrorMessage" ErrorMessage="A value is required." /></td>
+            <td><asp:TextBox ID="txtDuration" runat="server" Width="60" /> <asp:CompareValidator ID="valDuration" runat="server" ControlToValidate="txtDuration" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber" ErrorMessage="Enter a whole number." /> <asp:RequiredFieldValidator ID="reqDuration" runat="server" ControlToValidate="txtDuration" Display="Dynamic" CssClass="NormalRed" resourcekey="valRequired" ErrorMessage="A value is required." /></td>
         </tr>
         <tr>
             <td class="SubHead"><dnn:LabelControl ID="plDurationMeasure" runat="server" ControlName="ddDurationMeasure" ResourceKey="plDurationMeasure" Suffix=":" /></td>
@@ -162,7 +162,7 @@
         </tr>
         <tr>
             <td class="SubHead"><dnn:LabelControl ID="plDownloads" runat="server" ControlName="txtDownloads" ResourceKey="plDownloads" Suffix=":" /></td>
-            <td><asp:TextBox ID="txtDownloads" runat="server" Width="60" /> <asp:CompareValidator ID="valDownloads" runat="server" ControlToValidate="txtDownloads" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber.ErrorMessage" ErrorMessage="Enter a whole number." /> <asp:RequiredFieldValidator ID="reqDownloads" runat="server" ControlToValidate="txtDownloads" Display="Dynamic" CssClass="NormalRed" resourcekey="valRequired.ErrorMessage" ErrorMessage="A value is required." /></td>
+            <td><asp:TextBox ID="txtDownloads" runat="server" Width="60" /> <asp:CompareValidator ID="valDownloads" runat="server" ControlToValidate="txtDownloads" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber" ErrorMessage="Enter a whole number." /> <asp:RequiredFieldValidator ID="reqDownloads" runat="server" ControlToValidate="txtDownloads" Display="Dynamic" CssClass="NormalRed" resourcekey="valRequired" ErrorMessage="A value is required." /></td>
         </tr>
         <tr>
             <td class="SubHead"><dnn:LabelControl ID="plShowMailRecipients" runat="server" ResourceKey="plShowMailRecipients" Suffix=":" /></td>

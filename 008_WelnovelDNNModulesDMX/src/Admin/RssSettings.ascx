@@ -20,11 +20,11 @@
         </tr>
         <tr>
             <td class="SubHead"><dnn:LabelControl ID="plNumberOfItems" runat="server" ControlName="txtNumberOfItems" ResourceKey="plNumberOfItems" Suffix=":" /></td>
-            <td><asp:TextBox ID="txtNumberOfItems" runat="server" Width="60" /> <asp:CompareValidator ID="Comparevalidator1" runat="server" ControlToValidate="txtNumberOfItems" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber.ErrorMessage" ErrorMessage="Enter a whole number." /> <asp:RequiredFieldValidator ID="Requiredfieldvalidator1" runat="server" ControlToValidate="txtNumberOfItems" Display="Dynamic" CssClass="NormalRed" resourcekey="valRequired.ErrorMessage" ErrorMessage="A value is required." /></td>
+            <td><asp:TextBox ID="txtNumberOfItems" runat="server" Width="60" /> <asp:CompareValidator ID="Comparevalidator1" runat="server" ControlToValidate="txtNumberOfItems" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber" ErrorMessage="Enter a whole number." /> <asp:RequiredFieldValidator ID="Requiredfieldvalidator1" runat="server" ControlToValidate="txtNumberOfItems" Display="Dynamic" CssClass="NormalRed" resourcekey="valRequired" ErrorMessage="A value is required." /></td>
         </tr>
         <tr>
             <td class="SubHead"><dnn:LabelControl ID="plMaxAge" runat="server" ControlName="txtMaxAge" ResourceKey="plMaxAge" Suffix=":" /></td>
-            <td><asp:TextBox ID="txtMaxAge" runat="server" Width="60" /> <asp:CompareValidator ID="Comparevalidator2" runat="server" ControlToValidate="txtMaxAge" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber.ErrorMessage" ErrorMessage="Enter a whole number." /> <asp:RequiredFieldValidator ID="Requiredfieldvalidator2" runat="server" ControlToValidate="txtMaxAge" Display="Dynamic" CssClass="NormalRed" resourcekey="valRequired.ErrorMessage" ErrorMessage="A value is required." /></td>
+            <td><asp:TextBox ID="txtMaxAge" runat="server" Width="60" /> <asp:CompareValidator ID="Comparevalidator2" runat="server" ControlToValidate="txtMaxAge" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber" ErrorMessage="Enter a whole number." /> <asp:RequiredFieldValidator ID="Requiredfieldvalidator2" runat="server" ControlToValidate="txtMaxAge" Display="Dynamic" CssClass="NormalRed" resourcekey="valRequired" ErrorMessage="A value is required." /></td>
         </tr>
         <tr>
             <td class="SubHead"><dnn:LabelControl ID="plCategoryId" runat="server" ControlName="ddCategory" ResourceKey="plCategoryId" Suffix=":" /></td>

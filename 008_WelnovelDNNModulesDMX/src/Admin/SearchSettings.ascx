@@ -6,7 +6,7 @@
         <td class="SubHead"><dnn:LabelControl ID="plMaxSearchResults" runat="server" ControlName="txtMaxSearchResults" ResourceKey="plMaxSearchResults" Suffix=":" /></td>
         <td>
             <asp:TextBox ID="txtMaxSearchResults" runat="server" Width="60" />
-            <asp:CompareValidator ID="valMaxSearchResults" runat="server" ControlToValidate="txtMaxSearchResults" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valMaxSearchResults.ErrorMessage" ErrorMessage="Enter a whole number." />
+            <asp:CompareValidator ID="valMaxSearchResults" runat="server" ControlToValidate="txtMaxSearchResults" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valMaxSearchResults" ErrorMessage="Enter a whole number." />
         </td>
     </tr>
     <tr>

@@ -29,18 +29,18 @@
         <td class="SubHead"><dnn:LabelControl ID="plMaxUpload" runat="server" ResourceKey="plMaxUpload" Suffix=":" /></td>
         <td>
             <asp:TextBox ID="txtMaxUploadIIS6" runat="server" Width="60" />
-            <asp:CompareValidator ID="Comparevalidator1" runat="server" ControlToValidate="txtMaxUploadIIS6" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber.ErrorMessage" ErrorMessage="Enter a whole number." />
+            <asp:CompareValidator ID="Comparevalidator1" runat="server" ControlToValidate="txtMaxUploadIIS6" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber" ErrorMessage="Enter a whole number." />
         </td>
         <td>
             <asp:TextBox ID="txtMaxUploadIIS7" runat="server" Width="60" />
-            <asp:CompareValidator ID="Comparevalidator2" runat="server" ControlToValidate="txtMaxUploadIIS7" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber.ErrorMessage" ErrorMessage="Enter a whole number." />
+            <asp:CompareValidator ID="Comparevalidator2" runat="server" ControlToValidate="txtMaxUploadIIS7" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber" ErrorMessage="Enter a whole number." />
         </td>
     </tr>
     <tr>
         <td class="SubHead"><dnn:LabelControl ID="plExecutionTimeout" runat="server" ControlName="txtExecutionTimeout" ResourceKey="plExecutionTimeout" Suffix=":" /></td>
         <td colspan="2">
             <asp:TextBox ID="txtExecutionTimeout" runat="server" Width="60" />
-            <asp:CompareValidator ID="valcompVersions" runat="server" ControlToValidate="txtExecutionTimeout" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber.ErrorMessage" ErrorMessage="Enter a whole number." />
+            <asp:CompareValidator ID="valcompVersions" runat="server" ControlToValidate="txtExecutionTimeout" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valNumber" ErrorMessage="Enter a whole number." />
         </td>
     </tr>
 </table>

@@ -173,7 +173,6 @@
         combination: '<%= ddCombination.ClientID %>', allVersions: '<%= chkAllVersions.ClientID %>', scope: '<%= rblScope.ClientID %>',
         rows: [{ field: '<%= dd1Field.ClientID %>', selection: '<%= dd1Selection.ClientID %>', text: '<%= txt1Search.ClientID %>', exact: '<%= chk1Exact.ClientID %>' }, { field: '<%= dd2Field.ClientID %>', selection: '<%= dd2Selection.ClientID %>', text: '<%= txt2Search.ClientID %>', exact: '<%= chk2Exact.ClientID %>' }, { field: '<%= dd3Field.ClientID %>', selection: '<%= dd3Selection.ClientID %>', text: '<%= txt3Search.ClientID %>', exact: '<%= chk3Exact.ClientID %>' }, { field: '<%= dd4Field.ClientID %>', selection: '<%= dd4Selection.ClientID %>', text: '<%= txt4Search.ClientID %>', exact: '<%= chk4Exact.ClientID %>' }],
         baseUrl: '<%= BaseUrl %>', editUrl: '<%= EditUrl("DMXKEY") %>', downloadUrl: '<%= DownloadPath %>',
-        portalId: <%= PortalId %>, tabId: <%= TabId %>, moduleId: <%= ModuleId %>, rootId: <%= RootId %>,
-        texts: { confirmDelete: '<%= LocalizeString("Delete.Confirm") %>', confirmHardDelete: '<%= LocalizeString("HardDelete.Confirm") %>', rename: '<%= LocalizeString("Rename.Prompt") %>' }
+        portalId: <%= PortalId %>, tabId: <%= TabId %>, moduleId: <%= ModuleId %>, rootId: <%= RootId %>
     });
 </script>
