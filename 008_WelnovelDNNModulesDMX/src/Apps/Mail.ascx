@@ -64,7 +64,7 @@
         <td class="SubHead"><dnn:LabelControl ID="plDownloads" runat="server" ControlName="txtDownloads" ResourceKey="plDownloads" Suffix=":" /></td>
         <td>
             <asp:TextBox ID="txtDownloads" runat="server" Width="60" />
-            <asp:CompareValidator ID="valDownloads" runat="server" ControlToValidate="txtDownloads" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valDownloads.ErrorMessage" ErrorMessage="Enter a whole number." />
+            <asp:CompareValidator ID="valDownloads" runat="server" ControlToValidate="txtDownloads" Operator="DataTypeCheck" Type="Integer" Display="Dynamic" CssClass="NormalRed" resourcekey="valDownloads" ErrorMessage="Enter a whole number." />
         </td>
     </tr>
 </table>
@@ -74,7 +74,7 @@
         <td class="SubHead"><dnn:LabelControl ID="plSubject" runat="server" ControlName="txtSubject" ResourceKey="plSubject" Suffix=":" /></td>
         <td>
             <asp:TextBox ID="txtSubject" runat="server" Width="400" />
-            <asp:RequiredFieldValidator ID="reqSubject" runat="server" ControlToValidate="txtSubject" Display="Dynamic" CssClass="NormalRed" resourcekey="reqSubject.ErrorMessage" ErrorMessage="A subject is required." />
+            <asp:RequiredFieldValidator ID="reqSubject" runat="server" ControlToValidate="txtSubject" Display="Dynamic" CssClass="NormalRed" resourcekey="reqSubject" ErrorMessage="A subject is required." />
         </td>
     </tr>
     <tr valign="top">
