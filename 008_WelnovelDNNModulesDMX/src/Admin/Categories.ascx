@@ -2,7 +2,7 @@
 <%@ Register TagPrefix="ComponentArt" Namespace="ComponentArt.Web.UI" Assembly="ComponentArt.Web.UI" %>
 <asp:Panel ID="pnlMain" runat="server" CssClass="dmxCategories">
     <script type="text/javascript">
-        var dmxCatNewNode = <%= GetNewNodeJSON %>;
+        var dmxCatNewNode = '<%= GetNewNodeJSON.Replace("\\", "\\\\").Replace("'", "\\'") %>';
         var dmxCatTreeId = '<%= tvCategories.ClientID %>';
         var dmxCatLanguagesId = '<%= ddLanguages.ClientID %>';
     </script>

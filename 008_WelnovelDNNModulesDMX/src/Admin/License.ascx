@@ -1,5 +1,5 @@
 <%@ Control AutoEventWireup="false" Inherits="Welnovel.DNN.Modules.DMX.Controls.Admin.License" %>
-<div class="dmxLicense" data-moduleid="<%= ModuleId %>" data-trial="<%= License.IsTrialLicense %>">
+<div class="dmxLicense" data-moduleid="<%= ModuleId %>" data-trial="<%= License.IsTrialLicense.ToString().ToLower() %>" data-activating="<%= LocalizeString("Activating") %>" data-activated="<%= LocalizeString("Activated") %>">
     <p class="Normal"><%= License.Status() %></p>
     <table class="dmxForm">
         <tr>

@@ -162,7 +162,7 @@
     <asp:TextBox ID="hidStuff" runat="server" style="display:none" />
 </div>
 <script type="text/javascript">
-    dmxAjaxView({
+    window.addEventListener('load', function () { dmxAjaxView({
         tree: '<%= TreeView1.ClientID %>', grid: '<%= Grid1.ClientID %>', stuff: '<%= hidStuff.ClientID %>',
         treeCallBack: '<%= TreeviewCallBack.ClientID %>', gridCallBack: '<%= GridCallBack.ClientID %>',
         menuCallBack: '<%= MenuCallBack.ClientID %>', contextMenuCallBack: '<%= ContextMenuCallBack.ClientID %>', contextMenu: '<%= mnuContext.ClientID %>',
@@ -174,5 +174,5 @@
         rows: [{ field: '<%= dd1Field.ClientID %>', selection: '<%= dd1Selection.ClientID %>', text: '<%= txt1Search.ClientID %>', exact: '<%= chk1Exact.ClientID %>' }, { field: '<%= dd2Field.ClientID %>', selection: '<%= dd2Selection.ClientID %>', text: '<%= txt2Search.ClientID %>', exact: '<%= chk2Exact.ClientID %>' }, { field: '<%= dd3Field.ClientID %>', selection: '<%= dd3Selection.ClientID %>', text: '<%= txt3Search.ClientID %>', exact: '<%= chk3Exact.ClientID %>' }, { field: '<%= dd4Field.ClientID %>', selection: '<%= dd4Selection.ClientID %>', text: '<%= txt4Search.ClientID %>', exact: '<%= chk4Exact.ClientID %>' }],
         baseUrl: '<%= BaseUrl %>', editUrl: '<%= EditUrl("DMXKEY") %>', downloadUrl: '<%= DownloadPath %>',
         portalId: <%= PortalId %>, tabId: <%= TabId %>, moduleId: <%= ModuleId %>, rootId: <%= RootId %>
-    });
+    }); });
 </script>
