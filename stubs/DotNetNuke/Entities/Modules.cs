@@ -164,6 +164,13 @@ namespace DotNetNuke.Entities.Modules
                 ModuleInfo.FromRow, "@ModuleID", moduleID, "@TabID", tabID);
         }
 
+        // The module instances placed on the tab, in pane order, by ModuleID.
+        public Dictionary<int, ModuleInfo> GetTabModules(int tabId)
+        {
+            return Db.List(Select + " WHERE tm.TabID = @TabID AND tm.IsDeleted = 0 AND m.IsDeleted = 0 ORDER BY tm.PaneName, tm.ModuleOrder, tm.TabModuleID",
+                ModuleInfo.FromRow, "@TabID", tabId).ToDictionary(m => m.ModuleID);
+        }
+
         public void UpdateModuleSetting(int moduleId, string settingName, string settingValue)
         {
             WriteSetting("ModuleSettings", "ModuleID", moduleId, settingName, settingValue);
