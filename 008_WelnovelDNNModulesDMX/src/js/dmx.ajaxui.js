@@ -252,7 +252,7 @@ function dmxOpen(entryId) {
 /* ---- context menu ---- */
 function dmxShowContextMenu(parent, selection, event) {
     if (event && event.preventDefault) { event.preventDefault(); }
-    dmxView.contextAt = event ? { x: event.pageX, y: event.pageY } : { x: 100, y: 100 };
+    dmxView.contextAt = event ? { x: event.clientX, y: event.clientY } : { x: 100, y: 100 };
     dmxObj(dmxView.contextMenuCallBack).callback(parent, selection.join(','));
 }
 
