@@ -62,7 +62,8 @@ LANGUAGE sql AS $$
     INSERT INTO dbo.dmx_logtypes (portalid, logtypekey, resourcefile)
     SELECT p_portalid, k, 'DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources'
     FROM unnest(ARRAY['Add', 'Edit', 'Delete', 'Undelete', 'HardDelete', 'Move', 'Lock', 'Unlock', 'Download', 'Approve',
-                      'Import', 'MailDoc', 'MailLink', 'MailMe', 'ReceiveDoc', 'ReceiveLink', 'SyncIn', 'SyncOut', 'Synchronize']) k
+                      'Import', 'MailDoc', 'MailLink', 'MailMe', 'ReceiveDoc', 'ReceiveLink', 'SyncIn', 'SyncOut', 'Synchronize',
+                      'Subscribe', 'Unsubscribe']) k
     WHERE NOT EXISTS (SELECT 1 FROM dbo.dmx_logtypes t WHERE t.portalid = p_portalid AND t.logtypekey = k);
 $$;
 
