@@ -106,8 +106,11 @@ Public Class DatabaseEntryTests
     <Fact>
     Public Sub ARoleThatMayViewSeesTheEntryAndAUserWithoutItDoesNot()
         Dim folder = Visible("Board", "Collection", 0)
-        Dim open = Visible("Agenda", "File.Pdf", folder)
+        Dim open = db.AddEntry("Agenda", "File.Pdf", folder)
         Dim closed = db.AddEntry("Salaries", "File.Pdf", folder)
+        Dim entry = EntriesController.GetEntry(db.PortalId, open)
+        entry.Permissions.AddPermission(db.PortalId, open, DefaultPermissionTypes.VIEW, db.ReadersRoleId, -10)
+        EntryPermissionController.UpdateEntryPermissions(entry)
 
         Assert.True(EntryPermissionController.HasEntryPermission(db.PortalId, open, DefaultPermissionTypes.VIEW, db.ReaderId))
         Assert.False(EntryPermissionController.HasEntryPermission(db.PortalId, closed, DefaultPermissionTypes.VIEW, db.ReaderId))
