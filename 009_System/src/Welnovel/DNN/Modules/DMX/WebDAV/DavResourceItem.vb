@@ -26,7 +26,7 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
         ''' <summary>
         ''' A non-Nothing EditResponse means writing is refused and is returned as is.
         ''' </summary>
-        Public Function SaveFromStream(ByVal stream As Stream, ByVal contentType As String) As WebDAVResponse
+        Public Function SaveFromStream(ByVal stream As Stream, ByVal contentType As String) As WebDAVResponse Implements IResource.SaveFromStream
 
             Dim response As WebDAVResponse = EditResponse()
             If response Is Nothing Then
