@@ -40,7 +40,7 @@ Public Class DatabaseEntryTests
         Assert.Equal({"Lease", "Loan"}, entries.Select(Function(e) e.Title).OrderBy(Function(t) t).ToArray())
         Assert.Equal("/Contracts/Lease", entries.Single(Function(e) e.EntryId = first).FullPath(False, ""))
 
-        Dim table = EntriesController.GetCollectionContents(New DotNetNuke.Entities.Portals.PortalSettings(db.PortalId), DMXUser.GetUser(db.PortalId, db.ReaderId), False, folder, False)
+        Dim table = EntriesController.GetCollectionContents(New DotNetNuke.Entities.Portals.PortalSettings(-1, db.PortalId), DMXUser.GetUser(db.PortalId, db.ReaderId), False, folder, False)
         Dim lease = table.Select("EntryId=" & first)(0), loan = table.Select("EntryId=" & second)(0)
         Assert.Equal("C-17", lease("DocNumber"))
         Assert.Equal(0, CInt(lease("Subscribed")))
