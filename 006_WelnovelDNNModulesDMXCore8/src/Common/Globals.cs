@@ -15,7 +15,6 @@ using DotNetNuke.ComponentModel;
 using DotNetNuke.Entities.Host;
 using DotNetNuke.Entities.Tabs;
 using DotNetNuke.Instrumentation;
-using DotNetNuke.IO.Compression;
 using DotNetNuke.Security;
 using DotNetNuke.Security.Permissions.Controls;
 using DotNetNuke.Security.Roles;

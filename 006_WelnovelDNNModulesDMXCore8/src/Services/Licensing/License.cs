@@ -3,7 +3,6 @@ using System.Text;
 using DotNetNuke.Common.Utilities;
 using DotNetNuke.Framework.Providers;
 using System.Xml.Serialization;
-using DotNetNuke.Entities.Content;
 using Welnovel.DNN.Modules.DMX.Common.Settings;
 using Welnovel.DNN.Modules.DMX.Data;
 using DotNetNuke.Services.Localization;
@@ -153,7 +152,7 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Services.Licensing
 		}
 		public string ToEncryptedString()
 		{
-			return Common.Encrypt(ToString());
+			return Welnovel.DNN.Modules.DMX.Services.Licensing.Common.Encrypt(ToString());
 		}
 
 		/// <summary>
@@ -201,7 +200,7 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Services.Licensing
 			LoggingController.LogMessage(SimpleLogger.Level.Debug,"Key: {0}",Key());
 			if (!String.IsNullOrEmpty(Signature))
 			{
-				Activated = Common.VerifySignature(Key(),Signature);
+				Activated = Welnovel.DNN.Modules.DMX.Services.Licensing.Common.VerifySignature(Key(),Signature);
 
 			}
 
@@ -307,7 +306,7 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Services.Licensing
 
 		public string InstallationIdentification
 		{
-			get { return Convert.ToString(Welnovel.DNN.Modules.DMX.Common.Globals.GetDotNetNukeHostSetting("GUID")) + "-" + Configuration.GetConfiguration().InstallationKey; }
+			get { return Convert.ToString(Welnovel.DNN.Modules.DMX.Common.Globals.GetDotNetNukeHostSetting("GUID")) + "-" + Welnovel.DNN.Modules.DMX.Common.Settings.Configuration.GetConfiguration().InstallationKey; }
 		}
 		
 		[DataMember]
