@@ -4,12 +4,16 @@ using Welnovel.DNN.Modules.DMX.Security;
 using DotNetNuke.Web.Api;
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Net;
 using System.Web;
 using System.IO;
 using DotNetNuke.Entities.Users;
 using DotNetNuke.Framework;
 using System.Net.Http;
+using System.Net.Http.Headers;
+using Welnovel.DNN.Modules.DMX.Services.Logging;
+using Welnovel.DNN.Modules.DMX.Services.Storage;
 
 namespace Welnovel.DNN.Modules.DMX.Core8.Api {
     public class EntriesController : DmxApiController {
@@ -85,6 +89,63 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Api {
             response.Permissions = new ContextSecurity(user, response.EntryId);
             return Request.CreateResponse(HttpStatusCode.OK, response);
         }
+        // The stored file of an entry (EntryId) or of a direct-access key (key), as the module's
+        // EntryToSend resolves it: the version the user may see, inline or as an attachment by its
+        // extension, a byte range when the storage can seek.
+        [System.Web.Http.AcceptVerbs(HTTP_METHOD_GET, HTTP_METHOD_HEAD)]
+        [System.Web.Http.AllowAnonymous]
+        public HttpResponseMessage Download() {
+            var portalId = PortalSettings.PortalId;
+            var key = HttpUtility.ParseQueryString(Request.RequestUri.Query)["key"] ?? "";
+            var user = CurrentUser();
+            var toSend = new Welnovel.DNN.Modules.DMX.Common.EntryToSend(portalId, EntryId(), user, key, true, "");
+            if (toSend.ErrorCode == 404) return Request.CreateResponse(HttpStatusCode.NotFound);
+            if (toSend.ErrorCode == 401) return AccessViolation("");
+            var entry = toSend.Entry;
+            var redirect = toSend.RedirectUrl != "" ? toSend.RedirectUrl : entry.IsHyperlink ? entry.Entry : "";
+            var storage = StorageProvider.Instance(portalId);
+            if (redirect == "" && entry.StorageProviderID == storage.ProviderID && storage.SupportsDirectLinks(portalId)) {
+                redirect = storage.RetrieveDirectLink(portalId, entry.Entry, entry.OriginalFileName, toSend.MimeType);
+            }
+            if (redirect != "") {
+                var moved = Request.CreateResponse(HttpStatusCode.Redirect);
+                moved.Headers.Location = new Uri(redirect, UriKind.RelativeOrAbsolute);
+                return moved;
+            }
+            var stream = storage.RetrieveFile(entry);
+            if (stream == null) return Request.CreateResponse(HttpStatusCode.NotFound);
+
+            var mimeType = new MediaTypeHeaderValue(toSend.MimeType);
+            var tag = new EntityTagHeaderValue("\"" + entry.EntryId + "-" + entry.LastModified.Ticks + "\"");
+            var seekable = storage.SupportSeeks && stream.CanSeek;
+            // A range is served only from a seekable file, and with If-Range only while the file is the one named.
+            var range = seekable ? Request.Headers.Range : null;
+            var ifRange = Request.Headers.IfRange;
+            if (ifRange != null && (ifRange.EntityTag != null ? ifRange.EntityTag.Tag != tag.Tag : ifRange.Date?.ToUnixTimeSeconds() != new DateTimeOffset(entry.LastModified).ToUnixTimeSeconds())) {
+                range = null;
+            }
+            if (Request.Method.Method == HTTP_METHOD_GET && (range == null || range.Ranges.First().From.GetValueOrDefault() == 0)) {
+                var entryId = entry.EntryId;
+                LoggingController.Log(portalId, ref entryId, user.UserID, "Download");
+            }
+            HttpResponseMessage response;
+            try {
+                response = range == null
+                    ? new HttpResponseMessage(HttpStatusCode.OK) { Content = new StreamContent(stream) }
+                    : new HttpResponseMessage(HttpStatusCode.PartialContent) { Content = new ByteRangeStreamContent(stream, range, mimeType) };
+            }
+            catch (InvalidByteRangeException e) {
+                stream.Dispose();
+                return Request.CreateErrorResponse(e);
+            }
+            response.Headers.Add(HTTP_HEADER_ACCEPT_RANGES, seekable ? HTTP_HEADER_ACCEPT_RANGES_BYTES : HTTP_HEADER_ACCEPT_RANGES_NONE);
+            response.Headers.ETag = tag;
+            response.Content.Headers.LastModified = entry.LastModified;
+            if (range == null) response.Content.Headers.ContentType = mimeType;
+            response.Content.Headers.ContentDisposition = new ContentDispositionHeaderValue(toSend.DownloadMethod == "" ? "attachment" : toSend.DownloadMethod) { FileName = entry.OriginalFileName };
+            return response;
+        }
+
         public class PermissionsResponse {
             public int EntryId { get; set; }
             public ContextSecurity Permissions { get; set; }
