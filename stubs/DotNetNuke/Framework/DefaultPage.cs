@@ -170,7 +170,7 @@ namespace DotNetNuke.Framework
             }
             var source = entry["controlSrc"].InnerText.Trim();
             var control = LoadControl("~/" + source.TrimStart('~', '/'));
-            control.ID = Path.GetFileName(source);
+            control.ID = Path.GetFileNameWithoutExtension(source);
             if (control is PortalModuleBase moduleControl) moduleControl.ModuleConfiguration = module;
             var title = entry["controlTitle"]?.InnerText;
             Add(container, "<h2 class=\"Head\">" + HttpUtility.HtmlEncode(string.IsNullOrEmpty(title) ? module.ModuleTitle : title) + "</h2>");
