@@ -40,7 +40,7 @@ Public Class Dispatch
         End If
 
         ' component base path
-        Dim componentRootPath As String = Globals.ApplicationPath & "/DesktopModules/"
+        Dim componentRootPath As String = DotNetNuke.Common.Globals.ApplicationPath & "/DesktopModules/"
 
         ' will render a control to display
         Dim strControl As String
@@ -76,7 +76,7 @@ Public Class Dispatch
             'server side redirection
 
             If strControl.StartsWith("~/") Then
-                url = Globals.ResolveUrl(strControl)
+                url = DotNetNuke.Common.Globals.ResolveUrl(strControl)
             ElseIf strControl.ToLower.StartsWith("http://") Then
                 url = strControl
             Else

@@ -57,7 +57,7 @@ Public Class EditContent
                 ' The control is added again on every request, postbacks included, so its posted
                 ' values and events are restored. Paths are relative to DesktopModules, and a path
                 ' not ending in ".ascx" leaves no editor.
-                _editControl = CType(LoadControl(Globals.ApplicationPath & "/DesktopModules/" & editControlSrc), EditorBase)
+                _editControl = CType(LoadControl(DotNetNuke.Common.Globals.ApplicationPath & "/DesktopModules/" & editControlSrc), EditorBase)
                 _editControl.Entry = Query.RequestedEntry
                 ' The ID comes from the file name, so it stays the same across postbacks and
                 ' posted state maps back to the control.

@@ -124,7 +124,7 @@ Namespace Admin
         Private Sub chkInherit_CheckedChanged(sender As Object, e As EventArgs) Handles chkInherit.CheckedChanged
 
             ' add specific attributes before removing inheritance
-            Using dt As DataTable = Globals.ConvertDataReaderToDataTable(DataProvider.Instance().GetAttributes(PortalId, _collectionId, False, Locale))
+            Using dt As DataTable = DotNetNuke.Common.Globals.ConvertDataReaderToDataTable(DataProvider.Instance().GetAttributes(PortalId, _collectionId, False, Locale))
 
                 Using dv As New DataView(dt)
 
@@ -174,9 +174,9 @@ Namespace Admin
 
             If _collectionId > 0 Then
                 ' Passing True ends the response, so nothing after the redirect runs.
-                Response.Redirect(Globals.NavigateURL(TabId, "", "EntryId=" & _collectionId.ToString()), True)
+                Response.Redirect(DotNetNuke.Common.Globals.NavigateURL(TabId, "", "EntryId=" & _collectionId.ToString()), True)
             Else
-                Response.Redirect(Globals.NavigateURL(), True)
+                Response.Redirect(DotNetNuke.Common.Globals.NavigateURL(), True)
             End If
 
         End Sub
@@ -301,7 +301,7 @@ Namespace Admin
 
         Private Sub BindGrid()
 
-            Using dt As DataTable = Globals.ConvertDataReaderToDataTable(DataProvider.Instance().GetAttributes(PortalId, _collectionId, False, Locale))
+            Using dt As DataTable = DotNetNuke.Common.Globals.ConvertDataReaderToDataTable(DataProvider.Instance().GetAttributes(PortalId, _collectionId, False, Locale))
                 Using dv As New DataView(dt)
 
                     ' Portal-wide scope lists only CollectionId -1 rows. A folder or root scope
@@ -398,7 +398,7 @@ Namespace Admin
         ''' </summary>
         Private Sub ResetViewOrder()
 
-            Using dt As DataTable = Globals.ConvertDataReaderToDataTable(DataProvider.Instance().GetAttributesByPortal(PortalId, Locale))
+            Using dt As DataTable = DotNetNuke.Common.Globals.ConvertDataReaderToDataTable(DataProvider.Instance().GetAttributesByPortal(PortalId, Locale))
 
                 Using dv As New DataView(dt, "CollectionId=" & _collectionId.ToString, "vieworder", DataViewRowState.CurrentRows)
                     Dim i = 0
@@ -420,7 +420,7 @@ Namespace Admin
         ''' </summary>
         Private Function GetAttributeCount() As Integer
 
-            Using dt As DataTable = Globals.ConvertDataReaderToDataTable(DataProvider.Instance().GetAttributesByPortal(PortalId, Locale))
+            Using dt As DataTable = DotNetNuke.Common.Globals.ConvertDataReaderToDataTable(DataProvider.Instance().GetAttributesByPortal(PortalId, Locale))
 
                 Using dv As New DataView(dt, "CollectionId=" & _collectionId.ToString, "vieworder", DataViewRowState.CurrentRows)
                     Return dv.Count

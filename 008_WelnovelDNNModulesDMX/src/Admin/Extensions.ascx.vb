@@ -37,8 +37,8 @@ Namespace Admin
 					cmdBackTop.NavigateUrl = Request.UrlReferrer.ToString
 					cmdBackBottom.NavigateUrl = Request.UrlReferrer.ToString
 				Else
-					cmdBackTop.NavigateUrl = Globals.NavigateURL()
-					cmdBackBottom.NavigateUrl = Globals.NavigateURL()
+					cmdBackTop.NavigateUrl = DotNetNuke.Common.Globals.NavigateURL()
+					cmdBackBottom.NavigateUrl = DotNetNuke.Common.Globals.NavigateURL()
 				End If
 			End If
 
@@ -194,7 +194,7 @@ Namespace Admin
 
 		Private Sub BindGrid()
 
-			Dim dv As New DataView(Globals.ConvertDataReaderToDataTable(DataProvider.Instance().GetExtensionsByPortal(PortalId)))
+			Dim dv As New DataView(DotNetNuke.Common.Globals.ConvertDataReaderToDataTable(DataProvider.Instance().GetExtensionsByPortal(PortalId)))
 			dv.Sort = "Addon, ExtensionKey"
 			' Only public extensions whose key starts with "Command." are listed.
 			dv.RowFilter = "IsPrivate=0 AND ExtensionKey LIKE 'Command.*'"
@@ -210,20 +210,20 @@ Namespace Admin
 			Dim strFolder As String
 			Dim strFile As String
 			Dim arrControls As String()
-			If Directory.Exists(Request.MapPath(Globals.ApplicationPath & "/" & strRoot)) Then
-				Dim arrFolders As String() = Directory.GetDirectories(Request.MapPath(Globals.ApplicationPath & "/" & strRoot))
+			If Directory.Exists(Request.MapPath(DotNetNuke.Common.Globals.ApplicationPath & "/" & strRoot)) Then
+				Dim arrFolders As String() = Directory.GetDirectories(Request.MapPath(DotNetNuke.Common.Globals.ApplicationPath & "/" & strRoot))
 				If blnRecurse Then
 					For Each strFolder In arrFolders
 						Try
 							' This cuts the application's physical path and its separator to get a
 							' relative web path. A folder that fails to list is skipped.
-							BindControlList(strFolder.Substring(Request.MapPath(Globals.ApplicationPath).Length + 1).Replace("\", "/"), blnRecurse)
+							BindControlList(strFolder.Substring(Request.MapPath(DotNetNuke.Common.Globals.ApplicationPath).Length + 1).Replace("\", "/"), blnRecurse)
 						Catch ex As Exception
 						End Try
 					Next
 				End If
 				' control list
-				arrControls = Directory.GetFiles(Request.MapPath(Globals.ApplicationPath & "/" & strRoot), "*.as?x")
+				arrControls = Directory.GetFiles(Request.MapPath(DotNetNuke.Common.Globals.ApplicationPath & "/" & strRoot), "*.as?x")
 				' The pattern *.as?x also matches .aspx, .asmx and .ashx files.
 				For Each strFile In arrControls
 					strFile = strRoot.Replace("\", "/") & "/" & Path.GetFileName(strFile)

@@ -41,7 +41,7 @@ Namespace Admin
             _settings = Settings.PortalSettings.GetPortalSettings(PortalId)
             _providerName = _settings.StorageProvider
 
-            _providers = ProvidersController.GetProviders(ProvidersController.ProviderType.Storage)
+            _providers = ProvidersController.GetProviders(ProvidersController.ProviderType.StorageProvider)
 
             ' A Provider query value is used only if it matches a registered key, ignoring case.
             ' Unknown names fall back to the saved provider. The value keeps the request's casing.
@@ -81,7 +81,7 @@ Namespace Admin
                     End If
                 Next
 
-                cmdCancel.NavigateUrl = Globals.NavigateURL(TabId)
+                cmdCancel.NavigateUrl = DotNetNuke.Common.Globals.NavigateURL(TabId)
 
                 ' Settings are loaded only on the first request so postbacks keep the user's
                 ' edits.
@@ -113,7 +113,7 @@ Namespace Admin
             _settings.UpdateSettings()
             ' Drops the per-portal cached entry so the next read sees the new choice.
             DataCache.RemoveCache("dmxstorageprovider" & PortalId.ToString())
-            Response.Redirect(Globals.NavigateURL(TabId), False)
+            Response.Redirect(DotNetNuke.Common.Globals.NavigateURL(TabId), False)
         End Sub
 
 #End Region

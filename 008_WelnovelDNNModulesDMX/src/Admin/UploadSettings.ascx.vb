@@ -40,7 +40,7 @@ Namespace Admin
             _settings = Settings.PortalSettings.GetPortalSettings(PortalId)
             _providerName = _settings.UploadProvider
 
-            _providers = ProvidersController.GetProviders(ProvidersController.ProviderType.Upload)
+            _providers = ProvidersController.GetProviders(ProvidersController.ProviderType.UploadProvider)
 
             ' Overrides the saved provider only on a case-insensitive match with a registered key.
             Dim requestedProvider As String = Request.Params("Provider")
@@ -86,7 +86,7 @@ Namespace Admin
                     End If
                 Next
 
-                cmdCancel.NavigateUrl = Globals.NavigateURL(TabId)
+                cmdCancel.NavigateUrl = DotNetNuke.Common.Globals.NavigateURL(TabId)
 
                 ' Loaded on the first request only, so postbacks keep entered values.
                 If (_settingsCtl IsNot Nothing) Then
@@ -112,7 +112,7 @@ Namespace Admin
             ' saving.
             _settings.UploadProvider = _providerName
             _settings.UpdateSettings()
-            Response.Redirect(Globals.NavigateURL(TabId), False)
+            Response.Redirect(DotNetNuke.Common.Globals.NavigateURL(TabId), False)
         End Sub
 
 #End Region

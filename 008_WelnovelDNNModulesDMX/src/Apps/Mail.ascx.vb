@@ -219,7 +219,7 @@ Partial Public Class Mail
             docMailer = New Mailer(UserInfo)
         End If
 
-        If EntryUtilities.IsTooBigToZip(PortalId, EntryList) Then
+        If EntryUtils.IsTooBigToZip(PortalId, EntryList) Then
             Throw New ModuleLoadException("Zip too big")
         End If
 

@@ -14,7 +14,18 @@ Partial Public Class EditCategories
     ''' SaveViewState and LoadViewState, and Rows.Find needs the CategoryId primary key.
     ''' </summary>
     Private _selection As DataTable = Nothing
+    Private _rootId As Integer? = Nothing
 #End Region
+
+    ''' <summary>The category whose children head the tree; the module's CategoryRootId unless set.</summary>
+    Public Property RootId() As Integer
+        Get
+            Return If(_rootId, Settings.ModuleSettings.CategoryRootId)
+        End Get
+        Set(ByVal value As Integer)
+            _rootId = value
+        End Set
+    End Property
 
 #Region "Event Handlers"
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -32,7 +43,7 @@ Partial Public Class EditCategories
 
     ''' <summary>
     ''' The tree is rebuilt from the database on every request rather than from view state.
-    ''' Top-level nodes are the children of the configured CategoryRootId.
+    ''' Top-level nodes are the children of RootId.
     ''' </summary>
     Protected Overrides Sub CreateChildControls()
         Dim Categories As DataTable = DotNetNuke.Common.Globals.ConvertDataReaderToDataTable( _
@@ -42,7 +53,7 @@ Partial Public Class EditCategories
 
         ' Top-level nodes sort by ViewOrder and then by name, while subtrees in PopulateSubTree
         ' sort by ViewOrder only.
-        Dim categoryView As New DataView(Categories, "ParentId = " + Settings.ModuleSettings.CategoryRootId.ToString, "ViewOrder, CategoryName", DataViewRowState.CurrentRows)
+        Dim categoryView As New DataView(Categories, "ParentId = " + RootId.ToString, "ViewOrder, CategoryName", DataViewRowState.CurrentRows)
 
         For Each row As DataRowView In categoryView
             Dim rootnode As New ComponentArt.Web.UI.TreeViewNode

@@ -129,7 +129,7 @@ Namespace Edits
         '''Auto-generated field.
         '''To modify move field declaration from designer file to code-behind file.
         '''</remarks>
-        Protected WithEvents ctlCategories As Global.Welnovel.DNN.Modules.DMX.UI.WebControls.CategorySelect
+        Protected WithEvents ctlCategories As Global.Welnovel.DNN.Modules.DMX.Controls.EditCategories
 
         '''<summary>
         '''ctlCustomAttributes control.

@@ -147,7 +147,7 @@ Namespace Views
 
                 SetupGridView(NodeId)
                 Select Case Query.ViewType
-                    Case ViewType.Explorer, ViewType.Specialized
+                    Case ViewType.CollectionView, ViewType.DetailsView
                         Dim DetNodeId As String = NodeId
                         If Query.EntryId > 0 Then
                             DetNodeId = "ent" & Query.EntryId.ToString
@@ -326,7 +326,7 @@ Namespace Views
 
             If selectedId = "" Then
                 Select Case Query.ViewType
-                    Case ViewType.Explorer, ViewType.Specialized
+                    Case ViewType.CollectionView, ViewType.DetailsView
                         If Query.EntryId > 0 Then
                             If Query.RequestedEntry.IsCollection Then
                                 selectedId = "ent" & Query.EntryId.ToString
@@ -334,7 +334,7 @@ Namespace Views
                                 selectedId = "ent" & Query.RequestedEntry.CollectionId.ToString
                             End If
                         End If
-                    Case ViewType.FileBrowser
+                    Case ViewType.CategoryView
 
                         If Query.CategoryId > 0 Then
                             selectedId = "cat" & Query.CategoryId.ToString

@@ -161,7 +161,7 @@ Partial Class AjaxTwoPanel
                 Dim tNodeId As String = TreeView1.SelectedNode.ID
                 SetupGridView(tNodeId)
                 Select Case Query.ViewType
-                    Case ViewType.Normal, ViewType.Folder
+                    Case ViewType.CollectionView, ViewType.DetailsView
                         If Query.EntryId > 0 Then
                             tNodeId = "ent" & Query.EntryId.ToString
                             Grid1.Select(Grid1.Items(Grid1.Items.IndexOf("EntryId", Query.EntryId.ToString)))
@@ -663,7 +663,7 @@ Partial Class AjaxTwoPanel
         ' collection and otherwise its parent collection. A category view selects the category.
         If selectedId = "" Then
             Select Case Query.ViewType
-                Case ViewType.Normal, ViewType.Folder
+                Case ViewType.CollectionView, ViewType.DetailsView
                     If Query.EntryId > 0 Then
                         If Query.RequestedEntry.IsCollection Then
                             selectedId = "ent" & Query.EntryId.ToString
@@ -671,7 +671,7 @@ Partial Class AjaxTwoPanel
                             selectedId = "ent" & Query.RequestedEntry.CollectionId.ToString
                         End If
                     End If
-                Case ViewType.Category
+                Case ViewType.CategoryView
                     If Query.CategoryId > 0 Then
                         selectedId = "cat" & Query.CategoryId.ToString
                     End If

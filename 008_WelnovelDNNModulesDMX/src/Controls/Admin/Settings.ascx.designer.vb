@@ -315,7 +315,7 @@ Namespace Controls.Admin
         '''Auto-generated field.
         '''To modify move field declaration from designer file to code-behind file.
         '''</remarks>
-        Protected WithEvents ddCatRootSelect As Global.Welnovel.DNN.Modules.DMX.CategoryDropDownSelect
+        Protected WithEvents ddCatRootSelect As Global.Welnovel.DNN.Modules.DMX.Controls.CategoryDropDownSelect
 
         '''<summary>
         '''objSettings control.

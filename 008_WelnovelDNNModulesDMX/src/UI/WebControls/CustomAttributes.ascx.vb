@@ -232,7 +232,7 @@ Namespace UI.WebControls
                         nc.Controls.Add(l)
                     Else
                         nc.CssClass = "SubHead"
-                        Dim lc As New LabelControl
+                        Dim lc As New DotNetNuke.UI.UserControls.LabelControl
                         lc.ControlName = ""
                         lc.LocalResourceFile = DotNetNuke.Common.Globals.ResolveUrl("~/" & v.Attribute.ResourceFile)
                         lc.ResourceKey = v.Attribute.Key

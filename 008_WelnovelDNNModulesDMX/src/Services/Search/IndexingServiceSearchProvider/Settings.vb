@@ -20,7 +20,7 @@ Namespace Services.Search.IndexingServiceSearchProvider
             ' Settings are per portal and built in Init, so they exist before LoadSettings,
             ' UpdateSettings and the button handlers run.
             _settings = New ProviderSettings(PortalId)
-            LocalResourceFile = Me.TemplateSourceDirectory & "/" & Localization.LocalResourceDirectory & "/Settings"
+            LocalResourceFile = Me.TemplateSourceDirectory & "/" & DotNetNuke.Services.Localization.Localization.LocalResourceDirectory & "/Settings"
         End Sub
 
 
@@ -39,7 +39,7 @@ Namespace Services.Search.IndexingServiceSearchProvider
             Else
                 ' On failure the catalog is dropped again and IndexCatalog stays as it was.
                 Common.DropServer(txtIndexCatalog.Text)
-                lblError.Text = Localization.GetString("AttachFailure", LocalResourceFile) + " (Msg: " + sRet + ")"
+                lblError.Text = DotNetNuke.Services.Localization.Localization.GetString("AttachFailure", LocalResourceFile) + " (Msg: " + sRet + ")"
             End If
         End Sub
 
@@ -48,7 +48,7 @@ Namespace Services.Search.IndexingServiceSearchProvider
 
             ' IndexCatalog is cleared only if the server is gone after the drop.
             If Common.ServerExists(txtIndexCatalog.Text) Then
-                lblError.Text = Localization.GetString("DropFailure", LocalResourceFile) + " (Msg: " + sRet + ")"
+                lblError.Text = DotNetNuke.Services.Localization.Localization.GetString("DropFailure", LocalResourceFile) + " (Msg: " + sRet + ")"
             Else
                 _settings.IndexCatalog = ""
                 _settings.UpdateSettings()

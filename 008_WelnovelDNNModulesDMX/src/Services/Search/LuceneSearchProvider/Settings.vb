@@ -18,7 +18,7 @@ Namespace Services.Search.LuceneSearchProvider
             ' Settings are per portal and built in Init, so they exist before LoadSettings and
             ' UpdateSettings.
             _settings = New ProviderSettings(PortalId)
-            LocalResourceFile = Me.TemplateSourceDirectory & "/" & Localization.LocalResourceDirectory & "/Settings"
+            LocalResourceFile = Me.TemplateSourceDirectory & "/" & DotNetNuke.Services.Localization.Localization.LocalResourceDirectory & "/Settings"
         End Sub
 
         Public Overrides Sub LoadSettings()

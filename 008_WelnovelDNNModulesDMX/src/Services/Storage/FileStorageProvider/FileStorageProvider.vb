@@ -270,7 +270,7 @@ Public Class FileStorageProvider
         Try
             IO.File.SetAttributes(strPath & fileName, FileAttributes.Normal)
         Catch
-            LoggingController.LogMessage(SimpleLogger.Level.Normal, "Could not set attributes")
+            LoggingController.LogMessage(SimpleLogger.Level.Info, "Could not set attributes")
         End Try
         If Not IO.File.Exists(strPath & fileName) OrElse (nullLength > 0 And New FileInfo(strPath & fileName).Length <> nullLength) Then
             Return ""
@@ -293,26 +293,26 @@ Public Class FileStorageProvider
 
         Dim fileName As String = GetNewFileName(strPath, Path.GetExtension(originalFilename), settings.ChangeFileExtensions)
 
-        LoggingController.LogMessage(SimpleLogger.Level.Normal, "Moving file from {0} to {1}", filePath, strPath & fileName)
+        LoggingController.LogMessage(SimpleLogger.Level.Info, "Moving file from {0} to {1}", filePath, strPath & fileName)
         CopyBigFile(filePath, strPath & fileName)
         Try
             File.SetAttributes(strPath & fileName, FileAttributes.Normal)
         Catch
-            LoggingController.LogMessage(SimpleLogger.Level.Normal, "Could not set attributes")
+            LoggingController.LogMessage(SimpleLogger.Level.Info, "Could not set attributes")
         End Try
 
         If moveFile Then
             Try
                 IO.File.Delete(filePath)
             Catch ex As Exception
-                LoggingController.LogMessage(SimpleLogger.Level.Normal, "Could not delete previous file")
+                LoggingController.LogMessage(SimpleLogger.Level.Info, "Could not delete previous file")
             End Try
         End If
 
         If Not IO.File.Exists(strPath & fileName) OrElse Not New FileInfo(strPath & fileName).Length = nullLength Then
             Return ""
         Else
-            LoggingController.LogMessage(SimpleLogger.Level.Normal, "Done with {0}", strSubDir & fileName)
+            LoggingController.LogMessage(SimpleLogger.Level.Info, "Done with {0}", strSubDir & fileName)
             Return strSubDir & fileName
         End If
 
@@ -336,7 +336,7 @@ Public Class FileStorageProvider
         Try
             File.SetAttributes(strPath & fileName, FileAttributes.Normal)
         Catch
-            LoggingController.LogMessage(SimpleLogger.Level.Normal, "Could not set attributes")
+            LoggingController.LogMessage(SimpleLogger.Level.Info, "Could not set attributes")
         End Try
         If Not IO.File.Exists(strPath & fileName) Then
             Return ""

@@ -16,7 +16,7 @@ Public Class Settings
 
     Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
         _settings = New ProviderSettings(PortalId)
-        LocalResourceFile = Me.TemplateSourceDirectory + "/" + Localization.LocalResourceDirectory + "/Settings"
+        LocalResourceFile = Me.TemplateSourceDirectory + "/" + DotNetNuke.Services.Localization.Localization.LocalResourceDirectory + "/Settings"
     End Sub
 
     Private Sub optRepositoryCheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles optDMXDefault.CheckedChanged, optDMXExternal.CheckedChanged
@@ -61,10 +61,10 @@ Public Class Settings
             stream.Dispose()
         Catch sex As System.Security.SecurityException
             args.IsValid = False
-            valDMXExternal.ErrorMessage = Localization.GetString("ExternalLocationTrust.Errormessage", LocalResourceFile)
+            valDMXExternal.ErrorMessage = DotNetNuke.Services.Localization.Localization.GetString("ExternalLocationTrust.Errormessage", LocalResourceFile)
         Catch ex As Exception
             args.IsValid = False
-            valDMXExternal.ErrorMessage = Localization.GetString("ExternalLocationAccess.Errormessage", LocalResourceFile)
+            valDMXExternal.ErrorMessage = DotNetNuke.Services.Localization.Localization.GetString("ExternalLocationAccess.Errormessage", LocalResourceFile)
         End Try
 
         ' This runs even when the write failed, so its own errors are ignored.

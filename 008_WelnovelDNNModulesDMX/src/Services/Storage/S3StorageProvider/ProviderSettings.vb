@@ -27,22 +27,22 @@ Namespace Services.Storage.S3StorageProvider
         Public Sub New(ByVal PortalId As Integer)
             MyBase.New(PortalId)
 
-            ReadValue(Me, SettingPrefix & "AccessKeyId", _AccessKeyId)
-            ReadValue(Me, SettingPrefix & "SecretAccessKey", _SecretAccessKey)
-            ReadValue(Me, SettingPrefix & "BucketName", _BucketName)
-            ReadValue(Me, SettingPrefix & "RedirectionMechanism", _RedirectionMechanism)
-            ReadValue(Me, SettingPrefix & "RedirectTimeout", _RedirectTimeout)
-            ReadValue(Me, SettingPrefix & "Timeout", _Timeout)
-            ReadValue(Me, SettingPrefix & "SSE", _SSE)
-            ReadValue(Me, SettingPrefix & "UseAmazon", _UseAmazon)
-            ReadValue(Me, SettingPrefix & "ServiceUrl", _ServiceUrl)
-            ReadValue(Me, SettingPrefix & "CustomRegion", _CustomRegion)
-            ReadValue(Me, SettingPrefix & "ForcePathStyle", _ForcePathStyle)
-            ReadValue(Me, SettingPrefix & "UseChunkEncoding", _UseChunkEncoding)
+            Me.ReadValue(SettingPrefix & "AccessKeyId", _AccessKeyId)
+            Me.ReadValue(SettingPrefix & "SecretAccessKey", _SecretAccessKey)
+            Me.ReadValue(SettingPrefix & "BucketName", _BucketName)
+            Me.ReadValue(SettingPrefix & "RedirectionMechanism", _RedirectionMechanism)
+            Me.ReadValue(SettingPrefix & "RedirectTimeout", _RedirectTimeout)
+            Me.ReadValue(SettingPrefix & "Timeout", _Timeout)
+            Me.ReadValue(SettingPrefix & "SSE", _SSE)
+            Me.ReadValue(SettingPrefix & "UseAmazon", _UseAmazon)
+            Me.ReadValue(SettingPrefix & "ServiceUrl", _ServiceUrl)
+            Me.ReadValue(SettingPrefix & "CustomRegion", _CustomRegion)
+            Me.ReadValue(SettingPrefix & "ForcePathStyle", _ForcePathStyle)
+            Me.ReadValue(SettingPrefix & "UseChunkEncoding", _UseChunkEncoding)
             ' Region is stored by SystemName and resolved back to an endpoint here.
             Dim tempValue As String = ""
 
-            ReadValue(Me, SettingPrefix & "Region", tempValue)
+            Me.ReadValue(SettingPrefix & "Region", tempValue)
             ' An empty stored value keeps the USEast1 default. A name that matches no known
             ' endpoint makes FirstOrDefault set Region to Nothing.
             If tempValue <> "" Then

@@ -17,7 +17,7 @@ Imports Amazon.S3.Model
 
 Namespace Services.Storage.S3StorageProvider
 Partial Public Class Settings
-	Inherits Entities.Modules.ModuleSettingsBase
+	Inherits DotNetNuke.Entities.Modules.ModuleSettingsBase
 
 	#Region " Private Members "
 
@@ -37,7 +37,7 @@ Partial Public Class Settings
 		' Settings are scoped to the current portal.
 		_settings = new ProviderSettings(PortalId)
 
-		LocalResourceFile = TemplateSourceDirectory & "/" & Localization.LocalResourceDirectory & "/Settings"
+		LocalResourceFile = TemplateSourceDirectory & "/" & DotNetNuke.Services.Localization.Localization.LocalResourceDirectory & "/Settings"
 
 	End Sub
 
@@ -92,7 +92,7 @@ Partial Public Class Settings
         deleteRequest.BucketName = txtBucketName.Text.Trim
         deleteRequest.Key = "DMX_Test"
         service.DeleteObject(deleteRequest)
-        lblResponse.Text = Localization.GetString("Success", LocalResourceFile)
+        lblResponse.Text = DotNetNuke.Services.Localization.Localization.GetString("Success", LocalResourceFile)
       End If
     Catch ex As Exception
       ' Any failure, whether credentials, network or bucket access, is logged and its message
@@ -114,7 +114,7 @@ Partial Public Class Settings
       Dim request As New PutBucketRequest
       request.BucketName = txtBucketName.Text.Trim
       service.PutBucket(request)
-      lblResponse.Text = Localization.GetString("Success", LocalResourceFile)
+      lblResponse.Text = DotNetNuke.Services.Localization.Localization.GetString("Success", LocalResourceFile)
     Catch ex As Exception
       Exceptions.LogException(ex)
       lblResponse.Text = ex.Message

@@ -238,7 +238,7 @@ Namespace Services.Storage.SqlStorageProvider
             _settings = New ProviderSettings(PortalId)
             ' Settings labels are resolved from the Settings resource file under this control's
             ' local resource directory.
-            LocalResourceFile = TemplateSourceDirectory & "/" & Localization.LocalResourceDirectory & "/Settings"
+            LocalResourceFile = TemplateSourceDirectory & "/" & DotNetNuke.Services.Localization.Localization.LocalResourceDirectory & "/Settings"
         End Sub
 
         Public Overrides Sub LoadSettings()

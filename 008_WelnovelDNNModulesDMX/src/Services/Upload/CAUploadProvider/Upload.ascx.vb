@@ -46,7 +46,7 @@ Namespace Services.Upload.CAUploadProvider
 
         Private Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
 
-            LocalResourceFile = TemplateSourceDirectory & "/" & Localization.LocalResourceDirectory & "/Upload"
+            LocalResourceFile = TemplateSourceDirectory & "/" & DotNetNuke.Services.Localization.Localization.LocalResourceDirectory & "/Upload"
 
             ' Without composite files, the version query string changes the script URL on each
             ' version, so browsers fetch the new script.

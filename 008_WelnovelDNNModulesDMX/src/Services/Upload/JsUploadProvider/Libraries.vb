@@ -33,7 +33,7 @@ Namespace Services.Upload.JsUploadProvider
 #Region " Event Handlers "
 
         Private Sub Page_Init(sender As Object, e As EventArgs) Handles Me.Init
-            LocalResourceFile = TemplateSourceDirectory & "/" & Localization.LocalResourceDirectory & "/Upload"
+            LocalResourceFile = TemplateSourceDirectory & "/" & DotNetNuke.Services.Localization.Localization.LocalResourceDirectory & "/Upload"
             AddDnnServicesFrameWork()
             ' Order matters: the file upload plugin needs the jQuery UI widget factory and the
             ' iframe transport loaded before it.
@@ -164,7 +164,7 @@ Namespace Services.Upload.AspnetUploadProvider
         Protected WithEvents errorMessage As System.Web.UI.WebControls.Label
 
         Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
-            LocalResourceFile = Me.TemplateSourceDirectory & "/" & Localization.LocalResourceDirectory & "/Upload"
+            LocalResourceFile = Me.TemplateSourceDirectory & "/" & DotNetNuke.Services.Localization.Localization.LocalResourceDirectory & "/Upload"
         End Sub
 
 #End Region
