@@ -12,13 +12,18 @@ Namespace Services.Search
 
         Private Shared ReadOnly _providers As New Dictionary(Of String, SearchProvider)
 
+        ''' <summary>
+        ''' One instance per portal and provider name, as for the storage providers: a provider may
+        ''' keep per-portal state such as the Lucene provider's index folder.
+        ''' </summary>
         Public Shared Function Instance(ByVal PortalId As Integer) As SearchProvider
             Dim providerName As String = Common.Settings.PortalSettings.GetPortalSettings(PortalId).SearchProvider
+            Dim key As String = PortalId.ToString & "|" & providerName.ToLower
             SyncLock _providers
-                If Not _providers.ContainsKey(providerName.ToLower) Then
-                    _providers(providerName.ToLower) = GetProvider(providerName)
+                If Not _providers.ContainsKey(key) Then
+                    _providers(key) = GetProvider(providerName)
                 End If
-                Return _providers(providerName.ToLower)
+                Return _providers(key)
             End SyncLock
         End Function
 

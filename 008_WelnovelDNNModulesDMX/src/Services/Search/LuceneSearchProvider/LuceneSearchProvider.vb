@@ -20,7 +20,7 @@ Namespace Services.Search.LuceneSearchProvider
   Public Class LuceneSearchProvider
     Inherits SearchProvider
 
-    Dim _luceneBasePathPattern As String = "[HOMEDIRECTORY]\DMX\Lucene\"
+    Dim _luceneBasePathPattern As String = "[HOMEDIRECTORY]/DMX/Lucene/"
     Dim _luceneBasePath As String = String.Empty
     Dim _maxFileLength As Long = 100 * 1024 * 1024
     Dim _providerId As Integer = -1
@@ -55,14 +55,14 @@ Namespace Services.Search.LuceneSearchProvider
               _luceneBasePath = _luceneBasePath.Replace("[HOMEDIRECTORY]", Portal.HomeDirectory)
             End If
             _luceneBasePath = _luceneBasePath.Replace("[PORTALID]", PortalId.ToString)
-            _luceneBasePath = _luceneBasePath.Replace("/", "\")
-            ' A path without a drive ("X:\") is treated as relative to the application root.
-            ' Example: home directory "Portals/0" gives "Portals/0\DMX\Lucene\", then
-            ' "Portals\0\DMX\Lucene\", then that path under ApplicationMapPath.
-            If Not _luceneBasePath.Contains(":\") Then
+            _luceneBasePath = _luceneBasePath.Replace("\", "/")
+            ' A path that is not rooted is treated as relative to the application root.
+            ' Example: home directory "Portals/0" gives "Portals/0/DMX/Lucene/", then
+            ' that path under ApplicationMapPath.
+            If Not Path.IsPathRooted(_luceneBasePath) Then
               _luceneBasePath = Path.Combine(DotNetNuke.Common.Globals.ApplicationMapPath, _luceneBasePath)
             End If
-            If Not _luceneBasePath.EndsWith("\") Then _luceneBasePath &= "\"
+            If Not _luceneBasePath.EndsWith("/") Then _luceneBasePath &= "/"
             ' The cache key includes the portal id, so each portal gets its own cached base path.
             DataCache.SetCache("IndexBasePath" & PortalId.ToString, _luceneBasePath)
           End If
@@ -75,7 +75,7 @@ Namespace Services.Search.LuceneSearchProvider
     End Property
 
     Private Function IndexDirectoryLocation(ByVal PortalId As Integer) As String
-      Dim strIndexDirectoryLocation As String = LuceneBasePath(PortalId) & "Index\"
+      Dim strIndexDirectoryLocation As String = LuceneBasePath(PortalId) & "Index/"
       If Not System.IO.Directory.Exists(strIndexDirectoryLocation) Then
         System.IO.Directory.CreateDirectory(strIndexDirectoryLocation)
       End If
@@ -90,7 +90,7 @@ Namespace Services.Search.LuceneSearchProvider
 
     Private ReadOnly Property TempDirectory(ByVal PortalId As Integer) As String
       Get
-        Dim strTempDirectoryLocation As String = LuceneBasePath(PortalId) & "Temp\"
+        Dim strTempDirectoryLocation As String = LuceneBasePath(PortalId) & "Temp/"
         If Not System.IO.Directory.Exists(strTempDirectoryLocation) Then
           System.IO.Directory.CreateDirectory(strTempDirectoryLocation)
         End If

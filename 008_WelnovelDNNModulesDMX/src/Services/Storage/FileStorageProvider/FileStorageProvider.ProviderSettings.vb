@@ -66,7 +66,7 @@ Public Class ProviderSettings
     End Sub
 
     ''' <summary>
-    ''' Empty means the default pattern "[HOMEDIRECTORY]\DMX\" is used.
+    ''' Empty means the default pattern "[HOMEDIRECTORY]/DMX/" is used.
     ''' </summary>
     Private _FileDirectory As String = ""
 

@@ -34,12 +34,12 @@ Public Class FileStorageProvider
     Private _providerConfiguration As ProviderConfiguration = ProviderConfiguration.GetProviderConfiguration(ProviderType)
 
 
-    Private Const _fileBasePathPattern As String = "[HOMEDIRECTORY]\DMX\"
+    Private Const _fileBasePathPattern As String = "[HOMEDIRECTORY]/DMX/"
 
     Private _fileBasePaths As Hashtable
 
     ''' <summary>
-    ''' Once a folder holds more than this many files, new files go to numbered subfolders (1\, 2\,
+    ''' Once a folder holds more than this many files, new files go to numbered subfolders (1/, 2/,
     ''' ...).
     ''' </summary>
     Private Const MaxFilesPerDir As Integer = 1000
@@ -71,7 +71,7 @@ Public Class FileStorageProvider
     End Property
 
     ''' <summary>
-    ''' Works out and caches the base folder for a portal. The result always ends in a backslash
+    ''' Works out and caches the base folder for a portal. The result always ends in a slash
     ''' because callers append keys by plain concatenation.
     ''' </summary>
     Default Public ReadOnly Property FileBasePath(ByVal PortalId As Integer) As String
@@ -103,14 +103,14 @@ Public Class FileStorageProvider
 
                 strPortalPath = strPortalPath.Replace("[PORTALID]", PortalId.ToString)
 
-                strPortalPath = strPortalPath.Replace("/", "\")
+                strPortalPath = strPortalPath.Replace("\", "/")
 
                 ' A path without a drive letter is taken as relative to the application root.
-                If Not strPortalPath.Contains(":\") Then
+                If Not Path.IsPathRooted(strPortalPath) Then
                     strPortalPath = Path.Combine(DotNetNuke.Common.Globals.ApplicationMapPath, strPortalPath)
                 End If
 
-                If Not strPortalPath.EndsWith("\") Then strPortalPath = strPortalPath & "\"
+                If Not strPortalPath.EndsWith("/") Then strPortalPath = strPortalPath & "/"
 
                 _fileBasePaths.Add(PortalId, strPortalPath)
 
@@ -125,9 +125,9 @@ Public Class FileStorageProvider
 #Region " Private Functions "
 
     ''' <summary>
-    ''' Returns a name relative to Directory: an optional "n\" overflow-subfolder prefix, then
+    ''' Returns a name relative to Directory: an optional "n/" overflow-subfolder prefix, then
     ''' "file_", the timestamp, RandomString(3, 6), "_", a counter and the extension, e.g.
-    ''' "2\file_&lt;date&gt;_&lt;time&gt;_&lt;random&gt;_0.resources". Any folder it picks is
+    ''' "2/file_&lt;date&gt;_&lt;time&gt;_&lt;random&gt;_0.resources". Any folder it picks is
     ''' created.
     ''' </summary>
     Private Function GetNewFileName(ByVal Directory As String, ByVal OriginalExtension As String, ByVal ChangeFileExtension As Boolean) As String
@@ -140,15 +140,15 @@ Public Class FileStorageProvider
             ' MaxFilesPerDir files. Only files are counted, not nested folders.
             Do
                 subdir += 1
-                Dim PotNewDir = Directory & subdir.ToString & "\"
+                Dim PotNewDir = Directory & subdir.ToString & "/"
                 If Not IO.Directory.Exists(PotNewDir) Then
                     IO.Directory.CreateDirectory(PotNewDir)
                 End If
-            Loop While IO.Directory.GetFiles(Directory & subdir.ToString & "\").Length >= MaxFilesPerDir
+            Loop While IO.Directory.GetFiles(Directory & subdir.ToString & "/").Length >= MaxFilesPerDir
         End If
         Dim strFileName As String = "file_" & Format(Now, "yyyyMMdd_HHmmss_") & RandomString(3, 6) & "_"
         If subdir > 0 Then
-            strFileName = subdir & "\" & strFileName
+            strFileName = subdir & "/" & strFileName
         End If
         Dim i As Integer = 0
 
@@ -248,9 +248,9 @@ Public Class FileStorageProvider
         ' for formatting and back afterwards. "yyyy\MM\" yields the four-digit year and two-digit
         ' month as nested folders. An underscore in the pattern also ends up as a folder
         ' separator.
-        Dim strSubDir As String = IIf(settings.SubDirString = "", "", Now.ToString(settings.SubDirString.Replace("\", "_")).Replace("_", "\"))
-        If strSubDir <> "" And Not strSubDir.EndsWith("\") Then strSubDir = strSubDir & "\"
-        Dim strPath As String = FileBasePath(portalId) & strSubDir.Replace("/", "\")
+        Dim strSubDir As String = IIf(settings.SubDirString = "", "", Now.ToString(settings.SubDirString.Replace("\", "_")).Replace("_", "/"))
+        If strSubDir <> "" And Not strSubDir.EndsWith("/") Then strSubDir = strSubDir & "/"
+        Dim strPath As String = FileBasePath(portalId) & strSubDir.Replace("\", "/")
 
         Dim fileName As String = GetNewFileName(strPath, Path.GetExtension(originalFilename), settings.ChangeFileExtensions)
 
@@ -287,9 +287,9 @@ Public Class FileStorageProvider
         Dim nullLength As Long = (New FileInfo(filePath)).Length
 
         Dim settings As ProviderSettings = ProviderSettings.GetProviderSettings(portalId)
-        Dim strSubDir As String = IIf(settings.SubDirString = "", "", Now.ToString(settings.SubDirString.Replace("\", "_")).Replace("_", "\"))
-        If strSubDir <> "" And Not strSubDir.EndsWith("\") Then strSubDir = strSubDir & "\"
-        Dim strPath As String = FileBasePath(portalId) & strSubDir.Replace("/", "\")
+        Dim strSubDir As String = IIf(settings.SubDirString = "", "", Now.ToString(settings.SubDirString.Replace("\", "_")).Replace("_", "/"))
+        If strSubDir <> "" And Not strSubDir.EndsWith("/") Then strSubDir = strSubDir & "/"
+        Dim strPath As String = FileBasePath(portalId) & strSubDir.Replace("\", "/")
 
         Dim fileName As String = GetNewFileName(strPath, Path.GetExtension(originalFilename), settings.ChangeFileExtensions)
 
@@ -326,9 +326,9 @@ Public Class FileStorageProvider
     Protected Overrides Function StoreFile(ByVal portalId As Integer, ByRef postedFile As System.Web.HttpPostedFile) As String
 
         Dim settings As ProviderSettings = ProviderSettings.GetProviderSettings(portalId)
-        Dim strSubDir As String = IIf(settings.SubDirString = "", "", Now.ToString(settings.SubDirString.Replace("\", "_")).Replace("_", "\"))
-        If strSubDir <> "" And Not strSubDir.EndsWith("\") Then strSubDir = strSubDir & "\"
-        Dim strPath As String = FileBasePath(portalId) & strSubDir.Replace("/", "\")
+        Dim strSubDir As String = IIf(settings.SubDirString = "", "", Now.ToString(settings.SubDirString.Replace("\", "_")).Replace("_", "/"))
+        If strSubDir <> "" And Not strSubDir.EndsWith("/") Then strSubDir = strSubDir & "/"
+        Dim strPath As String = FileBasePath(portalId) & strSubDir.Replace("\", "/")
 
         Dim fileName As String = GetNewFileName(strPath, Path.GetExtension(postedFile.FileName), settings.ChangeFileExtensions)
 

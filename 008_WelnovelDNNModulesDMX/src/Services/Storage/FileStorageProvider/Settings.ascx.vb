@@ -47,13 +47,13 @@ Public Class Settings
                 d = d.Replace("[HOMEDIRECTORY]", myportal.HomeDirectory)
             End If
             ' Tokens are replaced before the slashes are converted. For example,
-            ' "Portals/[PORTALID]/Docs" with PortalId 3 becomes "Portals\3\Docs\" under
+            ' "Portals/[PORTALID]/Docs" with PortalId 3 becomes "Portals/3/Docs/" under
             ' ApplicationMapPath.
             d = d.Replace("[PORTALID]", PortalId.ToString())
-            d = d.Replace("/", "\")
-            ' Without ":\" the path is taken as relative to the application root.
-            If Not d.Contains(":\") Then d = Path.Combine(DotNetNuke.Common.Globals.ApplicationMapPath, d)
-            If Not d.EndsWith("\") Then d = d & "\"
+            d = d.Replace("\", "/")
+            ' A path that is not rooted is taken as relative to the application root.
+            If Not Path.IsPathRooted(d) Then d = Path.Combine(DotNetNuke.Common.Globals.ApplicationMapPath, d)
+            If Not d.EndsWith("/") Then d = d & "/"
 
             Dim stream As New StreamWriter(d + tempFileName)
             stream.Write(" ")
