@@ -15,7 +15,7 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Api {
         [DotNetNuke.Web.Api.ValidateAntiForgeryToken]
         [DmxAuthorize(SecurityLevel = SecurityAccessLevel.Host)]
         public HttpResponseMessage Activate(ActivationDTO data) {
-            var url = "http://licenses.example/DesktopModules/Welnovel/Licenses/API/Activation/Activate?dk=Welnovel&sc=DMX&sk=";
+            var url = (System.Configuration.ConfigurationManager.AppSettings["DMX_LicenseServer"] ?? "http://licenses.example") + "/DesktopModules/Welnovel/Licenses/API/Activation/Activate?dk=Welnovel&sc=DMX&sk=";
             var license = new License();
             license.Email = data.Email.GetString();
             license.Invoice = data.Invoice.GetString();

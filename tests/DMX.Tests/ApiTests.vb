@@ -1,0 +1,89 @@
+Imports System.Net
+Imports System.Text
+Imports DotNetNuke.Common.Utilities
+Imports DotNetNuke.Entities.Users
+Imports Newtonsoft.Json.Linq
+Imports Npgsql
+Imports Welnovel.DNN.Modules.DMX.Data
+Imports Welnovel.DNN.Modules.DMX.Security.Permissions
+Imports Xunit
+
+''' <summary>A portal of its own: roles, a registered user, a superuser and a folder.</summary>
+Public Class ApiPortal
+    Public ReadOnly PortalId As Integer, FolderId As Integer
+    Public ReadOnly Viewer As UserInfo, Stranger As UserInfo, Host As UserInfo
+
+    Public Sub New()
+        Dim name = "api-" & Guid.NewGuid.ToString("N").Substring(0, 12)
+        Using c As New NpgsqlConnection(Config.GetConnectionString())
+            c.Open()
+            PortalId = Scalar(c, "INSERT INTO dbo.Portals (PortalName) VALUES (@p0) RETURNING PortalID", name)
+            Dim admins = Scalar(c, "INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Administrators') RETURNING RoleID", PortalId)
+            Dim registered = Scalar(c, "INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Registered Users') RETURNING RoleID", PortalId)
+            Scalar(c, "UPDATE dbo.Portals SET HomeDirectory = 'Portals/' || PortalID, AdministratorRoleId = @p1, RegisteredRoleId = @p2 WHERE PortalID = @p0 RETURNING PortalID", PortalId, admins, registered)
+        End Using
+        Viewer = NewUser(name & "-viewer", False)
+        Stranger = NewUser(name & "-stranger", False)
+        Host = NewUser(name & "-host", True)
+        FolderId = DataProvider.Instance().AddEntry(PortalId, "", 0, Now, False, "", "Collection", 0, False, True, True, "", -1, -1, Now, Guid.Empty, "", "", Host.UserID, False, "", "", 0, "", name, 1, 0, "", Nothing, Nothing)
+        EntryPermissionController.AddUserPermission(PortalId, FolderId, "VIEW", Viewer.UserID)
+    End Sub
+
+    Private Function NewUser(username As String, superUser As Boolean) As UserInfo
+        Dim user As New UserInfo With {.PortalID = If(superUser, -1, PortalId), .Username = username, .DisplayName = username, .Email = username & "@example.com", .IsSuperUser = superUser}
+        user.Membership.Password = Guid.NewGuid.ToString()
+        Assert.Equal(DotNetNuke.Security.Membership.UserCreateStatus.Success, UserController.CreateUser(user))
+        Return user
+    End Function
+
+    Private Shared Function Scalar(c As NpgsqlConnection, sql As String, ParamArray values As Object()) As Integer
+        Using cmd As New NpgsqlCommand(sql, c)
+            For i = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("p" & i, values(i))
+            Next
+            Return CInt(cmd.ExecuteScalar())
+        End Using
+    End Function
+End Class
+
+''' <summary>The module's Web API through the routes the DNN stand-in maps (/DesktopModules/Welnovel/DMX/API/…).</summary>
+Public Class ApiTests
+    Implements IClassFixture(Of ApiPortal)
+
+    Private Const Api As String = "DesktopModules/Welnovel/DMX/API/"
+    Private ReadOnly _portal As ApiPortal
+
+    Public Sub New(portal As ApiPortal)
+        _portal = portal
+    End Sub
+
+    Private Function [Get](url As String, Optional user As UserInfo = Nothing) As ApiResponse
+        Dim headers As New Dictionary(Of String, String)
+        If user IsNot Nothing Then headers("Cookie") = ApiSite.Site.SignIn(user.Username)
+        Return ApiSite.Site.Send("GET", Api & url & If(url.Contains("?"), "&", "?") & "PortalId=" & _portal.PortalId, headers)
+    End Function
+
+    <Fact>
+    Public Sub EntriesPermissionsAnswersTheUsersRightsOnAnEntry()
+        Dim viewer = JObject.Parse(Me.Get("Entries/Permissions?entryId=" & _portal.FolderId, _portal.Viewer).Text)
+        Assert.Equal(_portal.FolderId, CInt(viewer("EntryId")))
+        Assert.True(CBool(viewer("Permissions")("CanView")))
+        Assert.False(CBool(viewer("Permissions")("CanEdit")))
+
+        Dim anonymous = Me.Get("Entries/Permissions?entryId=" & _portal.FolderId)
+        Assert.Equal(200, anonymous.Status)
+        Assert.False(CBool(JObject.Parse(anonymous.Text)("Permissions")("CanView")))
+
+        Dim host = JObject.Parse(Me.Get("Entries/Permissions?entryId=" & _portal.FolderId, _portal.Host).Text)
+        Assert.True(CBool(host("Permissions")("CanEdit")))
+    End Sub
+
+    <Fact>
+    Public Sub ResourcesGetReturnsTheClientResources()
+        Dim response = Me.Get("Resources/Get")
+        Assert.True(response.Status = 200, response.Text)
+        Dim resources = JObject.Parse(JToken.Parse(response.Text).Value(Of String)())
+        Assert.Equal("Done", CStr(resources("Done.Text")))
+    End Sub
+
+End Class
