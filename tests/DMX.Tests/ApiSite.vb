@@ -43,8 +43,8 @@ Public Class ApiSite
         While Not Directory.Exists(Path.Combine(root.FullName, "006_WelnovelDNNModulesDMXCore8"))
             root = root.Parent
         End While
-        Dim web = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "dmx-api-" & Guid.NewGuid.ToString("N"))).FullName
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() Process.Start("rm", "-rf """ & web & """").WaitForExit()
+        Dim web = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ApiSite")
+        Process.Start("rm", "-rf """ & web & """").WaitForExit()
         Dim bin = Directory.CreateDirectory(Path.Combine(web, "bin")).FullName
         For Each part In {"006_WelnovelDNNModulesDMXCore8", "008_WelnovelDNNModulesDMX"}
             Dim output = Path.Combine(root.FullName, part, "src", "bin", buildConfiguration)
@@ -64,8 +64,6 @@ Public Class ApiSite
                 <add key="DMX_LicenseServer" value=<%= "http://127.0.0.1:" & LicenseServerPort %>/>
             </appSettings>,
             <system.web>
-                <compilation debug="true" batch="false"/>
-                <httpRuntime requestValidationMode="2.0"/>
                 <authentication mode="Forms"/>
                 <httpModules>
                     <add name="Services" type="DotNetNuke.Web.Api.ServicesModule, DotNetNuke"/>

@@ -1,11 +1,13 @@
 Imports System.Net
 Imports System.Text
+Imports System.Threading.Tasks
 Imports DotNetNuke.Common.Utilities
 Imports DotNetNuke.Entities.Users
 Imports Newtonsoft.Json.Linq
 Imports Npgsql
 Imports Welnovel.DNN.Modules.DMX.Data
 Imports Welnovel.DNN.Modules.DMX.Security.Permissions
+Imports Welnovel.DNN.Modules.DMX.Services.Mail
 Imports Xunit
 
 ''' <summary>A portal of its own: roles, a registered user, a superuser and a folder.</summary>
@@ -57,8 +59,8 @@ Public Class ApiTests
         _portal = portal
     End Sub
 
-    Private Function [Get](url As String, Optional user As UserInfo = Nothing) As ApiResponse
-        Dim headers As New Dictionary(Of String, String)
+    Private Function [Get](url As String, Optional user As UserInfo = Nothing, Optional headers As Dictionary(Of String, String) = Nothing) As ApiResponse
+        headers = If(headers, New Dictionary(Of String, String))
         If user IsNot Nothing Then headers("Cookie") = ApiSite.Site.SignIn(user.Username)
         Return ApiSite.Site.Send("GET", Api & url & If(url.Contains("?"), "&", "?") & "PortalId=" & _portal.PortalId, headers)
     End Function
@@ -84,6 +86,76 @@ Public Class ApiTests
         Assert.True(response.Status = 200, response.Text)
         Dim resources = JObject.Parse(JToken.Parse(response.Text).Value(Of String)())
         Assert.Equal("Done", CStr(resources("Done.Text")))
+    End Sub
+
+    Private Function StoredFile(name As String, content As Byte()) As Integer
+        Dim entryId = ApiSite.Site.AddFile(_portal.PortalId, _portal.FolderId, name, content, _portal.Host.UserID)
+        EntryPermissionController.AddUserPermission(_portal.PortalId, entryId, "VIEW", _portal.Viewer.UserID)
+        Return entryId
+    End Function
+
+    <Fact>
+    Public Sub EntriesDownloadSendsTheStoredFileToAViewerOnly()
+        Dim content = Encoding.UTF8.GetBytes("minutes " & Guid.NewGuid.ToString())
+        Dim entryId = StoredFile("minutes.txt", content)
+
+        Dim viewer = Me.Get("Entries/Download?EntryId=" & entryId, _portal.Viewer)
+        Assert.True(viewer.Status = 200, viewer.Text)
+        Assert.Equal(content, viewer.Body)
+        Assert.Contains("minutes.txt", viewer.Headers("Content-Disposition"))
+
+        Assert.Equal(401, Me.Get("Entries/Download?EntryId=" & entryId, _portal.Stranger).Status)
+        Assert.Equal(401, Me.Get("Entries/Download?EntryId=" & entryId).Status)
+        Assert.Equal(404, Me.Get("Entries/Download?EntryId=" & Integer.MaxValue, _portal.Viewer).Status)
+    End Sub
+
+    <Fact>
+    Public Sub EntriesDownloadServesADirectAccessKeyAndByteRanges()
+        Dim content = Encoding.UTF8.GetBytes("0123456789abcdef")
+        Dim entryId = StoredFile("digits.txt", content)
+        Dim key = Guid.NewGuid.ToString("N")
+        DirectAccessKeysController.AddDirectAccessKey(New DirectAccessKeyInfo(_portal.PortalId, key, 5, "someone@example.com", entryId, Now.AddDays(1), -1))
+
+        Dim byKey = Me.Get("Entries/Download?key=" & key)
+        Assert.True(byKey.Status = 200, byKey.Text)
+        Assert.Equal(content, byKey.Body)
+
+        Dim range = Me.Get("Entries/Download?EntryId=" & entryId, _portal.Viewer, New Dictionary(Of String, String) From {{"Range", "bytes=10-13"}})
+        Assert.Equal(206, range.Status)
+        Assert.Equal("abcd", range.Text)
+        Assert.Equal("bytes 10-13/16", range.Headers("Content-Range"))
+    End Sub
+
+    ' The licence server stand-in refuses every activation; a non-superuser never reaches it.
+    <Fact>
+    Public Sub ActivationAgainstTheRefusingLicenceServerLeavesTheLicenceUnactivated()
+        Dim asked As String = Nothing
+        Using server As New HttpListener
+            server.Prefixes.Add("http://127.0.0.1:" & ApiSite.LicenseServerPort & "/")
+            server.Start()
+            Dim refusing = Task.Run(Sub()
+                                        Dim context = server.GetContext()
+                                        asked = context.Request.RawUrl
+                                        Dim refusal = Encoding.UTF8.GetBytes("""Activation refused""")
+                                        context.Response.OutputStream.Write(refusal, 0, refusal.Length)
+                                        context.Response.Close()
+                                    End Sub)
+            Dim activate = Function(user As UserInfo)
+                               Dim token = Guid.NewGuid.ToString("N")
+                               Return ApiSite.Site.Send("POST", Api & "Activation/Activate?PortalId=" & _portal.PortalId,
+                                   New Dictionary(Of String, String) From {{"Content-Type", "application/json"}, {"RequestVerificationToken", token},
+                                       {"Cookie", ApiSite.Site.SignIn(user.Username) & "; __RequestVerificationToken=" & token}},
+                                   Encoding.UTF8.GetBytes("{""Email"":""buyer@example.com"",""Invoice"":""INV-1""}"))
+                           End Function
+
+            Assert.Equal(401, activate(_portal.Viewer).Status)
+            Assert.Null(asked)
+            Dim response = activate(_portal.Host)
+            Assert.True(response.Status = 200, response.Text)
+            Assert.True(refusing.Wait(TimeSpan.FromSeconds(30)))
+            Assert.StartsWith("/DesktopModules/Welnovel/Licenses/API/Activation/Activate?dk=Welnovel&sc=DMX&sk=", asked)
+            Assert.False(CBool(JObject.Parse(response.Text)("Activated")))
+        End Using
     End Sub
 
 End Class
