@@ -83,9 +83,11 @@ http {
 EOF
 nginx -c "$run/nginx.conf" -p "$run/nginx"
 
-# The first request compiles the page: wait for it.
+# The first request compiles the pages. On its first request in a portal the module saves web.config
+# (it registers its WebDAV handlers), Mono restarts the application and that request gets no answer: so
+# each try waits 20 s at most.
 for _ in $(seq 120); do
-  code=$(curl -s -o /dev/null -w '%{http_code}' "http://localhost:$port/" || true)
+  code=$(curl -s -m 20 -o /dev/null -w '%{http_code}' "http://localhost:$port/" || true)
   [ "$code" = 200 ] && break
   sleep 1
 done

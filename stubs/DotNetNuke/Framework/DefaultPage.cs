@@ -168,6 +168,8 @@ namespace DotNetNuke.Framework
                 Denied();
                 return null;
             }
+            if (File.Exists(Path.Combine(Globals.ApplicationMapPath, "DesktopModules", module.DesktopModule.FolderName, "module.css")))
+                PageBase.RegisterStyleSheet(this, "~/DesktopModules/" + module.DesktopModule.FolderName + "/module.css");
             var source = entry["controlSrc"].InnerText.Trim();
             var control = LoadControl("~/" + source.TrimStart('~', '/'));
             control.ID = Path.GetFileNameWithoutExtension(source);
