@@ -4,7 +4,7 @@ Imports Welnovel.DNN.Modules.DMX.Common
 
 Namespace Services.Licensing
     Public Class Common
-        Friend Shared Function VerifySignature(Data As String, Signature As String) As Boolean
+        Public Shared Function VerifySignature(Data As String, Signature As String) As Boolean
             Const pubKey As String = "<DSAKeyValue><P>xiufDN+iwQCta8R9G81DNO+kqneeY9Wmzm9BlSrLBN44EGeDxztzQ9r1N+55VuQvBTSrSMviMjFQlQoxlLl7Ic7hRirfsd4818iiNuRP9d4OZqgKOubNflb5/gY7fTY9kO0AzvUPyLUMfCf+EmUXvPrUqdIHjJcxdsiSzEkOqFU=</P><Q>gheHLl0vjkIrMd5d8aLMPO+O92k=</Q><G>HC/WKXdyBMSTweQWvPqTB9gdWbZSSbmrettafpzDfQ5UP2uNviygF2VMaVDGtyZxtPt6zPVHXzZFYzRkgGu9wjAUnRh5GbQBCsEjCJ1PIRrQQrPebCRO52ymKXCPUeF8Q8Ct3D8DyJZC6XVv2UwOHe2wuvOfqHGlllhL4Llhl20=</G><Y>SfJ/+JGh8gDqvEAmc5vOAFPLjUYZvWIAHgBCTwFPsHylSZHdNd6rqYYNYPQEx/JLexbSR+WH+v7uEqAJiLQ1g37pRbUvx1nhHq3PcPKSRB67/NzcVPCBX+7YBF9zYt/LcylVQiFEol/NK7ETtmHuLzzrM+8EpRcmz8ARpt+y3fk=</Y><J>AAAAAYX3sPuGZgh0AL4hrL4ZUmR/ckPcHW8Lt+1r+c2osonL7Unqds5dHHKXgm/1FIzpcX4sD4BHS53hMpEDUapgSeky0GaleAuWUII52lRRSpDpf4viCL/XOIG4tIy94136KRJCBrMsDLg4QfNPNA==</J><Seed>PD06VPzU9aHBn4iSzYr7sF7ewOc=</Seed><PgenCounter>Dw==</PgenCounter></DSAKeyValue>"
             Dim DSA As System.Security.Cryptography.DSACryptoServiceProvider
             Try
@@ -59,7 +59,7 @@ Namespace Services.Licensing
                 Return False
             End Try
         End Function
-        Friend Shared Function Encrypt(plainText As String) As String
+        Public Shared Function Encrypt(plainText As String) As String
             Const pubKey As String = "<RSAKeyValue><Modulus>wJbSKQJXqpsHypDqGnIRHB6lUM+S51JxIZkzUZEpj64TvehrZAQAhaa8aBGYZaa3K4BWD5psPbkUbSnZ2GWNUBxBECjItJRQ3tfFcQq7zImOk3rBdCgfTH8SAASZwTZtuNPG6asCiHZquNNaX6Oo4ROMm5wz079fUkYDZM8+VFU=</Modulus><Exponent>AQAB</Exponent></RSAKeyValue>"
             Dim Crypto As New Cryptographer(Cryptographer.Algorithm.RSA, pubKey, Cryptographer.EncodingType.HEX)
             If Crypto.EncryptString(plainText) Then

@@ -218,11 +218,11 @@ Public Class FileStorageProvider
 #Region " Public Methods "
 
     ''' <summary>
-    ''' fileKey is the relative key from StoreFile. FileShare.Read lets several readers open the
-    ''' same file at once, and the caller must close the stream.
+    ''' fileKey is the relative key from StoreFile (keys written with "\" read as well). FileShare.Read lets
+    ''' several readers open the same file at once, and the caller must close the stream.
     ''' </summary>
     Public Overrides Function RetrieveFile(ByVal portalId As Integer, ByVal fileKey As String) As System.IO.Stream
-        Return New FileStream(Path.Combine(FileBasePath(portalId), fileKey), FileMode.Open, FileAccess.Read, FileShare.Read)
+        Return New FileStream(Path.Combine(FileBasePath(portalId), fileKey.Replace("\", "/")), FileMode.Open, FileAccess.Read, FileShare.Read)
     End Function
 
     Public Overrides Function CopyFile(ByVal portalId As Integer, ByVal fileKey As String) As String
@@ -379,7 +379,7 @@ Public Class FileStorageProvider
     ''' </summary>
     Protected Overrides Sub DeleteFile(ByVal portalId As Integer, ByVal fileKey As String)
         Try
-            File.Delete(Path.Combine(FileBasePath(portalId), fileKey))
+            File.Delete(Path.Combine(FileBasePath(portalId), fileKey.Replace("\", "/")))
         Catch ex As Exception
 
         End Try
