@@ -77,21 +77,6 @@ Public Class EntryUtils
       Return n.Send
    End Function
 
-   ''' <summary>
-   ''' True when the files of the selection together exceed the portal's MaxZipSizeMb (0 = no
-   ''' limit), so that zipping them (e.g. into a mail's "Files.zip") is refused.
-   ''' </summary>
-   Public Shared Function IsTooBigToZip(ByVal PortalId As Integer, ByVal Selection As List(Of Integer)) As Boolean
-      Dim maxMb As Integer = Settings.PortalSettings.GetPortalSettings(PortalId).MaxZipSizeMb
-      If maxMb <= 0 Then Return False
-      Dim total As Long = 0
-      For Each id As Integer In Selection
-         Dim entry As EntryInfo = EntriesController.GetEntry(PortalId, id)
-         If entry IsNot Nothing AndAlso entry.IsFile Then total += entry.FileSize
-      Next
-      Return total > CLng(maxMb) * 1024 * 1024
-   End Function
-
    Public Shared Function SaveEntryToDisk(Entry As EntryInfo) As String
       ' Only the leaf of the original name is used, so the file always lands directly in the
       ' portal's temporary folder.

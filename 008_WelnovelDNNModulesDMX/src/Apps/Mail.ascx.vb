@@ -25,7 +25,7 @@ Partial Public Class Mail
             If _entryList Is Nothing Then
                 _entryList = New List(Of Integer)
                 Dim SelectedEntries As String = ""
-                Request.Params.ReadValue("EntryList", SelectedEntries)
+                Common.CollectionReadExtensions.ReadValue(Request.Params, "EntryList", SelectedEntries)
                 For Each EntryIdText As String In SelectedEntries.Split(","c)
                     If EntryIdText.StartsWith("ent") Then
                         _entryList.Add(Integer.Parse(Mid(EntryIdText, 4)))
@@ -219,7 +219,7 @@ Partial Public Class Mail
             docMailer = New Mailer(UserInfo)
         End If
 
-        If EntryUtils.IsTooBigToZip(PortalId, EntryList) Then
+        If EntryUtilities.IsTooBigToZip(PortalId, EntryList) Then
             Throw New ModuleLoadException("Zip too big")
         End If
 

@@ -185,7 +185,7 @@ Namespace Services.Upload.AspnetUploadProvider
                         'Validate file extension
                         If Settings.PortalSettings.AllowAllFileTypes = False Then
                             If Not Welnovel.DNN.Modules.DMX.Core8.Common.FileUtilities.IsAllowedExtension(up.OriginalFilename) Then
-                                Throw New Welnovel.DNN.Modules.DMX.Core8.Common.InvalidFileExtensionException(String.Format(Localization.GetExceptionMessage("AddFileExtensionNotAllowed", "The extension '{0}' is not allowed. The file has not been added."), Path.GetExtension(up.OriginalFilename)))
+                                Throw New Welnovel.DNN.Modules.DMX.Core8.Common.InvalidFileExtensionException(String.Format(DotNetNuke.Services.Localization.Localization.GetExceptionMessage("AddFileExtensionNotAllowed", "The extension '{0}' is not allowed. The file has not been added."), Path.GetExtension(up.OriginalFilename)))
                             End If
                         End If
                         'File name
