@@ -80,10 +80,9 @@ Namespace Admin
 				txtDownloadUrl.Text = .DownloadUrl
 				Try
 					ddControls.ClearSelection()
-					' List values from BindControlList are lower case, so the stored control is
-					' lowered to match. A value not in the list makes FindByValue return Nothing,
-					' and the catch leaves no item selected.
-					ddControls.Items.FindByValue(.ControlToLoad.ToLower).Selected = True
+					' The stored control is matched regardless of case. A value not in the list makes
+					' First throw, and the catch leaves no item selected.
+					ddControls.Items.Cast(Of ListItem).First(Function(i) String.Equals(i.Value, .ControlToLoad, StringComparison.OrdinalIgnoreCase)).Selected = True
 				Catch ex As Exception
 
 				End Try
@@ -227,11 +226,11 @@ Namespace Admin
 				' The pattern *.as?x also matches .aspx, .asmx and .ashx files.
 				For Each strFile In arrControls
 					strFile = strRoot.Replace("\", "/") & "/" & Path.GetFileName(strFile)
-					Dim strValue As String = strFile.ToLower
-					If strValue.StartsWith("desktopmodules/") Then
+					Dim strValue As String = strFile
+					If strValue.ToLower.StartsWith("desktopmodules/") Then
 						' Mid is 1-based, so starting at 16 drops the 15-character
-						' "desktopmodules/" prefix: "desktopmodules/dmx/view.ascx" becomes
-						' "dmx/view.ascx".
+						' "DesktopModules/" prefix: "DesktopModules/DMX/View.ascx" becomes
+						' "DMX/View.ascx".
 						strValue = Mid(strValue, 16)
 					End If
 					ddControls.Items.Add(New ListItem(strFile, strValue))

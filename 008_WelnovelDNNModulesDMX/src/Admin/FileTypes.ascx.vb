@@ -99,10 +99,9 @@ Namespace Admin
                         txtIcon32.Text = .Icon32
                         Try
                                 ddControls.ClearSelection()
-                                ' Lower-cased to match the lower-cased values from
-                                ' BindControlList. The two placeholder values are already lower
-                                ' case.
-                                ddControls.Items.FindByValue(.ControlToLoad.ToLower).Selected = True
+                                ' Matched regardless of case against the values from
+                                ' BindControlList and the two placeholder values.
+                                ddControls.Items.Cast(Of ListItem).First(Function(i) String.Equals(i.Value, .ControlToLoad, StringComparison.OrdinalIgnoreCase)).Selected = True
 
                         Catch ex As Exception
 
@@ -276,10 +275,10 @@ Namespace Admin
 
                 For Each strFile In IO.Directory.GetFiles(Request.MapPath(ApplicationPath & "/" & strRoot), "*.ascx")
                         strFile = strRoot.Replace("\"c, "/"c) & "/" & Path.GetFileName(strFile)
-                        Dim e As String = strFile.ToLower
+                        Dim e As String = strFile
                         ' Drops the 15-character "desktopmodules/" prefix, so
-                        ' "DesktopModules/DMX/View.ascx" gets the value "dmx/view.ascx".
-                        If e.StartsWith("desktopmodules/") Then e = Mid(e, 16)
+                        ' "DesktopModules/DMX/View.ascx" gets the value "DMX/View.ascx".
+                        If e.ToLower.StartsWith("desktopmodules/") Then e = Mid(e, 16)
                         ddControls.Items.Add(New ListItem(strFile, e))
                 Next
 

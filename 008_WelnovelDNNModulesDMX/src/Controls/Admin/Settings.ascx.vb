@@ -99,24 +99,24 @@ Namespace Controls.Admin
 
                 ddStartup.Items.Clear()
                 ddDefaultEditPane.Items.Clear()
-                Dim sPath As String = Common.Paths.GetModuleMapPath() & "\Views"
+                Dim sPath As String = Common.Paths.GetModuleMapPath() & "/Views"
                 Dim vDirInfo As New System.IO.DirectoryInfo(sPath)
                 For Each file As System.IO.FileInfo In vDirInfo.GetFiles("*.ascx")
-                    ' Values are lowercased so they can match the lowercased stored path.
-                    ddStartup.Items.Add(New ListItem(Common.StringExtensions.CamelCaseToSeparated(file.Name), "welnovel/dmx/views/" & file.Name.ToLower))
+                    ' Values keep the file's case: the path is loaded from a case-sensitive file system.
+                    ddStartup.Items.Add(New ListItem(Common.StringExtensions.CamelCaseToSeparated(file.Name), "Welnovel/DMX/Views/" & file.Name))
                 Next
-                sPath = Common.Paths.GetModuleMapPath() & "\Edits"
+                sPath = Common.Paths.GetModuleMapPath() & "/Edits"
                 Dim eDirInfo As New System.IO.DirectoryInfo(sPath)
                 For Each file As System.IO.FileInfo In eDirInfo.GetFiles("*.ascx")
                     Dim fn As String = file.Name.ToLower
                     ' Only these two edit screens get localized names; any other file shows its
                     ' raw file name.
                     If fn = "editentry.ascx" Then
-                        ddDefaultEditPane.Items.Add(New ListItem(DotNetNuke.Services.Localization.Localization.GetString("scrEditEntry", Me.LocalResourceFile), "welnovel/dmx/edits/" & file.Name.ToLower))
+                        ddDefaultEditPane.Items.Add(New ListItem(DotNetNuke.Services.Localization.Localization.GetString("scrEditEntry", Me.LocalResourceFile), "Welnovel/DMX/Edits/" & file.Name))
                     ElseIf fn = "editentrypb.ascx" Then
-                        ddDefaultEditPane.Items.Add(New ListItem(DotNetNuke.Services.Localization.Localization.GetString("scrEditEntryPB", Me.LocalResourceFile), "welnovel/dmx/edits/" & file.Name.ToLower))
+                        ddDefaultEditPane.Items.Add(New ListItem(DotNetNuke.Services.Localization.Localization.GetString("scrEditEntryPB", Me.LocalResourceFile), "Welnovel/DMX/Edits/" & file.Name))
                     Else
-                        ddDefaultEditPane.Items.Add(New ListItem(file.Name, "welnovel/dmx/edits/" & file.Name.ToLower))
+                        ddDefaultEditPane.Items.Add(New ListItem(file.Name, "Welnovel/DMX/Edits/" & file.Name))
                     End If
                 Next
 
@@ -126,11 +126,10 @@ Namespace Controls.Admin
                     .Items.Insert(0, New ListItem(DotNetNuke.Services.Localization.Localization.GetString("NoneSpecified", Me.LocalResourceFile), ""))
                     .Items.Add(New ListItem(DotNetNuke.Services.Localization.Localization.GetString("Other", Me.LocalResourceFile), "other"))
                     Try
-                        ' FindByValue returns Nothing when the stored path is not listed, so
-                        ' setting Selected throws. The catch then selects "other" and shows the
-                        ' raw stored path. The value is lowercased because list values are
-                        ' lowercase. An empty stored value matches the "NoneSpecified" item.
-                        .Items.FindByValue(ModuleSettings.DefaultViewPane.ToLower).Selected = True
+                        ' First throws when the stored path is not listed. The catch then selects
+                        ' "other" and shows the raw stored path. The stored path is matched regardless
+                        ' of case. An empty stored value matches the "NoneSpecified" item.
+                        .Items.Cast(Of ListItem).First(Function(i) String.Equals(i.Value, ModuleSettings.DefaultViewPane, StringComparison.OrdinalIgnoreCase)).Selected = True
                         txtStartup.Text = ""
                         txtStartup.Enabled = False
                     Catch ex As Exception
@@ -144,7 +143,7 @@ Namespace Controls.Admin
                 .Items.Insert(0, New ListItem(DotNetNuke.Services.Localization.Localization.GetString("NoneSpecified", Me.LocalResourceFile), ""))
                 .Items.Add(New ListItem(DotNetNuke.Services.Localization.Localization.GetString("Other", Me.LocalResourceFile), "other"))
                 Try
-                    .Items.FindByValue(ModuleSettings.DefaultEditPane.ToLower).Selected = True
+                    .Items.Cast(Of ListItem).First(Function(i) String.Equals(i.Value, ModuleSettings.DefaultEditPane, StringComparison.OrdinalIgnoreCase)).Selected = True
                     txtDefaultEditPane.Text = ""
                     txtDefaultEditPane.Enabled = False
                 Catch ex As Exception

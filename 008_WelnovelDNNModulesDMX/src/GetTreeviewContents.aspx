@@ -1,0 +1,1 @@
+<%@ Page AutoEventWireup="false" Inherits="Welnovel.DNN.Modules.DMX.GetTreeviewContents" EnableViewState="false" %>
