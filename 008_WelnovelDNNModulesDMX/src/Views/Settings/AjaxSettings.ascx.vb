@@ -17,6 +17,11 @@ Namespace Views
         Protected WithEvents ddMenu As DropDownList
         Protected WithEvents ddAdminMenu As DropDownList
 
+        ''' <summary>The settings screen gives this control the ID "ViewSettings": its texts are in AjaxSettings.ascx.resx.</summary>
+        Private Sub Page_Init(sender As Object, e As EventArgs) Handles Me.Init
+            LocalResourceFile = TemplateSourceDirectory & "/" & DotNetNuke.Services.Localization.Localization.LocalResourceDirectory & "/AjaxSettings"
+        End Sub
+
         Public Overrides Sub LoadSettings(settings As Common.Settings.ModuleSettings)
             chkShowCollections.Checked = settings.ShowCollectionsButton
             chkShowCategories.Checked = settings.ShowCategoriesButton

@@ -18,6 +18,11 @@ Namespace Views
         Protected WithEvents txtRedirectTab As TextBox
         Protected WithEvents txtImmediateRedirectTab As TextBox
 
+        ''' <summary>The settings screen gives this control the ID "ViewSettings": its texts are in SearchSettings.ascx.resx.</summary>
+        Private Sub Page_Init(sender As Object, e As EventArgs) Handles Me.Init
+            LocalResourceFile = TemplateSourceDirectory & "/" & DotNetNuke.Services.Localization.Localization.LocalResourceDirectory & "/SearchSettings"
+        End Sub
+
         Public Overrides Sub LoadSettings(settings As Common.Settings.ModuleSettings)
             Dim mode As String = settings.SearchResultsScreenMode.ToString
             ddScreenMode.SelectedValue = If(ddScreenMode.Items.FindByValue(mode) Is Nothing, "3", mode)
