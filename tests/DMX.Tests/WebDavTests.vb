@@ -1,0 +1,74 @@
+Imports Welnovel.DNN.Modules.DMX.Entities.Entries
+Imports Welnovel.DNN.Modules.DMX.Security
+Imports Xunit
+
+''' <summary>The repository as a network drive: DavHandler on dmxdav.axd, signed in with Basic over HTTPS.</summary>
+Public Class WebDavTests
+    Implements IClassFixture(Of WebDavFixture)
+
+    Private ReadOnly site As WebDavFixture
+
+    Public Sub New(fixture As WebDavFixture)
+        site = fixture
+    End Sub
+
+    Private Function Document(title As String) As Integer
+        Return site.AddItem(title, title & ".pdf", site.SharedId, DefaultPermissionTypes.VIEW, DefaultPermissionTypes.EDIT)
+    End Function
+
+    Private Function Stored(id As Integer) As EntryInfo
+        Return EntriesController.GetEntry(site.PortalId, id)
+    End Function
+
+    <Fact>
+    Public Sub PropfindDepthOneOnTheRootListsFoldersAndFiles()
+        Dim reply = site.Send("PROPFIND", "/dmxdav.axd/", headers:={"Depth", "1"})
+        Assert.Equal(207, reply.Status)
+        Assert.Contains("<d:href>/dmxdav.axd/Shared/</d:href>", reply.Text)
+        Assert.Contains("<d:href>/dmxdav.axd/Report.pdf</d:href><d:propstat><d:status>HTTP/1.1 200 OK</d:status><d:prop><d:getcontentlength>100</d:getcontentlength>", reply.Text)
+    End Sub
+
+    <Fact>
+    Public Sub MkcolCreatesAFolder()
+        Assert.Equal(201, site.Send("MKCOL", "/dmxdav.axd/Shared/Plans").Status)
+        Assert.Equal(207, site.Send("PROPFIND", "/dmxdav.axd/Shared/Plans", headers:={"Depth", "0"}).Status)
+        Assert.Equal(409, site.Send("MKCOL", "/dmxdav.axd/Shared/Missing/Plans").Status)
+    End Sub
+
+    <Fact>
+    Public Sub LockThenUnlock()
+        Dim id = Document("Minutes")
+        Dim reply = site.Send("LOCK", "/dmxdav.axd/Shared/Minutes.pdf",
+                              "<?xml version=""1.0""?><d:lockinfo xmlns:d=""DAV:""><d:lockscope><d:exclusive/></d:lockscope><d:locktype><d:write/></d:locktype></d:lockinfo>")
+        Assert.Equal(200, reply.Status)
+        Assert.True(Stored(id).IsLocked)
+        Assert.Equal("<opaquelocktoken:" & Stored(id).LockKey.ToString() & ">", reply.Headers("Lock-Token"))
+
+        Assert.Equal(204, site.Send("UNLOCK", "/dmxdav.axd/Shared/Minutes.pdf", headers:={"Lock-Token", reply.Headers("Lock-Token")}).Status)
+        Assert.False(Stored(id).IsLocked)
+    End Sub
+
+    <Fact>
+    Public Sub MoveRenames()
+        Dim id = Document("Draft")
+        Dim reply = site.Send("MOVE", "/dmxdav.axd/Shared/Draft.pdf", headers:={"Destination", "https://localhost:" & site.Port & "/dmxdav.axd/Shared/Final.pdf"})
+        Assert.Equal(200, reply.Status)
+        Assert.Equal("Final", Stored(id).Title)
+    End Sub
+
+    <Fact>
+    Public Sub DeleteRemoves()
+        Dim id = Document("Obsolete")
+        Assert.Equal(204, site.Send("DELETE", "/dmxdav.axd/Shared/Obsolete.pdf").Status)
+        Assert.Null(Stored(id))
+        Assert.Equal(404, site.Send("PROPFIND", "/dmxdav.axd/Shared/Obsolete.pdf", headers:={"Depth", "0"}).Status)
+    End Sub
+
+    <Fact>
+    Public Sub ARequestWithoutCredentialsGetsABasicChallenge()
+        Dim reply = site.Send("PROPFIND", "/dmxdav.axd/", signedIn:=False, headers:={"Depth", "0"})
+        Assert.Equal(401, reply.Status)
+        Assert.StartsWith("Basic realm=", reply.Headers("WWW-Authenticate"))
+    End Sub
+
+End Class
