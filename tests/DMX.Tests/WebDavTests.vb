@@ -36,6 +36,17 @@ Public Class WebDavTests
     End Sub
 
     <Fact>
+    Public Sub PutStoresAFileThatGetAndACopyReturn()
+        Assert.Equal(201, site.Send("PUT", "/dmxdav.axd/Shared/notes.txt", "first floor, second floor").Status)
+        Dim reply = site.Send("GET", "/dmxdav.axd/Shared/notes.txt")
+        Assert.Equal(200, reply.Status)
+        Assert.Equal("first floor, second floor", reply.Text)
+
+        Assert.Equal(201, site.Send("COPY", "/dmxdav.axd/Shared/notes.txt", headers:={"Destination", "/dmxdav.axd/Shared/notes%20copy.txt"}).Status)
+        Assert.Equal("first floor, second floor", site.Send("GET", "/dmxdav.axd/Shared/notes%20copy.txt").Text)
+    End Sub
+
+    <Fact>
     Public Sub LockThenUnlock()
         Dim id = Document("Minutes")
         Dim reply = site.Send("LOCK", "/dmxdav.axd/Shared/Minutes.pdf",
