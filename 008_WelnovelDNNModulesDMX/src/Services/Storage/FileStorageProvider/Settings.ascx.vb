@@ -16,7 +16,7 @@ Public Class Settings
 
     Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
         _settings = New ProviderSettings(PortalId)
-        LocalResourceFile = Me.TemplateSourceDirectory + "/" + Localization.LocalResourceDirectory + "/Settings"
+        LocalResourceFile = Me.TemplateSourceDirectory + "/" + DotNetNuke.Services.Localization.Localization.LocalResourceDirectory + "/Settings"
     End Sub
 
     Private Sub optRepositoryCheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles optDMXDefault.CheckedChanged, optDMXExternal.CheckedChanged
@@ -47,13 +47,13 @@ Public Class Settings
                 d = d.Replace("[HOMEDIRECTORY]", myportal.HomeDirectory)
             End If
             ' Tokens are replaced before the slashes are converted. For example,
-            ' "Portals/[PORTALID]/Docs" with PortalId 3 becomes "Portals\3\Docs\" under
+            ' "Portals/[PORTALID]/Docs" with PortalId 3 becomes "Portals/3/Docs/" under
             ' ApplicationMapPath.
             d = d.Replace("[PORTALID]", PortalId.ToString())
-            d = d.Replace("/", "\")
-            ' Without ":\" the path is taken as relative to the application root.
-            If Not d.Contains(":\") Then d = Path.Combine(DotNetNuke.Common.Globals.ApplicationMapPath, d)
-            If Not d.EndsWith("\") Then d = d & "\"
+            d = d.Replace("\", "/")
+            ' A path that is not rooted is taken as relative to the application root.
+            If Not Path.IsPathRooted(d) Then d = Path.Combine(DotNetNuke.Common.Globals.ApplicationMapPath, d)
+            If Not d.EndsWith("/") Then d = d & "/"
 
             Dim stream As New StreamWriter(d + tempFileName)
             stream.Write(" ")
@@ -61,10 +61,10 @@ Public Class Settings
             stream.Dispose()
         Catch sex As System.Security.SecurityException
             args.IsValid = False
-            valDMXExternal.ErrorMessage = Localization.GetString("ExternalLocationTrust.Errormessage", LocalResourceFile)
+            valDMXExternal.ErrorMessage = DotNetNuke.Services.Localization.Localization.GetString("ExternalLocationTrust.Errormessage", LocalResourceFile)
         Catch ex As Exception
             args.IsValid = False
-            valDMXExternal.ErrorMessage = Localization.GetString("ExternalLocationAccess.Errormessage", LocalResourceFile)
+            valDMXExternal.ErrorMessage = DotNetNuke.Services.Localization.Localization.GetString("ExternalLocationAccess.Errormessage", LocalResourceFile)
         End Try
 
         ' This runs even when the write failed, so its own errors are ignored.
