@@ -59,7 +59,7 @@ Public Class ApiTests
         _portal = portal
     End Sub
 
-    Private Function [Get](url As String, Optional user As UserInfo = Nothing, Optional headers As Dictionary(Of String, String) = Nothing) As ApiResponse
+    Private Function [Get](url As String, Optional user As UserInfo = Nothing, Optional headers As Dictionary(Of String, String) = Nothing) As SiteReply
         headers = If(headers, New Dictionary(Of String, String))
         If user IsNot Nothing Then headers("Cookie") = ApiSite.Site.SignIn(user.Username)
         Return ApiSite.Site.Send("GET", Api & url & If(url.Contains("?"), "&", "?") & "PortalId=" & _portal.PortalId, headers)
