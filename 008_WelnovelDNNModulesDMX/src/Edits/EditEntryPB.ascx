@@ -5,6 +5,7 @@
 <%@ Register TagPrefix="dmx" TagName="ItemCreate" Src="~/DesktopModules/Welnovel/DMX/Controls/ItemCreate.ascx" %>
 <%@ Register TagPrefix="dmx" TagName="EditCoreMetaData" Src="~/DesktopModules/Welnovel/DMX/Controls/EditCoreMetaData.ascx" %>
 <%@ Register TagPrefix="dmx" TagName="CustomAttributes" Src="~/DesktopModules/Welnovel/DMX/Controls/CustomAttributes.ascx" %>
+<%@ Register TagPrefix="dmx" TagName="EditCategories" Src="~/DesktopModules/Welnovel/DMX/Controls/EditCategories.ascx" %>
 <h2><asp:Label ID="lblTitle" runat="server" /></h2>
 <asp:Label ID="lblErrorMsg" runat="server" CssClass="NormalRed" />
 <div id="divUpload" runat="server" class="dmxEditSection">
@@ -24,7 +25,7 @@
 </div>
 <dnn:SectionHeadControl ID="dshCategories" runat="server" Section="divCategories" IncludeRule="true" IsExpanded="true" />
 <div id="divCategories" runat="server" class="dmxEditSection">
-    <dmx:CategorySelect ID="ctlCategories" runat="server" />
+    <dmx:EditCategories ID="ctlCategories" runat="server" />
 </div>
 <p>
     <asp:LinkButton ID="cmdNext" runat="server" CssClass="CommandButton" resourcekey="cmdNext" />&nbsp;
