@@ -58,12 +58,12 @@ Namespace Services.Upload.JsUploadProvider
                 'The file has already been uploaded via the AJAX uploader, and we are now processing the properties for it.
                 'So what we need to do is deserialize the files, and then add their information to the Uploads collection.
                 Dim uplid As String = Request.Form("uploadid")
-                Dim filelist As String = $"{Common.Paths.GetMappedPath(Common.Paths.PathTypes.TempFiles)}{uplid}.resources"
+                Dim filelist As String = $"{Common.Paths.GetMappedPath(Common.Paths.PathTypes.Upload)}{uplid}.resources"
                 ' uploadid comes from the posted form, so the list file is read only if its
-                ' resolved path stays inside the temp folder.
-                If IsInsideFolder(Common.Paths.GetMappedPath(Common.Paths.PathTypes.TempFiles), filelist) AndAlso System.IO.File.Exists(filelist) Then
+                ' resolved path stays inside the upload folder.
+                If IsInsideFolder(Common.Paths.GetMappedPath(Common.Paths.PathTypes.Upload), filelist) AndAlso System.IO.File.Exists(filelist) Then
                     Dim files As List(Of FilesStatus) = JsonConvert.DeserializeObject(Of List(Of FilesStatus))(System.IO.File.ReadAllText(filelist))
-                    Dim uplpath As String = Common.Paths.GetMappedPath(Common.Paths.PathTypes.TempFiles)
+                    Dim uplpath As String = Common.Paths.GetMappedPath(Common.Paths.PathTypes.Upload)
                     For Each file As FilesStatus In files
                         ' Each key is checked the same way, because keys come from the stored
                         ' JSON. Entries that carry an error text are skipped and never become
