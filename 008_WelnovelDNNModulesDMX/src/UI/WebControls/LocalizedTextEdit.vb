@@ -9,10 +9,12 @@ Namespace UI.WebControls
     ''' Edits a text in the default language and its translations into the portal's other
     ''' languages: one field for DefaultText and one per further locale, named after the control's
     ''' UniqueID ("$" and the locale for a translation). On a postback the posted fields are taken
-    ''' over in Load, unless ManualUpdate is set; Update takes them over at any time.
+    ''' over with the other controls' posted data, before any Load, unless ManualUpdate is set;
+    ''' Update takes them over at any time.
     ''' </summary>
     Public MustInherit Class LocalizedTextEdit
         Inherits WebControl
+        Implements IPostBackDataHandler
 
         Public Sub New()
             MyBase.New(HtmlTextWriterTag.Div)
@@ -71,9 +73,12 @@ Namespace UI.WebControls
             LocalizedTexts = texts
         End Sub
 
-        Protected Overrides Sub OnLoad(e As EventArgs)
-            MyBase.OnLoad(e)
-            If Page.IsPostBack AndAlso Not ManualUpdate Then Update()
+        Public Function LoadPostData(postDataKey As String, postCollection As Specialized.NameValueCollection) As Boolean Implements IPostBackDataHandler.LoadPostData
+            If Not ManualUpdate Then Update()
+            Return False
+        End Function
+
+        Public Sub RaisePostDataChangedEvent() Implements IPostBackDataHandler.RaisePostDataChangedEvent
         End Sub
 
         ''' <summary>The portal's languages other than DefaultLanguage.</summary>
