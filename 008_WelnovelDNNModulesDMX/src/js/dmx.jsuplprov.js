@@ -1,7 +1,8 @@
 /* Document Exchange: the default upload control (Providers/UploadProviders/JsUploadProvider/Upload.ascx).
    Files chosen or dropped go one by one to the module's Web API (API/BlueImp/UploadFile) with the jQuery
    File Upload plugin, all under one upload id; the id travels with the page's next postback (field
-   "uploadid"), where the control turns the uploaded files into the new entries. When every file is up,
+   "uploadid"), where the control turns the uploaded files into the new entries. Each request names the
+   entry (a new version) or the folder (new entries) the upload is for, which the API checks. When every file is up,
    the edit screen's Next button is clicked. */
 jQuery(function ($) {
     $('.dmxJsUpload').each(function () {
@@ -18,6 +19,8 @@ jQuery(function ($) {
         function headers(xhr) {
             if (sf) { sf.setModuleHeaders(xhr); }
             xhr.setRequestHeader('uploadid', uploadId);
+            xhr.setRequestHeader('entryId', box.data('entryid'));
+            xhr.setRequestHeader('collectionId', box.data('collectionid'));
         }
         box.find('.dmxFileInput').fileupload({
             url: root + 'BlueImp/UploadFile', dataType: 'json', paramName: 'files[]', dropZone: zone,
