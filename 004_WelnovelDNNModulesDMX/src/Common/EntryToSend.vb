@@ -25,10 +25,10 @@ RedirectUrl As String = ""
             If Entry Is Nothing Then ErrorCode = 404 : Return
             ' Users who may not approve get the last approved version instead. Non-editors of an
             ' unpublished version then fall back to the last published and approved one.
-            If Not Entry.IsApproved AndAlso Not (Entry.Permissions.ContainsPermissionKey(DefaultPermissionTypes.APPROVE) Or User.IsSuperUser) Then
+            If Not Entry.IsApproved AndAlso Not (Entry.CanApprove(User.UserID) Or User.IsSuperUser) Then
                 Entry = EntriesController.GetApprovedEntry(PortalId, Entry.LastVersionId)
             End If
-            If Not Entry.IsPublished AndAlso Not (Entry.CanEdit Or User.IsDocAdmin) Then
+            If Entry IsNot Nothing AndAlso Not Entry.IsPublished AndAlso Not (Entry.CanEdit Or User.IsDocAdmin) Then
                 Entry = EntriesController.GetPublishedAndApprovedEntry(PortalId, Entry.LastVersionId)
             End If
             If Entry Is Nothing Then ErrorCode = 404 : Return
