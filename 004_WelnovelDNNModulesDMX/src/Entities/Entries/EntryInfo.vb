@@ -1318,7 +1318,8 @@ Namespace Entities.Entries
                 Globals.AddElement(sOutput, "remarks", XmlUtils.XMLEncode(Remarks))
             End If
 
-            If IncludePermissions Then
+            ' Permissions is Nothing for an entry read without them (a hard delete's branch rows).
+            If IncludePermissions AndAlso Permissions IsNot Nothing Then
                 sOutput.Append("<permissions>")
                 For Each ep As EntryPermissionInfo In Permissions
                     sOutput.Append("<permission>")
