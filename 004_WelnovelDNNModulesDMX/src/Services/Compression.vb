@@ -417,6 +417,7 @@ Public Class Compression
                                 z.ExtractToFile(fn)
 
                                 Dim newEntry As New EntryInfo With {
+                                    .PortalId = portalId,
                                     .CollectionId = targetCollectionId,
                                     .Created = DateAndTime.Now
                                     }
