@@ -53,7 +53,8 @@ Partial Public Class EditCategories
 
         ' Top-level nodes sort by ViewOrder and then by name, while subtrees in PopulateSubTree
         ' sort by ViewOrder only.
-        Dim categoryView As New DataView(Categories, "ParentId = " + RootId.ToString, "ViewOrder, CategoryName", DataViewRowState.CurrentRows)
+        ' A root below 1 (the module settings store "no root category" as -1) is the top level, ParentId 0.
+        Dim categoryView As New DataView(Categories, "ParentId = " + Math.Max(RootId, 0).ToString, "ViewOrder, CategoryName", DataViewRowState.CurrentRows)
 
         For Each row As DataRowView In categoryView
             Dim rootnode As New ComponentArt.Web.UI.TreeViewNode
