@@ -17,7 +17,17 @@ Namespace UI
         Public Property CurrentEntry As EntryInfo
         Public Property EntryId As Integer = -1
         Public Property CollectionId As Integer = -1
-        Public Property EntryType As String = ""
+        Private _entryType As String = ""
+
+        ''' <summary>The type of the entry the part edits: CurrentEntry's once it is set, else the type set here.</summary>
+        Public Property EntryType As String
+            Get
+                Return If(CurrentEntry Is Nothing, _entryType, CurrentEntry.EntryType)
+            End Get
+            Set(value As String)
+                _entryType = value
+            End Set
+        End Property
         Public Property MultiSelect As Boolean = False
 
         ''' <summary>The files uploaded for the entry or entries being created.</summary>
