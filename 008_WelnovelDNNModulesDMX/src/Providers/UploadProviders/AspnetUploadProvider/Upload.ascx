@@ -1,3 +1,3 @@
 <%@ Control AutoEventWireup="false" Inherits="Welnovel.DNN.Modules.DMX.Services.Upload.AspnetUploadProvider.Upload" %>
 <p><asp:FileUpload ID="ctlUpload" runat="server" /></p>
-<p><asp:Label ID="errorMessage" runat="server" CssClass="NormalRed" /></p>
+<p><asp:Label ID="lblErrorMessage" runat="server" CssClass="NormalRed" /></p>

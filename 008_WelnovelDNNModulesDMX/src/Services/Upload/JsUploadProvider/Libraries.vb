@@ -161,7 +161,7 @@ Namespace Services.Upload.AspnetUploadProvider
 #Region " Web Form Designer Generated Code "
 
         Protected WithEvents ctlUpload As System.Web.UI.WebControls.FileUpload
-        Protected WithEvents errorMessage As System.Web.UI.WebControls.Label
+        Protected WithEvents lblErrorMessage As System.Web.UI.WebControls.Label
 
         Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
             LocalResourceFile = Me.TemplateSourceDirectory & "/" & DotNetNuke.Services.Localization.Localization.LocalResourceDirectory & "/Upload"
@@ -206,7 +206,7 @@ Namespace Services.Upload.AspnetUploadProvider
                         EntryType = Common.Globals.GetFileType(PortalId, Path.GetExtension(up.OriginalFilename))
                     End If
                 Catch exc As Welnovel.DNN.Modules.DMX.Core8.Common.InvalidFileExtensionException
-                    errorMessage.Text = exc.Message
+                    lblErrorMessage.Text = exc.Message
                 End Try
             End If
 
