@@ -78,6 +78,11 @@ http {
       fastcgi_pass $fastcgi; include /etc/nginx/fastcgi_params; fastcgi_read_timeout 300;
       fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name; fastcgi_param PATH_INFO ""; fastcgi_index Default.aspx;
     }
+    # WebDAV folders end in '/': they go to dmxdav.axd as they are, without the default page appended.
+    location /dmxdav.axd/ {
+      fastcgi_pass $fastcgi; include /etc/nginx/fastcgi_params; fastcgi_read_timeout 300;
+      fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name; fastcgi_param PATH_INFO "";
+    }
   }
 }
 EOF

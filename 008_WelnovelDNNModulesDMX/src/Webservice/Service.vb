@@ -88,7 +88,7 @@ Namespace Webservice
                         Dim offset As Integer = ChunkNumber * ChunkSize
                         DownloadStream.Seek(offset, SeekOrigin.Begin)
                         Dim length As Long = Math.Min(Common.Globals.GetEntryLength(objEntryInfo, DownloadStream) - offset + 1, ChunkSize)
-                        Dim buffer(ChunkSize) As Byte
+                        Dim buffer(ChunkSize - 1) As Byte
                         DownloadStream.Read(buffer, 0, Math.Min(buffer.Length, length))
                         result = buffer
                     Else
@@ -307,6 +307,7 @@ Namespace Webservice
 
             Dim strAction As String = "Edit"
             Dim objEntryInfo As Entries.EntryInfo = Entry.ToEntryInfo
+            objEntryInfo.PortalId = _portalId
             If (Entry.EntryId = -1) Then
                 If Not (Security.Permissions.EntryPermissionController.HasEntryPermission(_portalId, Entry.CollectionId, DefaultPermissionTypes.ADD, _user.UserID) Or _user.IsSuperUser = True) Then
                     Throw New System.Security.SecurityException("Cannot add to collection.")
@@ -314,7 +315,7 @@ Namespace Webservice
                 strAction = "Add"
             Else
                 If Not objEntryInfo.CanEdit(_user.UserID) Then Throw New System.Security.SecurityException("Cannot edit entry.")
-                Entry.Version = EntriesController.BackupEntry(_portalId, Entry.EntryId)
+                objEntryInfo.Version = EntriesController.BackupEntry(_portalId, Entry.EntryId)
                 EntriesController.RemoveOldVersions(objEntryInfo)
             End If
 
@@ -338,8 +339,8 @@ Namespace Webservice
                 fs.Close()
             End Try
 
-            Entry.Created = Now
-            With Entry
+            objEntryInfo.Created = Now
+            With objEntryInfo
                 ' Storing the file
                 If Not StorageProvider.Instance(_portalId).StoreFile(objEntryInfo, strFileName, strFileName, False) Then
                     Throw New Exception("Could Not Store File")
@@ -367,8 +368,8 @@ Namespace Webservice
                 SearchProvider.Instance(_portalId).ModifyDocument(objEntryInfo)
                 EntriesController.UpdateEntry(objEntryInfo)
             End If
-            LoggingController.Log(_portalId, Entry.EntryId, _user.UserID, strAction)
-            Return Entry.EntryId
+            LoggingController.Log(_portalId, objEntryInfo.EntryId, _user.UserID, strAction)
+            Return objEntryInfo.EntryId
         End Function
 
         <WebMethod(Description:="Gets an entry in DMX."),
@@ -383,6 +384,7 @@ Namespace Webservice
         Public Function SetEntry(Entry As EntryInfoDTO) As Integer
             Authenticate()
             Dim objEntryInfo As Entries.EntryInfo = Entry.ToEntryInfo
+            objEntryInfo.PortalId = _portalId
             Dim strAction As String = "Edit"
             If Entry.EntryId = -1 Then
                 If Not (Security.Permissions.EntryPermissionController.HasEntryPermission(_portalId, Entry.CollectionId, DefaultPermissionTypes.ADD, _user.UserID) Or _user.IsSuperUser = True) Then
@@ -400,8 +402,8 @@ Namespace Webservice
                 SearchProvider.Instance(_portalId).ModifyDocument(objEntryInfo)
                 Entries.EntriesController.UpdateEntry(objEntryInfo)
             End If
-            LoggingController.Log(_portalId, Entry.EntryId, _user.UserID, strAction)
-            Return Entry.EntryId
+            LoggingController.Log(_portalId, objEntryInfo.EntryId, _user.UserID, strAction)
+            Return objEntryInfo.EntryId
         End Function
 
         <WebMethod(Description:="Copies or moves an entry in DMX"),

@@ -7,6 +7,7 @@ using System.Collections.Concurrent;
 using System.Collections.Specialized;
 using System.Configuration;
 using System.Linq;
+using System.IO;
 using System.Web;
 using System.Web.Compilation;
 using System.Web.UI;
@@ -191,6 +192,16 @@ namespace DotNetNuke.Framework
         public static void RegisterStyleSheet(Page page, string styleSheet)
         {
             ClientResourceManager.RegisterStyleSheet(page, styleSheet);
+        }
+
+        // The page is written without indentation: Mono's writer puts the indent inside a multi-line
+        // TextBox's <textarea>, so its text gained tabs on every postback.
+        protected override HtmlTextWriter CreateHtmlTextWriter(TextWriter tw) => new FlatHtmlTextWriter(tw);
+
+        private class FlatHtmlTextWriter : HtmlTextWriter
+        {
+            public FlatHtmlTextWriter(TextWriter writer) : base(writer) { }
+            protected override void OutputTabs() { }
         }
     }
 }

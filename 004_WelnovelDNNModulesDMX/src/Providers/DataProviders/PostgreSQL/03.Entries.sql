@@ -182,9 +182,11 @@ LANGUAGE sql AS $$
     WHERE portalid = p_portalid AND entryid = p_entryid
 $$;
 
+-- The lock ends now: LockedUntil stays a date, as the module's own SQL reads it ("LockedUntil<GETDATE()"
+-- finds the synchronised folders that are not locked).
 CREATE FUNCTION dbo.dmx_unlockentry(p_portalid int, p_entryid int) RETURNS void
 LANGUAGE sql AS $$
-    UPDATE dbo.dmx_entries SET lockeduntil = NULL, lockedby = NULL, lockkey = NULL WHERE portalid = p_portalid AND entryid = p_entryid
+    UPDATE dbo.dmx_entries SET lockeduntil = LOCALTIMESTAMP, lockedby = NULL, lockkey = NULL WHERE portalid = p_portalid AND entryid = p_entryid
 $$;
 
 -- Everything below the collection (0: the whole portal), optionally with the collection itself and with
