@@ -91,6 +91,11 @@ namespace DotNetNuke.Services.Localization
                 foreach (XmlElement data in doc.SelectNodes("/root/data"))
                     texts[data.GetAttribute("name")] = data.SelectSingleNode("value")?.InnerText ?? "";
             }
+            // The host's shared texts (DNN ships them in App_GlobalResources, which Mono cannot compile
+            // here): the names of its pseudo roles, unless a file gives them.
+            if (resourceFileRoot == Localization.SharedResourceFile)
+                foreach (var pair in new[] { ("AllUsers.Text", "All Users"), ("UnauthenticatedUsers.Text", "Unauthenticated Users") })
+                    if (!texts.ContainsKey(pair.Item1)) texts[pair.Item1] = pair.Item2;
             Common.Utilities.DataCache.SetCache(key, Tuple.Create(stamp, texts));
             return texts;
         }

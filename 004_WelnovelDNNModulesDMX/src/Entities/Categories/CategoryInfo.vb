@@ -323,6 +323,7 @@ Namespace Entities.Categories
                 ' Hashtable.Add throws on a repeated child element name.
                 props.Add(x.Name, x.InnerText)
             Next
+            props.ReadValue("CategoryId", Me.CategoryId)
             props.ReadValue("CategoryName", Me.CategoryName)
             props.ReadValue("ParentId", Me.ParentId)
             props.ReadValue("PortalId", Me.PortalId)

@@ -1,0 +1,226 @@
+Imports System.IO
+Imports System.Text
+Imports System.Xml.Linq
+Imports DotNetNuke.Entities.Users
+Imports Newtonsoft.Json.Linq
+Imports Welnovel.DNN.Modules.DMX.Data
+Imports Welnovel.DNN.Modules.DMX.Entities.Entries
+Imports Welnovel.DNN.Modules.DMX.Services.Logging
+Imports Welnovel.DNN.Modules.DMX.Services.Subscription
+Imports Xunit
+
+''' <summary>
+''' A portal of its own reached at http://localhost:PORT/ on the shared in-process site (ApiSite): an
+''' administrator with a password (who owns the folder Inbox and is the portal's administrator), a
+''' registered user, and a module instance of the module.
+''' </summary>
+Public Class ServicePortal
+    Public ReadOnly PortalId, Port, ModuleId, InboxId As Integer
+    Public ReadOnly Admin, Member, Host As UserInfo
+    Public Const Password As String = "Service-pass-1"
+
+    Public Sub New()
+        Dim name = "service-" & Guid.NewGuid.ToString("N").Substring(0, 10)
+        PortalId = DatabaseFixture.Scalar("INSERT INTO dbo.Portals (PortalName) VALUES (@p0) RETURNING PortalID", name)
+        Port = 20000 + PortalId
+        Dim admins = DatabaseFixture.Scalar("INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Administrators') RETURNING RoleID", PortalId)
+        Dim registered = DatabaseFixture.Scalar("INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Registered Users') RETURNING RoleID", PortalId)
+        DatabaseFixture.Scalar("INSERT INTO dbo.PortalAlias (PortalID, HTTPAlias) VALUES (@p0, @p1) RETURNING PortalID", PortalId, "localhost:" & Port)
+        Admin = NewUser(name & "-admin", admins)
+        Member = NewUser(name & "-member", registered)
+        Host = NewUser(name & "-host", -1)
+        Dim tabId = DatabaseFixture.Scalar("INSERT INTO dbo.Tabs (PortalID, TabName) VALUES (@p0, 'Documents') RETURNING TabID", PortalId)
+        DatabaseFixture.Scalar("UPDATE dbo.Portals SET HomeDirectory = 'Portals/' || PortalID, AdministratorRoleId = @p1, RegisteredRoleId = @p2, AdministratorId = @p3, HomeTabId = @p4" &
+                               " WHERE PortalID = @p0 RETURNING PortalID", PortalId, admins, registered, Admin.UserID, tabId)
+        DatabaseFixture.Scalar("INSERT INTO dbo.DesktopModules (ModuleName, FolderName) VALUES ('Welnovel\DMX', 'Welnovel/DMX') ON CONFLICT DO NOTHING RETURNING 0")
+        DatabaseFixture.Scalar("INSERT INTO dbo.ModuleDefinitions (DesktopModuleID, FriendlyName) SELECT DesktopModuleID, ModuleName FROM dbo.DesktopModules d WHERE ModuleName = 'Welnovel\DMX'" &
+                               " AND NOT EXISTS (SELECT 1 FROM dbo.ModuleDefinitions m WHERE m.DesktopModuleID = d.DesktopModuleID) RETURNING 0")
+        ModuleId = DatabaseFixture.Scalar("INSERT INTO dbo.Modules (PortalID, ModuleDefID, ModuleTitle) SELECT @p0, min(m.ModuleDefID), 'Documents' FROM dbo.ModuleDefinitions m" &
+                                          " JOIN dbo.DesktopModules d ON d.DesktopModuleID = m.DesktopModuleID WHERE d.ModuleName = 'Welnovel\DMX' RETURNING ModuleID", PortalId)
+        DataProvider.Instance().SetSetting(PortalId, "DefaultDMXModuleId", ModuleId.ToString())
+        InboxId = AddFolder("Inbox", 0)
+    End Sub
+
+    ' A user of the portal in the role, or a superuser (no role).
+    Private Function NewUser(username As String, roleId As Integer) As UserInfo
+        Dim user As New UserInfo With {.PortalID = If(roleId < 0, -1, PortalId), .Username = username, .DisplayName = username, .Email = username & "@example.com", .IsSuperUser = roleId < 0}
+        user.Membership.Password = Password
+        user.Membership.Approved = True
+        Assert.Equal(DotNetNuke.Security.Membership.UserCreateStatus.Success, UserController.CreateUser(user))
+        If roleId > -1 Then DatabaseFixture.Scalar("INSERT INTO dbo.UserRoles (UserID, RoleID) VALUES (@p0, @p1) RETURNING UserID", user.UserID, roleId)
+        Return user
+    End Function
+
+    ''' <summary>A folder of the administrator; a synchronised folder when it names a server folder.</summary>
+    Public Function AddFolder(title As String, collectionId As Integer, Optional serverFolder As String = "") As Integer
+        Return DataProvider.Instance().AddEntry(PortalId, "", collectionId, Now, False, If(serverFolder = "", "", "Import"), If(serverFolder = "", "Collection", "Collection.SyncFolder"),
+                                                0, False, True, True, "", -1, -1, Now.AddMinutes(-1), Guid.Empty, "", serverFolder, Admin.UserID, False, "", "", 0, "", title, 1, 0, "", Nothing, Nothing)
+    End Function
+
+    Public Function Titles(collectionId As Integer) As String()
+        Return EntriesController.GetCollectionContents(PortalId, collectionId, -1, True, "", False, False, False, False, "").Select(Function(e) e.Title).OrderBy(Function(t) t).ToArray()
+    End Function
+
+    Public Function Send(method As String, page As String, Optional headers As Dictionary(Of String, String) = Nothing, Optional body As Byte() = Nothing) As SiteReply
+        Return ApiSite.Site.Send(method, "http://localhost:" & Port & "/" & page, headers, body)
+    End Function
+End Class
+
+''' <summary>
+''' The module's services: the SOAP web service, the import of a server folder, the Web API upload
+''' through the public API class, the scheduled tasks (synchronised folders, notifications for
+''' subscribers) and the module's export and import as DNN's host calls them.
+''' </summary>
+Public Class ServiceTests
+    Implements IClassFixture(Of ServicePortal)
+
+    Private ReadOnly _portal As ServicePortal
+
+    Public Sub New(portal As ServicePortal)
+        _portal = portal
+    End Sub
+
+    Private Function Soap(method As String, body As String) As XElement
+        Dim envelope = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Header>" &
+            "<LoginCredentials xmlns=""http://docs.example/dmx""><Password>" & ServicePortal.Password & "</Password><Username>" & _portal.Admin.Username &
+            "</Username><PortalId>" & _portal.PortalId & "</PortalId></LoginCredentials></soap:Header><soap:Body><" & method & " xmlns=""http://docs.example/dmx"">" &
+            body & "</" & method & "></soap:Body></soap:Envelope>"
+        Dim reply = _portal.Send("POST", "DesktopModules/Welnovel/DMX/Webservice/Service.asmx",
+                                 New Dictionary(Of String, String) From {{"Content-Type", "text/xml; charset=utf-8"}, {"SOAPAction", """http://docs.example/dmx/" & method & """"}},
+                                 Encoding.UTF8.GetBytes(envelope))
+        Assert.True(reply.Status = 200, reply.Text)
+        Return XDocument.Parse(reply.Text).Descendants(XName.Get(method & "Result", "http://docs.example/dmx")).Single()
+    End Function
+
+    ' Runs the module's scheduled task as a superuser does on the host's schedule page ("Run now"),
+    ' its row added as the example's seed adds it.
+    Private Sub RunNow(task As String)
+        Dim typeName = "Welnovel.DNN.Modules.DMX." & task & ", Welnovel.DNN.Modules.DMX.Core"
+        DatabaseFixture.Scalar("INSERT INTO dbo.Schedule (TypeFullName, FriendlyName, TimeLapse, TimeLapseMeasurement, Enabled) SELECT @p0, @p0, 1, 'd', 1" &
+                               " WHERE NOT EXISTS (SELECT 1 FROM dbo.Schedule WHERE TypeFullName = @p0) RETURNING 0", typeName)
+        Dim scheduleId = DatabaseFixture.Scalar("SELECT min(ScheduleID) FROM dbo.Schedule WHERE TypeFullName = @p0", typeName)
+        Dim signedIn = New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(_portal.Host.Username)}}
+        Dim page = _portal.Send("GET", "Default.aspx?ctl=Schedule", signedIn).Text
+        Dim field = Function(name As String) Uri.EscapeDataString(Text.RegularExpressions.Regex.Match(page, "id=""" & name & """ value=""([^""]*)""").Groups(1).Value)
+        signedIn("Content-Type") = "application/x-www-form-urlencoded"
+        Dim reply = _portal.Send("POST", "Default.aspx?ctl=Schedule", signedIn, Encoding.UTF8.GetBytes("__EVENTTARGET=cmdRun" & scheduleId & "&__EVENTARGUMENT=&__VIEWSTATE=" & field("__VIEWSTATE") &
+                                                                                                       "&__EVENTVALIDATION=" & field("__EVENTVALIDATION")))
+        Assert.True(reply.Status = 302, reply.Text)
+    End Sub
+
+    ' UploadEntry takes an entry with only its folder: the new entry gets the file's name and size and
+    ' its id comes back; DownloadEntry then gives the file back in chunks of exactly ChunkSize bytes.
+    <Fact>
+    Public Sub SoapUploadEntryAddsTheFileAndDownloadEntryReturnsItInChunks()
+        Dim id = CInt(Soap("UploadEntry", "<Entry><CollectionId>" & _portal.InboxId & "</CollectionId><Title>Digits</Title></Entry>" &
+                                          "<File>" & Convert.ToBase64String(Encoding.UTF8.GetBytes("0123456789")) & "</File><OriginalFilename>digits.txt</OriginalFilename>").Value)
+        Dim stored = EntriesController.GetEntry(_portal.PortalId, id)
+        Assert.Equal(_portal.InboxId, stored.CollectionId)
+        Assert.Equal("digits.txt", stored.OriginalFileName)
+        Assert.Equal(10L, stored.FileSize)
+
+        Dim chunk = Soap("DownloadEntry", "<EntryId>" & id & "</EntryId><ChunkSize>4</ChunkSize><ChunkNumber>1</ChunkNumber>")
+        Assert.Equal("4567", Encoding.UTF8.GetString(Convert.FromBase64String(chunk.Value)))
+    End Sub
+
+    ' ImportExecute.aspx (where the import screen sends the administrator) imports the files and
+    ' sub-folders of a server folder into the repository folder; empty files are skipped.
+    <Fact>
+    Public Sub ImportExecuteImportsAServerFolderIntoTheFolder()
+        Dim source = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "dmx-import-" & Guid.NewGuid.ToString("N"))).FullName
+        Try
+            File.WriteAllText(Path.Combine(source, "minutes.txt"), "minutes")
+            File.WriteAllText(Path.Combine(source, "empty.txt"), "")
+            File.WriteAllText(Path.Combine(Directory.CreateDirectory(Path.Combine(source, "plans")).FullName, "plan.txt"), "plan")
+            Dim target = _portal.AddFolder("Imported", _portal.InboxId)
+
+            Dim reply = _portal.Send("GET", "DesktopModules/Welnovel/DMX/Admin/ImportExecute.aspx?portalid=" & _portal.PortalId & "&tabid=-1&mid=" & _portal.ModuleId &
+                                     "&c=" & target & "&d=" & Uri.EscapeDataString(source), New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(_portal.Admin.Username)}})
+            Assert.Contains("Finished Importing Content", reply.Text)
+            Assert.Equal({"minutes", "plans"}, _portal.Titles(target))
+            Dim plans = EntriesController.GetCollectionContents(_portal.PortalId, target, -1, True, "", False, False, False, False, "").Single(Function(e) e.Title = "plans")
+            Assert.Equal({"plan"}, _portal.Titles(plans.EntryId))
+        Finally
+            Directory.Delete(source, True)
+        End Try
+    End Sub
+
+    ' The Web API upload adds a file through the public API class (API.AddFile) and replaces it when a
+    ' file of that name is already in the folder (API.GetFileInFolder).
+    <Fact>
+    Public Sub WebApiUploadAddsThroughTheApiClassThenReplaces()
+        Dim upload = Function() As JObject
+                         Dim token = Guid.NewGuid.ToString("N")
+                         Dim body = "--b" & vbCrLf & "Content-Disposition: form-data; name=""file""; filename=""agenda.txt""" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf &
+                                    "agenda " & token & vbCrLf & "--b--" & vbCrLf
+                         Dim reply = _portal.Send("POST", "DesktopModules/Welnovel/DMX/API/Entries/Upload?collectionId=" & _portal.InboxId,
+                             New Dictionary(Of String, String) From {{"Content-Type", "multipart/form-data; boundary=b"}, {"RequestVerificationToken", token}, {"ModuleId", _portal.ModuleId.ToString()},
+                                                                     {"Cookie", ApiSite.Site.SignIn(_portal.Admin.Username) & "; __RequestVerificationToken=" & token}},
+                             Encoding.UTF8.GetBytes(body))
+                         Assert.True(reply.Status = 200, reply.Text)
+                         Return JObject.Parse(reply.Text)
+                     End Function
+        Assert.Equal("agenda.txt", CStr(upload()("Uploaded")(0)))
+        Assert.Equal("agenda.txt", CStr(upload()("Replaced")(0)))
+        Dim agenda = EntriesController.GetCollectionContents(_portal.PortalId, _portal.InboxId, -1, True, "", False, False, False, False, "").Single(Function(e) e.Title = "agenda")
+        Assert.Equal(2, agenda.Version)
+    End Sub
+
+    ' The scheduler's task for synchronised folders imports a file dropped into the server folder, on
+    ' every run: each run locks the folder and unlocks it when done.
+    <Fact>
+    Public Sub SyncFolderTaskBringsFilesDroppedInTheServerFolderOnEachRun()
+        Dim source = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "dmx-sync-" & Guid.NewGuid.ToString("N"))).FullName
+        Try
+            Dim folder = _portal.AddFolder("Synced", _portal.InboxId, source)
+            File.WriteAllText(Path.Combine(source, "first.txt"), "first")
+            RunNow("Services.SyncFolders.SyncFolderTask")
+            Assert.Equal({"first"}, _portal.Titles(folder))
+            Threading.Thread.Sleep(1100)
+            File.WriteAllText(Path.Combine(source, "second.txt"), "second")
+            RunNow("Services.SyncFolders.SyncFolderTask")
+            Assert.Equal({"first", "second"}, _portal.Titles(folder))
+        Finally
+            Directory.Delete(source, True)
+        End Try
+    End Sub
+
+    ' A user subscribed to a folder (the menu's subscribe command) is notified by the scheduled task of
+    ' an edit inside it, when the log type Edit notifies subscribers (the notification rules screen).
+    <Fact>
+    Public Sub ScheduledTaskNotifiesASubscriberOfAnEditInTheFolder()
+        Dim folder = _portal.AddFolder("Watched", _portal.InboxId)
+        Dim document = DataProvider.Instance().AddEntry(_portal.PortalId, "", folder, Now, False, "", "File", 1, False, True, True, "", -1, -1, Now, Guid.Empty, "", "report.txt",
+                                                        _portal.Admin.UserID, False, "", "", 0, "", "report", 1, 0, "", Nothing, Nothing)
+        Dim edit = LogTypesController.GetLogType("Edit", _portal.PortalId)
+        edit.NotifySubscribers = "CORE_NOTIFY"
+        LogTypesController.UpdateLogType(edit)
+        Welnovel.DNN.Modules.DMX.Security.Permissions.EntryPermissionController.AddUserPermission(_portal.PortalId, folder, "VIEW", _portal.Member.UserID)
+        SubscriptionsController.Subscribe(_portal.PortalId, "ent" & folder, New Welnovel.DNN.Modules.DMX.Security.DMXUser(_portal.Member), True)
+        LoggingController.Log(_portal.PortalId, document, _portal.Admin.UserID, "Edit")
+
+        RunNow("Services.Schedule.ScheduledTask")
+        Assert.Equal(1, DatabaseFixture.Scalar("SELECT count(*) FROM dbo.DMX_Notifications n JOIN dbo.DMX_Log l ON l.LogId = n.LogId" &
+                                               " WHERE l.EntryId = @p0 AND l.Action = 'Edit' AND n.UserId = @p1 AND n.Template = 'CORE_NOTIFY'", document, _portal.Member.UserID))
+    End Sub
+
+    ' DNN's host exports a module through its business controller (IPortable) and imports the XML
+    ' into a module of another portal: the portal's default module carries its categories and folders.
+    <Fact>
+    Public Sub ModuleExportImportsIntoAnotherPortalsModule()
+        Dim category = "Contracts " & Guid.NewGuid.ToString("N")
+        Welnovel.DNN.Modules.DMX.Entities.Categories.CategoriesController.AddCategory(New Welnovel.DNN.Modules.DMX.Entities.Categories.CategoryInfo With {.PortalId = _portal.PortalId, .CategoryName = category, .ParentId = 0})
+        Dim controller As DotNetNuke.Entities.Modules.IPortable = New Welnovel.DNN.Modules.DMX.Framework.ModuleController
+        Dim content = controller.ExportModule(_portal.ModuleId)
+        Assert.StartsWith("<DMX>", content)
+        Assert.Contains("<Title>Inbox</Title>", content)
+
+        Dim target As New ServicePortal
+        ' The host's folder has its web.config: an import ends by touching it (the application restarts).
+        Dim config = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "web.config")
+        If Not File.Exists(config) Then File.WriteAllText(config, "<configuration />")
+        controller.ImportModule(target.ModuleId, content, "06.06.01", target.Admin.UserID)
+        Assert.NotNull(Welnovel.DNN.Modules.DMX.Entities.Categories.CategoriesController.GetCategoryByName(target.PortalId, category, ""))
+    End Sub
+
+End Class
