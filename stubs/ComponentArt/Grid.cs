@@ -21,6 +21,7 @@ namespace ComponentArt.Web.UI
         public string DataCellClientTemplateId { get; set; }
         public string DataCellCssClass { get; set; }
         public string HeadingCellCssClass { get; set; }
+        /// <summary>.NET format of the field's value (e.g. "g" for a date).</summary>
         public string FormatString { get; set; }
 
         protected override void Render(HtmlTextWriter writer) { }
@@ -137,7 +138,7 @@ namespace ComponentArt.Web.UI
                     else if (!string.IsNullOrEmpty(c.DataField))
                     {
                         object value = item[c.DataField];
-                        w.WriteEncodedText(string.IsNullOrEmpty(c.FormatString) || value == null ? Json.Text(value) : string.Format(c.FormatString, value));
+                        w.WriteEncodedText(!string.IsNullOrEmpty(c.FormatString) && value is IFormattable f ? f.ToString(c.FormatString, null) : Json.Text(value));
                     }
                     w.RenderEndTag();
                 }

@@ -51,8 +51,10 @@ namespace ComponentArt.Web.UI
         public TreeViewNodeCollection Nodes { get; } = new TreeViewNodeCollection(null);
         public TreeViewNode SelectedNode { get; set; }
 
-        /// <summary>Prefix of the nodes' ImageUrl.</summary>
+        /// <summary>Prefix of the nodes' ImageUrl ("~/" resolved to the application's root).</summary>
         public string ImagesBaseUrl { get; set; }
+
+        string BaseUrl => (ImagesBaseUrl ?? "").StartsWith("~") ? ResolveUrl(ImagesBaseUrl) : ImagesBaseUrl ?? "";
 
         /// <summary>Nodes with DraggingEnabled can be dragged onto nodes with DroppingEnabled.</summary>
         public bool DragAndDropEnabled { get; set; }
@@ -85,7 +87,7 @@ namespace ComponentArt.Web.UI
             w.RenderEndTag();
             WriteInit(w, "TreeView", new Dictionary<string, object>
             {
-                ["imagesBaseUrl"] = ImagesBaseUrl ?? "",
+                ["imagesBaseUrl"] = BaseUrl,
                 ["dragAndDrop"] = DragAndDropEnabled
             });
         }
@@ -130,7 +132,7 @@ namespace ComponentArt.Web.UI
             }
             if (!string.IsNullOrEmpty(n.ImageUrl))
             {
-                w.AddAttribute(HtmlTextWriterAttribute.Src, (ImagesBaseUrl ?? "") + n.ImageUrl);
+                w.AddAttribute(HtmlTextWriterAttribute.Src, BaseUrl + n.ImageUrl);
                 w.AddAttribute(HtmlTextWriterAttribute.Alt, "");
                 w.RenderBeginTag(HtmlTextWriterTag.Img);
                 w.RenderEndTag();

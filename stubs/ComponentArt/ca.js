@@ -140,11 +140,13 @@
       if (url && !li.getAttribute('data-loaded')) {
         li.setAttribute('data-loaded', '1');
         CA.get(url, function (html) {
-          var tmp = document.createElement('div'), ul = kid(li, 'UL');
+          var tmp = document.createElement('template'), ul = kid(li, 'UL');
           tmp.innerHTML = html;
-          var src = tmp.querySelector('ul');
+          var src = tmp.content.querySelector('ul');
           if (!ul) { ul = document.createElement('ul'); li.appendChild(ul); }
           each(src ? src.querySelectorAll('li.ca-selected') : null, function (n) { n.classList.remove('ca-selected'); });
+          /* the loaded nodes' images take this tree's ImagesBaseUrl */
+          each(src ? src.querySelectorAll('li.ca-node') : null, function (n) { var img = row(n).querySelector('img'); if (img) img.src = t.base + n.getAttribute('data-img'); });
           each(src ? kids(src, 'ca-node') : [], function (n) { ul.appendChild(n); });
           setState(li);
           t.sync();
@@ -277,7 +279,6 @@
       body.addEventListener('contextmenu', function (e) {
         var it = item(e);
         if (!it) return;
-        if (!it.selected) g.select(it, false);
         if (CA.fire(g, 'ContextMenu', { item: it, event: e }) === false) e.preventDefault();
       });
       body.addEventListener('dragstart', function (e) {

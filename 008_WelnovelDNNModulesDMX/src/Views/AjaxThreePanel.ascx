@@ -15,21 +15,21 @@
         <ComponentArt:SplitterLayout ID="Regular" runat="server" Orientation="Horizontal" PaneSizes="220px,*,35%">
             <ComponentArt:SplitterPaneContent ID="TreeViewContent" runat="server">
                 <ComponentArt:CallBack ID="TreeviewCallBack" runat="server" ClientEvents-OnCallbackComplete="dmxTreeLoaded">
-                    <ComponentArt:TreeView ID="TreeView1" runat="server" CssClass="TreeView" DragAndDropEnabled="true" ClientEvents-OnNodeSelect="dmxTreeNodeSelect" ClientEvents-OnNodeDrop="dmxTreeNodeDrop" ClientEvents-OnContextMenu="dmxTreeContextMenu" />
+                    <ComponentArt:TreeView ID="TreeView1" runat="server" CssClass="TreeView" ImagesBaseUrl="~/images/" DragAndDropEnabled="true" ClientEvents-OnNodeSelect="dmxTreeNodeSelect" ClientEvents-OnNodeDrop="dmxTreeNodeDrop" ClientEvents-OnContextMenu="dmxTreeContextMenu" />
                 </ComponentArt:CallBack>
             </ComponentArt:SplitterPaneContent>
             <ComponentArt:SplitterPaneContent ID="GridContent" runat="server">
                 <ComponentArt:CallBack ID="GridCallBack" runat="server" OnCallback="GridCallBack_Callback" ClientEvents-OnCallbackComplete="dmxGridLoaded">
                     <ComponentArt:Grid ID="Grid1" runat="server" CssClass="dmxGrid" Width="100%" DataKeyField="EntryId" AllowMultipleSelect="true" ItemDraggingEnabled="true" ClientEvents-OnItemSelect="dmxGridItemSelect" ClientEvents-OnItemDoubleClick="dmxGridItemDoubleClick" ClientEvents-OnContextMenu="dmxGridContextMenu">
-                        <ComponentArt:GridColumn DataField="EntryId" Visible="false" />
-                        <ComponentArt:GridColumn DataField="EntryType" Visible="false" />
-                        <ComponentArt:GridColumn DataField="IsCollection" Visible="false" />
-                        <ComponentArt:GridColumn DataField="Icon16" HeadingText="Icon" Width="24" DataCellClientTemplateId="IconColumnTemplate" />
-                        <ComponentArt:GridColumn DataField="Title" HeadingText="Title" DataCellClientTemplateId="FirstColumnTemplate" />
-                        <ComponentArt:GridColumn DataField="IsLocked" HeadingText="IsLocked" Width="24" DataCellClientTemplateId="IsLockedColumnTemplate" />
-                        <ComponentArt:GridColumn DataField="LastModified" HeadingText="LastModified" FormatString="g" />
-                        <ComponentArt:GridColumn DataField="FileSize" HeadingText="FileSize" DataCellClientTemplateId="SizeColumnTemplate" DataCellCssClass="dmxRight" />
-                        <ComponentArt:GridColumn DataField="EntryId" HeadingText="Download" Width="24" DataCellClientTemplateId="DownloadColumnTemplate" />
+                        <ComponentArt:GridColumn runat="server" DataField="EntryId" Visible="false" />
+                        <ComponentArt:GridColumn runat="server" DataField="EntryType" Visible="false" />
+                        <ComponentArt:GridColumn runat="server" DataField="IsCollection" Visible="false" />
+                        <ComponentArt:GridColumn runat="server" DataField="Icon16" HeadingText="Icon" Width="24" DataCellClientTemplateId="IconColumnTemplate" />
+                        <ComponentArt:GridColumn runat="server" DataField="Title" HeadingText="Title" DataCellClientTemplateId="FirstColumnTemplate" />
+                        <ComponentArt:GridColumn runat="server" DataField="IsLocked" HeadingText="IsLocked" Width="24" DataCellClientTemplateId="IsLockedColumnTemplate" />
+                        <ComponentArt:GridColumn runat="server" DataField="LastModified" HeadingText="LastModified" FormatString="g" />
+                        <ComponentArt:GridColumn runat="server" DataField="FileSize" HeadingText="FileSize" DataCellClientTemplateId="SizeColumnTemplate" DataCellCssClass="dmxRight" />
+                        <ComponentArt:GridColumn runat="server" DataField="EntryId" HeadingText="Download" Width="24" DataCellClientTemplateId="DownloadColumnTemplate" />
                         <ComponentArt:ClientTemplate ID="IconColumnTemplate" runat="server"><span class="dmxGridIcon dmxType-## EntryType ##"></span></ComponentArt:ClientTemplate>
                         <ComponentArt:ClientTemplate ID="FirstColumnTemplate" runat="server"><a href="javascript:dmxOpen('## EntryId ##')" class="dmxTitle">## Title ##</a></ComponentArt:ClientTemplate>
                         <ComponentArt:ClientTemplate ID="IsLockedColumnTemplate" runat="server"><span class="dmxLocked-## IsLocked ##"></span></ComponentArt:ClientTemplate>
