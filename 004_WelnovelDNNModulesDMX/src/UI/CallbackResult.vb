@@ -18,18 +18,17 @@ Namespace UI
         Public Property ArgsList As String = ""
 
         ''' <summary>
-        ''' Values are inserted verbatim, so callers must pass strings that are already
-        ''' JSON-escaped. Booleans are written as quoted "true" or "false".
+        ''' Strings are JSON-escaped. Booleans are written as quoted "true" or "false".
         ''' </summary>
         Public Function ToJSON() As String
             Dim json As New StringBuilder
             json.Append("{""result"": {")
             json.AppendFormat("""isinerror"": ""{0}"", ", IsInError.ToString.ToLower)
             json.AppendFormat("""showpopup"": ""{0}"", ", ShowPopup.ToString.ToLower)
-            json.AppendFormat("""message"": ""{0}"", ", Message)
-            json.AppendFormat("""content"": ""{0}"", ", Content)
-            json.AppendFormat("""command"": ""{0}"", ", Command)
-            json.AppendFormat("""argslist"": ""{0}""", ArgsList)
+            json.AppendFormat("""message"": ""{0}"", ", System.Web.HttpUtility.JavaScriptStringEncode(Message))
+            json.AppendFormat("""content"": ""{0}"", ", System.Web.HttpUtility.JavaScriptStringEncode(Content))
+            json.AppendFormat("""command"": ""{0}"", ", System.Web.HttpUtility.JavaScriptStringEncode(Command))
+            json.AppendFormat("""argslist"": ""{0}""", System.Web.HttpUtility.JavaScriptStringEncode(ArgsList))
             ' Closes both the result object and the outer object.
             json.Append("}}")
             Return json.ToString
