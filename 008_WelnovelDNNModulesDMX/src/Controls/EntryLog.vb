@@ -23,6 +23,8 @@ Namespace Controls
 
         Public Overrides Sub DataBind()
             EnsureChildControls()
+            ' A server control in the details control's markup: its folder (resources, ResolveUrl) is that control's.
+            If NamingContainer IsNot Nothing Then AppRelativeTemplateSourceDirectory = NamingContainer.AppRelativeTemplateSourceDirectory
             LocalResourceFile = TemplateSourceDirectory & "/" & DotNetNuke.Services.Localization.Localization.LocalResourceDirectory & "/EntryLog"
             DotNetNuke.Services.Localization.Localization.LocalizeDataGrid(_grid, LocalResourceFile)
             If EntryId < 1 Then

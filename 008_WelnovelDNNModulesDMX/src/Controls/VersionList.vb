@@ -25,6 +25,8 @@ Namespace Controls
 
         Public Overrides Sub DataBind()
             EnsureChildControls()
+            ' A server control in the details control's markup: its folder (resources, ResolveUrl) is that control's.
+            If NamingContainer IsNot Nothing Then AppRelativeTemplateSourceDirectory = NamingContainer.AppRelativeTemplateSourceDirectory
             LocalResourceFile = TemplateSourceDirectory & "/" & DotNetNuke.Services.Localization.Localization.LocalResourceDirectory & "/VersionList"
             DotNetNuke.Services.Localization.Localization.LocalizeDataGrid(_grid, LocalResourceFile)
             If Entry Is Nothing OrElse Not Entry.IsFile Then
