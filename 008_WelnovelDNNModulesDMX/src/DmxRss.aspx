@@ -1,1 +1,1 @@
-<%@ Page AutoEventWireup="false" Inherits="Welnovel.DNN.Modules.DMX.DmxRss" EnableViewState="false" %>
+<%@ Page AutoEventWireup="false" Inherits="Welnovel.DNN.Modules.DMX.DmxRss" EnableViewState="false" ContentType="text/xml" %>
