@@ -15,7 +15,13 @@ Public Class IFilterController
         Dim pFlags As FilterFlags
         Dim pFilter As IFilter = Nothing
         ' The filter is chosen by the extension of the original file name, not of FilePath.
-        Dim ret As FilterReturnCodes = NativeMethods.LoadIFilter(System.IO.Path.GetExtension(Entry.OriginalFileName), Nothing, pFilter)
+        Dim ret As FilterReturnCodes
+        Try
+            ret = NativeMethods.LoadIFilter(System.IO.Path.GetExtension(Entry.OriginalFileName), Nothing, pFilter)
+        Catch ex As DllNotFoundException
+            ' A system without query.dll (not Windows) has no IFilter for any file.
+            ret = FilterReturnCodes.E_FAIL
+        End Try
         ' Only a missing filter returns False; later failures throw out of this method.
         If ret <> FilterReturnCodes.S_OK Then
             ReturnedContents = ""
