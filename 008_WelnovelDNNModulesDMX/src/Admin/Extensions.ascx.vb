@@ -216,7 +216,7 @@ Namespace Admin
 						Try
 							' This cuts the application's physical path and its separator to get a
 							' relative web path. A folder that fails to list is skipped.
-							BindControlList(strFolder.Substring(Request.MapPath(DotNetNuke.Common.Globals.ApplicationPath).Length + 1).Replace("\", "/"), blnRecurse)
+							BindControlList(strFolder.Substring(Request.MapPath(DotNetNuke.Common.Globals.ApplicationPath).TrimEnd("/"c, "\"c).Length + 1).Replace("\", "/"), blnRecurse)
 						Catch ex As Exception
 						End Try
 					Next

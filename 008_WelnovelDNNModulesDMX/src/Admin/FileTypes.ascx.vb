@@ -264,7 +264,7 @@ Namespace Admin
                                         ' root "C:\site", "C:\site\DesktopModules\DMX" becomes
                                         ' "DesktopModules/DMX". A subfolder that throws is
                                         ' skipped, and the scan goes on.
-                                        BindControlList(strDir.Substring(Request.MapPath(ApplicationPath).Length + 1).Replace("\"c, "/"c), blnRecurse)
+                                        BindControlList(strDir.Substring(Request.MapPath(ApplicationPath).TrimEnd("/"c, "\"c).Length + 1).Replace("\"c, "/"c), blnRecurse)
                                 Catch ex As Exception
 
                                 End Try

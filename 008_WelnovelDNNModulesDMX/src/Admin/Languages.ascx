@@ -1,7 +1,7 @@
 <%@ Control AutoEventWireup="false" Inherits="Welnovel.DNN.Modules.DMX.Controls.Admin.Languages" %>
 <%@ Register TagPrefix="dnn" Namespace="DotNetNuke.UI.UserControls" Assembly="DotNetNuke" %>
 <%@ Register TagPrefix="ComponentArt" Namespace="ComponentArt.Web.UI" Assembly="ComponentArt.Web.UI" %>
-<%@ Register TagPrefix="dmxcom" Namespace="Welnovel.DNN.Modules.DMX.Common" Assembly="Welnovel.DNN.Modules.DMX" %>
+<%@ Register TagPrefix="dmxcom" Namespace="Welnovel.DNN.Modules.DMX.Common" Assembly="Welnovel.DNN.Modules.DMX.Core" %>
 <p><asp:Label ID="lblHelp" runat="server" CssClass="Normal" resourcekey="lblHelp" /></p>
 <table class="dmxForm">
     <tr>

@@ -371,9 +371,9 @@ Partial Public Class ViewTemplateEdit
 
         Dim mappedPath As String
         If templateName.StartsWith("[G]") Then
-            mappedPath = HttpContext.Current.Server.MapPath(DotNetNuke.Common.Globals.ResolveUrl("~/DesktopModules/Welnovel/DMX/Resources/" & TemplateTypeName & "/")) & Mid(templateName, 4) & "\"
+            mappedPath = HttpContext.Current.Server.MapPath(DotNetNuke.Common.Globals.ResolveUrl("~/DesktopModules/Welnovel/DMX/Resources/" & TemplateTypeName & "/")) & Mid(templateName, 4) & Path.DirectorySeparatorChar
         Else
-            mappedPath = GetMappedPath(TemplateType) & Mid(templateName, 4) & "\"
+            mappedPath = GetMappedPath(TemplateType) & Mid(templateName, 4) & Path.DirectorySeparatorChar
         End If
         Return mappedPath
     End Function
