@@ -882,7 +882,7 @@ Namespace Entities.Entries
 					While dr.Read
 
 						Try
-							TmpEntry = FillEntryInfo(dr, False, False, False, False)
+							TmpEntry = FillEntryInfo(dr, True, False, False, False)
 
 							Dim LogUser As UserInfo = UserController.Instance.GetCurrentUserInfo()
 							If LogUser Is Nothing Then

@@ -59,6 +59,15 @@ LANGUAGE sql AS $$
     ON CONFLICT (portalid, extensionkey) DO UPDATE SET accessrights = excluded.accessrights
     WHERE dmx_extensions.accessrights = '-2;' AND excluded.accessrights <> '-2;';
 
+    -- The thumbnail maker of the image types (EntryProcessor.Thumbnail.*: the script GenerateThumbnails
+    -- and imports look it up by entry type).
+    INSERT INTO dbo.dmx_extensions (portalid, accessrights, addon, controltoload, entrytypes, extensionkey, isprivate,
+                                    resourcefile, viewbydefault)
+    SELECT p_portalid, '-1;', 'Core', 'Welnovel.DNN.Modules.DMX.Services.Thumbnails.ThumbnailController, Welnovel.DNN.Modules.DMX.Core',
+           'File.Jpg;File.Png;File.Gif;File.Tiff', 'EntryProcessor.Thumbnail.Image', 1,
+           'DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources', 0
+    WHERE NOT EXISTS (SELECT 1 FROM dbo.dmx_extensions e WHERE e.portalid = p_portalid AND e.extensionkey = 'EntryProcessor.Thumbnail.Image');
+
     INSERT INTO dbo.dmx_logtypes (portalid, logtypekey, resourcefile)
     SELECT p_portalid, k, 'DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources'
     FROM unnest(ARRAY['Add', 'Edit', 'Delete', 'Undelete', 'HardDelete', 'Move', 'Lock', 'Unlock', 'Download', 'Approve',
