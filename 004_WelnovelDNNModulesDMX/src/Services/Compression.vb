@@ -193,7 +193,9 @@ Public Class Compression
                         For Each ze In y.Entries
                             If Not files.Contains(ze.FullName) Then
                                 Dim zeOut As ZipArchiveEntry = z.CreateEntry(ze.FullName)
-                                Common.Globals.CopyBigStream(ze.Open, zeOut.Open)
+                                Using zeStream As Stream = zeOut.Open
+                                    Common.Globals.CopyBigStream(ze.Open, zeStream)
+                                End Using
                             End If
                         Next
                     End Using
