@@ -36,7 +36,9 @@ WHERE NOT EXISTS (SELECT 1 FROM dbo.Tabs WHERE PortalID = 0 AND TabName = 'Docum
 INSERT INTO dbo.DesktopModules (ModuleName, FriendlyName, FolderName, Description, Version, BusinessControllerClass)
 VALUES ('Welnovel\DMX', 'Document Exchange', 'Welnovel/DMX', 'Document management', '06.06.01',
         'Welnovel.DNN.Modules.DMX.Framework.ModuleController, Welnovel.DNN.Modules.DMX.Core')
-ON CONFLICT DO NOTHING;
+ON CONFLICT (ModuleName) DO UPDATE SET FriendlyName = EXCLUDED.FriendlyName, Description = EXCLUDED.Description,
+    Version = EXCLUDED.Version, BusinessControllerClass = EXCLUDED.BusinessControllerClass
+WHERE dbo.DesktopModules.BusinessControllerClass IS NULL;
 INSERT INTO dbo.ModuleDefinitions (DesktopModuleID, FriendlyName)
 SELECT DesktopModuleID, 'Welnovel\DMX' FROM dbo.DesktopModules d
 WHERE ModuleName = 'Welnovel\DMX' AND NOT EXISTS (SELECT 1 FROM dbo.ModuleDefinitions m WHERE m.DesktopModuleID = d.DesktopModuleID);
