@@ -2,9 +2,10 @@
 -- after the schemas; re-runnable. Portal 0 (alias localhost) with the roles Administrators and Registered
 -- Users; users host (superuser), admin (Administrators) and user (Registered Users), each with the
 -- password of its name, stored as base64(sha256(salt || password)); one tab with one instance of the
--- module; host settings (mail to the local SMTP sink of start.sh, allowed file extensions); the module's
--- three scheduled tasks and how often they run. Only portal 0 has a given id (identities start at 1, and
--- the tests share the database), so no sequence needs setval; the rest is found by name.
+-- module, and its installed package; host settings (mail to the local SMTP sink of start.sh, allowed file
+-- extensions); the module's three scheduled tasks and how often they run. Only portal 0 has a given id
+-- (identities start at 1, and the tests share the database), so no sequence needs setval; the rest is
+-- found by name.
 
 INSERT INTO dbo.Portals (PortalID, PortalName, HomeDirectory, DefaultLanguage, Email)
 VALUES (0, 'Example', 'Portals/0', 'en-US', 'admin@localhost')
@@ -39,6 +40,10 @@ VALUES ('Welnovel\DMX', 'Document Exchange', 'Welnovel/DMX', 'Document managemen
 ON CONFLICT (ModuleName) DO UPDATE SET FriendlyName = EXCLUDED.FriendlyName, Description = EXCLUDED.Description,
     Version = EXCLUDED.Version, BusinessControllerClass = EXCLUDED.BusinessControllerClass
 WHERE dbo.DesktopModules.BusinessControllerClass IS NULL;
+-- The module's installed package (the language-pack screen asks the pack server for packs of packages by Welnovel).
+INSERT INTO dbo.Packages (Name, FriendlyName, PackageType, Version, Owner, Organization)
+SELECT 'Welnovel.DMX', 'Document Exchange', 'Module', '06.06.01', 'Welnovel', 'Welnovel'
+WHERE NOT EXISTS (SELECT 1 FROM dbo.Packages WHERE Name = 'Welnovel.DMX');
 INSERT INTO dbo.ModuleDefinitions (DesktopModuleID, FriendlyName)
 SELECT DesktopModuleID, 'Welnovel\DMX' FROM dbo.DesktopModules d
 WHERE ModuleName = 'Welnovel\DMX' AND NOT EXISTS (SELECT 1 FROM dbo.ModuleDefinitions m WHERE m.DesktopModuleID = d.DesktopModuleID);

@@ -2,8 +2,9 @@
 # Starts the example site: example/start.sh [PORT=8080 in the environment]; example/stop.sh stops it.
 # Installs what is missing (Debian packages), starts PostgreSQL and applies the schemas (build.sh's own
 # database lines) and the seed, builds DMX.sln, lays out the site (assemblies in bin, the module's web
-# folder as ~/DesktopModules/Welnovel/DMX, jQuery from npm), starts a local SMTP sink, the Mono FastCGI
-# server and nginx on 127.0.0.1, and prints the address.
+# folder as ~/DesktopModules/Welnovel/DMX, jQuery from npm), starts a local SMTP sink, the stand-ins of the
+# licence and language-pack servers (standins.py), the Mono FastCGI server and nginx on 127.0.0.1, and
+# prints the address.
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 root=$(dirname "$here")
@@ -12,7 +13,7 @@ fastcgi=127.0.0.1:$((port + 1000))
 smtp=127.0.0.1:2525
 run=$here/run
 logs=$here/logs
-mkdir -p "$run" "$logs" "$here/Portals/0" "$here/Portals/_default"
+mkdir -p "$run" "$logs" "$here/Portals/0" "$here/Portals/_default" "$here/Install/Language"
 for f in "$run"/*.pid; do
   [ -e "$f" ] && kill -0 "$(cat "$f")" 2>/dev/null && { echo "Already running: stop it with example/stop.sh" >&2; exit 1; }
 done
@@ -61,6 +62,11 @@ else
   echo "No SMTP sink (python3 smtpd or aiosmtpd): mail to $smtp will fail" >&2
 fi
 
+# The licence server and the language-pack server can't be had: their stand-ins answer on 127.0.0.1:8099
+# (web.config's appSettings DMX_LicenseServer and DMX_LanguagePackServer).
+nohup python3 "$here/standins.py" 8099 >"$logs/standins.log" 2>&1 &
+echo $! >"$run/standins.pid"
+
 nohup fastcgi-mono-server4 --applications=/:"$here" --socket=tcp:"$fastcgi" >"$logs/fastcgi.log" 2>&1 &
 echo $! >"$run/fastcgi.pid"
 
@@ -69,7 +75,7 @@ cat >"$run/nginx.conf" <<EOF
 worker_processes 1; pid $run/nginx.pid; error_log $logs/nginx-error.log;
 events { worker_connections 64; }
 http {
-  access_log $logs/nginx-access.log; client_max_body_size 100m;
+  access_log $logs/nginx-access.log; client_max_body_size 100m; charset utf-8;
   client_body_temp_path $run/nginx/body; fastcgi_temp_path $run/nginx/fastcgi; proxy_temp_path $run/nginx/proxy;
   uwsgi_temp_path $run/nginx/uwsgi; scgi_temp_path $run/nginx/scgi;
   server {

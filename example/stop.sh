@@ -1,9 +1,9 @@
 #!/usr/bin/env bash
-# Stops what example/start.sh started: nginx, the Mono FastCGI server, the SMTP sink, and PostgreSQL
+# Stops what example/start.sh started: nginx, the Mono FastCGI server, the SMTP sink, the stand-in servers, and PostgreSQL
 # when start.sh was the one that started it.
 here=$(cd "$(dirname "$0")" && pwd)
 run=$here/run
-for name in nginx fastcgi smtp; do
+for name in nginx fastcgi smtp standins; do
   pidfile=$run/$name.pid
   [ -f "$pidfile" ] || continue
   pid=$(cat "$pidfile")

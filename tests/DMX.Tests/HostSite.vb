@@ -57,8 +57,10 @@ Public Class HostSite
         Dim config = XDocument.Load(Path.Combine(root.FullName, "example", "web.config"))
         config.Descendants("add").Where(Function(a) CStr(a.Attribute("name")) = "Scheduler").Remove()
         If appSettings IsNot Nothing Then
-            config.Root.Element("connectionStrings").AddAfterSelf(New XElement("appSettings",
-                appSettings.Select(Function(s) New XElement("add", New XAttribute("key", s.Key), New XAttribute("value", s.Value)))))
+            ' The test's settings take the place of the example's settings of the same keys.
+            Dim settings = config.Root.Element("appSettings")
+            settings.Elements("add").Where(Function(a) appSettings.ContainsKey(CStr(a.Attribute("key")))).Remove()
+            settings.Add(appSettings.Select(Function(s) New XElement("add", New XAttribute("key", s.Key), New XAttribute("value", s.Value))))
         End If
         config.Save(Path.Combine(web, "web.config"))
         Directory.CreateDirectory(Path.Combine(web, "DesktopModules", "Welnovel"))

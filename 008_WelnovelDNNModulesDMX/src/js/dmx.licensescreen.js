@@ -24,7 +24,7 @@ jQuery(function ($) {
                 beforeSend: function (xhr) { if (sf) { sf.setModuleHeaders(xhr); } }
             }).done(function (license) {
                 result.text(license && license.StatusMessage ? license.StatusMessage : '');
-                if (license && license.IsValid) { result.append(' ' + box.data('activated')); window.setTimeout(function () { window.location.reload(); }, 1500); }
+                if (license && license.Activated) { result.append(' ' + box.data('activated')); window.setTimeout(function () { window.location.reload(); }, 1500); }
             }).fail(function (xhr) {
                 result.text(xhr.status + ' ' + (xhr.responseText || xhr.statusText));
             });

@@ -31,7 +31,7 @@ Namespace Services.Localization
         Public Sub New(locale As String)
             XmlResolver = Nothing
             Dim packFile As String
-            packFile = String.Format("{0}DMX\Localization\PackData-{1:yyyyMMdd}-{2}.resources", DotNetNuke.Common.Globals.HostMapPath, Now, locale)
+            packFile = String.Format("{0}DMX/Localization/PackData-{1:yyyyMMdd}-{2}.resources", DotNetNuke.Common.Globals.HostMapPath, Now, locale)
             If IO.File.Exists(packFile) Then
                 Dim f As New IO.FileInfo(packFile)
                 If f.LastWriteTime.AddHours(1) > Now() Then
@@ -40,7 +40,7 @@ Namespace Services.Localization
                 End If
             End If
 
-            Dim packUrl As String = "http://www.packs.example/DesktopModules/DNNEurope/LocalizationEditor/Packs.ashx?cmd=list"
+            Dim packUrl As String = If(System.Configuration.ConfigurationManager.AppSettings("DMX_LanguagePackServer"), "http://www.packs.example") & "/DesktopModules/DNNEurope/LocalizationEditor/Packs.ashx?cmd=list"
             Dim objects As DataTable = DotNetNuke.Common.Globals.ConvertDataReaderToDataTable(DotNetNuke.Data.DataProvider.Instance.GetPackages(-1))
             objects.TableName = "Objects"
             For Each dr As DataRow In objects.Rows
@@ -84,10 +84,10 @@ Namespace Services.Localization
             Try
                 Dim r As WebRequest
                 Dim installData As String = Globals.ReadFile(_installFile)
-                For Each installinfo As String In installData.Trim().Split(ControlChars.Cr)
+                For Each installinfo As String In installData.Split(New Char() {ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
                     Dim packinfo() As String = installinfo.Split("|"c)
                     LogFormat("Retrieving: {0}", packinfo(0))
-                    Dim packfile As String = String.Format("{0}ResourcePack.{1}.{2}.{3}.zip", DotNetNuke.Common.Globals.ApplicationMapPath & "\Install\Language\", Globals.DiskSafeName(packinfo(2)), packinfo(3), packinfo(1))
+                    Dim packfile As String = String.Format("{0}ResourcePack.{1}.{2}.{3}.zip", DotNetNuke.Common.Globals.ApplicationMapPath & "/Install/Language/", Globals.DiskSafeName(packinfo(2)), packinfo(3), packinfo(1))
                     LogFormat("Saving to: {0}", packfile)
                     Dim w As New WebRequest
                     w.Url = packinfo(0)

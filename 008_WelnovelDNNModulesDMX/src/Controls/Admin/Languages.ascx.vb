@@ -22,13 +22,13 @@ Namespace Controls.Admin
                 ' The name holds the current date and the session ID, so the page, the callback
                 ' and the installer thread share one report per session per day. A request made
                 ' after midnight resolves to a new path.
-                Return String.Format("{0}DMX\Localization\Report-{1:yyyyMMdd}-{2}.resources", DotNetNuke.Common.Globals.HostMapPath, Now(), HttpContext.Current.Session.SessionID)
+                Return String.Format("{0}DMX/Localization/Report-{1:yyyyMMdd}-{2}.resources", DotNetNuke.Common.Globals.HostMapPath, Now(), HttpContext.Current.Session.SessionID)
             End Get
         End Property
 
         Private ReadOnly Property InstallList() As String
             Get
-                Return String.Format("{0}DMX\Localization\Install-{1:yyyyMMdd}-{2}.resources", DotNetNuke.Common.Globals.HostMapPath, Now(), HttpContext.Current.Session.SessionID)
+                Return String.Format("{0}DMX/Localization/Install-{1:yyyyMMdd}-{2}.resources", DotNetNuke.Common.Globals.HostMapPath, Now(), HttpContext.Current.Session.SessionID)
             End Get
         End Property
 
@@ -59,26 +59,26 @@ Namespace Controls.Admin
                     ddLocale.Items.FindByValue(Thread.CurrentThread.CurrentCulture.Name).Selected = True
                 Catch ex As Exception
                 End Try
-                If Not Directory.Exists(DotNetNuke.Common.Globals.HostMapPath & "DMX\Localization") Then
-                    Directory.CreateDirectory(DotNetNuke.Common.Globals.HostMapPath & "DMX\Localization")
+                If Not Directory.Exists(DotNetNuke.Common.Globals.HostMapPath & "DMX/Localization") Then
+                    Directory.CreateDirectory(DotNetNuke.Common.Globals.HostMapPath & "DMX/Localization")
                 End If
                 ' Clears this session's files for today, so a fresh visit starts with an empty
                 ' log.
                 If File.Exists(ReportFile) Then File.Delete(ReportFile)
                 If File.Exists(InstallList) Then File.Delete(InstallList)
 
-                For Each fle As String In Directory.GetFiles(DotNetNuke.Common.Globals.HostMapPath & "DMX\Localization", "PackData*.*")
+                For Each fle As String In Directory.GetFiles(DotNetNuke.Common.Globals.HostMapPath & "DMX/Localization", "PackData*.*")
                     ' yyyyMMdd sorts in date order as text, so only names dated before yesterday
                     ' fall below this prefix. Today's and yesterday's files sort above it and are
                     ' kept.
-                    If fle < (String.Format("{0}DMX\Localization\PackData-{1:yyyyMMdd}", DotNetNuke.Common.Globals.HostMapPath, Now.AddDays(-1))) Then
+                    If fle < (String.Format("{0}DMX/Localization/PackData-{1:yyyyMMdd}", DotNetNuke.Common.Globals.HostMapPath, Now.AddDays(-1))) Then
                         File.Delete(fle)
                     End If
                 Next
 
-                For Each fle As String In Directory.GetFiles(DotNetNuke.Common.Globals.HostMapPath & "DMX\Localization", "Install*.*")
+                For Each fle As String In Directory.GetFiles(DotNetNuke.Common.Globals.HostMapPath & "DMX/Localization", "Install*.*")
                     ' The same date-prefix cutoff as for PackData files.
-                    If fle < (String.Format("{0}DMX\Localization\Install-{1:yyyyMMdd}", DotNetNuke.Common.Globals.HostMapPath, Now.AddDays(-1))) Then
+                    If fle < (String.Format("{0}DMX/Localization/Install-{1:yyyyMMdd}", DotNetNuke.Common.Globals.HostMapPath, Now.AddDays(-1))) Then
                         File.Delete(fle)
                     End If
                 Next
@@ -106,7 +106,7 @@ Namespace Controls.Admin
 
         Private Sub cmdDownload_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdDownload.Click
             If File.Exists(ReportFile) Then File.Delete(ReportFile)
-            Dim installer As New PackInstaller(InstallList, ReportFile, Urls.CorrectUrl(ResolveUrl("~/Install/Install.aspx?mode=installresources")))
+            Dim installer As New PackInstaller(InstallList, ReportFile, Urls.ResolveServerUrl(ResolveUrl("~/Install/Install.aspx?mode=installresources")))
 
             If (Request.Params("SelectedDownloads") IsNot Nothing) Then
                 Dim lookups As String() = Request.Params("SelectedDownloads").Split(New Char() {","c})
