@@ -1318,8 +1318,7 @@ Namespace Entities.Entries
                 Globals.AddElement(sOutput, "remarks", XmlUtils.XMLEncode(Remarks))
             End If
 
-            ' Permissions is Nothing for an entry read without them (a hard delete's branch rows).
-            If IncludePermissions AndAlso Permissions IsNot Nothing Then
+            If IncludePermissions Then
                 sOutput.Append("<permissions>")
                 For Each ep As EntryPermissionInfo In Permissions
                     sOutput.Append("<permission>")
