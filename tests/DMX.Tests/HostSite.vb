@@ -91,7 +91,8 @@ Public Class HostSite
         ' rest is path info; a path without one (a Web API route) is all file.
         Dim file = Regex.Match(address.AbsolutePath, "^.*?/[^/]*\.[^/]*(?=/|$)").Value
         Dim request As New WorkerRequest(method, address, If(file = "", address.AbsolutePath, file), If(headers, New Dictionary(Of String, String)), If(body, New Byte() {}))
-        HttpRuntime.ProcessRequest(request)
+        ' On a thread of the site, as a web server runs it: Response.End's abort stays in the site.
+        ThreadPool.QueueUserWorkItem(Sub(state) HttpRuntime.ProcessRequest(request))
         If Not request.Done.Wait(TimeSpan.FromMinutes(2)) Then Throw New TimeoutException(url)
         Return request.Reply
     End Function

@@ -1,0 +1,218 @@
+Imports System.IO
+Imports System.IO.Compression
+Imports System.Net
+Imports System.Text
+Imports System.Text.RegularExpressions
+Imports Welnovel.DNN.Modules.DMX.Data
+Imports Welnovel.DNN.Modules.DMX.Entities.Attributes
+Imports Welnovel.DNN.Modules.DMX.Entities.Entries
+Imports Welnovel.DNN.Modules.DMX.Security.Permissions
+Imports Xunit
+
+''' <summary>
+''' Creating and editing entries as the administrator does it through the host page (the edit wizard,
+''' the jQuery uploader's Web API, the view's commands, the recover screen), and the approval rule of
+''' the download, on a portal of its own (ServicePortal) with every file type allowed, on a site of its
+''' own (the module's first view rewrites the site's web.config, which restarts the application).
+''' </summary>
+Public Class EditEntryTests
+    Implements IClassFixture(Of ServicePortal)
+
+    Private ReadOnly _portal As ServicePortal
+    Private Const Wizard As String = "Default.aspx?Command=Core_Edit&CollectionId="
+
+    Private Shared _site As HostSite
+
+    Public Sub New(portal As ServicePortal)
+        _portal = portal
+        DataProvider.Instance().SetSetting(portal.PortalId, "AllowAllFileTypes", "True")
+        ' The module instance shows on the portal's home tab.
+        DatabaseFixture.Scalar("INSERT INTO dbo.TabModules (TabID, ModuleID) SELECT HomeTabId, @p1 FROM dbo.Portals p WHERE PortalID = @p0" &
+                               " AND NOT EXISTS (SELECT 1 FROM dbo.TabModules t WHERE t.ModuleID = @p1) RETURNING 0", portal.PortalId, portal.ModuleId)
+        ' As the module settings screen stores "no root category".
+        Dim modules As New DotNetNuke.Entities.Modules.ModuleController()
+        modules.UpdateModuleSetting(portal.ModuleId, "CategoryRootId", "-1")
+        If _site Is Nothing Then
+            Dim started = HostSite.Start("EditSite")
+            Try
+                started.Send("GET", "http://localhost:" & portal.Port & "/Default.aspx", New Dictionary(Of String, String) From {{"Cookie", started.SignIn(portal.Admin.Username)}})
+            Catch e As AppDomainUnloadedException
+            End Try
+            _site = HostSite.Open("EditSite")
+        End If
+    End Sub
+
+    Private Function Send(method As String, url As String, Optional headers As Dictionary(Of String, String) = Nothing, Optional body As Byte() = Nothing) As SiteReply
+        Return _site.Send(method, "http://localhost:" & _portal.Port & "/" & url, headers, body)
+    End Function
+
+    Private Function Cookie(Optional user As DotNetNuke.Entities.Users.UserInfo = Nothing) As Dictionary(Of String, String)
+        Return New Dictionary(Of String, String) From {{"Cookie", _site.SignIn(If(user, _portal.Admin).Username)}}
+    End Function
+
+    Private Shared Function Attr(tag As String, name As String) As String
+        Return WebUtility.HtmlDecode(Regex.Match(tag, "\s" & name & "=""([^""]*)""").Groups(1).Value)
+    End Function
+
+    ' What a browser posts for the page: hidden and text fields, ticked boxes, chosen options, text areas.
+    Private Shared Function FormOf(page As String) As Dictionary(Of String, String)
+        Dim form As New Dictionary(Of String, String)
+        For Each m As Match In Regex.Matches(page, "<input[^>]*>")
+            Dim name = Attr(m.Value, "name"), type = Attr(m.Value, "type").ToLowerInvariant()
+            If name = "" OrElse m.Value.Contains("disabled") OrElse {"submit", "button", "file", "image"}.Contains(type) Then Continue For
+            If (type = "checkbox" OrElse type = "radio") AndAlso Not m.Value.Contains("checked") Then Continue For
+            form(name) = If(type = "checkbox" AndAlso Attr(m.Value, "value") = "", "on", Attr(m.Value, "value"))
+        Next
+        For Each m As Match In Regex.Matches(page, "<select[^>]*name=""([^""]*)""[^>]*>(.*?)</select>", RegexOptions.Singleline)
+            Dim options = Regex.Matches(m.Groups(2).Value, "<option[^>]*>").Cast(Of Match)().Select(Function(o) o.Value).ToList()
+            If options.Count > 0 Then form(m.Groups(1).Value) = Attr(If(options.FirstOrDefault(Function(o) o.Contains("selected")), options(0)), "value")
+        Next
+        For Each m As Match In Regex.Matches(page, "<textarea[^>]*name=""([^""]*)""[^>]*>(.*?)</textarea>", RegexOptions.Singleline)
+            form(m.Groups(1).Value) = WebUtility.HtmlDecode(m.Groups(2).Value)
+        Next
+        Return form
+    End Function
+
+    ' A postback of the page's form from the control target, with the fields changed.
+    Private Function Post(url As String, page As String, target As String, Optional fields As Dictionary(Of String, String) = Nothing) As SiteReply
+        Dim form = FormOf(page)
+        For Each f In If(fields, New Dictionary(Of String, String))
+            form(f.Key) = f.Value
+        Next
+        form("__EVENTTARGET") = target
+        Dim headers = Cookie()
+        headers("Content-Type") = "application/x-www-form-urlencoded"
+        Return Send("POST", url, headers, Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value)))))
+    End Function
+
+    ' The jQuery uploader's request: the file to API/BlueImp/UploadFile under the upload id, for the folder.
+    Private Sub UploadToTheApi(uploadId As String, fileName As String, content As Byte())
+        Dim token = Guid.NewGuid().ToString("N"), boundary = "----" & token
+        Dim head = Encoding.UTF8.GetBytes("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""files[]""; filename=""" & fileName & """" & vbCrLf &
+                                          "Content-Type: application/octet-stream" & vbCrLf & vbCrLf)
+        Dim headers = Cookie()
+        headers("Cookie") &= "; __RequestVerificationToken=" & token
+        For Each h In {"Content-Type=multipart/form-data; boundary=" & boundary, "RequestVerificationToken=" & token, "uploadid=" & uploadId,
+                       "collectionId=" & _portal.InboxId, "ModuleId=" & _portal.ModuleId}
+            headers(h.Split("="c)(0)) = h.Substring(h.IndexOf("="c) + 1)
+        Next
+        Dim reply = Send("POST", "DesktopModules/Welnovel/DMX/API/BlueImp/UploadFile", headers, head.Concat(content).Concat(Encoding.UTF8.GetBytes(vbCrLf & "--" & boundary & "--" & vbCrLf)).ToArray())
+        Assert.True(reply.Status = 200 AndAlso reply.Text.Contains(fileName), reply.Text)
+    End Sub
+
+    ' Uploads the file through the API, then Next on the wizard with the upload id: the wizard's second step.
+    Private Function UploadedStep(fileName As String, content As Byte()) As String
+        Dim uploadId = "upl" & Guid.NewGuid().ToString("N")
+        UploadToTheApi(uploadId, fileName, content)
+        Dim first = Send("GET", Wizard & _portal.InboxId, Cookie()).Text
+        Dim second = Post(Wizard & _portal.InboxId, first, "Dispatch$EditEntryPB$cmdNext", New Dictionary(Of String, String) From {{"uploadid", uploadId}})
+        Assert.True(second.Status = 200 AndAlso second.Text.Contains("ctlCoreMetaData$steTitle"), second.Text)
+        Return second.Text
+    End Function
+
+    Private Function Child(collectionId As Integer, title As String) As EntryInfo
+        Return EntriesController.GetCollectionContents(_portal.PortalId, collectionId, -1, True, "", False, False, False, False, "").Single(Function(e) e.Title = title)
+    End Function
+
+    Private Function Download(entryId As Integer, Optional user As DotNetNuke.Entities.Users.UserInfo = Nothing) As SiteReply
+        Return Send("GET", "DesktopModules/Welnovel/DMX/API/Entries/Download?PortalId=" & _portal.PortalId & "&EntryId=" & entryId, If(user Is Nothing, Nothing, Cookie(user)))
+    End Function
+
+    ' New folder: the File/Folder/Link picker's Folder tab, Next, the title typed, Save. The second step
+    ' shows the portal's top-level categories (the module's category root is "none").
+    <Fact>
+    Public Sub TheWizardMakesAFolderWithTheTypedTitle()
+        Dim categoryId = DatabaseFixture.Scalar("INSERT INTO dbo.DMX_Categories (PortalId, CategoryName, ParentId, ViewOrder) VALUES (@p0, 'Minutes', 0, 0) RETURNING CategoryId", _portal.PortalId)
+        Dim first = Send("GET", Wizard & _portal.InboxId, Cookie())
+        Assert.True(first.Status = 200 AndAlso first.Text.Contains("Dispatch$EditEntryPB$cmdNext"), first.Text)
+
+        Dim second = Post(Wizard & _portal.InboxId, first.Text, "Dispatch$EditEntryPB$cmdNext",
+                          New Dictionary(Of String, String) From {{"Dispatch_EditEntryPB_ctlUpload_tsUpload_SelectedNode", "p_Collection"}})
+        Assert.Contains("checker_p_Cat" & categoryId, second.Text)
+        Dim saved = Post(Wizard & _portal.InboxId, second.Text, "Dispatch$EditEntryPB$cmdUpdate",
+                         New Dictionary(Of String, String) From {{"Dispatch$EditEntryPB$ctlCoreMetaData$steTitle", "Board minutes"}})
+        Assert.True(saved.Status = 302, saved.Text)
+        Assert.True(Child(_portal.InboxId, "Board minutes").IsCollection)
+    End Sub
+
+    ' A zip uploaded with the jQuery uploader and unzipped into a folder of its name: its files become
+    ' entries of that folder and its sub-folder, with their bytes.
+    <Fact>
+    Public Sub AnUploadedZipUnzipsIntoAFolderOfItsName()
+        Dim zip As New MemoryStream
+        Using archive As New ZipArchive(zip, ZipArchiveMode.Create, True)
+            For Each item In {"agenda.txt", "annex/budget.txt"}
+                Using w As New StreamWriter(archive.CreateEntry(item).Open())
+                    w.Write("contents of " & item)
+                End Using
+            Next
+        End Using
+        Dim second = UploadedStep("papers.zip", zip.ToArray())
+        Dim saved = Post(Wizard & _portal.InboxId, second, "Dispatch$EditEntryPB$cmdUpdate", New Dictionary(Of String, String) From {
+                         {"Dispatch$EditEntryPB$ctlCoreMetaData$chkUnzip", "on"}, {"Dispatch$EditEntryPB$ctlCoreMetaData$chkUseNameAsFolder", "on"}})
+        Assert.True(saved.Status = 302, saved.Text)
+
+        Dim folder = Child(_portal.InboxId, "papers")
+        Assert.True(folder.IsCollection)
+        Assert.Equal("contents of agenda.txt", Download(Child(folder.EntryId, "agenda").EntryId, _portal.Admin).Text)
+        Assert.Equal("contents of annex/budget.txt", Download(Child(Child(folder.EntryId, "annex").EntryId, "budget").EntryId, _portal.Admin).Text)
+    End Sub
+
+    ' A custom attribute of the uploaded file's type shows in the wizard and keeps the value typed.
+    <Fact>
+    Public Sub TheWizardStoresACustomAttributeOfTheFilesType()
+        Dim attributeId = AttributesController.AddAttribute(New AttributeInfo With {.PortalId = _portal.PortalId, .Addon = "Core", .AttributeName = "Reference",
+                                                                                  .CollectionId = -1, .Key = "Ref" & Guid.NewGuid().ToString("N"), .ShowInUI = True, .ValueType = "String"})
+        DatabaseFixture.Scalar("INSERT INTO dbo.DMX_AttributeEntryTypes (AttributeId, EntryType) VALUES (@p0, @p1) RETURNING AttributeId",
+                               attributeId, Welnovel.DNN.Modules.DMX.Common.Globals.GetFileType(_portal.PortalId, ".txt"))
+        Dim second = UploadedStep("letter.txt", Encoding.UTF8.GetBytes("Dear reader"))
+        Dim saved = Post(Wizard & _portal.InboxId, second, "Dispatch$EditEntryPB$cmdUpdate",
+                         New Dictionary(Of String, String) From {{"Dispatch$EditEntryPB$ctlCustomAttributes$ctrl" & attributeId, "L-42"}})
+        Assert.True(saved.Status = 302, saved.Text)
+
+        Dim letter = Child(_portal.InboxId, "letter")
+        Assert.Equal("Dear reader", Download(letter.EntryId, _portal.Admin).Text)
+        Assert.Equal("L-42", EntryAttributesController.GetEntryAttributesByEntry(letter.EntryId, "").Cast(Of EntryAttributeInfo)().Single(Function(a) a.AttributeId = attributeId).Value)
+    End Sub
+
+    ' A hard delete from the view keeps the file in the graveyard, and the recover screen brings it back.
+    <Fact>
+    Public Sub AHardDeletedFileComesBackThroughTheRecoverScreen()
+        Dim content = Encoding.UTF8.GetBytes("kept in the graveyard")
+        Dim id = _site.AddFile(_portal.PortalId, _portal.InboxId, "contract.txt", content, _portal.Admin.UserID)
+        Dim headers = Cookie()
+        headers("Content-Type") = "application/x-www-form-urlencoded"
+        Dim deleted = Send("POST", "Default.aspx", headers, Encoding.UTF8.GetBytes("__CACALLBACK=Dispatch_AjaxTwoPanel_CommandCallBack&__CAPARAM=harddelete&__CAPARAM=ent" & id))
+        Assert.True(deleted.Status = 200, deleted.Text)
+        Assert.Null(EntriesController.GetEntry(_portal.PortalId, id))
+
+        Dim screen = "Default.aspx?ctl=Recover&mid=" & _portal.ModuleId
+        Dim page = Send("GET", screen, Cookie()).Text
+        Assert.Contains("checker_p_ent" & id, page)
+        ' Ticking its box: the tree the page's script posts, with the file checked under its folder.
+        Dim tree = "{""nodes"":[{""id"":""ent" & _portal.InboxId & """,""nodes"":[{""id"":""ent" & id & """,""showCheckBox"":true,""checked"":true}]}]}"
+        Dim recovered = Post(screen, page, "Recover$cmdImport", New Dictionary(Of String, String) From {{"Recover$tvDocuments", tree}})
+        Assert.True(recovered.Status < 400, recovered.Text)
+        Assert.Equal(content, Download(Child(_portal.InboxId, "contract.txt").EntryId, _portal.Admin).Body)
+    End Sub
+
+    ' Where the entry has approvers, a reader gets the last approved version (404 when there is none)
+    ' and an approver the newest.
+    <Fact>
+    Public Sub AnUnapprovedVersionGoesToApproversOnly()
+        Dim live = _site.AddFile(_portal.PortalId, _portal.InboxId, "memo.txt", Encoding.UTF8.GetBytes("second draft"), _portal.Admin.UserID)
+        Dim approved = _site.AddFile(_portal.PortalId, _portal.InboxId, "memo.txt", Encoding.UTF8.GetBytes("approved text"), _portal.Admin.UserID)
+        Dim draft = _site.AddFile(_portal.PortalId, _portal.InboxId, "draft.txt", Encoding.UTF8.GetBytes("never approved"), _portal.Admin.UserID)
+        DatabaseFixture.Scalar("UPDATE dbo.DMX_Entries SET IsApproved = 0, Version = 2 WHERE EntryId IN (@p0, @p1) RETURNING 0", live, draft)
+        DatabaseFixture.Scalar("UPDATE dbo.DMX_Entries SET LastVersionId = @p0 WHERE EntryId = @p1 RETURNING 0", live, approved)
+        For Each id In {live, approved, draft}
+            EntryPermissionController.AddUserPermission(_portal.PortalId, id, "VIEW", _portal.Member.UserID)
+            EntryPermissionController.AddUserPermission(_portal.PortalId, id, "APPROVE", _portal.Admin.UserID)
+        Next
+
+        Assert.Equal("approved text", Download(live, _portal.Member).Text)
+        Assert.Equal("second draft", Download(live, _portal.Admin).Text)
+        Assert.Equal(404, Download(draft, _portal.Member).Status)
+    End Sub
+
+End Class
