@@ -9,7 +9,7 @@ Imports Xunit
 Public Class HostTests
 
     ' A portal of its own at localhost/name with an administrator, one tab and the module on it.
-    Private Shared Function AddPortal(name As String, password As String) As Integer
+    Friend Shared Function AddPortal(name As String, password As String) As Integer
         Dim portalId As Integer
         Using c As New NpgsqlConnection(Config.GetConnectionString())
             c.Open()
@@ -43,7 +43,7 @@ Public Class HostTests
 
     ' The page's hidden field, as a form value (not through HttpUtility: under Mono it would put the web
     ' configuration in place in the test process).
-    Private Shared Function Field(page As String, name As String) As String
+    Friend Shared Function Field(page As String, name As String) As String
         Return Uri.EscapeDataString(Regex.Match(page, "name=""" & name & """ id=""" & name & """ value=""([^""]*)""").Groups(1).Value)
     End Function
 

@@ -1,0 +1,220 @@
+Imports System.IO
+Imports System.Text
+Imports System.Text.RegularExpressions
+Imports System.Xml.Linq
+Imports DotNetNuke.Common.Utilities
+Imports Newtonsoft.Json.Linq
+Imports Npgsql
+Imports Welnovel.DNN.Modules.DMX.Data
+Imports Welnovel.DNN.Modules.DMX.Entities.Entries
+Imports Welnovel.DNN.Modules.DMX.Security.Permissions
+Imports Welnovel.DNN.Modules.DMX.Services.Search
+Imports Welnovel.DNN.Modules.DMX.UI
+Imports Xunit
+
+''' <summary>
+''' A portal of its own at localhost/name (HostTests.AddPortal) whose page shows the two-pane view, with two
+''' more pages whose module instances show the three-pane and the search view; a folder holding a text file.
+''' </summary>
+Public Class BrowsePortal
+    Public ReadOnly Name As String, PortalId As Integer, Site As HostSite
+    Public ReadOnly TwoPane As (TabId As Integer, ModuleId As Integer), ThreePane As (TabId As Integer, ModuleId As Integer), SearchView As (TabId As Integer, ModuleId As Integer)
+    Public ReadOnly FolderId As Integer, FileId As Integer, AdminId As Integer
+
+    Public Sub New()
+        Name = "browse" & Guid.NewGuid.ToString("N").Substring(0, 10)
+        PortalId = HostTests.AddPortal(Name, Guid.NewGuid.ToString())
+        Using c As New NpgsqlConnection(Config.GetConnectionString())
+            c.Open()
+            Dim scalar = Function(sql As String, values As Object()) As Integer
+                             Using cmd As New NpgsqlCommand(sql, c)
+                                 For i = 0 To values.Length - 1
+                                     cmd.Parameters.AddWithValue("p" & i, values(i))
+                                 Next
+                                 Return CInt(cmd.ExecuteScalar())
+                             End Using
+                         End Function
+            Dim page = Function(view As String) As (Integer, Integer)
+                           Dim moduleId = scalar("SELECT ModuleID FROM dbo.Modules WHERE PortalID = @p0 ORDER BY ModuleID LIMIT 1", {PortalId})
+                           If view <> "" Then
+                               moduleId = scalar("INSERT INTO dbo.Modules (PortalID, ModuleDefID, ModuleTitle) SELECT PortalID, ModuleDefID, @p1 FROM dbo.Modules WHERE ModuleID = @p2 RETURNING ModuleID", {PortalId, view, moduleId})
+                               Dim newTab = scalar("INSERT INTO dbo.Tabs (PortalID, TabName) VALUES (@p0, @p1) RETURNING TabID", {PortalId, view})
+                               scalar("INSERT INTO dbo.TabModules (TabID, ModuleID) VALUES (@p0, @p1) RETURNING TabModuleID", {newTab, moduleId})
+                               scalar("INSERT INTO dbo.ModuleSettings (ModuleID, SettingName, SettingValue) VALUES (@p0, 'DefaultViewPane', @p1) RETURNING ModuleID", {moduleId, "Welnovel/DMX/Views/" & view & ".ascx"})
+                           End If
+                           Return (scalar("SELECT TabID FROM dbo.TabModules WHERE ModuleID = @p0", {moduleId}), moduleId)
+                       End Function
+            TwoPane = page("")
+            ThreePane = page("AjaxThreePanel")
+            SearchView = page("Search")
+            scalar("INSERT INTO dbo.ModuleSettings (ModuleID, SettingName, SettingValue) VALUES (@p0, 'SearchResultsScreenMode', '1'), (@p0, 'CategoryRootId', '-1'), (@p1, 'RssEnabled', 'True'), (@p1, 'RssDownloadLinks', 'True') RETURNING ModuleID", {SearchView.ModuleId, TwoPane.ModuleId})
+            AdminId = scalar("SELECT UserID FROM dbo.Users WHERE Username = @p0", {Name & "-admin"})
+        End Using
+        ' Prepared already (HostTests covers the first use, whose web.config rewrite restarts the application).
+        Dim settings = Welnovel.DNN.Modules.DMX.Common.Settings.PortalSettings.GetPortalSettings(PortalId)
+        settings.IsInitialized = True
+        settings.UpdateSettings()
+        Site = HostSite.Start("BrowseSite", "/" & Name)
+        FolderId = DataProvider.Instance().AddEntry(PortalId, "", 0, Now, False, "", "Collection", 0, False, True, True, "", -1, -1, Now, Guid.Empty, "", "", AdminId, False, "", "", 0, "", "Minutes", 1, 0, "", Nothing, Nothing)
+        FileId = Site.AddFile(PortalId, FolderId, "board-minutes.txt", Encoding.UTF8.GetBytes("The board met on Monday."), AdminId)
+        ' Everybody may see them (role -1: all users).
+        EntryPermissionController.AddRolePermission(PortalId, FolderId, "VIEW", -1)
+        EntryPermissionController.AddRolePermission(PortalId, FileId, "VIEW", -1)
+    End Sub
+
+    Public Function Admin(Optional more As String = "") As Dictionary(Of String, String)
+        Return New Dictionary(Of String, String) From {{"Cookie", Site.SignIn(Name & "-admin") & more}}
+    End Function
+
+    ''' <summary>A ComponentArt callback of the view on the page: what the client script posts.</summary>
+    Public Function Callback(tabId As Integer, clientId As String, ParamArray parameters As String()) As SiteReply
+        Return Callback(tabId, clientId, "", parameters)
+    End Function
+
+    Public Function Callback(tabId As Integer, clientId As String, cookies As String, parameters As String()) As SiteReply
+        Dim headers = Admin(cookies)
+        headers("Content-Type") = "application/x-www-form-urlencoded"
+        Dim form = "__CACALLBACK=" & clientId & String.Concat(parameters.Select(Function(p) "&__CAPARAM=" & Uri.EscapeDataString(p)))
+        Return Site.Send("POST", "Default.aspx?tabid=" & tabId, headers, Encoding.UTF8.GetBytes(form))
+    End Function
+End Class
+
+''' <summary>Browsing the repository in the module's views, their menus and commands, the search, the RSS feed.</summary>
+Public Class BrowseTests
+    Implements IClassFixture(Of BrowsePortal)
+
+    Private ReadOnly _p As BrowsePortal
+
+    Public Sub New(portal As BrowsePortal)
+        _p = portal
+    End Sub
+
+    <Fact>
+    Public Sub TheTwoPaneGridListsAFoldersEntriesByTitleAndTheTreeLoadsItsSubfoldersOnExpand()
+        Dim grid = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_GridCallBack", "ent" & _p.FolderId)
+        Assert.Equal(200, grid.Status)
+        Assert.Contains("<a href=""javascript:dmxOpen('" & _p.FileId & "')"" class=""dmxTitle"">board-minutes.txt</a>", grid.Text)
+
+        Dim children = _p.Site.Send("GET", "DesktopModules/Welnovel/DMX/GetTreeviewContents.aspx?NodeId=ent0&TabId=" & _p.TwoPane.TabId & "&ModuleId=" & _p.TwoPane.ModuleId, _p.Admin())
+        Assert.Matches("<li class=""[^""]*"" data-id=""ent" & _p.FolderId & """", children.Text)
+    End Sub
+
+    <Fact>
+    Public Sub TheMenusOfferTheCommandsOfTheSelectedDocument()
+        Dim menu = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_MenuCallBack", "ent" & _p.FolderId, "ent" & _p.FileId)
+        Assert.Contains("dmxMenu(&#39;download&#39;)", menu.Text)
+        Dim context = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_ContextMenuCallBack", "ent" & _p.FolderId, "ent" & _p.FileId)
+        Assert.Contains("dmxMenu(&#39;renameentry&#39;)", context.Text)
+    End Sub
+
+    <Fact>
+    Public Sub RenameThroughTheViewsCommandRenamesTheEntry()
+        Dim folder = DataProvider.Instance().AddEntry(_p.PortalId, "", _p.FolderId, Now, False, "", "Collection", 0, False, True, True, "", -1, -1, Now, Guid.Empty, "", "", _p.AdminId, False, "", "", 0, "", "Drafts", 1, 0, "", Nothing, Nothing)
+        Dim reply = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_CommandCallBack", "renameentry", "ent" & folder, "Final drafts")
+        Dim result = JObject.Parse(Regex.Match(reply.Text, "cbresult = (.*);</script>").Groups(1).Value)("result")
+        Assert.Equal("false", CStr(result("isinerror")))
+        Assert.Equal("Final drafts", EntriesController.GetEntry(_p.PortalId, folder).Title)
+    End Sub
+
+    ' The client runs the result as script: a message with quotes or line breaks (an exception's text) must stay one string.
+    <Fact>
+    Public Sub ACommandResultCarriesAMessageWithQuotesAndLineBreaksAsOneString()
+        Dim message = "Cannot connect to ""db""" & vbLf & "second line </script>"
+        Dim json = JObject.Parse(New CallbackResult With {.IsInError = True, .Message = message, .Command = "move"}.ToJSON())
+        Assert.Equal(message, CStr(json("result")("message")))
+        Assert.DoesNotContain("</script>", New CallbackResult With {.Message = message}.ToJSON())
+    End Sub
+
+    <Fact>
+    Public Sub TheViewsSearchOnTitleFillsTheSearchResultsNode()
+        Dim search = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_CommandCallBack", "regularsearch",
+                                 "title", "All", "board", "false", "title", "All", "", "false", "title", "All", "", "false", "title", "All", "", "false",
+                                 "AND", "false", "all", "ent0")
+        Assert.Contains("""isinerror"": ""false""", search.Text)
+        Dim session = Regex.Match(search.Headers("Set-Cookie"), "ASP\.NET_SessionId=[^;,]*").Value
+        Dim results = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_GridCallBack", "; " & session, {"searchresults"})
+        Assert.Contains("class=""dmxTitle"">board-minutes.txt</a>", results.Text)
+    End Sub
+
+    <Fact>
+    Public Sub TheThreePaneDetailsShowTheVersionsWithTheirDownloadLinks()
+        Dim details = _p.Callback(_p.ThreePane.TabId, "Dispatch_AjaxThreePanel_DetailsCallBack", "ent" & _p.FileId)
+        Assert.Contains("/DesktopModules/Welnovel/DMX/API/Entries/Download?PortalId=" & _p.PortalId & "&amp;TabId=" & _p.ThreePane.TabId & "&amp;EntryId=" & _p.FileId & """>board-minutes.txt</a>", details.Text)
+    End Sub
+
+    <Fact>
+    Public Sub TheSearchViewFindsADocumentByItsTitle()
+        Dim form = _p.Site.Send("GET", "Default.aspx?tabid=" & _p.SearchView.TabId, _p.Admin()).Text
+        Dim headers = _p.Admin()
+        headers("Content-Type") = "application/x-www-form-urlencoded"
+        Dim post = "__EVENTTARGET=Dispatch%24Search%24cmdSearch&__EVENTARGUMENT=&__VIEWSTATE=" & HostTests.Field(form, "__VIEWSTATE") &
+                   "&__EVENTVALIDATION=" & HostTests.Field(form, "__EVENTVALIDATION") & "&Dispatch%24Search%24dd1Field=title&Dispatch%24Search%24dd1Selection=All" &
+                   "&Dispatch%24Search%24txt1Search=board&Dispatch%24Search%24ddCombination=AND"
+        Dim results = _p.Site.Send("POST", "Default.aspx?tabid=" & _p.SearchView.TabId, headers, Encoding.UTF8.GetBytes(post))
+        Assert.Equal(200, results.Status)
+        Assert.Matches("<a class=""NormalBold"" href=""[^""]*EntryId=" & _p.FileId & """>board-minutes.txt</a>", results.Text)
+    End Sub
+
+    <Fact>
+    Public Sub TheDownloadCommandGoesOnToTheWebApiDownload()
+        Dim reply = _p.Site.Send("GET", "Default.aspx?tabid=" & _p.TwoPane.TabId & "&Command=Core_Download&EntryId=" & _p.FileId, _p.Admin())
+        Assert.Equal(302, reply.Status)
+        Dim location = reply.Headers("Location")
+        Assert.Contains("/DesktopModules/Welnovel/DMX/API/Entries/Download?", location)
+        Assert.Equal("The board met on Monday.", _p.Site.Send("GET", location, _p.Admin()).Text)
+    End Sub
+
+    <Fact>
+    Public Sub TheModuleSettingsOfferTheViewsAndTheViewsOwnSettings()
+        Dim settings = _p.Site.Send("GET", "Default.aspx?tabid=" & _p.TwoPane.TabId & "&ctl=Module&ModuleId=" & _p.TwoPane.ModuleId, _p.Admin()).Text
+        Assert.Contains("value=""Welnovel/DMX/Views/AjaxThreePanel.ascx""", settings)
+        Assert.Contains("value=""Welnovel/DMX/Views/Search.ascx""", settings)
+        Assert.Contains("name=""Settings$ViewSettings$chkShowCollections""", settings)
+    End Sub
+
+    <Fact>
+    Public Sub TheRssFeedListsTheDocumentsWithDownloadLinks()
+        Dim reply = _p.Site.Send("GET", String.Format("DesktopModules/Welnovel/DMX/DmxRss.aspx?PortalId={0}&TabId={1}&ModuleId={2}", _p.PortalId, _p.TwoPane.TabId, _p.TwoPane.ModuleId), _p.Admin())
+        Assert.StartsWith("text/xml", reply.Headers("Content-Type"))
+        Dim item = XDocument.Parse(reply.Text).Descendants("item").Single(Function(i) i.Element("title").Value = "board-minutes.txt")
+        Assert.EndsWith("Command=Core_Download&EntryId=" & _p.FileId, item.Element("link").Value)
+    End Sub
+
+    ' Without query.dll (not Windows) there is no IFilter: a PDF's text comes from the PDF reader.
+    <Fact>
+    Public Sub APdfsTextIsIndexedAndFoundByAWordOfIt()
+        Dim provider = SearchProvider.Instance(_p.PortalId)
+        Dim file = Path.Combine(Path.GetTempPath(), "browse-" & Guid.NewGuid.ToString("N") & ".pdf")
+        IO.File.WriteAllBytes(file, Pdf("Quarterly report of the pelican harbour"))
+        Try
+            provider.AddDocument(New EntryInfo With {.PortalId = _p.PortalId, .EntryId = _p.FileId + 1000000, .EntryType = "File.Pdf", .FileSize = 600, .OriginalFileName = "report.pdf"}, file)
+        Finally
+            IO.File.Delete(file)
+        End Try
+        Using hits As IDataReader = provider.Search(_p.PortalId, "browse", New SearchTerm With {.SearchString = "pelican", .Inclusion = IncludeType.Must})
+            Assert.True(hits.Read())
+            Assert.Equal(_p.FileId + 1000000, CInt(hits("EntryId")))
+        End Using
+    End Sub
+
+    ' One page with one line of text in the standard Helvetica font.
+    Private Shared Function Pdf(text As String) As Byte()
+        Dim content = "BT /F1 18 Tf 72 700 Td (" & text & ") Tj ET"
+        Dim objects = {"<< /Type /Catalog /Pages 2 0 R >>", "<< /Type /Pages /Kids [3 0 R] /Count 1 >>",
+                       "<< /Type /Page /Parent 2 0 R /MediaBox [0 0 612 792] /Contents 4 0 R /Resources << /Font << /F1 5 0 R >> >> >>",
+                       "<< /Length " & content.Length & " >>" & vbLf & "stream" & vbLf & content & vbLf & "endstream",
+                       "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica >>"}
+        Dim pdfText As New StringBuilder("%PDF-1.4" & vbLf)
+        Dim offsets As New List(Of Integer)
+        For i = 0 To objects.Length - 1
+            offsets.Add(pdfText.Length)
+            pdfText.Append(i + 1 & " 0 obj" & vbLf & objects(i) & vbLf & "endobj" & vbLf)
+        Next
+        Dim xref = pdfText.Length
+        pdfText.Append("xref" & vbLf & "0 6" & vbLf & "0000000000 65535 f " & vbLf)
+        offsets.ForEach(Sub(o) pdfText.Append(o.ToString("0000000000") & " 00000 n " & vbLf))
+        pdfText.Append("trailer" & vbLf & "<< /Size 6 /Root 1 0 R >>" & vbLf & "startxref" & vbLf & xref & vbLf & "%%EOF" & vbLf)
+        Return Encoding.ASCII.GetBytes(pdfText.ToString())
+    End Function
+
+End Class
