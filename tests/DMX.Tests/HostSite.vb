@@ -30,9 +30,9 @@ End Class
 ''' AppDomain, each request through the whole pipeline. Its folder (under the test output folder) holds
 ''' example/web.config with the settings a test adds and without the scheduler (its timer would run the
 ''' module's tasks against the shared database while tests run), example/Default.aspx (the DNN stand-in's
-''' host page), bin with the assemblies of the test output folder, and the module's web folder at
-''' ~/DesktopModules/Welnovel/DMX. A portal is reached through its alias: localhost:port, or localhost/name
-''' for the application /name.
+''' host page) and Install/Install.aspx (its resource pack installer), bin with the assemblies of the test
+''' output folder, and the module's web folder at ~/DesktopModules/Welnovel/DMX. A portal is reached
+''' through its alias: localhost:port, or localhost/name for the application /name.
 ''' </summary>
 Public Class HostSite
     Inherits MarshalByRefObject
@@ -54,6 +54,8 @@ Public Class HostSite
             IO.File.Copy(file, Path.Combine(bin, Path.GetFileName(file)))
         Next
         IO.File.Copy(Path.Combine(root.FullName, "example", "Default.aspx"), Path.Combine(web, "Default.aspx"))
+        Directory.CreateDirectory(Path.Combine(web, "Install", "Language"))
+        IO.File.Copy(Path.Combine(root.FullName, "example", "Install", "Install.aspx"), Path.Combine(web, "Install", "Install.aspx"))
         Dim config = XDocument.Load(Path.Combine(root.FullName, "example", "web.config"))
         config.Descendants("add").Where(Function(a) CStr(a.Attribute("name")) = "Scheduler").Remove()
         If appSettings IsNot Nothing Then

@@ -9,7 +9,7 @@ Imports Xunit
 Public Class HostTests
 
     ' A portal of its own at localhost/name with an administrator, one tab and the module on it.
-    Private Shared Function AddPortal(name As String, password As String) As Integer
+    Friend Shared Function AddPortal(name As String, password As String) As Integer
         Dim portalId As Integer
         Using c As New NpgsqlConnection(Config.GetConnectionString())
             c.Open()

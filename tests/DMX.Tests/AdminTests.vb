@@ -1,0 +1,223 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Text.RegularExpressions
+Imports DotNetNuke.Common.Utilities
+Imports DotNetNuke.Entities.Users
+Imports Npgsql
+Imports Welnovel.DNN.Modules.DMX.Services
+Imports Xunit
+
+''' <summary>
+''' The administration screens of a portal of their own (HostTests.AddPortal: its administrator, a tab with
+''' the module), also at the alias localhost:port/name, whose requests a listener hands to the site, so the
+''' module can call its own site back; German as a second language; a superuser; the stand-in servers of
+''' example/standins.py, the language-pack server's address in the site's settings. The portal counts as
+''' prepared (the schema gave it its rows), so the module's first view leaves web.config as it is.
+''' </summary>
+Public Class AdminSite
+    Implements IDisposable
+
+    Public ReadOnly Name As String = "admin" & Guid.NewGuid.ToString("N").Substring(0, 10)
+    Public ReadOnly Root As String, PortalId, TabId, ModuleId, Port As Integer
+    Public ReadOnly Superuser As String = Name & "-host", Administrator As String = Name & "-admin"
+    Public ReadOnly Site As HostSite
+    Private ReadOnly _standins As Process, _bridge As New HttpListener
+
+    Public Sub New()
+        Dim folder = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not Directory.Exists(Path.Combine(folder.FullName, "example"))
+            folder = folder.Parent
+        End While
+        Root = folder.FullName
+        PortalId = HostTests.AddPortal(Name, Guid.NewGuid.ToString())
+        Port = FreePort()
+        Using c As New NpgsqlConnection(Config.GetConnectionString())
+            c.Open()
+            Using cmd As New NpgsqlCommand("INSERT INTO dbo.PortalAlias (PortalID, HTTPAlias) VALUES (@p, @a);" &
+                                           "INSERT INTO dbo.PortalLanguages (PortalID, CultureCode) VALUES (@p, 'en-US'), (@p, 'de-DE');" &
+                                           "INSERT INTO dbo.dmx_settings (PortalID, SettingName, SettingValue) VALUES (@p, 'IsInitialized', 'True');" &
+                                           "SELECT t.TabID, t.ModuleID FROM dbo.TabModules t JOIN dbo.Modules m ON m.ModuleID = t.ModuleID WHERE m.PortalID = @p", c)
+                cmd.Parameters.AddWithValue("p", PortalId)
+                cmd.Parameters.AddWithValue("a", "localhost:" & Port & "/" & Name)
+                Using dr = cmd.ExecuteReader()
+                    dr.Read()
+                    TabId = dr.GetInt32(0)
+                    ModuleId = dr.GetInt32(1)
+                End Using
+            End Using
+        End Using
+        Dim host As New UserInfo With {.PortalID = -1, .Username = Superuser, .DisplayName = Superuser, .Email = Superuser & "@example.com", .IsSuperUser = True}
+        host.Membership.Password = Guid.NewGuid.ToString()
+        Assert.Equal(DotNetNuke.Security.Membership.UserCreateStatus.Success, UserController.CreateUser(host))
+
+        Dim packPort = FreePort()
+        _standins = Process.Start(New ProcessStartInfo("python3", String.Format("""{0}"" {1}", Path.Combine(Root, "example", "standins.py"), packPort)) With {.UseShellExecute = False})
+        Site = HostSite.Start("AdminSite", "/" & Name, New Dictionary(Of String, String) From {{"DMX_LanguagePackServer", "http://127.0.0.1:" & packPort}})
+        _bridge.Prefixes.Add("http://*:" & Port & "/")
+        _bridge.Start()
+        _bridge.BeginGetContext(AddressOf Bridge, Nothing)
+    End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        FreePort = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+    End Function
+
+    Private Sub Bridge(result As IAsyncResult)
+        Dim context As HttpListenerContext
+        Try
+            context = _bridge.EndGetContext(result)
+        Catch
+            Return
+        End Try
+        _bridge.BeginGetContext(AddressOf Bridge, Nothing)
+        Dim reply = Send(context.Request.Url.ToString)
+        context.Response.StatusCode = reply.Status
+        context.Response.OutputStream.Write(reply.Body, 0, reply.Body.Length)
+        context.Response.Close()
+    End Sub
+
+    ''' <summary>A GET, or a POST of the form.</summary>
+    Public Function Send(url As String, Optional user As String = Nothing, Optional form As String = Nothing) As SiteReply
+        Dim headers As New Dictionary(Of String, String)
+        If user IsNot Nothing Then headers("Cookie") = Site.SignIn(user)
+        If form Is Nothing Then Return Site.Send("GET", url, headers)
+        headers("Content-Type") = "application/x-www-form-urlencoded"
+        Return Site.Send("POST", url, headers, Encoding.UTF8.GetBytes(form))
+    End Function
+
+    ''' <summary>Posts the page's form back with its hidden fields, the event target and the given "name=value" fields.</summary>
+    Public Function PostBack(url As String, user As String, page As String, target As String, ParamArray fields As String()) As SiteReply
+        Dim values As New Dictionary(Of String, String)
+        For Each m As Match In Regex.Matches(page, "<input type=""hidden"" name=""([^""]*)"" id=""[^""]*"" value=""([^""]*)""")
+            values(m.Groups(1).Value) = m.Groups(2).Value
+        Next
+        values("__EVENTTARGET") = target
+        For Each field In fields
+            values(field.Substring(0, field.IndexOf("="c))) = field.Substring(field.IndexOf("="c) + 1)
+        Next
+        Return Send(url, user, String.Join("&", values.Select(Function(v) Uri.EscapeDataString(v.Key) & "=" & Uri.EscapeDataString(v.Value))))
+    End Function
+
+    Public Function PortalFolder(ParamArray parts As String()) As String
+        Return Path.Combine({AppDomain.CurrentDomain.BaseDirectory, "AdminSite", "Portals", Name, "DMX"}.Concat(parts).ToArray())
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _bridge.Close()
+        If Not _standins.HasExited Then _standins.Kill()
+    End Sub
+End Class
+
+''' <summary>The administration screens, scripts and maintenance as the host site serves them.</summary>
+Public Class AdminTests
+    Implements IClassFixture(Of AdminSite)
+
+    Private ReadOnly _a As AdminSite
+
+    Public Sub New(site As AdminSite)
+        _a = site
+    End Sub
+
+    Private Function Screen(key As String) As String
+        Return String.Format("Default.aspx?tabid={0}&ctl={1}&mid={2}", _a.TabId, key, _a.ModuleId)
+    End Function
+
+    ' The pack server lists the German pack of the module's package; the screen downloads it and has the
+    ' site's installer (called back over HTTP) put its resource file in place.
+    <Fact>
+    Public Sub LanguagesDownloadsAndInstallsTheChosenPack()
+        Dim url = "http://localhost:" & _a.Port & "/" & _a.Name & "/" & Screen("Languages")
+        Dim page = _a.Send(url, _a.Superuser)
+        Assert.True(page.Status = 200, page.Text)
+        Dim listed = _a.PostBack(url, _a.Superuser, page.Text, "Languages$ddLocale", "Languages$ddLocale=de-DE").Text
+        Dim pack = Regex.Match(listed, "name=""SelectedDownloads"" value=""([^""]*)""").Groups(1).Value
+        Assert.StartsWith("http://127.0.0.1:", pack)
+        Assert.EndsWith("|de-DE|Welnovel.DMX|06.06.01", pack)
+
+        Dim installed = Path.Combine(_a.Root, "008_WelnovelDNNModulesDMX", "src", "Admin", "App_LocalResources", "Languages.ascx.de-DE.resx")
+        Try
+            _a.PostBack(url, _a.Superuser, listed, "Languages$cmdDownload", "Languages$ddLocale=de-DE", "SelectedDownloads=" & pack)
+            For i = 1 To 60
+                If File.Exists(installed) Then Exit For
+                Threading.Thread.Sleep(500)
+            Next
+            Assert.Contains("Herunterladen und installieren", File.ReadAllText(installed))
+        Finally
+            File.Delete(installed)
+        End Try
+    End Sub
+
+    ' GenerateThumbnails finds the portal's thumbnail maker for a picture; emptying the recycle bin keeps
+    ' the file and its entry's description (.config, what Recover lists) in the graveyard.
+    <Fact>
+    Public Sub ScriptsMakeThumbnailsAndKeepHardDeletedEntriesInTheGraveyard()
+        Dim owner = UserController.GetUserByName(_a.PortalId, _a.Administrator).UserID
+        Dim run = Function(script As String) _a.Send(String.Format("DesktopModules/Welnovel/DMX/Admin/RunScriptExecute.aspx?PortalId={0}&TabId={1}&ModuleId={2}&Script={3}",
+                                                                   _a.PortalId, _a.TabId, _a.ModuleId, script), _a.Administrator).Text
+        Dim picture = _a.Site.AddFile(_a.PortalId, 0, "picture.png", Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mNk+M9QDwADhgGAWjR9awAAAABJRU5ErkJggg=="), owner)
+        Dim notes = _a.Site.AddFile(_a.PortalId, 0, "notes.txt", Encoding.UTF8.GetBytes("notes"), owner)
+
+        Assert.Contains("Processing picture.png (EntryId " & picture & ")", run("GenerateThumbnails"))
+        Dim thumbnail = Welnovel.DNN.Modules.DMX.Entities.Entries.EntriesController.GetEntry(_a.PortalId, picture).Thumbnail
+        Assert.True(File.Exists(_a.PortalFolder("Thumbnails", thumbnail)), thumbnail)
+
+        Using c As New NpgsqlConnection(Config.GetConnectionString())
+            c.Open()
+            Using cmd As New NpgsqlCommand("UPDATE dbo.dmx_entries SET deleted = 1 WHERE entryid = " & notes, c)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        Assert.Contains("Hard deleting entry " & notes, run("EmptyRecycleBin"))
+        Dim kept = Directory.GetFiles(_a.PortalFolder("Graveyard"), notes & "-*.config")
+        Assert.Single(kept)
+        Assert.Contains("<originalfilename>notes.txt</originalfilename>", File.ReadAllText(kept(0)))
+    End Sub
+
+    ' The command editor offers every control of the modules' folders.
+    <Fact>
+    Public Sub CommandEditorOffersTheModulesControls()
+        Dim page = _a.Send(Screen("Extensions"), _a.Administrator)
+        Dim adding = _a.PostBack(Screen("Extensions"), _a.Administrator, page.Text, "Extensions$cmdAdd")
+        Assert.Contains("<option value=""Welnovel/DMX/Apps/Mail.ascx"">DesktopModules/Welnovel/DMX/Apps/Mail.ascx</option>", adding.Text)
+    End Sub
+
+    ' A copy of the system template becomes the portal's own; the web.config screen is the host's only.
+    <Fact>
+    Public Sub ViewTemplateManagerCopiesTheSystemTemplateIntoThePortal()
+        Dim url = "Default.aspx?tabid=" & _a.TabId & "&Command=ViewTemplateEdit"
+        Dim page = _a.Send(url, _a.Administrator)
+        Assert.True(page.Status = 200, page.Text)
+        _a.PostBack(url, _a.Administrator, page.Text, "Dispatch$ViewTemplateEdit$cmdCopy", "Dispatch$ViewTemplateEdit$ddTemplates=[G]Default", "Dispatch$ViewTemplateEdit$txtCopy=mine")
+        Assert.True(File.Exists(_a.PortalFolder("ViewTemplates", "mine", "Entry.resources")))
+
+        Dim refused = _a.Send("Default.aspx?tabid=" & _a.TabId & "&Command=WebConfig", _a.Administrator)
+        Assert.Equal(500, refused.Status)
+        Assert.Contains("No Access", refused.Text)
+    End Sub
+
+    ' The maintenance task adds each month's old logs to the month's archive: an archive that exists
+    ' takes more files (and the files leave the log folder).
+    <Fact>
+    Public Sub AnExistingArchiveTakesMoreFiles()
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "admin" & Guid.NewGuid.ToString("N"))).FullName
+        Try
+            Dim zip = Path.Combine(folder, "2020-01.resources")
+            For Each name In {"first.log", "second.log"}
+                File.WriteAllText(Path.Combine(folder, name), name)
+                Compression.AddFilesToZip(zip, New List(Of String) From {Path.Combine(folder, name)}, folder, True)
+            Next
+            Using archive As New IO.Compression.ZipArchive(File.OpenRead(zip))
+                Assert.Equal({"first.log", "second.log"}, archive.Entries.Select(Function(e) e.FullName).ToArray())
+            End Using
+            Assert.False(File.Exists(Path.Combine(folder, "second.log")))
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+End Class
