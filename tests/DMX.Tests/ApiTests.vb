@@ -10,9 +10,9 @@ Imports Welnovel.DNN.Modules.DMX.Security.Permissions
 Imports Welnovel.DNN.Modules.DMX.Services.Mail
 Imports Xunit
 
-''' <summary>A portal of its own: roles, a registered user, a superuser and a folder.</summary>
+''' <summary>A portal of its own, reached at http://localhost:PORT/ (its own alias): roles, a registered user, a superuser and a folder.</summary>
 Public Class ApiPortal
-    Public ReadOnly PortalId As Integer, FolderId As Integer
+    Public ReadOnly PortalId As Integer, FolderId As Integer, Address As String
     Public ReadOnly Viewer As UserInfo, Stranger As UserInfo, Host As UserInfo
 
     Public Sub New()
@@ -23,6 +23,8 @@ Public Class ApiPortal
             Dim admins = Scalar(c, "INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Administrators') RETURNING RoleID", PortalId)
             Dim registered = Scalar(c, "INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Registered Users') RETURNING RoleID", PortalId)
             Scalar(c, "UPDATE dbo.Portals SET HomeDirectory = 'Portals/' || PortalID, AdministratorRoleId = @p1, RegisteredRoleId = @p2 WHERE PortalID = @p0 RETURNING PortalID", PortalId, admins, registered)
+            Address = "http://localhost:" & (20000 + PortalId) & "/"
+            Scalar(c, "INSERT INTO dbo.PortalAlias (PortalID, HTTPAlias) VALUES (@p0, @p1) RETURNING PortalID", PortalId, "localhost:" & (20000 + PortalId))
         End Using
         Viewer = NewUser(name & "-viewer", False)
         Stranger = NewUser(name & "-stranger", False)
@@ -62,7 +64,7 @@ Public Class ApiTests
     Private Function [Get](url As String, Optional user As UserInfo = Nothing, Optional headers As Dictionary(Of String, String) = Nothing) As SiteReply
         headers = If(headers, New Dictionary(Of String, String))
         If user IsNot Nothing Then headers("Cookie") = ApiSite.Site.SignIn(user.Username)
-        Return ApiSite.Site.Send("GET", Api & url & If(url.Contains("?"), "&", "?") & "PortalId=" & _portal.PortalId, headers)
+        Return ApiSite.Site.Send("GET", _portal.Address & Api & url & If(url.Contains("?"), "&", "?") & "PortalId=" & _portal.PortalId, headers)
     End Function
 
     <Fact>
@@ -142,7 +144,7 @@ Public Class ApiTests
                                     End Sub)
             Dim activate = Function(user As UserInfo)
                                Dim token = Guid.NewGuid.ToString("N")
-                               Return ApiSite.Site.Send("POST", Api & "Activation/Activate?PortalId=" & _portal.PortalId,
+                               Return ApiSite.Site.Send("POST", _portal.Address & Api & "Activation/Activate?PortalId=" & _portal.PortalId,
                                    New Dictionary(Of String, String) From {{"Content-Type", "application/json"}, {"RequestVerificationToken", token},
                                        {"Cookie", ApiSite.Site.SignIn(user.Username) & "; __RequestVerificationToken=" & token}},
                                    Encoding.UTF8.GetBytes("{""Email"":""buyer@example.com"",""Invoice"":""INV-1""}"))
