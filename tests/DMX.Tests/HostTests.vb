@@ -61,14 +61,9 @@ Public Class HostTests
         Assert.Equal(302, signedIn.Status)
         Dim cookie = New Dictionary(Of String, String) From {{"Cookie", Regex.Match(signedIn.Headers("Set-Cookie"), "\.DOTNETNUKE=[^;,]*").Value}}
 
-        ' On its first request in a portal the module registers its handlers in web.config, and ASP.NET
-        ' ends the application: that request may go unanswered, so the view is asked for again.
-        Dim view As SiteReply
-        Try
-            view = site.Send("GET", "Default.aspx", cookie)
-        Catch e As AppDomainUnloadedException
-            view = HostSite.Open("HostSite", "/" & name).Send("GET", "Default.aspx", cookie)
-        End Try
+        ' On its first request in a portal the module registers its handlers in web.config, which has them
+        ' already: the application goes on and answers.
+        Dim view = site.Send("GET", "Default.aspx", cookie)
         Assert.Equal(200, view.Status)
         Assert.Contains("Signed in as " & name & " admin", view.Text)
         Dim tree = Regex.Match(view.Text, "<div id=""Dispatch_AjaxTwoPanel_TreeView1"".*?</ul>", RegexOptions.Singleline).Value

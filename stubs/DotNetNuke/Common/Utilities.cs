@@ -136,8 +136,11 @@ namespace DotNetNuke.Common.Utilities
             return doc;
         }
 
+        // A document that changes nothing is not written: a write makes ASP.NET end the application, and
+        // under Mono that ends a request still running in it (the caller's) without an answer.
         public static void Save(XmlDocument config)
         {
+            if (File.Exists(ConfigFile) && Load().OuterXml == config.OuterXml) return;
             config.Save(ConfigFile);
         }
 
