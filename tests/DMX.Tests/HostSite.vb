@@ -63,12 +63,7 @@ Public Class HostSite
         config.Save(Path.Combine(web, "web.config"))
         Directory.CreateDirectory(Path.Combine(web, "DesktopModules", "Welnovel"))
         Process.Start("ln", String.Format("-s ""{0}"" ""{1}""", Path.Combine(root.FullName, "008_WelnovelDNNModulesDMX", "src"), Path.Combine(web, "DesktopModules", "Welnovel", "DMX"))).WaitForExit()
-        Return Open(name, virtualPath)
-    End Function
-
-    ''' <summary>Starts the laid-out site (again: ASP.NET ends the application when its web.config changes).</summary>
-    Public Shared Function Open(name As String, Optional virtualPath As String = "/") As HostSite
-        Return CType(ApplicationHost.CreateApplicationHost(GetType(HostSite), virtualPath, Folder(name)), HostSite)
+        Return CType(ApplicationHost.CreateApplicationHost(GetType(HostSite), virtualPath, web), HostSite)
     End Function
 
     Public Shared Sub Delete(name As String)
@@ -89,8 +84,18 @@ Public Class HostSite
         ' rest is path info; a path without one (a Web API route) is all file.
         Dim file = Regex.Match(address.AbsolutePath, "^.*?/[^/]*\.[^/]*(?=/|$)").Value
         Dim request As New WorkerRequest(method, address, If(file = "", address.AbsolutePath, file), If(headers, New Dictionary(Of String, String)), If(body, New Byte() {}))
-        HttpRuntime.ProcessRequest(request)
-        If Not request.Done.Wait(TimeSpan.FromMinutes(2)) Then Throw New TimeoutException(url)
+        ' On a thread of its own, so that a request that never ends fails the test instead of hanging it.
+        Dim failure As Exception = Nothing
+        ThreadPool.QueueUserWorkItem(Sub(state)
+                                         Try
+                                             HttpRuntime.ProcessRequest(request)
+                                         Catch e As Exception
+                                             failure = e
+                                             request.Done.Set()
+                                         End Try
+                                     End Sub)
+        If Not request.Done.Wait(TimeSpan.FromMinutes(1)) Then Throw New TimeoutException(method & " " & url & ": no answer within a minute")
+        If failure IsNot Nothing Then Throw New InvalidOperationException(method & " " & url, failure)
         Return request.Reply
     End Function
 
