@@ -26,6 +26,6 @@ fi
 dotnet build DMX.sln -nologo -clp:ErrorsOnly
 rm -rf .build/test-results
 # The S3 stand-in the storage tests use: moto_server on 127.0.0.1:5055, stopped when the script ends.
-moto_server -H 127.0.0.1 -p 5055 >/dev/null 2>&1 & moto=$!; trap 'kill $moto 2>/dev/null' EXIT
+moto_server -H 127.0.0.1 -p 5055 >/dev/null 2>&1 & moto=$!; trap 'kill $moto 2>/dev/null || true' EXIT
 for _ in $(seq 50); do curl -s -o /dev/null http://127.0.0.1:5055/ && break; sleep 0.2; done
 dotnet test DMX.sln --no-build -nologo --logger "trx;LogFileName=results.trx" --results-directory .build/test-results
