@@ -30,9 +30,9 @@ End Class
 ''' AppDomain, each request through the whole pipeline. Its folder (under the test output folder) holds
 ''' example/web.config with the settings a test adds and without the scheduler (its timer would run the
 ''' module's tasks against the shared database while tests run), example/Default.aspx (the DNN stand-in's
-''' host page), bin with the assemblies of the test output folder, and the module's web folder at
-''' ~/DesktopModules/Welnovel/DMX. A portal is reached through its alias: localhost:port, or localhost/name
-''' for the application /name.
+''' host page) and Install/Install.aspx (its resource pack installer), bin with the assemblies of the test
+''' output folder, and the module's web folder at ~/DesktopModules/Welnovel/DMX. A portal is reached
+''' through its alias: localhost:port, or localhost/name for the application /name.
 ''' </summary>
 Public Class HostSite
     Inherits MarshalByRefObject
@@ -54,21 +54,20 @@ Public Class HostSite
             IO.File.Copy(file, Path.Combine(bin, Path.GetFileName(file)))
         Next
         IO.File.Copy(Path.Combine(root.FullName, "example", "Default.aspx"), Path.Combine(web, "Default.aspx"))
+        Directory.CreateDirectory(Path.Combine(web, "Install", "Language"))
+        IO.File.Copy(Path.Combine(root.FullName, "example", "Install", "Install.aspx"), Path.Combine(web, "Install", "Install.aspx"))
         Dim config = XDocument.Load(Path.Combine(root.FullName, "example", "web.config"))
         config.Descendants("add").Where(Function(a) CStr(a.Attribute("name")) = "Scheduler").Remove()
         If appSettings IsNot Nothing Then
-            config.Root.Element("connectionStrings").AddAfterSelf(New XElement("appSettings",
-                appSettings.Select(Function(s) New XElement("add", New XAttribute("key", s.Key), New XAttribute("value", s.Value)))))
+            ' The test's settings take the place of the example's settings of the same keys.
+            Dim settings = config.Root.Element("appSettings")
+            settings.Elements("add").Where(Function(a) appSettings.ContainsKey(CStr(a.Attribute("key")))).Remove()
+            settings.Add(appSettings.Select(Function(s) New XElement("add", New XAttribute("key", s.Key), New XAttribute("value", s.Value))))
         End If
         config.Save(Path.Combine(web, "web.config"))
         Directory.CreateDirectory(Path.Combine(web, "DesktopModules", "Welnovel"))
         Process.Start("ln", String.Format("-s ""{0}"" ""{1}""", Path.Combine(root.FullName, "008_WelnovelDNNModulesDMX", "src"), Path.Combine(web, "DesktopModules", "Welnovel", "DMX"))).WaitForExit()
-        Return Open(name, virtualPath)
-    End Function
-
-    ''' <summary>Starts the laid-out site (again: ASP.NET ends the application when its web.config changes).</summary>
-    Public Shared Function Open(name As String, Optional virtualPath As String = "/") As HostSite
-        Return CType(ApplicationHost.CreateApplicationHost(GetType(HostSite), virtualPath, Folder(name)), HostSite)
+        Return CType(ApplicationHost.CreateApplicationHost(GetType(HostSite), virtualPath, web), HostSite)
     End Function
 
     Public Shared Sub Delete(name As String)
@@ -89,8 +88,18 @@ Public Class HostSite
         ' rest is path info; a path without one (a Web API route) is all file.
         Dim file = Regex.Match(address.AbsolutePath, "^.*?/[^/]*\.[^/]*(?=/|$)").Value
         Dim request As New WorkerRequest(method, address, If(file = "", address.AbsolutePath, file), If(headers, New Dictionary(Of String, String)), If(body, New Byte() {}))
-        HttpRuntime.ProcessRequest(request)
-        If Not request.Done.Wait(TimeSpan.FromMinutes(2)) Then Throw New TimeoutException(url)
+        ' On a thread of its own, so that a request that never ends fails the test instead of hanging it.
+        Dim failure As Exception = Nothing
+        ThreadPool.QueueUserWorkItem(Sub(state)
+                                         Try
+                                             HttpRuntime.ProcessRequest(request)
+                                         Catch e As Exception
+                                             failure = e
+                                             request.Done.Set()
+                                         End Try
+                                     End Sub)
+        If Not request.Done.Wait(TimeSpan.FromMinutes(1)) Then Throw New TimeoutException(method & " " & url & ": no answer within a minute")
+        If failure IsNot Nothing Then Throw New InvalidOperationException(method & " " & url, failure)
         Return request.Reply
     End Function
 

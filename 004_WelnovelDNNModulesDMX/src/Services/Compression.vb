@@ -193,7 +193,9 @@ Public Class Compression
                         For Each ze In y.Entries
                             If Not files.Contains(ze.FullName) Then
                                 Dim zeOut As ZipArchiveEntry = z.CreateEntry(ze.FullName)
-                                Common.Globals.CopyBigStream(ze.Open, zeOut.Open)
+                                Using zeStream As Stream = zeOut.Open
+                                    Common.Globals.CopyBigStream(ze.Open, zeStream)
+                                End Using
                             End If
                         Next
                     End Using
@@ -417,6 +419,7 @@ Public Class Compression
                                 z.ExtractToFile(fn)
 
                                 Dim newEntry As New EntryInfo With {
+                                    .PortalId = portalId,
                                     .CollectionId = targetCollectionId,
                                     .Created = DateAndTime.Now
                                     }
