@@ -3,7 +3,7 @@
 # Installs what is missing (Debian packages), starts PostgreSQL and applies the schemas (build.sh's own
 # database lines) and the seed, builds DMX.sln, lays out the site (assemblies in bin, the module's web
 # folder as ~/DesktopModules/Welnovel/DMX, jQuery from npm), starts a local SMTP sink, the stand-ins of the
-# licence and language-pack servers (standins.py), the Mono FastCGI server and nginx on 127.0.0.1, and
+# licence and language-pack servers (stubs/Servers), the Mono FastCGI server and nginx on 127.0.0.1, and
 # prints the address.
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
@@ -64,8 +64,8 @@ fi
 
 # The licence server and the language-pack server can't be had: their stand-ins answer on 127.0.0.1:8099
 # (web.config's appSettings DMX_LicenseServer and DMX_LanguagePackServer).
-nohup python3 "$here/standins.py" 8099 >"$logs/standins.log" 2>&1 &
-echo $! >"$run/standins.pid"
+nohup mono "$root/stubs/Servers/bin/Debug/Servers.exe" 8099 "$here/packs" >"$logs/servers.log" 2>&1 &
+echo $! >"$run/servers.pid"
 
 nohup fastcgi-mono-server4 --applications=/:"$here" --socket=tcp:"$fastcgi" >"$logs/fastcgi.log" 2>&1 &
 echo $! >"$run/fastcgi.pid"

@@ -3,7 +3,7 @@
 # when start.sh was the one that started it.
 here=$(cd "$(dirname "$0")" && pwd)
 run=$here/run
-for name in nginx fastcgi smtp standins; do
+for name in nginx fastcgi smtp servers; do
   pidfile=$run/$name.pid
   [ -f "$pidfile" ] || continue
   pid=$(cat "$pidfile")
