@@ -13,7 +13,7 @@ Imports Xunit
 ''' The administration screens of a portal of their own (HostTests.AddPortal: its administrator, a tab with
 ''' the module), also at the alias localhost:port/name, whose requests a listener hands to the site, so the
 ''' module can call its own site back; German as a second language; a superuser; the stand-in servers of
-''' example/standins.py, the language-pack server's address in the site's settings. The portal counts as
+''' stubs/Servers (example/packs) in-process, the pack server's address in the site's settings. The portal counts as
 ''' prepared (the schema gave it its rows), so the module's first view leaves web.config as it is.
 ''' </summary>
 Public Class AdminSite
@@ -23,7 +23,7 @@ Public Class AdminSite
     Public ReadOnly Root As String, PortalId, TabId, ModuleId, Port As Integer
     Public ReadOnly Superuser As String = Name & "-host", Administrator As String = Name & "-admin"
     Public ReadOnly Site As HostSite
-    Private ReadOnly _standins As Process, _bridge As New HttpListener
+    Private ReadOnly _servers As HttpListener, _bridge As New HttpListener
 
     Public Sub New()
         Dim folder = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
@@ -53,7 +53,7 @@ Public Class AdminSite
         Assert.Equal(DotNetNuke.Security.Membership.UserCreateStatus.Success, UserController.CreateUser(host))
 
         Dim packPort = FreePort()
-        _standins = Process.Start(New ProcessStartInfo("python3", String.Format("""{0}"" {1}", Path.Combine(Root, "example", "standins.py"), packPort)) With {.UseShellExecute = False})
+        _servers = Servers.Program.Start(packPort, Path.Combine(Root, "example", "packs"))
         Site = HostSite.Start("AdminSite", "/" & Name, New Dictionary(Of String, String) From {{"DMX_LanguagePackServer", "http://127.0.0.1:" & packPort}})
         _bridge.Prefixes.Add("http://*:" & Port & "/")
         _bridge.Start()
@@ -109,7 +109,7 @@ Public Class AdminSite
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _bridge.Close()
-        If Not _standins.HasExited Then _standins.Kill()
+        _servers.Close()
     End Sub
 End Class
 
