@@ -1,13 +1,17 @@
 // Stand-in for DotNetNuke.Services.FileSystem (DNN host): the folder provider base a module's storage plugs
-// into, folder mappings with their settings (dbo.FolderMappings/FolderMappingsSettings), file/folder
-// descriptions; only the members the module calls.
+// into (providers registered in web.config's <dotnetnuke><folder>), folder mappings with their settings
+// (dbo.FolderMappings/FolderMappingsSettings), the folders on them (dbo.Folders), and the folder and file
+// managers' calls that list, read and add files through a folder's provider; only the members the module calls.
 using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Data;
 using System.IO;
+using System.Linq;
 using DotNetNuke.ComponentModel;
 using DotNetNuke.Data;
+using DotNetNuke.Framework;
+using DotNetNuke.Framework.Providers;
 
 namespace DotNetNuke.Services.FileSystem
 {
@@ -27,6 +31,26 @@ namespace DotNetNuke.Services.FileSystem
         string Folder { get; }
         int FolderId { get; }
         int FolderMappingID { get; }
+    }
+
+    // A folder of a portal as dbo.Folders holds it: its path ("Name/Sub/") and the mapping whose provider serves it.
+    public class FolderInfo : IFolderInfo
+    {
+        public int FolderID { get; set; } = -1;
+        public int PortalID { get; set; } = -1;
+        public string FolderPath { get; set; } = "";
+        public int FolderMappingID { get; set; } = -1;
+    }
+
+    // A file of a folder as its provider lists it (the stand-in keeps no file records).
+    public class FileInfo : IFileInfo
+    {
+        public int FileId { get; set; } = -1;
+        public int PortalId { get; set; } = -1;
+        public string FileName { get; set; } = "";
+        public string Folder { get; set; } = "";
+        public int FolderId { get; set; } = -1;
+        public int FolderMappingID { get; set; } = -1;
     }
 
     public class FolderMappingInfo
@@ -55,12 +79,22 @@ namespace DotNetNuke.Services.FileSystem
 
     public interface IFolderMappingController
     {
+        int AddFolderMapping(FolderMappingInfo objFolderMapping);
         FolderMappingInfo GetFolderMapping(int folderMappingID);
         void UpdateFolderMapping(FolderMappingInfo objFolderMapping);
     }
 
     public class FolderMappingController : ComponentBase<IFolderMappingController, FolderMappingController>, IFolderMappingController
     {
+        // Stores a new mapping (and its settings); returns its id.
+        public int AddFolderMapping(FolderMappingInfo objFolderMapping)
+        {
+            objFolderMapping.FolderMappingID = Convert.ToInt32(Db.Scalar("INSERT INTO dbo.FolderMappings (PortalID, MappingName, FolderProviderType) VALUES (@Portal, @Name, @Type) RETURNING FolderMappingID",
+                "@Portal", objFolderMapping.PortalID, "@Name", objFolderMapping.MappingName, "@Type", objFolderMapping.FolderProviderType));
+            UpdateFolderMapping(objFolderMapping);
+            return objFolderMapping.FolderMappingID;
+        }
+
         public FolderMappingInfo GetFolderMapping(int folderMappingID)
         {
             return Db.First("SELECT * FROM dbo.FolderMappings WHERE FolderMappingID = @ID",
@@ -86,6 +120,19 @@ namespace DotNetNuke.Services.FileSystem
     // What a folder provider does for the folders of its mappings.
     public abstract class FolderProvider
     {
+        // A new instance of the provider registered under that name in <dotnetnuke><folder><providers>.
+        public static FolderProvider Instance(string friendlyName)
+        {
+            var provider = ProviderConfiguration.GetProviderConfiguration("folder")?.Providers[friendlyName] as Provider;
+            if (provider == null) throw new ArgumentException("No folder provider " + friendlyName + " in <dotnetnuke><folder>");
+            return (FolderProvider)Reflection.CreateObject(provider.Type, friendlyName);
+        }
+
+        internal static FolderProvider Of(int folderMappingId)
+        {
+            return Instance(FolderMappingController.Instance.GetFolderMapping(folderMappingId).FolderProviderType);
+        }
+
         public virtual bool IsStorageSecure => false;
         public virtual bool SupportsFileAttributes() => false;
         public virtual FileAttributes? GetFileAttributes(IFileInfo file) => null;
@@ -110,6 +157,73 @@ namespace DotNetNuke.Services.FileSystem
         public abstract void RenameFolder(IFolderInfo folder, string newFolderName);
         public abstract void UpdateFile(IFileInfo file, Stream content);
         public abstract void UpdateFile(IFolderInfo folder, string fileName, Stream content);
+    }
+
+    public interface IFolderManager
+    {
+        IFolderInfo AddFolder(FolderMappingInfo folderMapping, string folderPath);
+        IFolderInfo GetFolder(int portalId, string folderPath);
+        IEnumerable<IFileInfo> GetFiles(IFolderInfo folder);
+    }
+
+    // The folders of a portal: each on a mapping, its files those its mapping's provider lists.
+    public class FolderManager : ComponentBase<IFolderManager, FolderManager>, IFolderManager
+    {
+        // "a\b" and "a/b/" both become "a/b/" ("" stays "").
+        private static string FolderPath(string folderPath)
+        {
+            var path = (folderPath ?? "").Replace('\\', '/').Trim('/');
+            return path == "" ? "" : path + "/";
+        }
+
+        // The provider makes the folder unless it has it already; then the folder is recorded on the mapping.
+        public IFolderInfo AddFolder(FolderMappingInfo folderMapping, string folderPath)
+        {
+            folderPath = FolderPath(folderPath);
+            var provider = FolderProvider.Instance(folderMapping.FolderProviderType);
+            if (!provider.FolderExists(folderPath, folderMapping)) provider.AddFolder(folderPath, folderMapping);
+            Db.Execute("INSERT INTO dbo.Folders (PortalID, FolderPath, FolderMappingID) VALUES (@Portal, @Path, @Mapping)",
+                "@Portal", folderMapping.PortalID, "@Path", folderPath, "@Mapping", folderMapping.FolderMappingID);
+            return GetFolder(folderMapping.PortalID, folderPath);
+        }
+
+        public IFolderInfo GetFolder(int portalId, string folderPath)
+        {
+            return Db.First("SELECT * FROM dbo.Folders WHERE PortalID = @Portal AND FolderPath = @Path",
+                r => new FolderInfo { FolderID = Db.Int(r, "FolderID"), PortalID = Db.Int(r, "PortalID"), FolderPath = Db.Str(r, "FolderPath"), FolderMappingID = Db.Int(r, "FolderMappingID") },
+                "@Portal", portalId, "@Path", FolderPath(folderPath));
+        }
+
+        public IEnumerable<IFileInfo> GetFiles(IFolderInfo folder)
+        {
+            return FolderProvider.Of(folder.FolderMappingID).GetFiles(folder).Select(name => FileManager.File(folder, name)).ToList();
+        }
+    }
+
+    public interface IFileManager
+    {
+        IFileInfo AddFile(IFolderInfo folder, string fileName, Stream fileContent);
+        Stream GetFileContent(IFileInfo file);
+    }
+
+    // The files of a folder, read and added through its mapping's provider.
+    public class FileManager : ComponentBase<IFileManager, FileManager>, IFileManager
+    {
+        internal static IFileInfo File(IFolderInfo folder, string fileName)
+        {
+            return new FileInfo { PortalId = folder.PortalID, FileName = fileName, Folder = folder.FolderPath, FolderId = folder.FolderID, FolderMappingID = folder.FolderMappingID };
+        }
+
+        public IFileInfo AddFile(IFolderInfo folder, string fileName, Stream fileContent)
+        {
+            FolderProvider.Of(folder.FolderMappingID).AddFile(folder, fileName, fileContent);
+            return File(folder, fileName);
+        }
+
+        public Stream GetFileContent(IFileInfo file)
+        {
+            return FolderProvider.Of(file.FolderMappingID).GetFileStream(file);
+        }
     }
 
     // The settings panel of a folder mapping: loads and saves the mapping's settings.
