@@ -11,7 +11,6 @@ using System.Linq;
 using System.Net;
 using System.Security;
 using System.Text;
-using System.Web;
 using System.Xml;
 
 namespace Servers {
@@ -29,14 +28,18 @@ namespace Servers {
             return folder.StartsWith(_packs + Path.DirectorySeparatorChar) && Directory.Exists(folder) ? folder : null;
         }
 
+        static string Unescape(string text) => Uri.UnescapeDataString(text.Replace('+', ' '));
+
         public byte[] List(HttpListenerRequest request, out string contentType) {
             string posted;
             using (var reader = new StreamReader(request.InputStream, Encoding.UTF8)) posted = reader.ReadToEnd();
-            var form = HttpUtility.ParseQueryString(posted, Encoding.UTF8);
-            var locale = form["locale"] ?? "";
+            // Not through HttpUtility: under Mono it puts the web configuration in place of the hosting program's.
+            var form = posted.Split('&').Select(field => field.Split(new[] { '=' }, 2))
+                .ToLookup(field => Unescape(field[0]), field => field.Length > 1 ? Unescape(field[1]) : "");
+            var locale = form["locale"].FirstOrDefault() ?? "";
             var objects = new XmlDocument { XmlResolver = null };
             try {
-                objects.LoadXml(form["objects"] ?? "");
+                objects.LoadXml(form["objects"].FirstOrDefault() ?? "");
             } catch (XmlException) {
                 objects = null;
             }
