@@ -72,7 +72,7 @@ Namespace Common
                 root = Globals.EnsureEndsWith(Settings.PortalSettings.GetPortalSettings(PortalId).HomeDirectoryPath, "/") & "DMX/"
             End If
             Dim folder As String = FolderName(PathType)
-            Return Urls.CorrectUrl(root & If(folder = "", "", folder & "/"))
+            Return Urls.SiteUrl(root & If(folder = "", "", folder & "/"))
         End Function
 
         Public Shared ReadOnly Property HostLogMapPath() As String
@@ -88,7 +88,7 @@ Namespace Common
 
         ''' <summary>The download address of the module's web API.</summary>
         Public Shared Function DownloadPath(ByVal PortalId As Integer) As String
-            Return Urls.CorrectUrl(Globals.glbDownloadAspx)
+            Return Urls.SiteUrl(Globals.glbDownloadAspx)
         End Function
 
         ''' <summary>A download address with {0} for the tab id and {1} for the entry id.</summary>

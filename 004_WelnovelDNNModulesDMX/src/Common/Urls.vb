@@ -5,8 +5,17 @@ Namespace Common
     ''' <summary>Building the addresses of the module's pages and files.</summary>
     Public Class Urls
 
-        ''' <summary>Resolves an application-relative ("~/") address against the site root.</summary>
+        ''' <summary>
+        ''' The full address (scheme and host of the current request) of an address of the site ("~/…" or
+        ''' "/…"), as links need it that leave the page: a mailed download link, the installer's call of the site.
+        ''' </summary>
         Public Shared Function CorrectUrl(ByVal url As String) As String
+            If url Is Nothing Then Return url
+            Return ResolveServerUrl(url)
+        End Function
+
+        ''' <summary>Resolves an application-relative ("~/") address against the site root; others stay as they are.</summary>
+        Public Shared Function SiteUrl(ByVal url As String) As String
             If url Is Nothing Then Return url
             If url.StartsWith("~") Then
                 Dim appPath As String = DotNetNuke.Common.Globals.ApplicationPath
@@ -17,14 +26,14 @@ Namespace Common
 
         ''' <summary>An address of the site given relative to its root, e.g. "DesktopModules/x.aspx".</summary>
         Public Shared Function PortalUrl(ByVal path As String) As String
-            Return CorrectUrl("~/" & path.TrimStart("/"c))
+            Return SiteUrl("~/" & path.TrimStart("/"c))
         End Function
 
         ''' <summary>The address with scheme and host of the current request.</summary>
         Public Shared Function ResolveServerUrl(ByVal url As String) As String
             If url.Contains("://") Then Return url
             Dim requestUrl As Uri = HttpContext.Current.Request.Url
-            Return requestUrl.GetLeftPart(UriPartial.Authority) & CorrectUrl(url)
+            Return requestUrl.GetLeftPart(UriPartial.Authority) & SiteUrl(url)
         End Function
 
         ''' <summary>

@@ -296,7 +296,7 @@ Partial Public Class Mail
         End If
         docMailer.Subject = txtSubject.Text.Trim
         docMailer.Body = HttpUtility.HtmlDecode(txtBody.Text)
-        docMailer.DownloadUrl = Urls.ResolveServerUrl("~/DesktopModules/Welnovel/DMX/API/Entries/Download")
+        docMailer.DownloadUrl = Urls.CorrectUrl("~/DesktopModules/Welnovel/DMX/API/Entries/Download")
         docMailer.ReplaceTokens = chkReplaceTokens.Checked
 
         Select Case ddSendMethod.SelectedValue

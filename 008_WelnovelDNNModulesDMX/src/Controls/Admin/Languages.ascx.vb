@@ -106,7 +106,7 @@ Namespace Controls.Admin
 
         Private Sub cmdDownload_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdDownload.Click
             If File.Exists(ReportFile) Then File.Delete(ReportFile)
-            Dim installer As New PackInstaller(InstallList, ReportFile, Urls.ResolveServerUrl(ResolveUrl("~/Install/Install.aspx?mode=installresources")))
+            Dim installer As New PackInstaller(InstallList, ReportFile, Urls.CorrectUrl(ResolveUrl("~/Install/Install.aspx?mode=installresources")))
 
             If (Request.Params("SelectedDownloads") IsNot Nothing) Then
                 Dim lookups As String() = Request.Params("SelectedDownloads").Split(New Char() {","c})
