@@ -35,14 +35,14 @@ INSERT INTO dbo.Tabs (PortalID, TabName, Title)
 SELECT 0, 'Documents', 'Documents'
 WHERE NOT EXISTS (SELECT 1 FROM dbo.Tabs WHERE PortalID = 0 AND TabName = 'Documents');
 INSERT INTO dbo.DesktopModules (ModuleName, FriendlyName, FolderName, Description, Version, BusinessControllerClass)
-VALUES ('Welnovel\DMX', 'Document Exchange', 'Welnovel/DMX', 'Document management', '06.06.01',
+VALUES ('Welnovel\DMX', 'DMX', 'Welnovel/DMX', 'Document management', '06.06.01',
         'Welnovel.DNN.Modules.DMX.Framework.ModuleController, Welnovel.DNN.Modules.DMX.Core')
 ON CONFLICT (ModuleName) DO UPDATE SET FriendlyName = EXCLUDED.FriendlyName, Description = EXCLUDED.Description,
     Version = EXCLUDED.Version, BusinessControllerClass = EXCLUDED.BusinessControllerClass
 WHERE dbo.DesktopModules.BusinessControllerClass IS NULL;
 -- The module's installed package (the language-pack screen asks the pack server for packs of packages by Welnovel).
 INSERT INTO dbo.Packages (Name, FriendlyName, PackageType, Version, Owner, Organization)
-SELECT 'Welnovel.DMX', 'Document Exchange', 'Module', '06.06.01', 'Welnovel', 'Welnovel'
+SELECT 'Welnovel.DMX', 'DMX', 'Module', '06.06.01', 'Welnovel', 'Welnovel'
 WHERE NOT EXISTS (SELECT 1 FROM dbo.Packages WHERE Name = 'Welnovel.DMX');
 INSERT INTO dbo.ModuleDefinitions (DesktopModuleID, FriendlyName)
 SELECT DesktopModuleID, 'Welnovel\DMX' FROM dbo.DesktopModules d

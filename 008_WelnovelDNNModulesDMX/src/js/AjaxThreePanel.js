@@ -1,4 +1,4 @@
-/* Document Exchange: the three-panel view (tree, list, details). hidStuff starts with the panel sizes
+/* DMX: the three-panel view (tree, list, details). hidStuff starts with the panel sizes
    "treeWidth|treeHeight|listWidth|listHeight|detailsWidth|detailsHeight". The details pane follows the
    selection: DetailsCallBack renders Controls/Details.ascx for the node or entry. The rest is in
    js/dmx.ajaxui.js. */

@@ -1,4 +1,4 @@
-/* Document Exchange: the two-panel view (tree and list). hidStuff starts with the panel sizes
+/* DMX: the two-panel view (tree and list). hidStuff starts with the panel sizes
    "treeWidth|treeHeight|listWidth|listHeight"; the heights are applied to the tree and the list.
    Everything else is in js/dmx.ajaxui.js. */
 dmxViewHooks.init = function (stuff) {

@@ -1,4 +1,4 @@
-/* Document Exchange: editing the category tree (Admin/Categories.ascx). Each node's value holds its names
+/* DMX: editing the category tree (Admin/Categories.ascx). Each node's value holds its names
    per language as {"category": {"CategoryId": "12", "en_US": "Name", …}}; the tree goes back to the server
    on Update, which adds, renames, moves and deletes categories to match it. */
 var dmxCatCount = 0;

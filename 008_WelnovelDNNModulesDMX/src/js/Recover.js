@@ -1,4 +1,4 @@
-/* Document Exchange: recovering deleted entries (Admin/Recover.ascx). Ticking a deleted folder ticks what
+/* DMX: recovering deleted entries (Admin/Recover.ascx). Ticking a deleted folder ticks what
    was deleted with it, so the folder comes back with its contents; the checks go back on Recover. */
 function dmxRecoverCheck(sender, args) {
     var checked = args.node.get_checked();

@@ -1,4 +1,4 @@
-/* Document Exchange: editing view template files (Admin/ViewTemplateEdit.ascx). ContentCallBack loads a
+/* DMX: editing view template files (Admin/ViewTemplateEdit.ascx). ContentCallBack loads a
    file of the template into the text box, SaveCallBack writes it back; both take (template, file). */
 var dmxTemplateChanged = false;
 

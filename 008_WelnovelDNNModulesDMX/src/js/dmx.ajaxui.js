@@ -1,4 +1,4 @@
-/* Document Exchange: client side of the tree/grid views (Views/AjaxTwoPanel.ascx, Views/AjaxThreePanel.ascx).
+/* DMX: client side of the tree/grid views (Views/AjaxTwoPanel.ascx, Views/AjaxThreePanel.ascx).
    The markup calls dmxAjaxView({...}) with the client ids of its controls; the menus (Resources/DefaultMenus)
    call dmxMenu('command') and dmxAdmin('ControlKey'); the ComponentArt client events name the dmx* handlers
    below. Server side: the view's callbacks (tree, grid, menus, CommandCallBack, ViewCallBack). */

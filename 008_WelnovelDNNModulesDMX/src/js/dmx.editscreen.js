@@ -1,4 +1,4 @@
-/* Document Exchange: edit screen details (Controls/EditCoreMetaData.ascx). The visibility period is kept
+/* DMX: edit screen details (Controls/EditCoreMetaData.ascx). The visibility period is kept
    in two hidden fields ("yyyy-MM-dd HH:mm:ssZ"); this shows them as two date boxes and writes the chosen
    dates back, an empty box meaning "no limit". */
 window.addEventListener('load', function () {

@@ -1,4 +1,4 @@
-/* Document Exchange: the default upload control (Providers/UploadProviders/JsUploadProvider/Upload.ascx).
+/* DMX: the default upload control (Providers/UploadProviders/JsUploadProvider/Upload.ascx).
    Files chosen or dropped go one by one to the module's Web API (API/BlueImp/UploadFile) with the jQuery
    File Upload plugin, all under one upload id; the id travels with the page's next postback (field
    "uploadid"), where the control turns the uploaded files into the new entries. Each request names the

@@ -1,4 +1,4 @@
-/* Document Exchange: license screen (Admin/License.ascx). Activate posts the account and invoice to the
+/* DMX: license screen (Admin/License.ascx). Activate posts the account and invoice to the
    module's Web API (API/Activation/Activate), which asks the license server and stores the license it
    returns; the answer is the license, whose status message is shown. */
 jQuery(function ($) {

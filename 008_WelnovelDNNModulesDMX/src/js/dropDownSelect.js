@@ -1,4 +1,4 @@
-/* Document Exchange: category drop-down (Controls/CategoryDropDownSelect.ascx). Choosing a category in the
+/* DMX: category drop-down (Controls/CategoryDropDownSelect.ascx). Choosing a category in the
    tree puts its node id ("cat12") into the hidden text box the server reads and its name into the box. */
 function dmxDropDownParts(treeId) {
     var prefix = treeId.replace(/tvCategories$/, '');

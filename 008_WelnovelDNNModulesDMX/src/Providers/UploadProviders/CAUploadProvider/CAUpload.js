@@ -1,4 +1,4 @@
-/* Document Exchange: ComponentArt upload screen (Providers/UploadProviders/CAUploadProvider/Upload.ascx).
+/* DMX: ComponentArt upload screen (Providers/UploadProviders/CAUploadProvider/Upload.ascx).
    The chosen files go up with the page's postback, where the control stores them; Upload presses the
    edit screen's Next button (or submits the form when there is none). */
 function dmxCAUploadStart(nextButtonId) {
