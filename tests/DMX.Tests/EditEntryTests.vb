@@ -12,16 +12,13 @@ Imports Xunit
 ''' <summary>
 ''' Creating and editing entries as the administrator does it through the host page (the edit wizard,
 ''' the jQuery uploader's Web API, the view's commands, the recover screen), and the approval rule of
-''' the download, on a portal of its own (ServicePortal) with every file type allowed, on a site of its
-''' own (the module's first view rewrites the site's web.config, which restarts the application).
+''' the download, on a portal of its own (ServicePortal) with every file type allowed.
 ''' </summary>
 Public Class EditEntryTests
     Implements IClassFixture(Of ServicePortal)
 
     Private ReadOnly _portal As ServicePortal
     Private Const Wizard As String = "Default.aspx?Command=Core_Edit&CollectionId="
-
-    Private Shared _site As HostSite
 
     Public Sub New(portal As ServicePortal)
         _portal = portal
@@ -32,22 +29,10 @@ Public Class EditEntryTests
         ' As the module settings screen stores "no root category".
         Dim modules As New DotNetNuke.Entities.Modules.ModuleController()
         modules.UpdateModuleSetting(portal.ModuleId, "CategoryRootId", "-1")
-        If _site Is Nothing Then
-            Dim started = HostSite.Start("EditSite")
-            Try
-                started.Send("GET", "http://localhost:" & portal.Port & "/Default.aspx", New Dictionary(Of String, String) From {{"Cookie", started.SignIn(portal.Admin.Username)}})
-            Catch e As AppDomainUnloadedException
-            End Try
-            _site = HostSite.Open("EditSite")
-        End If
     End Sub
 
-    Private Function Send(method As String, url As String, Optional headers As Dictionary(Of String, String) = Nothing, Optional body As Byte() = Nothing) As SiteReply
-        Return _site.Send(method, "http://localhost:" & _portal.Port & "/" & url, headers, body)
-    End Function
-
     Private Function Cookie(Optional user As DotNetNuke.Entities.Users.UserInfo = Nothing) As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String) From {{"Cookie", _site.SignIn(If(user, _portal.Admin).Username)}}
+        Return New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(If(user, _portal.Admin).Username)}}
     End Function
 
     Private Shared Function Attr(tag As String, name As String) As String
@@ -82,7 +67,7 @@ Public Class EditEntryTests
         form("__EVENTTARGET") = target
         Dim headers = Cookie()
         headers("Content-Type") = "application/x-www-form-urlencoded"
-        Return Send("POST", url, headers, Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value)))))
+        Return _portal.Send("POST", url, headers, Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value)))))
     End Function
 
     ' The jQuery uploader's request: the file to API/BlueImp/UploadFile under the upload id, for the folder.
@@ -96,7 +81,7 @@ Public Class EditEntryTests
                        "collectionId=" & _portal.InboxId, "ModuleId=" & _portal.ModuleId}
             headers(h.Split("="c)(0)) = h.Substring(h.IndexOf("="c) + 1)
         Next
-        Dim reply = Send("POST", "DesktopModules/Welnovel/DMX/API/BlueImp/UploadFile", headers, head.Concat(content).Concat(Encoding.UTF8.GetBytes(vbCrLf & "--" & boundary & "--" & vbCrLf)).ToArray())
+        Dim reply = _portal.Send("POST", "DesktopModules/Welnovel/DMX/API/BlueImp/UploadFile", headers, head.Concat(content).Concat(Encoding.UTF8.GetBytes(vbCrLf & "--" & boundary & "--" & vbCrLf)).ToArray())
         Assert.True(reply.Status = 200 AndAlso reply.Text.Contains(fileName), reply.Text)
     End Sub
 
@@ -104,7 +89,7 @@ Public Class EditEntryTests
     Private Function UploadedStep(fileName As String, content As Byte()) As String
         Dim uploadId = "upl" & Guid.NewGuid().ToString("N")
         UploadToTheApi(uploadId, fileName, content)
-        Dim first = Send("GET", Wizard & _portal.InboxId, Cookie()).Text
+        Dim first = _portal.Send("GET", Wizard & _portal.InboxId, Cookie()).Text
         Dim second = Post(Wizard & _portal.InboxId, first, "Dispatch$EditEntryPB$cmdNext", New Dictionary(Of String, String) From {{"uploadid", uploadId}})
         Assert.True(second.Status = 200 AndAlso second.Text.Contains("ctlCoreMetaData$steTitle"), second.Text)
         Return second.Text
@@ -115,7 +100,7 @@ Public Class EditEntryTests
     End Function
 
     Private Function Download(entryId As Integer, Optional user As DotNetNuke.Entities.Users.UserInfo = Nothing) As SiteReply
-        Return Send("GET", "DesktopModules/Welnovel/DMX/API/Entries/Download?PortalId=" & _portal.PortalId & "&EntryId=" & entryId, If(user Is Nothing, Nothing, Cookie(user)))
+        Return _portal.Send("GET", "DesktopModules/Welnovel/DMX/API/Entries/Download?PortalId=" & _portal.PortalId & "&EntryId=" & entryId, If(user Is Nothing, Nothing, Cookie(user)))
     End Function
 
     ' New folder: the File/Folder/Link picker's Folder tab, Next, the title typed, Save. The second step
@@ -123,7 +108,7 @@ Public Class EditEntryTests
     <Fact>
     Public Sub TheWizardMakesAFolderWithTheTypedTitle()
         Dim categoryId = DatabaseFixture.Scalar("INSERT INTO dbo.DMX_Categories (PortalId, CategoryName, ParentId, ViewOrder) VALUES (@p0, 'Minutes', 0, 0) RETURNING CategoryId", _portal.PortalId)
-        Dim first = Send("GET", Wizard & _portal.InboxId, Cookie())
+        Dim first = _portal.Send("GET", Wizard & _portal.InboxId, Cookie())
         Assert.True(first.Status = 200 AndAlso first.Text.Contains("Dispatch$EditEntryPB$cmdNext"), first.Text)
 
         Dim second = Post(Wizard & _portal.InboxId, first.Text, "Dispatch$EditEntryPB$cmdNext",
@@ -179,15 +164,15 @@ Public Class EditEntryTests
     <Fact>
     Public Sub AHardDeletedFileComesBackThroughTheRecoverScreen()
         Dim content = Encoding.UTF8.GetBytes("kept in the graveyard")
-        Dim id = _site.AddFile(_portal.PortalId, _portal.InboxId, "contract.txt", content, _portal.Admin.UserID)
+        Dim id = ApiSite.Site.AddFile(_portal.PortalId, _portal.InboxId, "contract.txt", content, _portal.Admin.UserID)
         Dim headers = Cookie()
         headers("Content-Type") = "application/x-www-form-urlencoded"
-        Dim deleted = Send("POST", "Default.aspx", headers, Encoding.UTF8.GetBytes("__CACALLBACK=Dispatch_AjaxTwoPanel_CommandCallBack&__CAPARAM=harddelete&__CAPARAM=ent" & id))
+        Dim deleted = _portal.Send("POST", "Default.aspx", headers, Encoding.UTF8.GetBytes("__CACALLBACK=Dispatch_AjaxTwoPanel_CommandCallBack&__CAPARAM=harddelete&__CAPARAM=ent" & id))
         Assert.True(deleted.Status = 200, deleted.Text)
         Assert.Null(EntriesController.GetEntry(_portal.PortalId, id))
 
         Dim screen = "Default.aspx?ctl=Recover&mid=" & _portal.ModuleId
-        Dim page = Send("GET", screen, Cookie()).Text
+        Dim page = _portal.Send("GET", screen, Cookie()).Text
         Assert.Contains("checker_p_ent" & id, page)
         ' Ticking its box: the tree the page's script posts, with the file checked under its folder.
         Dim tree = "{""nodes"":[{""id"":""ent" & _portal.InboxId & """,""nodes"":[{""id"":""ent" & id & """,""showCheckBox"":true,""checked"":true}]}]}"
@@ -200,9 +185,9 @@ Public Class EditEntryTests
     ' and an approver the newest.
     <Fact>
     Public Sub AnUnapprovedVersionGoesToApproversOnly()
-        Dim live = _site.AddFile(_portal.PortalId, _portal.InboxId, "memo.txt", Encoding.UTF8.GetBytes("second draft"), _portal.Admin.UserID)
-        Dim approved = _site.AddFile(_portal.PortalId, _portal.InboxId, "memo.txt", Encoding.UTF8.GetBytes("approved text"), _portal.Admin.UserID)
-        Dim draft = _site.AddFile(_portal.PortalId, _portal.InboxId, "draft.txt", Encoding.UTF8.GetBytes("never approved"), _portal.Admin.UserID)
+        Dim live = ApiSite.Site.AddFile(_portal.PortalId, _portal.InboxId, "memo.txt", Encoding.UTF8.GetBytes("second draft"), _portal.Admin.UserID)
+        Dim approved = ApiSite.Site.AddFile(_portal.PortalId, _portal.InboxId, "memo.txt", Encoding.UTF8.GetBytes("approved text"), _portal.Admin.UserID)
+        Dim draft = ApiSite.Site.AddFile(_portal.PortalId, _portal.InboxId, "draft.txt", Encoding.UTF8.GetBytes("never approved"), _portal.Admin.UserID)
         DatabaseFixture.Scalar("UPDATE dbo.DMX_Entries SET IsApproved = 0, Version = 2 WHERE EntryId IN (@p0, @p1) RETURNING 0", live, draft)
         DatabaseFixture.Scalar("UPDATE dbo.DMX_Entries SET LastVersionId = @p0 WHERE EntryId = @p1 RETURNING 0", live, approved)
         For Each id In {live, approved, draft}
