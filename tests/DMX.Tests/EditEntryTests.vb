@@ -40,7 +40,7 @@ Public Class EditEntryTests
     End Function
 
     ' What a browser posts for the page: hidden and text fields, ticked boxes, chosen options, text areas.
-    Private Shared Function FormOf(page As String) As Dictionary(Of String, String)
+    Friend Shared Function FormOf(page As String) As Dictionary(Of String, String)
         Dim form As New Dictionary(Of String, String)
         For Each m As Match In Regex.Matches(page, "<input[^>]*>")
             Dim name = Attr(m.Value, "name"), type = Attr(m.Value, "type").ToLowerInvariant()

@@ -62,6 +62,17 @@ LANGUAGE sql AS $$
     ON CONFLICT (portalid, extensionkey) DO UPDATE SET accessrights = excluded.accessrights
     WHERE dmx_extensions.accessrights = '-2;' AND excluded.accessrights <> '-2;';
 
+    -- Plain text, which the browser's editor writes (editcontent.ascx, reached by Command=Core_EditContent):
+    -- a new entry takes the EditControl of the type it names (Type=File.Txt), an existing one the command's.
+    INSERT INTO dbo.dmx_extensions (portalid, accessrights, addon, controltoload, custom, editcontrol, entrytypes, extensionkey,
+                                    isprivate, mimetype, resourcefile, viewbydefault)
+    SELECT p_portalid, '-1;', 'Core', x.controltoload, x.custom, 'Welnovel/DMX/Controls/Editors/TextEditor.ascx', x.entrytypes,
+           x.extensionkey, 0, x.mimetype, 'DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources', x.viewbydefault
+    FROM (VALUES ('File.Txt', '{defaultview}', 'txt', NULL, 'text/plain', 1),
+                 ('Command.EditContent', 'Welnovel/DMX/editcontent.ascx', NULL, 'File.Txt', NULL, 0)
+    ) x (extensionkey, controltoload, custom, entrytypes, mimetype, viewbydefault)
+    WHERE NOT EXISTS (SELECT 1 FROM dbo.dmx_extensions e WHERE e.portalid = p_portalid AND e.extensionkey = x.extensionkey);
+
     -- The thumbnail maker of the image types (EntryProcessor.Thumbnail.*: the script GenerateThumbnails
     -- and imports look it up by entry type).
     INSERT INTO dbo.dmx_extensions (portalid, accessrights, addon, controltoload, entrytypes, extensionkey, isprivate,

@@ -1,0 +1,58 @@
+Imports System.Text
+Imports Welnovel.DNN.Modules.DMX.Entities.Entries
+Imports Xunit
+
+''' <summary>
+''' The in-browser editor: editcontent.ascx with the text editor its extension rows name, opened as the
+''' administrator through the host page (Command=Core_EditContent).
+''' </summary>
+Public Class EditorTests
+    Implements IClassFixture(Of ServicePortal)
+
+    Private ReadOnly _portal As ServicePortal
+    Private ReadOnly _cookie As Dictionary(Of String, String)
+
+    Public Sub New(portal As ServicePortal)
+        _portal = portal
+        _cookie = New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(portal.Admin.Username)}}
+        ' The module instance shows on the portal's home tab.
+        DatabaseFixture.Scalar("INSERT INTO dbo.TabModules (TabID, ModuleID) SELECT HomeTabId, @p1 FROM dbo.Portals p WHERE PortalID = @p0" &
+                               " AND NOT EXISTS (SELECT 1 FROM dbo.TabModules t WHERE t.ModuleID = @p1) RETURNING 0", portal.PortalId, portal.ModuleId)
+    End Sub
+
+    ' Opens the editor, types the text (and the file name of a new entry) and saves.
+    Private Function Save(url As String, text As String, Optional fileName As String = Nothing) As SiteReply
+        Dim page = _portal.Send("GET", url, _cookie)
+        Assert.True(page.Status = 200 AndAlso page.Text.Contains("Dispatch$editcontent$TextEditor$txtContent"), page.Text)
+        Dim form = EditEntryTests.FormOf(page.Text)
+        form("__EVENTTARGET") = "Dispatch$editcontent$cmdSave"
+        form("Dispatch$editcontent$TextEditor$txtContent") = text
+        If fileName IsNot Nothing Then form("Dispatch$editcontent$txtFilename") = fileName
+        Dim headers As New Dictionary(Of String, String)(_cookie) From {{"Content-Type", "application/x-www-form-urlencoded"}}
+        Return _portal.Send("POST", url, headers, Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value)))))
+    End Function
+
+    Private Function Stored(entryId As Integer) As Byte()
+        Dim reply = _portal.Send("GET", "DesktopModules/Welnovel/DMX/API/Entries/Download?PortalId=" & _portal.PortalId & "&EntryId=" & entryId, _cookie)
+        Assert.Equal(200, reply.Status)
+        Return reply.Body
+    End Function
+
+    ' A new text entry is stored as typed, in UTF-8, under the name typed with .txt; saving it again
+    ' stores the new text and keeps the first as version 1.
+    <Fact>
+    Public Sub TheEditorStoresTypedTextAsANewEntryThenAsItsNextVersion()
+        Dim saved = Save("Default.aspx?Command=Core_EditContent&CollectionId=" & _portal.InboxId & "&Type=File.Txt", "Grüße" & vbCrLf & "zwei", "Notizen")
+        Assert.True(saved.Status = 302, saved.Text)
+        Dim entry = EntriesController.GetCollectionContents(_portal.PortalId, _portal.InboxId, -1, True, "", False, False, False, False, "").Single(Function(e) e.Title = "Notizen")
+        Assert.Equal({"File.Txt", "Notizen.txt"}, {entry.EntryType, entry.OriginalFileName})
+        Dim typed = Encoding.UTF8.GetBytes("Grüße" & vbCrLf & "zwei")
+        Assert.Equal(typed, Stored(entry.EntryId))
+
+        Assert.Equal(302, Save("Default.aspx?Command=Core_EditContent&EntryId=" & entry.EntryId, "drei").Status)
+        Assert.Equal(Encoding.UTF8.GetBytes("drei"), Stored(entry.EntryId))
+        Dim first = DatabaseFixture.Scalar("SELECT EntryId FROM dbo.DMX_Entries WHERE LastVersionId = @p0 AND Version = 1 AND EntryId <> @p0", entry.EntryId)
+        Assert.Equal(typed, Stored(first))
+    End Sub
+
+End Class
