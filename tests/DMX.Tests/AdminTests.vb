@@ -12,7 +12,7 @@ Imports Xunit
 ''' <summary>
 ''' The administration screens of a portal of their own (HostTests.AddPortal: its administrator, a tab with
 ''' the module), also at the alias localhost:port/name, whose requests a listener hands to the site, so the
-''' module can call its own site back; German as a second language; a superuser; the stand-in servers of
+''' module can call its own site back; German as a second language; the module's installed package (as the example's seed adds it); a superuser; the stand-in servers of
 ''' stubs/Servers (example/packs) in-process, the pack server's address in the site's settings. The portal counts as
 ''' prepared (the schema gave it its rows), so the module's first view leaves web.config as it is.
 ''' </summary>
@@ -38,6 +38,8 @@ Public Class AdminSite
             Using cmd As New NpgsqlCommand("INSERT INTO dbo.PortalAlias (PortalID, HTTPAlias) VALUES (@p, @a);" &
                                            "INSERT INTO dbo.PortalLanguages (PortalID, CultureCode) VALUES (@p, 'en-US'), (@p, 'de-DE');" &
                                            "INSERT INTO dbo.dmx_settings (PortalID, SettingName, SettingValue) VALUES (@p, 'IsInitialized', 'True');" &
+                                           "INSERT INTO dbo.Packages (Name, FriendlyName, PackageType, Version, Owner, Organization) SELECT 'Welnovel.DMX', 'DMX', 'Module', '06.06.01', 'Welnovel', 'Welnovel'" &
+                                           " WHERE NOT EXISTS (SELECT 1 FROM dbo.Packages WHERE Name = 'Welnovel.DMX');" &
                                            "SELECT t.TabID, t.ModuleID FROM dbo.TabModules t JOIN dbo.Modules m ON m.ModuleID = t.ModuleID WHERE m.PortalID = @p", c)
                 cmd.Parameters.AddWithValue("p", PortalId)
                 cmd.Parameters.AddWithValue("a", "localhost:" & Port & "/" & Name)

@@ -39,6 +39,8 @@ Public Class ServicePortal
                                           " JOIN dbo.DesktopModules d ON d.DesktopModuleID = m.DesktopModuleID WHERE d.ModuleName = 'Welnovel\DMX' RETURNING ModuleID", PortalId)
         DataProvider.Instance().SetSetting(PortalId, "DefaultDMXModuleId", ModuleId.ToString())
         InboxId = AddFolder("Inbox", 0)
+        ' The host's allowed file extensions, which the Web API upload checks (the example's seed sets them).
+        DatabaseFixture.Scalar("INSERT INTO dbo.HostSettings (SettingName, SettingValue) VALUES ('FileExtensions', 'txt,zip,pdf,png') ON CONFLICT DO NOTHING RETURNING 0")
     End Sub
 
     ' A user of the portal in the role, or a superuser (no role).
