@@ -51,10 +51,6 @@ Namespace Security.Controls
         Public MustOverride Sub GenerateDataGrid()
 
         ''' <summary>One grant as view-state text: allowAccess|permissionId|objectPermissionId|roleName|roleId|userId|displayName.</summary>
-        Protected Function BuildKey(ByVal allowAccess As Boolean, ByVal permissionId As Integer, ByVal objectPermissionId As Integer, ByVal roleId As Integer, ByVal roleName As String) As String
-            Return BuildKey(allowAccess, permissionId, objectPermissionId, roleId, roleName, -10, "")
-        End Function
-
         Protected Function BuildKey(ByVal allowAccess As Boolean, ByVal permissionId As Integer, ByVal objectPermissionId As Integer, ByVal roleId As Integer, ByVal roleName As String, ByVal userId As Integer, ByVal displayName As String) As String
             Return String.Join("|", allowAccess.ToString, permissionId.ToString, If(objectPermissionId = -1, "", objectPermissionId.ToString), roleName, roleId.ToString, userId.ToString, displayName)
         End Function
