@@ -1,5 +1,3 @@
-Imports System.Web
-
 Namespace Services.Web
 
     ''' <summary>
@@ -25,15 +23,12 @@ Namespace Services.Web
         Public Shared ReadOnly NotFound As New HttpResponseCode(404, "Not Found")
     End Class
 
-    ''' <summary>Ends a service request with the HTTP status it carries.</summary>
+    ''' <summary>Ends a service request, with the description of an HTTP status as its message.</summary>
     Public Class ServiceException
         Inherits Exception
 
-        Public ReadOnly Property ResponseCode As HttpResponseCode
-
         Public Sub New(ByVal responseCode As HttpResponseCode)
             MyBase.New(responseCode.description)
-            Me.ResponseCode = responseCode
         End Sub
 
         Public Shared ReadOnly Property NotFound As ServiceException
