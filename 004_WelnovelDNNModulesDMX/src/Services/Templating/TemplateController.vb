@@ -1,6 +1,5 @@
 Imports Welnovel.DNN.Modules.DMX.Common
 Imports Welnovel.DNN.Modules.DMX.Common.Settings
-Imports Welnovel.DNN.Modules.DMX.Data
 
 Namespace Services.Templating
 
@@ -13,14 +12,8 @@ Namespace Services.Templating
         ''' </summary>
         Public Shared Sub UpgradeTemplates5To6(ByVal PortalId As Integer)
             Dim portalTemplates As String = Paths.GetMappedPath(Paths.PathTypes.ViewTemplates, PortalId)
-            Dim moduleIds As New List(Of Integer)
-            Using dr As IDataReader = DataProvider.Instance().GetModuleInstancesByDefinition(PortalId, "Welnovel\DMX")
-                While dr.Read
-                    moduleIds.Add(CInt(dr("ModuleId")))
-                End While
-            End Using
-            For Each moduleId As Integer In moduleIds
-                Dim settings As ModuleSettings = ModuleSettings.GetModuleSettings(moduleId)
+            For Each instance As DotNetNuke.Entities.Modules.ModuleInfo In DNNModuleController.GetModuleInstancesByDefinition(PortalId, "Welnovel\DMX")
+                Dim settings As ModuleSettings = ModuleSettings.GetModuleSettings(instance.ModuleID)
                 If String.IsNullOrEmpty(settings.Template) OrElse settings.Template.StartsWith("[") Then Continue For
                 If IO.Directory.Exists(IO.Path.Combine(portalTemplates, settings.Template)) Then
                     settings.Template = "[P]" & settings.Template
