@@ -1,6 +1,3 @@
-Imports System.Web.UI
-Imports System.Web.UI.WebControls
-
 Namespace Services.Localization
 
     ''' <summary>
@@ -17,10 +14,6 @@ Namespace Services.Localization
                 Next
             ElseIf TypeOf ctl Is GridView Then
                 For Each column As DataControlField In CType(ctl, GridView).Columns
-                    column.HeaderText = HeaderText(column.HeaderText, resourceFile)
-                Next
-            ElseIf TypeOf ctl Is DataGrid Then
-                For Each column As DataGridColumn In CType(ctl, DataGrid).Columns
                     column.HeaderText = HeaderText(column.HeaderText, resourceFile)
                 Next
             Else

@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports System.Web
 Imports DotNetNuke.Entities.Users
 Imports DotNetNuke.Services.Tokens
 
@@ -65,8 +64,8 @@ Namespace Services.Templating
             End Sub
             Public Function GetProperty(ByVal strPropertyName As String, ByVal strFormat As String, ByVal formatProvider As CultureInfo, ByVal AccessingUser As UserInfo, ByVal AccessLevel As Scope, ByRef PropertyNotFound As Boolean) As String Implements IPropertyAccess.GetProperty
                 Select Case strPropertyName.ToLower
-                    Case "groupid", "roleid" : Return _role.RoleID.ToString(formatProvider)
-                    Case "groupname", "rolename" : Return PropertyAccess.FormatString(_role.RoleName, strFormat)
+                    Case "groupid" : Return _role.RoleID.ToString(formatProvider)
+                    Case "groupname" : Return PropertyAccess.FormatString(_role.RoleName, strFormat)
                     Case Else
                         PropertyNotFound = True
                         Return ""
