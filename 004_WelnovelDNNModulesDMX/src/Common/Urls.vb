@@ -1,5 +1,3 @@
-Imports System.Web
-
 Namespace Common
 
     ''' <summary>Building the addresses of the module's pages and files.</summary>

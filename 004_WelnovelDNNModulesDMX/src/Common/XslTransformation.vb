@@ -1,4 +1,3 @@
-Imports System.Web.UI
 Imports System.Xml.Xsl
 
 Namespace Common
