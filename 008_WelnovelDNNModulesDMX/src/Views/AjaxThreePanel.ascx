@@ -4,22 +4,22 @@
 <div class="dmxView">
     <div class="dmxMenuBar">
         <ComponentArt:CallBack ID="MenuCallBack" runat="server" OnCallback="MenuCallBack_Callback" CssClass="dmxMenuCallBack">
-            <ComponentArt:Menu ID="mnuMain" runat="server" Orientation="Horizontal" CssClass="dmxMenu" ClientEvents-OnItemSelect="dmxMenuItemSelect" />
+            <ComponentArt:Menu ID="mnuMain" runat="server" Orientation="Horizontal" CssClass="dmxMenu" />
         </ComponentArt:CallBack>
         <div id="divAdmin" runat="server" class="dmxAdminMenu">
-            <ComponentArt:Menu ID="mnuAdmin" runat="server" Orientation="Horizontal" CssClass="dmxMenu" ClientEvents-OnItemSelect="dmxMenuItemSelect" />
+            <ComponentArt:Menu ID="mnuAdmin" runat="server" Orientation="Horizontal" CssClass="dmxMenu" />
             <asp:LinkButton ID="cmdResetMenus" runat="server" CssClass="CommandButton" resourcekey="cmdResetMenus" CausesValidation="false" />
         </div>
     </div>
     <ComponentArt:Splitter ID="Splitter1" runat="server" CssClass="dmxSplitter">
         <ComponentArt:SplitterLayout ID="Regular" runat="server" Orientation="Horizontal" PaneSizes="220px,*,35%">
             <ComponentArt:SplitterPaneContent ID="TreeViewContent" runat="server">
-                <ComponentArt:CallBack ID="TreeviewCallBack" runat="server" ClientEvents-OnCallbackComplete="dmxTreeLoaded">
+                <ComponentArt:CallBack ID="TreeviewCallBack" runat="server">
                     <ComponentArt:TreeView ID="TreeView1" runat="server" CssClass="TreeView" ImagesBaseUrl="~/images/" DragAndDropEnabled="true" ClientEvents-OnNodeSelect="dmxTreeNodeSelect" ClientEvents-OnNodeDrop="dmxTreeNodeDrop" ClientEvents-OnContextMenu="dmxTreeContextMenu" />
                 </ComponentArt:CallBack>
             </ComponentArt:SplitterPaneContent>
             <ComponentArt:SplitterPaneContent ID="GridContent" runat="server">
-                <ComponentArt:CallBack ID="GridCallBack" runat="server" OnCallback="GridCallBack_Callback" ClientEvents-OnCallbackComplete="dmxGridLoaded">
+                <ComponentArt:CallBack ID="GridCallBack" runat="server" OnCallback="GridCallBack_Callback">
                     <ComponentArt:Grid ID="Grid1" runat="server" CssClass="dmxGrid" Width="100%" DataKeyField="EntryId" AllowMultipleSelect="true" ItemDraggingEnabled="true" ClientEvents-OnItemSelect="dmxGridItemSelect" ClientEvents-OnItemDoubleClick="dmxGridItemDoubleClick" ClientEvents-OnContextMenu="dmxGridContextMenu">
                         <ComponentArt:GridColumn runat="server" DataField="EntryId" Visible="false" />
                         <ComponentArt:GridColumn runat="server" DataField="EntryType" Visible="false" />
@@ -33,7 +33,7 @@
                         <ComponentArt:ClientTemplate ID="IconColumnTemplate" runat="server"><span class="dmxGridIcon dmxType-## EntryType ##"></span></ComponentArt:ClientTemplate>
                         <ComponentArt:ClientTemplate ID="FirstColumnTemplate" runat="server"><a href="javascript:dmxOpen('## EntryId ##')" class="dmxTitle">## Title ##</a></ComponentArt:ClientTemplate>
                         <ComponentArt:ClientTemplate ID="IsLockedColumnTemplate" runat="server"><span class="dmxLocked-## IsLocked ##"></span></ComponentArt:ClientTemplate>
-                        <ComponentArt:ClientTemplate ID="SizeColumnTemplate" runat="server"><span class="dmxSize" data-bytes="## FileSize ##">## FileSize ##</span></ComponentArt:ClientTemplate>
+                        <ComponentArt:ClientTemplate ID="SizeColumnTemplate" runat="server"><span class="dmxSize">## FileSize ##</span></ComponentArt:ClientTemplate>
                         <ComponentArt:ClientTemplate ID="DownloadColumnTemplate" runat="server"><a href="javascript:dmxDownload('## EntryId ##')" class="dmxDownload" title="Download">&#8659;</a></ComponentArt:ClientTemplate>
                         <ComponentArt:ClientTemplate ID="DragTemplate" runat="server"><div class="dmxDrag">## Title ##</div></ComponentArt:ClientTemplate>
                     </ComponentArt:Grid>
@@ -47,7 +47,7 @@
         </ComponentArt:SplitterLayout>
     </ComponentArt:Splitter>
     <ComponentArt:CallBack ID="ContextMenuCallBack" runat="server" OnCallback="ContextMenuCallBack_Callback" ClientEvents-OnCallbackComplete="dmxContextMenuLoaded">
-        <ComponentArt:Menu ID="mnuContext" runat="server" ContextMenu="true" Orientation="Vertical" CssClass="dmxContextMenu" ClientEvents-OnItemSelect="dmxMenuItemSelect" />
+        <ComponentArt:Menu ID="mnuContext" runat="server" ContextMenu="true" Orientation="Vertical" CssClass="dmxContextMenu" />
     </ComponentArt:CallBack>
     <ComponentArt:CallBack ID="CommandCallBack" runat="server" ClientEvents-OnCallbackComplete="dmxCommandDone" />
     <ComponentArt:CallBack ID="ViewCallBack" runat="server" ClientEvents-OnCallbackComplete="dmxViewLoaded" />
@@ -173,6 +173,6 @@
         combination: '<%= ddCombination.ClientID %>', allVersions: '<%= chkAllVersions.ClientID %>', scope: '<%= rblScope.ClientID %>',
         rows: [{ field: '<%= dd1Field.ClientID %>', selection: '<%= dd1Selection.ClientID %>', text: '<%= txt1Search.ClientID %>', exact: '<%= chk1Exact.ClientID %>' }, { field: '<%= dd2Field.ClientID %>', selection: '<%= dd2Selection.ClientID %>', text: '<%= txt2Search.ClientID %>', exact: '<%= chk2Exact.ClientID %>' }, { field: '<%= dd3Field.ClientID %>', selection: '<%= dd3Selection.ClientID %>', text: '<%= txt3Search.ClientID %>', exact: '<%= chk3Exact.ClientID %>' }, { field: '<%= dd4Field.ClientID %>', selection: '<%= dd4Selection.ClientID %>', text: '<%= txt4Search.ClientID %>', exact: '<%= chk4Exact.ClientID %>' }],
         baseUrl: '<%= BaseUrl %>', editUrl: '<%= EditUrl("DMXKEY") %>', downloadUrl: '<%= DownloadPath %>',
-        portalId: <%= PortalId %>, tabId: <%= TabId %>, moduleId: <%= ModuleId %>, rootId: <%= RootId %>
+        portalId: <%= PortalId %>, tabId: <%= TabId %>, rootId: <%= RootId %>
     }); });
 </script>

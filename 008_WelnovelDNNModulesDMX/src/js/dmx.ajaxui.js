@@ -105,7 +105,7 @@ function dmxMenu(command) {
         case 'attributes': window.location.href = dmxAdminUrl('Attributes', 'CollectionId=' + dmxId(first)); break;
         case 'import': window.location.href = dmxAdminUrl('Import', 'CollectionId=' + dmxId(first)); break;
         case 'download': dmxDownload(first); break;
-        case 'view': case 'properties': case 'details': dmxShowEntry(first, command); break;
+        case 'view': case 'properties': dmxShowEntry(first, command); break;
         case 'search': dmxObj(dmxView.searchDialog).show(); break;
         case 'refresh': dmxRefresh(); break;
         case 'paste': dmxCommand('paste', dmxId(dmxView.node)); break;
@@ -122,8 +122,6 @@ function dmxMenu(command) {
         default: dmxCommand(command, targets.join(','));
     }
 }
-
-function dmxMenuItemSelect(sender, args) { return true; }
 
 /* ViewCallBack renders a dialog (id dlgView) for the entry: width, height, entry, mode. */
 function dmxShowEntry(entryId, mode) {
@@ -142,7 +140,7 @@ function dglViewResize(sender, args) {
 }
 
 function dmxCloseDialog(id) {
-    var dialog = dmxObj(id) || (window.CA ? CA.find(id) : null);
+    var dialog = dmxObj(id);
     if (dialog) { dialog.close(); }
 }
 
@@ -204,8 +202,6 @@ function dmxTreeNodeSelect(sender, args) {
     return true;
 }
 
-function dmxTreeLoaded(sender, args) { }
-
 function dmxTreeNodeDrop(sender, args) {
     if (!args.target) { return false; }
     var sources = [];
@@ -237,15 +233,12 @@ function dmxGridContextMenu(sender, args) {
     dmxShowContextMenu(dmxView.node, dmxView.selection, args.event);
 }
 
-function dmxGridLoaded(sender, args) { }
-
-/* Title link and double click: folders open in the tree, documents go to the view's hook or download. */
+/* Title link and double click: folders open in the tree, documents download. */
 function dmxOpen(entryId) {
     var grid = dmxObj(dmxView.grid), items = grid ? grid.get_items() : [], item = null;
     for (var i = 0; i < items.length; i++) { if (String(items[i].key) === String(entryId)) { item = items[i]; } }
     var isFolder = item && (dmxIsTrue(item.get('IsCollection')) || /^Collection/.test(item.get('EntryType') || ''));
     if (isFolder) { dmxOpenNode('ent' + entryId); }
-    else if (dmxViewHooks.openEntry) { dmxViewHooks.openEntry('ent' + entryId); }
     else { dmxDownload(entryId); }
 }
 
