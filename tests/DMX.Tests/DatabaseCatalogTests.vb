@@ -5,7 +5,6 @@ Imports Welnovel.DNN.Modules.DMX.Entities.Categories
 Imports Welnovel.DNN.Modules.DMX.Entities.Entries
 Imports Welnovel.DNN.Modules.DMX.Framework
 Imports Welnovel.DNN.Modules.DMX.Security
-Imports Welnovel.DNN.Modules.DMX.Security.Permissions
 Imports Welnovel.DNN.Modules.DMX.Services.Logging
 Imports Welnovel.DNN.Modules.DMX.Services.Search
 Imports Xunit
@@ -21,17 +20,11 @@ Public Class DatabaseCatalogTests
         db = fixture
     End Sub
 
-    Private Function Visible(title As String, entryType As String, collectionId As Integer) As Integer
-        Dim id = db.AddEntry(title, entryType, collectionId)
-        EntryPermissionController.AddRolePermission(db.PortalId, id, DefaultPermissionTypes.VIEW, db.ReadersRoleId)
-        Return id
-    End Function
-
     <Fact>
     Public Sub CategoriesFormATreeAndListTheirEntries()
         Dim topic = CategoriesController.AddCategory(New CategoryInfo(-1, db.PortalId, "Finance", 0, 1))
         Dim subtopic = CategoriesController.AddCategory(New CategoryInfo(-1, db.PortalId, "Taxes", topic, 1))
-        Dim id = Visible("Tax return", "File.Pdf", 0)
+        Dim id = db.Visible("Tax return", "File.Pdf", 0)
         CategoriesController.SetEntryCategory(id, subtopic)
 
         Dim tree As XmlDocument = CategoriesController.GetCategoryTree(db.PortalId, 0, "")
@@ -47,7 +40,7 @@ Public Class DatabaseCatalogTests
         Dim reviewer As New AttributeInfo With {.PortalId = db.PortalId, .Addon = "Core", .AttributeName = "Reviewer", .CollectionId = -1, .Key = "Reviewer",
                                                 .ShowInUI = True, .ValueType = "STRING", .EntryTypes = New List(Of String) From {"File"}}
         Dim attributeId = AttributesController.AddAttribute(reviewer)
-        Dim id = Visible("Audit", "File.Pdf", 0)
+        Dim id = db.Visible("Audit", "File.Pdf", 0)
         EntryAttributesController.AddEntryAttribute(New EntryAttributeInfo(db.PortalId, id, attributeId, "Mia"))
 
         Assert.Equal(attributeId, AttributesController.FindAttributeByKey("reviewer", db.PortalId, "").AttributeId)
@@ -66,7 +59,7 @@ Public Class DatabaseCatalogTests
 
     <Fact>
     Public Sub TheAuditLogKeepsAnAction()
-        Dim id = Visible("Invoice", "File.Pdf", 0)
+        Dim id = db.Visible("Invoice", "File.Pdf", 0)
         Dim since = Now.AddSeconds(-1)
         LoggingController.Log(db.PortalId, id, db.ReaderId, LogTypes.Download)
 
@@ -91,9 +84,9 @@ Public Class DatabaseCatalogTests
 
     <Fact>
     Public Sub ATitleSearchFindsWhatTheUserMayView()
-        Dim folder = Visible("Reports", "Collection", 0)
-        Dim wanted = Visible("Quarterly report", "File.Pdf", folder)
-        Visible("Annual summary", "File.Pdf", folder)
+        Dim folder = db.Visible("Reports", "Collection", 0)
+        Dim wanted = db.Visible("Quarterly report", "File.Pdf", folder)
+        db.Visible("Annual summary", "File.Pdf", folder)
         Dim searchId = Now.ToString("yyyyMMdd") & Guid.NewGuid().ToString("N")
         Dim terms As New List(Of SearchTerm) From {New SearchTerm With {.Field = "title", .SearchString = "QUARTERLY", .Inclusion = IncludeType.Any}}
 

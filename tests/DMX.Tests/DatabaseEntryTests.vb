@@ -16,12 +16,6 @@ Public Class DatabaseEntryTests
         db = fixture
     End Sub
 
-    Private Function Visible(title As String, entryType As String, collectionId As Integer) As Integer
-        Dim id = db.AddEntry(title, entryType, collectionId)
-        EntryPermissionController.AddRolePermission(db.PortalId, id, DefaultPermissionTypes.VIEW, db.ReadersRoleId)
-        Return id
-    End Function
-
     Private Shared Sub Store(e As EntryInfo)
         DataProvider.Instance().UpdateEntry(e.PortalId, e.Author, e.CollectionId, e.Created, e.Deleted, e.Entry, e.EntryId, e.EntryType, e.FileSize, e.Hidden,
             e.InheritAttributes, e.IsApproved, e.Keywords, e.LastVersionId, e.LockedBy, e.LockedUntil, e.LockKey, e.MD5Hash, e.OriginalFileName, e.Owner,
@@ -30,9 +24,9 @@ Public Class DatabaseEntryTests
 
     <Fact>
     Public Sub AFolderListsItsTwoDocumentsWithAttributeAndSubscription()
-        Dim folder = Visible("Contracts", "Collection", 0)
-        Dim first = Visible("Lease", "File.Pdf", folder)
-        Dim second = Visible("Loan", "File.Pdf", folder)
+        Dim folder = db.Visible("Contracts", "Collection", 0)
+        Dim first = db.Visible("Lease", "File.Pdf", folder)
+        Dim second = db.Visible("Loan", "File.Pdf", folder)
         EntryAttributesController.AddEntryAttribute(New EntryAttributeInfo(db.PortalId, first, db.DocNumberId, "C-17"))
         SubscriptionsController.AddSubscription(New SubscriptionInfo(db.ReaderId, second, Now.AddDays(-1)))
 
@@ -50,8 +44,8 @@ Public Class DatabaseEntryTests
 
     <Fact>
     Public Sub AnEntryIsUpdatedSoftDeletedRestoredAndHardDeleted()
-        Dim folder = Visible("Archive", "Collection", 0)
-        Dim id = Visible("Minutes", "File.Pdf", folder)
+        Dim folder = db.Visible("Archive", "Collection", 0)
+        Dim id = db.Visible("Minutes", "File.Pdf", folder)
         Dim entry = EntriesController.GetEntry(db.PortalId, id)
         entry.Title = "Minutes 2024"
         Store(entry)
@@ -72,8 +66,8 @@ Public Class DatabaseEntryTests
 
     <Fact>
     Public Sub AnOlderVersionStaysInTheChainWhileTheFolderShowsTheNewest()
-        Dim folder = Visible("Drafts", "Collection", 0)
-        Dim live = Visible("Plan", "File.Pdf", folder)
+        Dim folder = db.Visible("Drafts", "Collection", 0)
+        Dim live = db.Visible("Plan", "File.Pdf", folder)
         Dim backup = db.AddEntry("Plan", "File.Pdf", folder, lastVersionId:=live)
         EntryPermissionController.AddRolePermission(db.PortalId, backup, DefaultPermissionTypes.VIEW, db.ReadersRoleId)
         Dim entry = EntriesController.GetEntry(db.PortalId, live)
@@ -88,7 +82,7 @@ Public Class DatabaseEntryTests
 
     <Fact>
     Public Sub OnlyAnEditorLocksAndTheLockKeyFindsTheEntry()
-        Dim id = Visible("Budget", "File.Pdf", 0)
+        Dim id = db.Visible("Budget", "File.Pdf", 0)
         Dim entry = EntriesController.GetEntry(db.PortalId, id)
         Assert.False(EntriesController.LockEntry(db.PortalId, db.ReaderId, entry, TimeSpan.FromMinutes(5), Guid.Empty))
 
@@ -105,7 +99,7 @@ Public Class DatabaseEntryTests
 
     <Fact>
     Public Sub ARoleThatMayViewSeesTheEntryAndAUserWithoutItDoesNot()
-        Dim folder = Visible("Board", "Collection", 0)
+        Dim folder = db.Visible("Board", "Collection", 0)
         Dim open = db.AddEntry("Agenda", "File.Pdf", folder)
         Dim closed = db.AddEntry("Salaries", "File.Pdf", folder)
         Dim entry = EntriesController.GetEntry(db.PortalId, open)

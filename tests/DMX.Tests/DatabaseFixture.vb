@@ -3,6 +3,8 @@ Imports DotNetNuke.Common.Utilities
 Imports Microsoft.ApplicationBlocks.Data
 Imports Welnovel.DNN.Modules.DMX.Data
 Imports Welnovel.DNN.Modules.DMX.Entities.Attributes
+Imports Welnovel.DNN.Modules.DMX.Security
+Imports Welnovel.DNN.Modules.DMX.Security.Permissions
 Imports Xunit
 
 ''' <summary>
@@ -39,6 +41,13 @@ Public Class DatabaseFixture
     Public Function AddEntry(title As String, entryType As String, collectionId As Integer, Optional lastVersionId As Integer = -1, Optional version As Integer = 1) As Integer
         Return DataProvider.Instance().AddEntry(PortalId, "Tester", collectionId, Now, False, "store/" & title, entryType, 100, False, True, True, "", lastVersionId,
                                                 -1, Date.MinValue, Guid.Empty, "", title & ".pdf", OwnerId, False, "About " & title, "", 1, "", title, version, 0, "", Nothing, Nothing)
+    End Function
+
+    ''' <summary>An entry (AddEntry) that the role Readers may view.</summary>
+    Public Function Visible(title As String, entryType As String, collectionId As Integer) As Integer
+        Dim id = AddEntry(title, entryType, collectionId)
+        EntryPermissionController.AddRolePermission(PortalId, id, DefaultPermissionTypes.VIEW, ReadersRoleId)
+        Return id
     End Function
 
     Public Shared Function Scalar(sql As String, ParamArray values() As Object) As Integer
