@@ -1,10 +1,8 @@
 Imports System.Net
 Imports System.Text
 Imports System.Threading.Tasks
-Imports DotNetNuke.Common.Utilities
 Imports DotNetNuke.Entities.Users
 Imports Newtonsoft.Json.Linq
-Imports Npgsql
 Imports Welnovel.DNN.Modules.DMX.Data
 Imports Welnovel.DNN.Modules.DMX.Security.Permissions
 Imports Welnovel.DNN.Modules.DMX.Services.Mail
@@ -17,15 +15,12 @@ Public Class ApiPortal
 
     Public Sub New()
         Dim name = "api-" & Guid.NewGuid.ToString("N").Substring(0, 12)
-        Using c As New NpgsqlConnection(Config.GetConnectionString())
-            c.Open()
-            PortalId = Scalar(c, "INSERT INTO dbo.Portals (PortalName) VALUES (@p0) RETURNING PortalID", name)
-            Dim admins = Scalar(c, "INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Administrators') RETURNING RoleID", PortalId)
-            Dim registered = Scalar(c, "INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Registered Users') RETURNING RoleID", PortalId)
-            Scalar(c, "UPDATE dbo.Portals SET HomeDirectory = 'Portals/' || PortalID, AdministratorRoleId = @p1, RegisteredRoleId = @p2 WHERE PortalID = @p0 RETURNING PortalID", PortalId, admins, registered)
-            Address = "http://localhost:" & (20000 + PortalId) & "/"
-            Scalar(c, "INSERT INTO dbo.PortalAlias (PortalID, HTTPAlias) VALUES (@p0, @p1) RETURNING PortalID", PortalId, "localhost:" & (20000 + PortalId))
-        End Using
+        PortalId = DatabaseFixture.Scalar("INSERT INTO dbo.Portals (PortalName) VALUES (@p0) RETURNING PortalID", name)
+        Dim admins = DatabaseFixture.Scalar("INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Administrators') RETURNING RoleID", PortalId)
+        Dim registered = DatabaseFixture.Scalar("INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Registered Users') RETURNING RoleID", PortalId)
+        DatabaseFixture.Scalar("UPDATE dbo.Portals SET HomeDirectory = 'Portals/' || PortalID, AdministratorRoleId = @p1, RegisteredRoleId = @p2 WHERE PortalID = @p0 RETURNING PortalID", PortalId, admins, registered)
+        Address = "http://localhost:" & (20000 + PortalId) & "/"
+        DatabaseFixture.Scalar("INSERT INTO dbo.PortalAlias (PortalID, HTTPAlias) VALUES (@p0, @p1) RETURNING PortalID", PortalId, "localhost:" & (20000 + PortalId))
         Viewer = NewUser(name & "-viewer", False)
         Stranger = NewUser(name & "-stranger", False)
         Host = NewUser(name & "-host", True)
@@ -38,15 +33,6 @@ Public Class ApiPortal
         user.Membership.Password = Guid.NewGuid.ToString()
         Assert.Equal(DotNetNuke.Security.Membership.UserCreateStatus.Success, UserController.CreateUser(user))
         Return user
-    End Function
-
-    Private Shared Function Scalar(c As NpgsqlConnection, sql As String, ParamArray values As Object()) As Integer
-        Using cmd As New NpgsqlCommand(sql, c)
-            For i = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("p" & i, values(i))
-            Next
-            Return CInt(cmd.ExecuteScalar())
-        End Using
     End Function
 End Class
 

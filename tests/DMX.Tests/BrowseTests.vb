@@ -2,9 +2,7 @@ Imports System.IO
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Xml.Linq
-Imports DotNetNuke.Common.Utilities
 Imports Newtonsoft.Json.Linq
-Imports Npgsql
 Imports Welnovel.DNN.Modules.DMX.Data
 Imports Welnovel.DNN.Modules.DMX.Entities.Entries
 Imports Welnovel.DNN.Modules.DMX.Security.Permissions
@@ -24,32 +22,21 @@ Public Class BrowsePortal
     Public Sub New()
         Name = "browse" & Guid.NewGuid.ToString("N").Substring(0, 10)
         PortalId = HostTests.AddPortal(Name, Guid.NewGuid.ToString())
-        Using c As New NpgsqlConnection(Config.GetConnectionString())
-            c.Open()
-            Dim scalar = Function(sql As String, values As Object()) As Integer
-                             Using cmd As New NpgsqlCommand(sql, c)
-                                 For i = 0 To values.Length - 1
-                                     cmd.Parameters.AddWithValue("p" & i, values(i))
-                                 Next
-                                 Return CInt(cmd.ExecuteScalar())
-                             End Using
-                         End Function
-            Dim page = Function(view As String) As (Integer, Integer)
-                           Dim moduleId = scalar("SELECT ModuleID FROM dbo.Modules WHERE PortalID = @p0 ORDER BY ModuleID LIMIT 1", {PortalId})
-                           If view <> "" Then
-                               moduleId = scalar("INSERT INTO dbo.Modules (PortalID, ModuleDefID, ModuleTitle) SELECT PortalID, ModuleDefID, @p1 FROM dbo.Modules WHERE ModuleID = @p2 RETURNING ModuleID", {PortalId, view, moduleId})
-                               Dim newTab = scalar("INSERT INTO dbo.Tabs (PortalID, TabName) VALUES (@p0, @p1) RETURNING TabID", {PortalId, view})
-                               scalar("INSERT INTO dbo.TabModules (TabID, ModuleID) VALUES (@p0, @p1) RETURNING TabModuleID", {newTab, moduleId})
-                               scalar("INSERT INTO dbo.ModuleSettings (ModuleID, SettingName, SettingValue) VALUES (@p0, 'DefaultViewPane', @p1) RETURNING ModuleID", {moduleId, "Welnovel/DMX/Views/" & view & ".ascx"})
-                           End If
-                           Return (scalar("SELECT TabID FROM dbo.TabModules WHERE ModuleID = @p0", {moduleId}), moduleId)
-                       End Function
-            TwoPane = page("")
-            ThreePane = page("AjaxThreePanel")
-            SearchView = page("Search")
-            scalar("INSERT INTO dbo.ModuleSettings (ModuleID, SettingName, SettingValue) VALUES (@p0, 'SearchResultsScreenMode', '1'), (@p0, 'CategoryRootId', '-1'), (@p1, 'RssEnabled', 'True'), (@p1, 'RssDownloadLinks', 'True') RETURNING ModuleID", {SearchView.ModuleId, TwoPane.ModuleId})
-            AdminId = scalar("SELECT UserID FROM dbo.Users WHERE Username = @p0", {Name & "-admin"})
-        End Using
+        Dim page = Function(view As String) As (Integer, Integer)
+                       Dim moduleId = DatabaseFixture.Scalar("SELECT ModuleID FROM dbo.Modules WHERE PortalID = @p0 ORDER BY ModuleID LIMIT 1", PortalId)
+                       If view <> "" Then
+                           moduleId = DatabaseFixture.Scalar("INSERT INTO dbo.Modules (PortalID, ModuleDefID, ModuleTitle) SELECT PortalID, ModuleDefID, @p1 FROM dbo.Modules WHERE ModuleID = @p2 RETURNING ModuleID", PortalId, view, moduleId)
+                           Dim newTab = DatabaseFixture.Scalar("INSERT INTO dbo.Tabs (PortalID, TabName) VALUES (@p0, @p1) RETURNING TabID", PortalId, view)
+                           DatabaseFixture.Scalar("INSERT INTO dbo.TabModules (TabID, ModuleID) VALUES (@p0, @p1) RETURNING TabModuleID", newTab, moduleId)
+                           DatabaseFixture.Scalar("INSERT INTO dbo.ModuleSettings (ModuleID, SettingName, SettingValue) VALUES (@p0, 'DefaultViewPane', @p1) RETURNING ModuleID", moduleId, "Welnovel/DMX/Views/" & view & ".ascx")
+                       End If
+                       Return (DatabaseFixture.Scalar("SELECT TabID FROM dbo.TabModules WHERE ModuleID = @p0", moduleId), moduleId)
+                   End Function
+        TwoPane = page("")
+        ThreePane = page("AjaxThreePanel")
+        SearchView = page("Search")
+        DatabaseFixture.Scalar("INSERT INTO dbo.ModuleSettings (ModuleID, SettingName, SettingValue) VALUES (@p0, 'SearchResultsScreenMode', '1'), (@p0, 'CategoryRootId', '-1'), (@p1, 'RssEnabled', 'True'), (@p1, 'RssDownloadLinks', 'True') RETURNING ModuleID", SearchView.ModuleId, TwoPane.ModuleId)
+        AdminId = DatabaseFixture.Scalar("SELECT UserID FROM dbo.Users WHERE Username = @p0", Name & "-admin")
         ' Prepared already (HostTests covers the first use, whose web.config rewrite restarts the application).
         Dim settings = Welnovel.DNN.Modules.DMX.Common.Settings.PortalSettings.GetPortalSettings(PortalId)
         settings.IsInitialized = True

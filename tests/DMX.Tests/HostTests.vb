@@ -1,8 +1,6 @@
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports DotNetNuke.Common.Utilities
 Imports DotNetNuke.Entities.Users
-Imports Npgsql
 Imports Xunit
 
 ''' <summary>The module through the example host's page: the view the host loads (Dispatch) for a signed-in user.</summary>
@@ -10,34 +8,22 @@ Public Class HostTests
 
     ' A portal of its own at localhost/name with an administrator, one tab and the module on it.
     Friend Shared Function AddPortal(name As String, password As String) As Integer
-        Dim portalId As Integer
-        Using c As New NpgsqlConnection(Config.GetConnectionString())
-            c.Open()
-            Dim scalar = Function(sql As String, values As Object()) As Integer
-                             Using cmd As New NpgsqlCommand(sql, c)
-                                 For i = 0 To values.Length - 1
-                                     cmd.Parameters.AddWithValue("p" & i, values(i))
-                                 Next
-                                 Return CInt(cmd.ExecuteScalar())
-                             End Using
-                         End Function
-            portalId = scalar("INSERT INTO dbo.Portals (PortalName, HomeDirectory) VALUES (@p0, 'Portals/' || @p0) RETURNING PortalID", {name})
-            Dim admins = scalar("INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Administrators') RETURNING RoleID", {portalId})
-            Dim registered = scalar("INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Registered Users') RETURNING RoleID", {portalId})
-            Dim tabId = scalar("INSERT INTO dbo.Tabs (PortalID, TabName) VALUES (@p0, 'Documents') RETURNING TabID", {portalId})
-            scalar("UPDATE dbo.Portals SET AdministratorRoleId = @p1, RegisteredRoleId = @p2, HomeTabId = @p3 WHERE PortalID = @p0 RETURNING PortalID", {portalId, admins, registered, tabId})
-            scalar("INSERT INTO dbo.PortalAlias (PortalID, HTTPAlias) VALUES (@p0, @p1) RETURNING PortalAliasID", {portalId, "localhost/" & name})
-            scalar("INSERT INTO dbo.DesktopModules (ModuleName, FolderName) VALUES ('Welnovel\DMX', 'Welnovel/DMX') ON CONFLICT DO NOTHING RETURNING 0", {})
-            scalar("INSERT INTO dbo.ModuleDefinitions (DesktopModuleID, FriendlyName) SELECT DesktopModuleID, ModuleName FROM dbo.DesktopModules d WHERE ModuleName = 'Welnovel\DMX'" &
-                   " AND NOT EXISTS (SELECT 1 FROM dbo.ModuleDefinitions m WHERE m.DesktopModuleID = d.DesktopModuleID) RETURNING 0", {})
-            Dim moduleId = scalar("INSERT INTO dbo.Modules (PortalID, ModuleDefID, ModuleTitle) SELECT @p0, min(m.ModuleDefID), 'Documents' FROM dbo.ModuleDefinitions m" &
-                                  " JOIN dbo.DesktopModules d ON d.DesktopModuleID = m.DesktopModuleID WHERE d.ModuleName = 'Welnovel\DMX' RETURNING ModuleID", {portalId})
-            scalar("INSERT INTO dbo.TabModules (TabID, ModuleID) VALUES (@p0, @p1) RETURNING TabModuleID", {tabId, moduleId})
-            Dim admin As New UserInfo With {.PortalID = portalId, .Username = name & "-admin", .DisplayName = name & " admin"}
-            admin.Membership.Password = password
-            Assert.Equal(DotNetNuke.Security.Membership.UserCreateStatus.Success, UserController.CreateUser(admin))
-            scalar("INSERT INTO dbo.UserRoles (UserID, RoleID) VALUES (@p0, @p1) RETURNING UserRoleID", {admin.UserID, admins})
-        End Using
+        Dim portalId = DatabaseFixture.Scalar("INSERT INTO dbo.Portals (PortalName, HomeDirectory) VALUES (@p0, 'Portals/' || @p0) RETURNING PortalID", name)
+        Dim admins = DatabaseFixture.Scalar("INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Administrators') RETURNING RoleID", portalId)
+        Dim registered = DatabaseFixture.Scalar("INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Registered Users') RETURNING RoleID", portalId)
+        Dim tabId = DatabaseFixture.Scalar("INSERT INTO dbo.Tabs (PortalID, TabName) VALUES (@p0, 'Documents') RETURNING TabID", portalId)
+        DatabaseFixture.Scalar("UPDATE dbo.Portals SET AdministratorRoleId = @p1, RegisteredRoleId = @p2, HomeTabId = @p3 WHERE PortalID = @p0 RETURNING PortalID", portalId, admins, registered, tabId)
+        DatabaseFixture.Scalar("INSERT INTO dbo.PortalAlias (PortalID, HTTPAlias) VALUES (@p0, @p1) RETURNING PortalAliasID", portalId, "localhost/" & name)
+        DatabaseFixture.Scalar("INSERT INTO dbo.DesktopModules (ModuleName, FolderName) VALUES ('Welnovel\DMX', 'Welnovel/DMX') ON CONFLICT DO NOTHING RETURNING 0")
+        DatabaseFixture.Scalar("INSERT INTO dbo.ModuleDefinitions (DesktopModuleID, FriendlyName) SELECT DesktopModuleID, ModuleName FROM dbo.DesktopModules d WHERE ModuleName = 'Welnovel\DMX'" &
+               " AND NOT EXISTS (SELECT 1 FROM dbo.ModuleDefinitions m WHERE m.DesktopModuleID = d.DesktopModuleID) RETURNING 0")
+        Dim moduleId = DatabaseFixture.Scalar("INSERT INTO dbo.Modules (PortalID, ModuleDefID, ModuleTitle) SELECT @p0, min(m.ModuleDefID), 'Documents' FROM dbo.ModuleDefinitions m" &
+                              " JOIN dbo.DesktopModules d ON d.DesktopModuleID = m.DesktopModuleID WHERE d.ModuleName = 'Welnovel\DMX' RETURNING ModuleID", portalId)
+        DatabaseFixture.Scalar("INSERT INTO dbo.TabModules (TabID, ModuleID) VALUES (@p0, @p1) RETURNING TabModuleID", tabId, moduleId)
+        Dim admin As New UserInfo With {.PortalID = portalId, .Username = name & "-admin", .DisplayName = name & " admin"}
+        admin.Membership.Password = password
+        Assert.Equal(DotNetNuke.Security.Membership.UserCreateStatus.Success, UserController.CreateUser(admin))
+        DatabaseFixture.Scalar("INSERT INTO dbo.UserRoles (UserID, RoleID) VALUES (@p0, @p1) RETURNING UserRoleID", admin.UserID, admins)
         Return portalId
     End Function
 
