@@ -1,11 +1,8 @@
 Imports System.IO
 Imports System.Net
-Imports System.Net.Sockets
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports DotNetNuke.Common.Utilities
 Imports DotNetNuke.Entities.Users
-Imports Npgsql
 Imports Welnovel.DNN.Modules.DMX.Services
 Imports Xunit
 
@@ -26,48 +23,27 @@ Public Class AdminSite
     Private ReadOnly _servers As HttpListener, _bridge As New HttpListener
 
     Public Sub New()
-        Dim folder = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not Directory.Exists(Path.Combine(folder.FullName, "example"))
-            folder = folder.Parent
-        End While
-        Root = folder.FullName
+        Root = HostSite.RepositoryRoot()
         PortalId = HostTests.AddPortal(Name, Guid.NewGuid.ToString())
-        Port = FreePort()
-        Using c As New NpgsqlConnection(Config.GetConnectionString())
-            c.Open()
-            Using cmd As New NpgsqlCommand("INSERT INTO dbo.PortalAlias (PortalID, HTTPAlias) VALUES (@p, @a);" &
-                                           "INSERT INTO dbo.PortalLanguages (PortalID, CultureCode) VALUES (@p, 'en-US'), (@p, 'de-DE');" &
-                                           "INSERT INTO dbo.dmx_settings (PortalID, SettingName, SettingValue) VALUES (@p, 'IsInitialized', 'True');" &
-                                           "INSERT INTO dbo.Packages (Name, FriendlyName, PackageType, Version, Owner, Organization) SELECT 'Welnovel.DMX', 'DMX', 'Module', '06.06.01', 'Welnovel', 'Welnovel'" &
-                                           " WHERE NOT EXISTS (SELECT 1 FROM dbo.Packages WHERE Name = 'Welnovel.DMX');" &
-                                           "SELECT t.TabID, t.ModuleID FROM dbo.TabModules t JOIN dbo.Modules m ON m.ModuleID = t.ModuleID WHERE m.PortalID = @p", c)
-                cmd.Parameters.AddWithValue("p", PortalId)
-                cmd.Parameters.AddWithValue("a", "localhost:" & Port & "/" & Name)
-                Using dr = cmd.ExecuteReader()
-                    dr.Read()
-                    TabId = dr.GetInt32(0)
-                    ModuleId = dr.GetInt32(1)
-                End Using
-            End Using
-        End Using
+        Port = ApiSite.FreePort()
+        DatabaseFixture.Scalar("INSERT INTO dbo.PortalAlias (PortalID, HTTPAlias) VALUES (@p0, @p1) RETURNING PortalID", PortalId, "localhost:" & Port & "/" & Name)
+        DatabaseFixture.Scalar("INSERT INTO dbo.PortalLanguages (PortalID, CultureCode) VALUES (@p0, 'en-US'), (@p0, 'de-DE') RETURNING PortalID", PortalId)
+        DatabaseFixture.Scalar("INSERT INTO dbo.dmx_settings (PortalID, SettingName, SettingValue) VALUES (@p0, 'IsInitialized', 'True') RETURNING PortalID", PortalId)
+        DatabaseFixture.Scalar("INSERT INTO dbo.Packages (Name, FriendlyName, PackageType, Version, Owner, Organization) SELECT 'Welnovel.DMX', 'DMX', 'Module', '06.06.01', 'Welnovel', 'Welnovel'" &
+                               " WHERE NOT EXISTS (SELECT 1 FROM dbo.Packages WHERE Name = 'Welnovel.DMX') RETURNING 0")
+        ModuleId = DatabaseFixture.Scalar("SELECT ModuleID FROM dbo.Modules WHERE PortalID = @p0", PortalId)
+        TabId = DatabaseFixture.Scalar("SELECT TabID FROM dbo.TabModules WHERE ModuleID = @p0", ModuleId)
         Dim host As New UserInfo With {.PortalID = -1, .Username = Superuser, .DisplayName = Superuser, .Email = Superuser & "@example.com", .IsSuperUser = True}
         host.Membership.Password = Guid.NewGuid.ToString()
         Assert.Equal(DotNetNuke.Security.Membership.UserCreateStatus.Success, UserController.CreateUser(host))
 
-        Dim packPort = FreePort()
+        Dim packPort = ApiSite.FreePort()
         _servers = Servers.Program.Start(packPort, Path.Combine(Root, "example", "packs"))
         Site = HostSite.Start("AdminSite", "/" & Name, New Dictionary(Of String, String) From {{"DMX_LanguagePackServer", "http://127.0.0.1:" & packPort}})
         _bridge.Prefixes.Add("http://*:" & Port & "/")
         _bridge.Start()
         _bridge.BeginGetContext(AddressOf Bridge, Nothing)
     End Sub
-
-    Private Shared Function FreePort() As Integer
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        FreePort = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-    End Function
 
     Private Sub Bridge(result As IAsyncResult)
         Dim context As HttpListenerContext
@@ -92,12 +68,9 @@ Public Class AdminSite
         Return Site.Send("POST", url, headers, Encoding.UTF8.GetBytes(form))
     End Function
 
-    ''' <summary>Posts the page's form back with its hidden fields, the event target and the given "name=value" fields.</summary>
+    ''' <summary>Posts the page's form back (EditEntryTests.FormOf) with the event target and the given "name=value" fields.</summary>
     Public Function PostBack(url As String, user As String, page As String, target As String, ParamArray fields As String()) As SiteReply
-        Dim values As New Dictionary(Of String, String)
-        For Each m As Match In Regex.Matches(page, "<input type=""hidden"" name=""([^""]*)"" id=""[^""]*"" value=""([^""]*)""")
-            values(m.Groups(1).Value) = m.Groups(2).Value
-        Next
+        Dim values = EditEntryTests.FormOf(page)
         values("__EVENTTARGET") = target
         For Each field In fields
             values(field.Substring(0, field.IndexOf("="c))) = field.Substring(field.IndexOf("="c) + 1)
@@ -168,12 +141,7 @@ Public Class AdminTests
         Dim thumbnail = Welnovel.DNN.Modules.DMX.Entities.Entries.EntriesController.GetEntry(_a.PortalId, picture).Thumbnail
         Assert.True(File.Exists(_a.PortalFolder("Thumbnails", thumbnail)), thumbnail)
 
-        Using c As New NpgsqlConnection(Config.GetConnectionString())
-            c.Open()
-            Using cmd As New NpgsqlCommand("UPDATE dbo.dmx_entries SET deleted = 1 WHERE entryid = " & notes, c)
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
+        DatabaseFixture.Scalar("UPDATE dbo.dmx_entries SET deleted = 1 WHERE entryid = @p0 RETURNING 0", notes)
         Assert.Contains("Hard deleting entry " & notes, run("EmptyRecycleBin"))
         Dim kept = Directory.GetFiles(_a.PortalFolder("Graveyard"), notes & "-*.config")
         Assert.Single(kept)

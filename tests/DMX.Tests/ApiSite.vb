@@ -18,7 +18,7 @@ Public Class ApiSite
         End Get
     End Property
 
-    Private Shared Function FreePort() As Integer
+    Friend Shared Function FreePort() As Integer
         Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         listener.Start()
         FreePort = CType(listener.LocalEndpoint, Net.IPEndPoint).Port

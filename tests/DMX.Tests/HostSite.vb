@@ -37,26 +37,19 @@ End Class
 Public Class HostSite
     Inherits MarshalByRefObject
 
-    Private Shared Function Folder(name As String) As String
-        Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name)
-    End Function
-
     ''' <summary>Lays the site out in the folder name and starts it as the application virtualPath.</summary>
     Public Shared Function Start(name As String, Optional virtualPath As String = "/", Optional appSettings As Dictionary(Of String, String) = Nothing) As HostSite
-        Dim root = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not Directory.Exists(Path.Combine(root.FullName, "example"))
-            root = root.Parent
-        End While
-        Dim web = Folder(name)
+        Dim root = RepositoryRoot()
+        Dim web = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name)
         Process.Start("rm", "-rf """ & web & """").WaitForExit()
         Dim bin = Directory.CreateDirectory(Path.Combine(web, "bin")).FullName
         For Each file In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll")
             IO.File.Copy(file, Path.Combine(bin, Path.GetFileName(file)))
         Next
-        IO.File.Copy(Path.Combine(root.FullName, "example", "Default.aspx"), Path.Combine(web, "Default.aspx"))
+        IO.File.Copy(Path.Combine(root, "example", "Default.aspx"), Path.Combine(web, "Default.aspx"))
         Directory.CreateDirectory(Path.Combine(web, "Install", "Language"))
-        IO.File.Copy(Path.Combine(root.FullName, "example", "Install", "Install.aspx"), Path.Combine(web, "Install", "Install.aspx"))
-        Dim config = XDocument.Load(Path.Combine(root.FullName, "example", "web.config"))
+        IO.File.Copy(Path.Combine(root, "example", "Install", "Install.aspx"), Path.Combine(web, "Install", "Install.aspx"))
+        Dim config = XDocument.Load(Path.Combine(root, "example", "web.config"))
         config.Descendants("add").Where(Function(a) CStr(a.Attribute("name")) = "Scheduler").Remove()
         If appSettings IsNot Nothing Then
             ' The test's settings take the place of the example's settings of the same keys.
@@ -66,13 +59,18 @@ Public Class HostSite
         End If
         config.Save(Path.Combine(web, "web.config"))
         Directory.CreateDirectory(Path.Combine(web, "DesktopModules", "Welnovel"))
-        Process.Start("ln", String.Format("-s ""{0}"" ""{1}""", Path.Combine(root.FullName, "008_WelnovelDNNModulesDMX", "src"), Path.Combine(web, "DesktopModules", "Welnovel", "DMX"))).WaitForExit()
+        Process.Start("ln", String.Format("-s ""{0}"" ""{1}""", Path.Combine(root, "008_WelnovelDNNModulesDMX", "src"), Path.Combine(web, "DesktopModules", "Welnovel", "DMX"))).WaitForExit()
         Return CType(ApplicationHost.CreateApplicationHost(GetType(HostSite), virtualPath, web), HostSite)
     End Function
 
-    Public Shared Sub Delete(name As String)
-        Process.Start("rm", "-rf """ & Folder(name) & """").WaitForExit()
-    End Sub
+    ''' <summary>The repository's folder: the one above the test output folder that holds example/.</summary>
+    Friend Shared Function RepositoryRoot() As String
+        Dim root = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not Directory.Exists(Path.Combine(root.FullName, "example"))
+            root = root.Parent
+        End While
+        Return root.FullName
+    End Function
 
     Public Overrides Function InitializeLifetimeService() As Object
         Return Nothing

@@ -8,7 +8,7 @@ Imports Xunit
 ''' <summary>
 ''' The database portal of DatabaseFixture, reached at https://localhost:PORT/ (its own alias), with
 ''' WebDAV on, a user of the Readers role (who may use WebDAV) with a password, a folder Shared the
-''' role may view, add to and edit, and a document beside it; and the example site (HostSite), which has
+''' role may view, add to and edit, and a document beside it; on the shared example site (ApiSite), which has
 ''' DavHandler on dmxdav.axd and AuthenticationModule, as the module's web.config entries set them.
 ''' </summary>
 Public Class WebDavFixture
@@ -35,7 +35,7 @@ Public Class WebDavFixture
         SharedId = AddItem("Shared", "", 0, DefaultPermissionTypes.VIEW, DefaultPermissionTypes.ADD, DefaultPermissionTypes.EDIT)
         AddItem("Report", "Report.pdf", 0, DefaultPermissionTypes.VIEW)
 
-        _site = HostSite.Start("WebDavSite")
+        _site = ApiSite.Site
     End Sub
 
     ''' <summary>A folder (no file name) or document of the administrator, with these permissions for the Readers role.</summary>
@@ -62,7 +62,6 @@ Public Class WebDavFixture
     Private Sub DisposeSite() Implements IDisposable.Dispose
         Scalar("DELETE FROM dbo.PortalAlias WHERE PortalID = @p0 RETURNING PortalID", PortalId)
         Dispose()
-        HostSite.Delete("WebDavSite")
     End Sub
 
 End Class
