@@ -23,9 +23,6 @@ Public Class EditEntryTests
     Public Sub New(portal As ServicePortal)
         _portal = portal
         DataProvider.Instance().SetSetting(portal.PortalId, "AllowAllFileTypes", "True")
-        ' The module instance shows on the portal's home tab.
-        DatabaseFixture.Scalar("INSERT INTO dbo.TabModules (TabID, ModuleID) SELECT HomeTabId, @p1 FROM dbo.Portals p WHERE PortalID = @p0" &
-                               " AND NOT EXISTS (SELECT 1 FROM dbo.TabModules t WHERE t.ModuleID = @p1) RETURNING 0", portal.PortalId, portal.ModuleId)
         ' As the module settings screen stores "no root category".
         Dim modules As New DotNetNuke.Entities.Modules.ModuleController()
         modules.UpdateModuleSetting(portal.ModuleId, "CategoryRootId", "-1")
@@ -58,18 +55,6 @@ Public Class EditEntryTests
         Return form
     End Function
 
-    ' A postback of the page's form from the control target, with the fields changed.
-    Private Function Post(url As String, page As String, target As String, Optional fields As Dictionary(Of String, String) = Nothing) As SiteReply
-        Dim form = FormOf(page)
-        For Each f In If(fields, New Dictionary(Of String, String))
-            form(f.Key) = f.Value
-        Next
-        form("__EVENTTARGET") = target
-        Dim headers = Cookie()
-        headers("Content-Type") = "application/x-www-form-urlencoded"
-        Return _portal.Send("POST", url, headers, Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value)))))
-    End Function
-
     ' The jQuery uploader's request: the file to API/BlueImp/UploadFile under the upload id, for the folder.
     Private Sub UploadToTheApi(uploadId As String, fileName As String, content As Byte())
         Dim token = Guid.NewGuid().ToString("N"), boundary = "----" & token
@@ -90,7 +75,7 @@ Public Class EditEntryTests
         Dim uploadId = "upl" & Guid.NewGuid().ToString("N")
         UploadToTheApi(uploadId, fileName, content)
         Dim first = _portal.Send("GET", Wizard & _portal.InboxId, Cookie()).Text
-        Dim second = Post(Wizard & _portal.InboxId, first, "Dispatch$EditEntryPB$cmdNext", New Dictionary(Of String, String) From {{"uploadid", uploadId}})
+        Dim second = _portal.PostBack(Wizard & _portal.InboxId, first, "Dispatch$EditEntryPB$cmdNext", New Dictionary(Of String, String) From {{"uploadid", uploadId}})
         Assert.True(second.Status = 200 AndAlso second.Text.Contains("ctlCoreMetaData$steTitle"), second.Text)
         Return second.Text
     End Function
@@ -111,10 +96,10 @@ Public Class EditEntryTests
         Dim first = _portal.Send("GET", Wizard & _portal.InboxId, Cookie())
         Assert.True(first.Status = 200 AndAlso first.Text.Contains("Dispatch$EditEntryPB$cmdNext"), first.Text)
 
-        Dim second = Post(Wizard & _portal.InboxId, first.Text, "Dispatch$EditEntryPB$cmdNext",
+        Dim second = _portal.PostBack(Wizard & _portal.InboxId, first.Text, "Dispatch$EditEntryPB$cmdNext",
                           New Dictionary(Of String, String) From {{"Dispatch_EditEntryPB_ctlUpload_tsUpload_SelectedNode", "p_Collection"}})
         Assert.Contains("checker_p_Cat" & categoryId, second.Text)
-        Dim saved = Post(Wizard & _portal.InboxId, second.Text, "Dispatch$EditEntryPB$cmdUpdate",
+        Dim saved = _portal.PostBack(Wizard & _portal.InboxId, second.Text, "Dispatch$EditEntryPB$cmdUpdate",
                          New Dictionary(Of String, String) From {{"Dispatch$EditEntryPB$ctlCoreMetaData$steTitle", "Board minutes"}})
         Assert.True(saved.Status = 302, saved.Text)
         Assert.True(Child(_portal.InboxId, "Board minutes").IsCollection)
@@ -133,7 +118,7 @@ Public Class EditEntryTests
             Next
         End Using
         Dim second = UploadedStep("papers.zip", zip.ToArray())
-        Dim saved = Post(Wizard & _portal.InboxId, second, "Dispatch$EditEntryPB$cmdUpdate", New Dictionary(Of String, String) From {
+        Dim saved = _portal.PostBack(Wizard & _portal.InboxId, second, "Dispatch$EditEntryPB$cmdUpdate", New Dictionary(Of String, String) From {
                          {"Dispatch$EditEntryPB$ctlCoreMetaData$chkUnzip", "on"}, {"Dispatch$EditEntryPB$ctlCoreMetaData$chkUseNameAsFolder", "on"}})
         Assert.True(saved.Status = 302, saved.Text)
 
@@ -151,7 +136,7 @@ Public Class EditEntryTests
         DatabaseFixture.Scalar("INSERT INTO dbo.DMX_AttributeEntryTypes (AttributeId, EntryType) VALUES (@p0, @p1) RETURNING AttributeId",
                                attributeId, Welnovel.DNN.Modules.DMX.Common.Globals.GetFileType(_portal.PortalId, ".txt"))
         Dim second = UploadedStep("letter.txt", Encoding.UTF8.GetBytes("Dear reader"))
-        Dim saved = Post(Wizard & _portal.InboxId, second, "Dispatch$EditEntryPB$cmdUpdate",
+        Dim saved = _portal.PostBack(Wizard & _portal.InboxId, second, "Dispatch$EditEntryPB$cmdUpdate",
                          New Dictionary(Of String, String) From {{"Dispatch$EditEntryPB$ctlCustomAttributes$ctrl" & attributeId, "L-42"}})
         Assert.True(saved.Status = 302, saved.Text)
 
@@ -176,7 +161,7 @@ Public Class EditEntryTests
         Assert.Contains("checker_p_ent" & id, page)
         ' Ticking its box: the tree the page's script posts, with the file checked under its folder.
         Dim tree = "{""nodes"":[{""id"":""ent" & _portal.InboxId & """,""nodes"":[{""id"":""ent" & id & """,""showCheckBox"":true,""checked"":true}]}]}"
-        Dim recovered = Post(screen, page, "Recover$cmdImport", New Dictionary(Of String, String) From {{"Recover$tvDocuments", tree}})
+        Dim recovered = _portal.PostBack(screen, page, "Recover$cmdImport", New Dictionary(Of String, String) From {{"Recover$tvDocuments", tree}})
         Assert.True(recovered.Status < 400, recovered.Text)
         Assert.Equal(content, Download(Child(_portal.InboxId, "contract.txt").EntryId, _portal.Admin).Body)
     End Sub

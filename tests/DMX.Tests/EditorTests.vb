@@ -15,21 +15,15 @@ Public Class EditorTests
     Public Sub New(portal As ServicePortal)
         _portal = portal
         _cookie = New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(portal.Admin.Username)}}
-        ' The module instance shows on the portal's home tab.
-        DatabaseFixture.Scalar("INSERT INTO dbo.TabModules (TabID, ModuleID) SELECT HomeTabId, @p1 FROM dbo.Portals p WHERE PortalID = @p0" &
-                               " AND NOT EXISTS (SELECT 1 FROM dbo.TabModules t WHERE t.ModuleID = @p1) RETURNING 0", portal.PortalId, portal.ModuleId)
     End Sub
 
     ' Opens the editor, types the text (and the file name of a new entry) and saves.
     Private Function Save(url As String, text As String, Optional fileName As String = Nothing) As SiteReply
         Dim page = _portal.Send("GET", url, _cookie)
         Assert.True(page.Status = 200 AndAlso page.Text.Contains("Dispatch$editcontent$TextEditor$txtContent"), page.Text)
-        Dim form = EditEntryTests.FormOf(page.Text)
-        form("__EVENTTARGET") = "Dispatch$editcontent$cmdSave"
-        form("Dispatch$editcontent$TextEditor$txtContent") = text
-        If fileName IsNot Nothing Then form("Dispatch$editcontent$txtFilename") = fileName
-        Dim headers As New Dictionary(Of String, String)(_cookie) From {{"Content-Type", "application/x-www-form-urlencoded"}}
-        Return _portal.Send("POST", url, headers, Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value)))))
+        Dim fields As New Dictionary(Of String, String) From {{"Dispatch$editcontent$TextEditor$txtContent", text}}
+        If fileName IsNot Nothing Then fields("Dispatch$editcontent$txtFilename") = fileName
+        Return _portal.PostBack(url, page.Text, "Dispatch$editcontent$cmdSave", fields)
     End Function
 
     Private Function Stored(entryId As Integer) As Byte()

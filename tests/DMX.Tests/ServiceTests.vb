@@ -37,6 +37,8 @@ Public Class ServicePortal
                                " AND NOT EXISTS (SELECT 1 FROM dbo.ModuleDefinitions m WHERE m.DesktopModuleID = d.DesktopModuleID) RETURNING 0")
         ModuleId = DatabaseFixture.Scalar("INSERT INTO dbo.Modules (PortalID, ModuleDefID, ModuleTitle) SELECT @p0, min(m.ModuleDefID), 'Documents' FROM dbo.ModuleDefinitions m" &
                                           " JOIN dbo.DesktopModules d ON d.DesktopModuleID = m.DesktopModuleID WHERE d.ModuleName = 'Welnovel\DMX' RETURNING ModuleID", PortalId)
+        ' The module instance shows on the portal's home tab.
+        DatabaseFixture.Scalar("INSERT INTO dbo.TabModules (TabID, ModuleID) VALUES (@p0, @p1) RETURNING 0", tabId, ModuleId)
         DataProvider.Instance().SetSetting(PortalId, "DefaultDMXModuleId", ModuleId.ToString())
         InboxId = AddFolder("Inbox", 0)
         ' The host's allowed file extensions, which the Web API upload checks (the example's seed sets them).
@@ -65,6 +67,17 @@ Public Class ServicePortal
 
     Public Function Send(method As String, page As String, Optional headers As Dictionary(Of String, String) = Nothing, Optional body As Byte() = Nothing) As SiteReply
         Return ApiSite.Site.Send(method, "http://localhost:" & Port & "/" & page, headers, body)
+    End Function
+
+    ''' <summary>A postback of the page's form (EditEntryTests.FormOf) as the administrator, from the control target, with the fields changed.</summary>
+    Public Function PostBack(url As String, page As String, target As String, Optional fields As Dictionary(Of String, String) = Nothing) As SiteReply
+        Dim form = EditEntryTests.FormOf(page)
+        For Each f In If(fields, New Dictionary(Of String, String))
+            form(f.Key) = f.Value
+        Next
+        form("__EVENTTARGET") = target
+        Dim headers As New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(Admin.Username)}, {"Content-Type", "application/x-www-form-urlencoded"}}
+        Return Send("POST", url, headers, Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value)))))
     End Function
 End Class
 
@@ -103,10 +116,9 @@ Public Class ServiceTests
         Dim scheduleId = DatabaseFixture.Scalar("SELECT min(ScheduleID) FROM dbo.Schedule WHERE TypeFullName = @p0", typeName)
         Dim signedIn = New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(_portal.Host.Username)}}
         Dim page = _portal.Send("GET", "Default.aspx?ctl=Schedule", signedIn).Text
-        Dim field = Function(name As String) Uri.EscapeDataString(Text.RegularExpressions.Regex.Match(page, "id=""" & name & """ value=""([^""]*)""").Groups(1).Value)
         signedIn("Content-Type") = "application/x-www-form-urlencoded"
-        Dim reply = _portal.Send("POST", "Default.aspx?ctl=Schedule", signedIn, Encoding.UTF8.GetBytes("__EVENTTARGET=cmdRun" & scheduleId & "&__EVENTARGUMENT=&__VIEWSTATE=" & field("__VIEWSTATE") &
-                                                                                                       "&__EVENTVALIDATION=" & field("__EVENTVALIDATION")))
+        Dim reply = _portal.Send("POST", "Default.aspx?ctl=Schedule", signedIn, Encoding.UTF8.GetBytes("__EVENTTARGET=cmdRun" & scheduleId & "&__EVENTARGUMENT=&__VIEWSTATE=" & HostTests.Field(page, "__VIEWSTATE") &
+                                                                                                       "&__EVENTVALIDATION=" & HostTests.Field(page, "__EVENTVALIDATION")))
         Assert.True(reply.Status = 302, reply.Text)
     End Sub
 
