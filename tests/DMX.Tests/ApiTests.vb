@@ -3,37 +3,19 @@ Imports System.Text
 Imports System.Threading.Tasks
 Imports DotNetNuke.Entities.Users
 Imports Newtonsoft.Json.Linq
-Imports Welnovel.DNN.Modules.DMX.Data
 Imports Welnovel.DNN.Modules.DMX.Security.Permissions
 Imports Welnovel.DNN.Modules.DMX.Services.Mail
 Imports Xunit
 
-''' <summary>A portal of its own, reached at http://localhost:PORT/ (its own alias): roles, a registered user, a superuser and a folder.</summary>
+''' <summary>The API tests' portal (ServicePortal): its registered user may view the Inbox, a second one (Stranger) may not.</summary>
 Public Class ApiPortal
-    Public ReadOnly PortalId As Integer, FolderId As Integer, Address As String
-    Public ReadOnly Viewer As UserInfo, Stranger As UserInfo, Host As UserInfo
+    Inherits ServicePortal
+    Public ReadOnly Stranger As UserInfo
 
     Public Sub New()
-        Dim name = "api-" & Guid.NewGuid.ToString("N").Substring(0, 12)
-        PortalId = DatabaseFixture.Scalar("INSERT INTO dbo.Portals (PortalName) VALUES (@p0) RETURNING PortalID", name)
-        Dim admins = DatabaseFixture.Scalar("INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Administrators') RETURNING RoleID", PortalId)
-        Dim registered = DatabaseFixture.Scalar("INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Registered Users') RETURNING RoleID", PortalId)
-        DatabaseFixture.Scalar("UPDATE dbo.Portals SET HomeDirectory = 'Portals/' || PortalID, AdministratorRoleId = @p1, RegisteredRoleId = @p2 WHERE PortalID = @p0 RETURNING PortalID", PortalId, admins, registered)
-        Address = "http://localhost:" & (20000 + PortalId) & "/"
-        DatabaseFixture.Scalar("INSERT INTO dbo.PortalAlias (PortalID, HTTPAlias) VALUES (@p0, @p1) RETURNING PortalID", PortalId, "localhost:" & (20000 + PortalId))
-        Viewer = NewUser(name & "-viewer", False)
-        Stranger = NewUser(name & "-stranger", False)
-        Host = NewUser(name & "-host", True)
-        FolderId = DataProvider.Instance().AddEntry(PortalId, "", 0, Now, False, "", "Collection", 0, False, True, True, "", -1, -1, Now, Guid.Empty, "", "", Host.UserID, False, "", "", 0, "", name, 1, 0, "", Nothing, Nothing)
-        EntryPermissionController.AddUserPermission(PortalId, FolderId, "VIEW", Viewer.UserID)
+        Stranger = NewUser("api-stranger-" & Guid.NewGuid.ToString("N").Substring(0, 12), False)
+        EntryPermissionController.AddUserPermission(PortalId, InboxId, "VIEW", Member.UserID)
     End Sub
-
-    Private Function NewUser(username As String, superUser As Boolean) As UserInfo
-        Dim user As New UserInfo With {.PortalID = If(superUser, -1, PortalId), .Username = username, .DisplayName = username, .Email = username & "@example.com", .IsSuperUser = superUser}
-        user.Membership.Password = Guid.NewGuid.ToString()
-        Assert.Equal(DotNetNuke.Security.Membership.UserCreateStatus.Success, UserController.CreateUser(user))
-        Return user
-    End Function
 End Class
 
 ''' <summary>The module's Web API through the routes the DNN stand-in maps (/DesktopModules/Welnovel/DMX/API/…).</summary>
@@ -50,21 +32,21 @@ Public Class ApiTests
     Private Function [Get](url As String, Optional user As UserInfo = Nothing, Optional headers As Dictionary(Of String, String) = Nothing) As SiteReply
         headers = If(headers, New Dictionary(Of String, String))
         If user IsNot Nothing Then headers("Cookie") = ApiSite.Site.SignIn(user.Username)
-        Return ApiSite.Site.Send("GET", _portal.Address & Api & url & If(url.Contains("?"), "&", "?") & "PortalId=" & _portal.PortalId, headers)
+        Return _portal.Send("GET", Api & url & If(url.Contains("?"), "&", "?") & "PortalId=" & _portal.PortalId, headers)
     End Function
 
     <Fact>
     Public Sub EntriesPermissionsAnswersTheUsersRightsOnAnEntry()
-        Dim viewer = JObject.Parse(Me.Get("Entries/Permissions?entryId=" & _portal.FolderId, _portal.Viewer).Text)
-        Assert.Equal(_portal.FolderId, CInt(viewer("EntryId")))
+        Dim viewer = JObject.Parse(Me.Get("Entries/Permissions?entryId=" & _portal.InboxId, _portal.Member).Text)
+        Assert.Equal(_portal.InboxId, CInt(viewer("EntryId")))
         Assert.True(CBool(viewer("Permissions")("CanView")))
         Assert.False(CBool(viewer("Permissions")("CanEdit")))
 
-        Dim anonymous = Me.Get("Entries/Permissions?entryId=" & _portal.FolderId)
+        Dim anonymous = Me.Get("Entries/Permissions?entryId=" & _portal.InboxId)
         Assert.Equal(200, anonymous.Status)
         Assert.False(CBool(JObject.Parse(anonymous.Text)("Permissions")("CanView")))
 
-        Dim host = JObject.Parse(Me.Get("Entries/Permissions?entryId=" & _portal.FolderId, _portal.Host).Text)
+        Dim host = JObject.Parse(Me.Get("Entries/Permissions?entryId=" & _portal.InboxId, _portal.Host).Text)
         Assert.True(CBool(host("Permissions")("CanEdit")))
     End Sub
 
@@ -77,8 +59,8 @@ Public Class ApiTests
     End Sub
 
     Private Function StoredFile(name As String, content As Byte()) As Integer
-        Dim entryId = ApiSite.Site.AddFile(_portal.PortalId, _portal.FolderId, name, content, _portal.Host.UserID)
-        EntryPermissionController.AddUserPermission(_portal.PortalId, entryId, "VIEW", _portal.Viewer.UserID)
+        Dim entryId = ApiSite.Site.AddFile(_portal.PortalId, _portal.InboxId, name, content, _portal.Host.UserID)
+        EntryPermissionController.AddUserPermission(_portal.PortalId, entryId, "VIEW", _portal.Member.UserID)
         Return entryId
     End Function
 
@@ -87,14 +69,14 @@ Public Class ApiTests
         Dim content = Encoding.UTF8.GetBytes("minutes " & Guid.NewGuid.ToString())
         Dim entryId = StoredFile("minutes.txt", content)
 
-        Dim viewer = Me.Get("Entries/Download?EntryId=" & entryId, _portal.Viewer)
+        Dim viewer = Me.Get("Entries/Download?EntryId=" & entryId, _portal.Member)
         Assert.True(viewer.Status = 200, viewer.Text)
         Assert.Equal(content, viewer.Body)
         Assert.Contains("minutes.txt", viewer.Headers("Content-Disposition"))
 
         Assert.Equal(401, Me.Get("Entries/Download?EntryId=" & entryId, _portal.Stranger).Status)
         Assert.Equal(401, Me.Get("Entries/Download?EntryId=" & entryId).Status)
-        Assert.Equal(404, Me.Get("Entries/Download?EntryId=" & Integer.MaxValue, _portal.Viewer).Status)
+        Assert.Equal(404, Me.Get("Entries/Download?EntryId=" & Integer.MaxValue, _portal.Member).Status)
     End Sub
 
     <Fact>
@@ -108,7 +90,7 @@ Public Class ApiTests
         Assert.True(byKey.Status = 200, byKey.Text)
         Assert.Equal(content, byKey.Body)
 
-        Dim range = Me.Get("Entries/Download?EntryId=" & entryId, _portal.Viewer, New Dictionary(Of String, String) From {{"Range", "bytes=10-13"}})
+        Dim range = Me.Get("Entries/Download?EntryId=" & entryId, _portal.Member, New Dictionary(Of String, String) From {{"Range", "bytes=10-13"}})
         Assert.Equal(206, range.Status)
         Assert.Equal("abcd", range.Text)
         Assert.Equal("bytes 10-13/16", range.Headers("Content-Range"))
@@ -130,13 +112,13 @@ Public Class ApiTests
                                     End Sub)
             Dim activate = Function(user As UserInfo)
                                Dim token = Guid.NewGuid.ToString("N")
-                               Return ApiSite.Site.Send("POST", _portal.Address & Api & "Activation/Activate?PortalId=" & _portal.PortalId,
+                               Return _portal.Send("POST", Api & "Activation/Activate?PortalId=" & _portal.PortalId,
                                    New Dictionary(Of String, String) From {{"Content-Type", "application/json"}, {"RequestVerificationToken", token},
                                        {"Cookie", ApiSite.Site.SignIn(user.Username) & "; __RequestVerificationToken=" & token}},
                                    Encoding.UTF8.GetBytes("{""Email"":""buyer@example.com"",""Invoice"":""INV-1""}"))
                            End Function
 
-            Assert.Equal(401, activate(_portal.Viewer).Status)
+            Assert.Equal(401, activate(_portal.Member).Status)
             Assert.Null(asked)
             Dim response = activate(_portal.Host)
             Assert.True(response.Status = 200, response.Text)

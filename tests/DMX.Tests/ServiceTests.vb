@@ -10,9 +10,9 @@ Imports Welnovel.DNN.Modules.DMX.Services.Subscription
 Imports Xunit
 
 ''' <summary>
-''' A portal of its own reached at http://localhost:PORT/ on the shared in-process site (ApiSite): an
-''' administrator with a password (who owns the folder Inbox and is the portal's administrator), a
-''' registered user, and a module instance of the module.
+''' A portal of its own (HostTests.AddPortal) also reached at http://localhost:PORT/ on the shared in-process
+''' site (ApiSite): an administrator with a password (who owns the folder Inbox and is the portal's
+''' administrator), a registered user, a superuser, and the module on the home tab.
 ''' </summary>
 Public Class ServicePortal
     Public ReadOnly PortalId, Port, ModuleId, InboxId As Integer
@@ -21,37 +21,26 @@ Public Class ServicePortal
 
     Public Sub New()
         Dim name = "service-" & Guid.NewGuid.ToString("N").Substring(0, 10)
-        PortalId = DatabaseFixture.Scalar("INSERT INTO dbo.Portals (PortalName) VALUES (@p0) RETURNING PortalID", name)
+        PortalId = HostTests.AddPortal(name, Password)
         Port = 20000 + PortalId
-        Dim admins = DatabaseFixture.Scalar("INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Administrators') RETURNING RoleID", PortalId)
-        Dim registered = DatabaseFixture.Scalar("INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Registered Users') RETURNING RoleID", PortalId)
         DatabaseFixture.Scalar("INSERT INTO dbo.PortalAlias (PortalID, HTTPAlias) VALUES (@p0, @p1) RETURNING PortalID", PortalId, "localhost:" & Port)
-        Admin = NewUser(name & "-admin", admins)
-        Member = NewUser(name & "-member", registered)
-        Host = NewUser(name & "-host", -1)
-        Dim tabId = DatabaseFixture.Scalar("INSERT INTO dbo.Tabs (PortalID, TabName) VALUES (@p0, 'Documents') RETURNING TabID", PortalId)
-        DatabaseFixture.Scalar("UPDATE dbo.Portals SET HomeDirectory = 'Portals/' || PortalID, AdministratorRoleId = @p1, RegisteredRoleId = @p2, AdministratorId = @p3, HomeTabId = @p4" &
-                               " WHERE PortalID = @p0 RETURNING PortalID", PortalId, admins, registered, Admin.UserID, tabId)
-        DatabaseFixture.Scalar("INSERT INTO dbo.DesktopModules (ModuleName, FolderName) VALUES ('Welnovel\DMX', 'Welnovel/DMX') ON CONFLICT DO NOTHING RETURNING 0")
-        DatabaseFixture.Scalar("INSERT INTO dbo.ModuleDefinitions (DesktopModuleID, FriendlyName) SELECT DesktopModuleID, ModuleName FROM dbo.DesktopModules d WHERE ModuleName = 'Welnovel\DMX'" &
-                               " AND NOT EXISTS (SELECT 1 FROM dbo.ModuleDefinitions m WHERE m.DesktopModuleID = d.DesktopModuleID) RETURNING 0")
-        ModuleId = DatabaseFixture.Scalar("INSERT INTO dbo.Modules (PortalID, ModuleDefID, ModuleTitle) SELECT @p0, min(m.ModuleDefID), 'Documents' FROM dbo.ModuleDefinitions m" &
-                                          " JOIN dbo.DesktopModules d ON d.DesktopModuleID = m.DesktopModuleID WHERE d.ModuleName = 'Welnovel\DMX' RETURNING ModuleID", PortalId)
-        ' The module instance shows on the portal's home tab.
-        DatabaseFixture.Scalar("INSERT INTO dbo.TabModules (TabID, ModuleID) VALUES (@p0, @p1) RETURNING 0", tabId, ModuleId)
+        Admin = UserController.GetUserByName(PortalId, name & "-admin")
+        Member = NewUser(name & "-member", False)
+        Host = NewUser(name & "-host", True)
+        DatabaseFixture.Scalar("UPDATE dbo.Portals SET AdministratorId = @p1 WHERE PortalID = @p0 RETURNING PortalID", PortalId, Admin.UserID)
+        ModuleId = DatabaseFixture.Scalar("SELECT ModuleID FROM dbo.Modules WHERE PortalID = @p0", PortalId)
         DataProvider.Instance().SetSetting(PortalId, "DefaultDMXModuleId", ModuleId.ToString())
         InboxId = AddFolder("Inbox", 0)
         ' The host's allowed file extensions, which the Web API upload checks (the example's seed sets them).
         DatabaseFixture.Scalar("INSERT INTO dbo.HostSettings (SettingName, SettingValue) VALUES ('FileExtensions', 'txt,zip,pdf,png') ON CONFLICT DO NOTHING RETURNING 0")
     End Sub
 
-    ' A user of the portal in the role, or a superuser (no role).
-    Private Function NewUser(username As String, roleId As Integer) As UserInfo
-        Dim user As New UserInfo With {.PortalID = If(roleId < 0, -1, PortalId), .Username = username, .DisplayName = username, .Email = username & "@example.com", .IsSuperUser = roleId < 0}
+    ' A registered user of the portal (its registered role comes with it), or a superuser.
+    Protected Function NewUser(username As String, superUser As Boolean) As UserInfo
+        Dim user As New UserInfo With {.PortalID = If(superUser, -1, PortalId), .Username = username, .DisplayName = username, .Email = username & "@example.com", .IsSuperUser = superUser}
         user.Membership.Password = Password
         user.Membership.Approved = True
         Assert.Equal(DotNetNuke.Security.Membership.UserCreateStatus.Success, UserController.CreateUser(user))
-        If roleId > -1 Then DatabaseFixture.Scalar("INSERT INTO dbo.UserRoles (UserID, RoleID) VALUES (@p0, @p1) RETURNING UserID", user.UserID, roleId)
         Return user
     End Function
 
