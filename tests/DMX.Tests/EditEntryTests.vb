@@ -28,10 +28,6 @@ Public Class EditEntryTests
         modules.UpdateModuleSetting(portal.ModuleId, "CategoryRootId", "-1")
     End Sub
 
-    Private Function Cookie(Optional user As DotNetNuke.Entities.Users.UserInfo = Nothing) As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(If(user, _portal.Admin).Username)}}
-    End Function
-
     Private Shared Function Attr(tag As String, name As String) As String
         Return WebUtility.HtmlDecode(Regex.Match(tag, "\s" & name & "=""([^""]*)""").Groups(1).Value)
     End Function
@@ -60,7 +56,7 @@ Public Class EditEntryTests
         Dim token = Guid.NewGuid().ToString("N"), boundary = "----" & token
         Dim head = Encoding.UTF8.GetBytes("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""files[]""; filename=""" & fileName & """" & vbCrLf &
                                           "Content-Type: application/octet-stream" & vbCrLf & vbCrLf)
-        Dim headers = Cookie()
+        Dim headers = _portal.Cookie()
         headers("Cookie") &= "; __RequestVerificationToken=" & token
         For Each h In {"Content-Type=multipart/form-data; boundary=" & boundary, "RequestVerificationToken=" & token, "uploadid=" & uploadId,
                        "collectionId=" & _portal.InboxId, "ModuleId=" & _portal.ModuleId}
@@ -74,7 +70,7 @@ Public Class EditEntryTests
     Private Function UploadedStep(fileName As String, content As Byte()) As String
         Dim uploadId = "upl" & Guid.NewGuid().ToString("N")
         UploadToTheApi(uploadId, fileName, content)
-        Dim first = _portal.Send("GET", Wizard & _portal.InboxId, Cookie()).Text
+        Dim first = _portal.Send("GET", Wizard & _portal.InboxId, _portal.Cookie()).Text
         Dim second = _portal.PostBack(Wizard & _portal.InboxId, first, "Dispatch$EditEntryPB$cmdNext", New Dictionary(Of String, String) From {{"uploadid", uploadId}})
         Assert.True(second.Status = 200 AndAlso second.Text.Contains("ctlCoreMetaData$steTitle"), second.Text)
         Return second.Text
@@ -84,16 +80,12 @@ Public Class EditEntryTests
         Return EntriesController.GetCollectionContents(_portal.PortalId, collectionId, -1, True, "", False, False, False, False, "").Single(Function(e) e.Title = title)
     End Function
 
-    Private Function Download(entryId As Integer, Optional user As DotNetNuke.Entities.Users.UserInfo = Nothing) As SiteReply
-        Return _portal.Send("GET", "DesktopModules/Welnovel/DMX/API/Entries/Download?PortalId=" & _portal.PortalId & "&EntryId=" & entryId, If(user Is Nothing, Nothing, Cookie(user)))
-    End Function
-
     ' New folder: the File/Folder/Link picker's Folder tab, Next, the title typed, Save. The second step
     ' shows the portal's top-level categories (the module's category root is "none").
     <Fact>
     Public Sub TheWizardMakesAFolderWithTheTypedTitle()
         Dim categoryId = DatabaseFixture.Scalar("INSERT INTO dbo.DMX_Categories (PortalId, CategoryName, ParentId, ViewOrder) VALUES (@p0, 'Minutes', 0, 0) RETURNING CategoryId", _portal.PortalId)
-        Dim first = _portal.Send("GET", Wizard & _portal.InboxId, Cookie())
+        Dim first = _portal.Send("GET", Wizard & _portal.InboxId, _portal.Cookie())
         Assert.True(first.Status = 200 AndAlso first.Text.Contains("Dispatch$EditEntryPB$cmdNext"), first.Text)
 
         Dim second = _portal.PostBack(Wizard & _portal.InboxId, first.Text, "Dispatch$EditEntryPB$cmdNext",
@@ -124,8 +116,8 @@ Public Class EditEntryTests
 
         Dim folder = Child(_portal.InboxId, "papers")
         Assert.True(folder.IsCollection)
-        Assert.Equal("contents of agenda.txt", Download(Child(folder.EntryId, "agenda").EntryId, _portal.Admin).Text)
-        Assert.Equal("contents of annex/budget.txt", Download(Child(Child(folder.EntryId, "annex").EntryId, "budget").EntryId, _portal.Admin).Text)
+        Assert.Equal("contents of agenda.txt", _portal.Download(Child(folder.EntryId, "agenda").EntryId, _portal.Admin).Text)
+        Assert.Equal("contents of annex/budget.txt", _portal.Download(Child(Child(folder.EntryId, "annex").EntryId, "budget").EntryId, _portal.Admin).Text)
     End Sub
 
     ' A custom attribute of the uploaded file's type shows in the wizard and keeps the value typed.
@@ -141,7 +133,7 @@ Public Class EditEntryTests
         Assert.True(saved.Status = 302, saved.Text)
 
         Dim letter = Child(_portal.InboxId, "letter")
-        Assert.Equal("Dear reader", Download(letter.EntryId, _portal.Admin).Text)
+        Assert.Equal("Dear reader", _portal.Download(letter.EntryId, _portal.Admin).Text)
         Assert.Equal("L-42", EntryAttributesController.GetEntryAttributesByEntry(letter.EntryId, "").Cast(Of EntryAttributeInfo)().Single(Function(a) a.AttributeId = attributeId).Value)
     End Sub
 
@@ -150,20 +142,20 @@ Public Class EditEntryTests
     Public Sub AHardDeletedFileComesBackThroughTheRecoverScreen()
         Dim content = Encoding.UTF8.GetBytes("kept in the graveyard")
         Dim id = ApiSite.Site.AddFile(_portal.PortalId, _portal.InboxId, "contract.txt", content, _portal.Admin.UserID)
-        Dim headers = Cookie()
+        Dim headers = _portal.Cookie()
         headers("Content-Type") = "application/x-www-form-urlencoded"
         Dim deleted = _portal.Send("POST", "Default.aspx", headers, Encoding.UTF8.GetBytes("__CACALLBACK=Dispatch_AjaxTwoPanel_CommandCallBack&__CAPARAM=harddelete&__CAPARAM=ent" & id))
         Assert.True(deleted.Status = 200, deleted.Text)
         Assert.Null(EntriesController.GetEntry(_portal.PortalId, id))
 
         Dim screen = "Default.aspx?ctl=Recover&mid=" & _portal.ModuleId
-        Dim page = _portal.Send("GET", screen, Cookie()).Text
+        Dim page = _portal.Send("GET", screen, _portal.Cookie()).Text
         Assert.Contains("checker_p_ent" & id, page)
         ' Ticking its box: the tree the page's script posts, with the file checked under its folder.
         Dim tree = "{""nodes"":[{""id"":""ent" & _portal.InboxId & """,""nodes"":[{""id"":""ent" & id & """,""showCheckBox"":true,""checked"":true}]}]}"
         Dim recovered = _portal.PostBack(screen, page, "Recover$cmdImport", New Dictionary(Of String, String) From {{"Recover$tvDocuments", tree}})
         Assert.True(recovered.Status < 400, recovered.Text)
-        Assert.Equal(content, Download(Child(_portal.InboxId, "contract.txt").EntryId, _portal.Admin).Body)
+        Assert.Equal(content, _portal.Download(Child(_portal.InboxId, "contract.txt").EntryId, _portal.Admin).Body)
     End Sub
 
     ' Where the entry has approvers, a reader gets the last approved version (404 when there is none)
@@ -180,9 +172,9 @@ Public Class EditEntryTests
             EntryPermissionController.AddUserPermission(_portal.PortalId, id, "APPROVE", _portal.Admin.UserID)
         Next
 
-        Assert.Equal("approved text", Download(live, _portal.Member).Text)
-        Assert.Equal("second draft", Download(live, _portal.Admin).Text)
-        Assert.Equal(404, Download(draft, _portal.Member).Status)
+        Assert.Equal("approved text", _portal.Download(live, _portal.Member).Text)
+        Assert.Equal("second draft", _portal.Download(live, _portal.Admin).Text)
+        Assert.Equal(404, _portal.Download(draft, _portal.Member).Status)
     End Sub
 
 End Class

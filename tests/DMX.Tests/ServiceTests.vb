@@ -58,6 +58,16 @@ Public Class ServicePortal
         Return ApiSite.Site.Send(method, "http://localhost:" & Port & "/" & page, headers, body)
     End Function
 
+    ''' <summary>The header that signs the user (the administrator unless given) in.</summary>
+    Public Function Cookie(Optional user As UserInfo = Nothing) As Dictionary(Of String, String)
+        Return New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(If(user, Admin).Username)}}
+    End Function
+
+    ''' <summary>The entry's file through the Web API download, as the user (signed out without one).</summary>
+    Public Function Download(entryId As Integer, Optional user As UserInfo = Nothing) As SiteReply
+        Return Send("GET", "DesktopModules/Welnovel/DMX/API/Entries/Download?PortalId=" & PortalId & "&EntryId=" & entryId, If(user Is Nothing, Nothing, Cookie(user)))
+    End Function
+
     ''' <summary>A postback of the page's form (EditEntryTests.FormOf) as the administrator, from the control target, with the fields changed.</summary>
     Public Function PostBack(url As String, page As String, target As String, Optional fields As Dictionary(Of String, String) = Nothing) As SiteReply
         Dim form = EditEntryTests.FormOf(page)
@@ -65,7 +75,8 @@ Public Class ServicePortal
             form(f.Key) = f.Value
         Next
         form("__EVENTTARGET") = target
-        Dim headers As New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(Admin.Username)}, {"Content-Type", "application/x-www-form-urlencoded"}}
+        Dim headers = Cookie()
+        headers("Content-Type") = "application/x-www-form-urlencoded"
         Return Send("POST", url, headers, Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value)))))
     End Function
 End Class
@@ -103,7 +114,7 @@ Public Class ServiceTests
         DatabaseFixture.Scalar("INSERT INTO dbo.Schedule (TypeFullName, FriendlyName, TimeLapse, TimeLapseMeasurement, Enabled) SELECT @p0, @p0, 1, 'd', 1" &
                                " WHERE NOT EXISTS (SELECT 1 FROM dbo.Schedule WHERE TypeFullName = @p0) RETURNING 0", typeName)
         Dim scheduleId = DatabaseFixture.Scalar("SELECT min(ScheduleID) FROM dbo.Schedule WHERE TypeFullName = @p0", typeName)
-        Dim signedIn = New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(_portal.Host.Username)}}
+        Dim signedIn = _portal.Cookie(_portal.Host)
         Dim page = _portal.Send("GET", "Default.aspx?ctl=Schedule", signedIn).Text
         signedIn("Content-Type") = "application/x-www-form-urlencoded"
         Dim reply = _portal.Send("POST", "Default.aspx?ctl=Schedule", signedIn, Encoding.UTF8.GetBytes("__EVENTTARGET=cmdRun" & scheduleId & "&__EVENTARGUMENT=&__VIEWSTATE=" & HostTests.Field(page, "__VIEWSTATE") &
@@ -138,7 +149,7 @@ Public Class ServiceTests
             Dim target = _portal.AddFolder("Imported", _portal.InboxId)
 
             Dim reply = _portal.Send("GET", "DesktopModules/Welnovel/DMX/Admin/ImportExecute.aspx?portalid=" & _portal.PortalId & "&tabid=-1&mid=" & _portal.ModuleId &
-                                     "&c=" & target & "&d=" & Uri.EscapeDataString(source), New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(_portal.Admin.Username)}})
+                                     "&c=" & target & "&d=" & Uri.EscapeDataString(source), _portal.Cookie())
             Assert.Contains("Finished Importing Content", reply.Text)
             Assert.Equal({"minutes", "plans"}, _portal.Titles(target))
             Dim plans = EntriesController.GetCollectionContents(_portal.PortalId, target, -1, True, "", False, False, False, False, "").Single(Function(e) e.Title = "plans")
