@@ -23,17 +23,10 @@ Public Class EditEntryTests
     Public Sub New(portal As ServicePortal)
         _portal = portal
         DataProvider.Instance().SetSetting(portal.PortalId, "AllowAllFileTypes", "True")
-        ' The module instance shows on the portal's home tab.
-        DatabaseFixture.Scalar("INSERT INTO dbo.TabModules (TabID, ModuleID) SELECT HomeTabId, @p1 FROM dbo.Portals p WHERE PortalID = @p0" &
-                               " AND NOT EXISTS (SELECT 1 FROM dbo.TabModules t WHERE t.ModuleID = @p1) RETURNING 0", portal.PortalId, portal.ModuleId)
         ' As the module settings screen stores "no root category".
         Dim modules As New DotNetNuke.Entities.Modules.ModuleController()
         modules.UpdateModuleSetting(portal.ModuleId, "CategoryRootId", "-1")
     End Sub
-
-    Private Function Cookie(Optional user As DotNetNuke.Entities.Users.UserInfo = Nothing) As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(If(user, _portal.Admin).Username)}}
-    End Function
 
     Private Shared Function Attr(tag As String, name As String) As String
         Return WebUtility.HtmlDecode(Regex.Match(tag, "\s" & name & "=""([^""]*)""").Groups(1).Value)
@@ -58,24 +51,12 @@ Public Class EditEntryTests
         Return form
     End Function
 
-    ' A postback of the page's form from the control target, with the fields changed.
-    Private Function Post(url As String, page As String, target As String, Optional fields As Dictionary(Of String, String) = Nothing) As SiteReply
-        Dim form = FormOf(page)
-        For Each f In If(fields, New Dictionary(Of String, String))
-            form(f.Key) = f.Value
-        Next
-        form("__EVENTTARGET") = target
-        Dim headers = Cookie()
-        headers("Content-Type") = "application/x-www-form-urlencoded"
-        Return _portal.Send("POST", url, headers, Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value)))))
-    End Function
-
     ' The jQuery uploader's request: the file to API/BlueImp/UploadFile under the upload id, for the folder.
     Private Sub UploadToTheApi(uploadId As String, fileName As String, content As Byte())
         Dim token = Guid.NewGuid().ToString("N"), boundary = "----" & token
         Dim head = Encoding.UTF8.GetBytes("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""files[]""; filename=""" & fileName & """" & vbCrLf &
                                           "Content-Type: application/octet-stream" & vbCrLf & vbCrLf)
-        Dim headers = Cookie()
+        Dim headers = _portal.Cookie()
         headers("Cookie") &= "; __RequestVerificationToken=" & token
         For Each h In {"Content-Type=multipart/form-data; boundary=" & boundary, "RequestVerificationToken=" & token, "uploadid=" & uploadId,
                        "collectionId=" & _portal.InboxId, "ModuleId=" & _portal.ModuleId}
@@ -89,8 +70,8 @@ Public Class EditEntryTests
     Private Function UploadedStep(fileName As String, content As Byte()) As String
         Dim uploadId = "upl" & Guid.NewGuid().ToString("N")
         UploadToTheApi(uploadId, fileName, content)
-        Dim first = _portal.Send("GET", Wizard & _portal.InboxId, Cookie()).Text
-        Dim second = Post(Wizard & _portal.InboxId, first, "Dispatch$EditEntryPB$cmdNext", New Dictionary(Of String, String) From {{"uploadid", uploadId}})
+        Dim first = _portal.Send("GET", Wizard & _portal.InboxId, _portal.Cookie()).Text
+        Dim second = _portal.PostBack(Wizard & _portal.InboxId, first, "Dispatch$EditEntryPB$cmdNext", New Dictionary(Of String, String) From {{"uploadid", uploadId}})
         Assert.True(second.Status = 200 AndAlso second.Text.Contains("ctlCoreMetaData$steTitle"), second.Text)
         Return second.Text
     End Function
@@ -99,22 +80,18 @@ Public Class EditEntryTests
         Return EntriesController.GetCollectionContents(_portal.PortalId, collectionId, -1, True, "", False, False, False, False, "").Single(Function(e) e.Title = title)
     End Function
 
-    Private Function Download(entryId As Integer, Optional user As DotNetNuke.Entities.Users.UserInfo = Nothing) As SiteReply
-        Return _portal.Send("GET", "DesktopModules/Welnovel/DMX/API/Entries/Download?PortalId=" & _portal.PortalId & "&EntryId=" & entryId, If(user Is Nothing, Nothing, Cookie(user)))
-    End Function
-
     ' New folder: the File/Folder/Link picker's Folder tab, Next, the title typed, Save. The second step
     ' shows the portal's top-level categories (the module's category root is "none").
     <Fact>
     Public Sub TheWizardMakesAFolderWithTheTypedTitle()
         Dim categoryId = DatabaseFixture.Scalar("INSERT INTO dbo.DMX_Categories (PortalId, CategoryName, ParentId, ViewOrder) VALUES (@p0, 'Minutes', 0, 0) RETURNING CategoryId", _portal.PortalId)
-        Dim first = _portal.Send("GET", Wizard & _portal.InboxId, Cookie())
+        Dim first = _portal.Send("GET", Wizard & _portal.InboxId, _portal.Cookie())
         Assert.True(first.Status = 200 AndAlso first.Text.Contains("Dispatch$EditEntryPB$cmdNext"), first.Text)
 
-        Dim second = Post(Wizard & _portal.InboxId, first.Text, "Dispatch$EditEntryPB$cmdNext",
+        Dim second = _portal.PostBack(Wizard & _portal.InboxId, first.Text, "Dispatch$EditEntryPB$cmdNext",
                           New Dictionary(Of String, String) From {{"Dispatch_EditEntryPB_ctlUpload_tsUpload_SelectedNode", "p_Collection"}})
         Assert.Contains("checker_p_Cat" & categoryId, second.Text)
-        Dim saved = Post(Wizard & _portal.InboxId, second.Text, "Dispatch$EditEntryPB$cmdUpdate",
+        Dim saved = _portal.PostBack(Wizard & _portal.InboxId, second.Text, "Dispatch$EditEntryPB$cmdUpdate",
                          New Dictionary(Of String, String) From {{"Dispatch$EditEntryPB$ctlCoreMetaData$steTitle", "Board minutes"}})
         Assert.True(saved.Status = 302, saved.Text)
         Assert.True(Child(_portal.InboxId, "Board minutes").IsCollection)
@@ -133,14 +110,14 @@ Public Class EditEntryTests
             Next
         End Using
         Dim second = UploadedStep("papers.zip", zip.ToArray())
-        Dim saved = Post(Wizard & _portal.InboxId, second, "Dispatch$EditEntryPB$cmdUpdate", New Dictionary(Of String, String) From {
+        Dim saved = _portal.PostBack(Wizard & _portal.InboxId, second, "Dispatch$EditEntryPB$cmdUpdate", New Dictionary(Of String, String) From {
                          {"Dispatch$EditEntryPB$ctlCoreMetaData$chkUnzip", "on"}, {"Dispatch$EditEntryPB$ctlCoreMetaData$chkUseNameAsFolder", "on"}})
         Assert.True(saved.Status = 302, saved.Text)
 
         Dim folder = Child(_portal.InboxId, "papers")
         Assert.True(folder.IsCollection)
-        Assert.Equal("contents of agenda.txt", Download(Child(folder.EntryId, "agenda").EntryId, _portal.Admin).Text)
-        Assert.Equal("contents of annex/budget.txt", Download(Child(Child(folder.EntryId, "annex").EntryId, "budget").EntryId, _portal.Admin).Text)
+        Assert.Equal("contents of agenda.txt", _portal.Download(Child(folder.EntryId, "agenda").EntryId, _portal.Admin).Text)
+        Assert.Equal("contents of annex/budget.txt", _portal.Download(Child(Child(folder.EntryId, "annex").EntryId, "budget").EntryId, _portal.Admin).Text)
     End Sub
 
     ' A custom attribute of the uploaded file's type shows in the wizard and keeps the value typed.
@@ -151,12 +128,12 @@ Public Class EditEntryTests
         DatabaseFixture.Scalar("INSERT INTO dbo.DMX_AttributeEntryTypes (AttributeId, EntryType) VALUES (@p0, @p1) RETURNING AttributeId",
                                attributeId, Welnovel.DNN.Modules.DMX.Common.Globals.GetFileType(_portal.PortalId, ".txt"))
         Dim second = UploadedStep("letter.txt", Encoding.UTF8.GetBytes("Dear reader"))
-        Dim saved = Post(Wizard & _portal.InboxId, second, "Dispatch$EditEntryPB$cmdUpdate",
+        Dim saved = _portal.PostBack(Wizard & _portal.InboxId, second, "Dispatch$EditEntryPB$cmdUpdate",
                          New Dictionary(Of String, String) From {{"Dispatch$EditEntryPB$ctlCustomAttributes$ctrl" & attributeId, "L-42"}})
         Assert.True(saved.Status = 302, saved.Text)
 
         Dim letter = Child(_portal.InboxId, "letter")
-        Assert.Equal("Dear reader", Download(letter.EntryId, _portal.Admin).Text)
+        Assert.Equal("Dear reader", _portal.Download(letter.EntryId, _portal.Admin).Text)
         Assert.Equal("L-42", EntryAttributesController.GetEntryAttributesByEntry(letter.EntryId, "").Cast(Of EntryAttributeInfo)().Single(Function(a) a.AttributeId = attributeId).Value)
     End Sub
 
@@ -165,20 +142,20 @@ Public Class EditEntryTests
     Public Sub AHardDeletedFileComesBackThroughTheRecoverScreen()
         Dim content = Encoding.UTF8.GetBytes("kept in the graveyard")
         Dim id = ApiSite.Site.AddFile(_portal.PortalId, _portal.InboxId, "contract.txt", content, _portal.Admin.UserID)
-        Dim headers = Cookie()
+        Dim headers = _portal.Cookie()
         headers("Content-Type") = "application/x-www-form-urlencoded"
         Dim deleted = _portal.Send("POST", "Default.aspx", headers, Encoding.UTF8.GetBytes("__CACALLBACK=Dispatch_AjaxTwoPanel_CommandCallBack&__CAPARAM=harddelete&__CAPARAM=ent" & id))
         Assert.True(deleted.Status = 200, deleted.Text)
         Assert.Null(EntriesController.GetEntry(_portal.PortalId, id))
 
         Dim screen = "Default.aspx?ctl=Recover&mid=" & _portal.ModuleId
-        Dim page = _portal.Send("GET", screen, Cookie()).Text
+        Dim page = _portal.Send("GET", screen, _portal.Cookie()).Text
         Assert.Contains("checker_p_ent" & id, page)
         ' Ticking its box: the tree the page's script posts, with the file checked under its folder.
         Dim tree = "{""nodes"":[{""id"":""ent" & _portal.InboxId & """,""nodes"":[{""id"":""ent" & id & """,""showCheckBox"":true,""checked"":true}]}]}"
-        Dim recovered = Post(screen, page, "Recover$cmdImport", New Dictionary(Of String, String) From {{"Recover$tvDocuments", tree}})
+        Dim recovered = _portal.PostBack(screen, page, "Recover$cmdImport", New Dictionary(Of String, String) From {{"Recover$tvDocuments", tree}})
         Assert.True(recovered.Status < 400, recovered.Text)
-        Assert.Equal(content, Download(Child(_portal.InboxId, "contract.txt").EntryId, _portal.Admin).Body)
+        Assert.Equal(content, _portal.Download(Child(_portal.InboxId, "contract.txt").EntryId, _portal.Admin).Body)
     End Sub
 
     ' Where the entry has approvers, a reader gets the last approved version (404 when there is none)
@@ -195,9 +172,9 @@ Public Class EditEntryTests
             EntryPermissionController.AddUserPermission(_portal.PortalId, id, "APPROVE", _portal.Admin.UserID)
         Next
 
-        Assert.Equal("approved text", Download(live, _portal.Member).Text)
-        Assert.Equal("second draft", Download(live, _portal.Admin).Text)
-        Assert.Equal(404, Download(draft, _portal.Member).Status)
+        Assert.Equal("approved text", _portal.Download(live, _portal.Member).Text)
+        Assert.Equal("second draft", _portal.Download(live, _portal.Admin).Text)
+        Assert.Equal(404, _portal.Download(draft, _portal.Member).Status)
     End Sub
 
 End Class

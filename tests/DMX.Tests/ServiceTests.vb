@@ -10,9 +10,9 @@ Imports Welnovel.DNN.Modules.DMX.Services.Subscription
 Imports Xunit
 
 ''' <summary>
-''' A portal of its own reached at http://localhost:PORT/ on the shared in-process site (ApiSite): an
-''' administrator with a password (who owns the folder Inbox and is the portal's administrator), a
-''' registered user, and a module instance of the module.
+''' A portal of its own (HostTests.AddPortal) also reached at http://localhost:PORT/ on the shared in-process
+''' site (ApiSite): an administrator with a password (who owns the folder Inbox and is the portal's
+''' administrator), a registered user, a superuser, and the module on the home tab.
 ''' </summary>
 Public Class ServicePortal
     Public ReadOnly PortalId, Port, ModuleId, InboxId As Integer
@@ -21,35 +21,26 @@ Public Class ServicePortal
 
     Public Sub New()
         Dim name = "service-" & Guid.NewGuid.ToString("N").Substring(0, 10)
-        PortalId = DatabaseFixture.Scalar("INSERT INTO dbo.Portals (PortalName) VALUES (@p0) RETURNING PortalID", name)
+        PortalId = HostTests.AddPortal(name, Password)
         Port = 20000 + PortalId
-        Dim admins = DatabaseFixture.Scalar("INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Administrators') RETURNING RoleID", PortalId)
-        Dim registered = DatabaseFixture.Scalar("INSERT INTO dbo.Roles (PortalID, RoleName) VALUES (@p0, 'Registered Users') RETURNING RoleID", PortalId)
         DatabaseFixture.Scalar("INSERT INTO dbo.PortalAlias (PortalID, HTTPAlias) VALUES (@p0, @p1) RETURNING PortalID", PortalId, "localhost:" & Port)
-        Admin = NewUser(name & "-admin", admins)
-        Member = NewUser(name & "-member", registered)
-        Host = NewUser(name & "-host", -1)
-        Dim tabId = DatabaseFixture.Scalar("INSERT INTO dbo.Tabs (PortalID, TabName) VALUES (@p0, 'Documents') RETURNING TabID", PortalId)
-        DatabaseFixture.Scalar("UPDATE dbo.Portals SET HomeDirectory = 'Portals/' || PortalID, AdministratorRoleId = @p1, RegisteredRoleId = @p2, AdministratorId = @p3, HomeTabId = @p4" &
-                               " WHERE PortalID = @p0 RETURNING PortalID", PortalId, admins, registered, Admin.UserID, tabId)
-        DatabaseFixture.Scalar("INSERT INTO dbo.DesktopModules (ModuleName, FolderName) VALUES ('Welnovel\DMX', 'Welnovel/DMX') ON CONFLICT DO NOTHING RETURNING 0")
-        DatabaseFixture.Scalar("INSERT INTO dbo.ModuleDefinitions (DesktopModuleID, FriendlyName) SELECT DesktopModuleID, ModuleName FROM dbo.DesktopModules d WHERE ModuleName = 'Welnovel\DMX'" &
-                               " AND NOT EXISTS (SELECT 1 FROM dbo.ModuleDefinitions m WHERE m.DesktopModuleID = d.DesktopModuleID) RETURNING 0")
-        ModuleId = DatabaseFixture.Scalar("INSERT INTO dbo.Modules (PortalID, ModuleDefID, ModuleTitle) SELECT @p0, min(m.ModuleDefID), 'Documents' FROM dbo.ModuleDefinitions m" &
-                                          " JOIN dbo.DesktopModules d ON d.DesktopModuleID = m.DesktopModuleID WHERE d.ModuleName = 'Welnovel\DMX' RETURNING ModuleID", PortalId)
+        Admin = UserController.GetUserByName(PortalId, name & "-admin")
+        Member = NewUser(name & "-member", False)
+        Host = NewUser(name & "-host", True)
+        DatabaseFixture.Scalar("UPDATE dbo.Portals SET AdministratorId = @p1 WHERE PortalID = @p0 RETURNING PortalID", PortalId, Admin.UserID)
+        ModuleId = DatabaseFixture.Scalar("SELECT ModuleID FROM dbo.Modules WHERE PortalID = @p0", PortalId)
         DataProvider.Instance().SetSetting(PortalId, "DefaultDMXModuleId", ModuleId.ToString())
         InboxId = AddFolder("Inbox", 0)
         ' The host's allowed file extensions, which the Web API upload checks (the example's seed sets them).
         DatabaseFixture.Scalar("INSERT INTO dbo.HostSettings (SettingName, SettingValue) VALUES ('FileExtensions', 'txt,zip,pdf,png') ON CONFLICT DO NOTHING RETURNING 0")
     End Sub
 
-    ' A user of the portal in the role, or a superuser (no role).
-    Private Function NewUser(username As String, roleId As Integer) As UserInfo
-        Dim user As New UserInfo With {.PortalID = If(roleId < 0, -1, PortalId), .Username = username, .DisplayName = username, .Email = username & "@example.com", .IsSuperUser = roleId < 0}
+    ' A registered user of the portal (its registered role comes with it), or a superuser.
+    Protected Function NewUser(username As String, superUser As Boolean) As UserInfo
+        Dim user As New UserInfo With {.PortalID = If(superUser, -1, PortalId), .Username = username, .DisplayName = username, .Email = username & "@example.com", .IsSuperUser = superUser}
         user.Membership.Password = Password
         user.Membership.Approved = True
         Assert.Equal(DotNetNuke.Security.Membership.UserCreateStatus.Success, UserController.CreateUser(user))
-        If roleId > -1 Then DatabaseFixture.Scalar("INSERT INTO dbo.UserRoles (UserID, RoleID) VALUES (@p0, @p1) RETURNING UserID", user.UserID, roleId)
         Return user
     End Function
 
@@ -65,6 +56,28 @@ Public Class ServicePortal
 
     Public Function Send(method As String, page As String, Optional headers As Dictionary(Of String, String) = Nothing, Optional body As Byte() = Nothing) As SiteReply
         Return ApiSite.Site.Send(method, "http://localhost:" & Port & "/" & page, headers, body)
+    End Function
+
+    ''' <summary>The header that signs the user (the administrator unless given) in.</summary>
+    Public Function Cookie(Optional user As UserInfo = Nothing) As Dictionary(Of String, String)
+        Return New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(If(user, Admin).Username)}}
+    End Function
+
+    ''' <summary>The entry's file through the Web API download, as the user (signed out without one).</summary>
+    Public Function Download(entryId As Integer, Optional user As UserInfo = Nothing) As SiteReply
+        Return Send("GET", "DesktopModules/Welnovel/DMX/API/Entries/Download?PortalId=" & PortalId & "&EntryId=" & entryId, If(user Is Nothing, Nothing, Cookie(user)))
+    End Function
+
+    ''' <summary>A postback of the page's form (EditEntryTests.FormOf) as the administrator, from the control target, with the fields changed.</summary>
+    Public Function PostBack(url As String, page As String, target As String, Optional fields As Dictionary(Of String, String) = Nothing) As SiteReply
+        Dim form = EditEntryTests.FormOf(page)
+        For Each f In If(fields, New Dictionary(Of String, String))
+            form(f.Key) = f.Value
+        Next
+        form("__EVENTTARGET") = target
+        Dim headers = Cookie()
+        headers("Content-Type") = "application/x-www-form-urlencoded"
+        Return Send("POST", url, headers, Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value)))))
     End Function
 End Class
 
@@ -101,12 +114,11 @@ Public Class ServiceTests
         DatabaseFixture.Scalar("INSERT INTO dbo.Schedule (TypeFullName, FriendlyName, TimeLapse, TimeLapseMeasurement, Enabled) SELECT @p0, @p0, 1, 'd', 1" &
                                " WHERE NOT EXISTS (SELECT 1 FROM dbo.Schedule WHERE TypeFullName = @p0) RETURNING 0", typeName)
         Dim scheduleId = DatabaseFixture.Scalar("SELECT min(ScheduleID) FROM dbo.Schedule WHERE TypeFullName = @p0", typeName)
-        Dim signedIn = New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(_portal.Host.Username)}}
+        Dim signedIn = _portal.Cookie(_portal.Host)
         Dim page = _portal.Send("GET", "Default.aspx?ctl=Schedule", signedIn).Text
-        Dim field = Function(name As String) Uri.EscapeDataString(Text.RegularExpressions.Regex.Match(page, "id=""" & name & """ value=""([^""]*)""").Groups(1).Value)
         signedIn("Content-Type") = "application/x-www-form-urlencoded"
-        Dim reply = _portal.Send("POST", "Default.aspx?ctl=Schedule", signedIn, Encoding.UTF8.GetBytes("__EVENTTARGET=cmdRun" & scheduleId & "&__EVENTARGUMENT=&__VIEWSTATE=" & field("__VIEWSTATE") &
-                                                                                                       "&__EVENTVALIDATION=" & field("__EVENTVALIDATION")))
+        Dim reply = _portal.Send("POST", "Default.aspx?ctl=Schedule", signedIn, Encoding.UTF8.GetBytes("__EVENTTARGET=cmdRun" & scheduleId & "&__EVENTARGUMENT=&__VIEWSTATE=" & HostTests.Field(page, "__VIEWSTATE") &
+                                                                                                       "&__EVENTVALIDATION=" & HostTests.Field(page, "__EVENTVALIDATION")))
         Assert.True(reply.Status = 302, reply.Text)
     End Sub
 
@@ -137,7 +149,7 @@ Public Class ServiceTests
             Dim target = _portal.AddFolder("Imported", _portal.InboxId)
 
             Dim reply = _portal.Send("GET", "DesktopModules/Welnovel/DMX/Admin/ImportExecute.aspx?portalid=" & _portal.PortalId & "&tabid=-1&mid=" & _portal.ModuleId &
-                                     "&c=" & target & "&d=" & Uri.EscapeDataString(source), New Dictionary(Of String, String) From {{"Cookie", ApiSite.Site.SignIn(_portal.Admin.Username)}})
+                                     "&c=" & target & "&d=" & Uri.EscapeDataString(source), _portal.Cookie())
             Assert.Contains("Finished Importing Content", reply.Text)
             Assert.Equal({"minutes", "plans"}, _portal.Titles(target))
             Dim plans = EntriesController.GetCollectionContents(_portal.PortalId, target, -1, True, "", False, False, False, False, "").Single(Function(e) e.Title = "plans")
