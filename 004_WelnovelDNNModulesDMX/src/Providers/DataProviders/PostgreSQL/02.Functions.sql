@@ -124,13 +124,6 @@ LANGUAGE sql IMMUTABLE AS $$
     SELECT p_entrytype = p_type OR p_entrytype LIKE p_type || '.%'
 $$;
 
--- The live row (the newest approved version, or the user's own) of every version chain.
-CREATE FUNCTION dbo.dmx_fn_islatest(p_lastversionid int, p_version int, p_userid int) RETURNS boolean
-LANGUAGE sql STABLE AS $$
-    SELECT p_version = (SELECT max(e2.version) FROM dbo.dmx_entries e2
-                        WHERE e2.lastversionid = p_lastversionid AND (e2.isapproved = 1 OR e2.owner = p_userid))
-$$;
-
 -- Recomputes Path ('0;' || ancestors || EntryId || ';') for the entries under p_entryid (0: the portal).
 CREATE FUNCTION dbo.dmx_fn_updatepaths(p_portalid int, p_entryid int) RETURNS void
 LANGUAGE sql AS $$
