@@ -440,7 +440,7 @@ $$;
 CREATE FUNCTION dbo.dmx_dbcleanup() RETURNS void
 LANGUAGE sql AS $$
     DELETE FROM dbo.dmx_searchresults WHERE searchid NOT LIKE to_char(LOCALTIMESTAMP, 'YYYYMMDD') || '%';
-    DELETE FROM dbo.dmx_directaccesskeys WHERE expires <= LOCALTIMESTAMP OR downloads <= 0;
+    SELECT dbo.dmx_cleanupdirectaccesskeys();
     DELETE FROM dbo.dmx_subscriptions s WHERE s.entryid > 0 AND NOT EXISTS (SELECT 1 FROM dbo.dmx_entries e WHERE e.entryid = s.entryid);
     DELETE FROM dbo.dmx_attributes a WHERE a.collectionid > 0 AND NOT EXISTS (SELECT 1 FROM dbo.dmx_entries e WHERE e.entryid = a.collectionid);
 $$;
