@@ -9,7 +9,6 @@ CREATE FUNCTION dbo.dmx_prepareportal(p_portalid int) RETURNS void
 LANGUAGE sql AS $$
     INSERT INTO dbo.dmx_addons (addonkey, availability, description, features, installed, name)
     SELECT 'Core', 'All', 'DMX', 0, LOCALTIMESTAMP, 'Core'
-    WHERE NOT EXISTS (SELECT 1 FROM dbo.dmx_addons WHERE addonkey = 'Core')
     ON CONFLICT DO NOTHING;
 
     INSERT INTO dbo.dmx_permissions (portalid, addon, permissionkey, resourcefile)
