@@ -6,8 +6,8 @@
 // procedure's arguments by position). How values are sent, in both forms of call:
 //   Boolean  -> smallint 1/0 (every SQL Server bit is a smallint in the PostgreSQL schema)
 //   String   -> citext (compares without case, as SQL Server's collation does)
-//   rows of SqlDataRecord or a DataTable (a table-valued parameter) -> jsonb: an array of objects, one per
-//            row, keyed by the column names
+//   rows of SqlDataRecord (a table-valued parameter) -> jsonb: an array of objects, one per row, keyed by
+//            the column names
 //   Nothing / DBNull -> NULL (untyped, so PostgreSQL takes the function's parameter type)
 // CommandType.Text runs the given T-SQL after the rewrite in TSql.cs.
 using System;
@@ -86,7 +86,7 @@ namespace Microsoft.ApplicationBlocks.Data
             for (int i = 0; values != null && i < values.Length; i++)
             {
                 names.Add("@p" + i);
-                command.Parameters.Add(Parameter("p" + i, values[i], null));
+                command.Parameters.Add(Parameter("p" + i, values[i]));
             }
             command.CommandText = "SELECT * FROM " + spName + "(" + string.Join(", ", names) + ")";
             return command;
@@ -99,52 +99,45 @@ namespace Microsoft.ApplicationBlocks.Data
             var command = new NpgsqlCommand(TSql.Rewrite(commandText));
             if (parameters != null)
                 foreach (var p in parameters)
-                    if (p != null) command.Parameters.Add(Parameter(p.ParameterName.TrimStart('@'), p.Value, p.SqlDbType));
+                    if (p != null) command.Parameters.Add(Parameter(p.ParameterName.TrimStart('@'), p.Value));
             return command;
         }
 
-        private static NpgsqlParameter Parameter(string name, object value, SqlDbType? declared)
+        private static NpgsqlParameter Parameter(string name, object value)
         {
             if (value == null || value is DBNull) return new NpgsqlParameter(name, DBNull.Value);
             if (value is bool b) return new NpgsqlParameter(name, NpgsqlDbType.Smallint) { Value = (short)(b ? 1 : 0) };
             if (value is string || value is char) return new NpgsqlParameter(name, NpgsqlDbType.Citext) { Value = value.ToString() };
             if (value is Enum) return new NpgsqlParameter(name, NpgsqlDbType.Integer) { Value = Convert.ToInt32(value) };
-            if (value is DataTable || value is IEnumerable<SqlDataRecord> || declared == SqlDbType.Structured)
-                return new NpgsqlParameter(name, NpgsqlDbType.Jsonb) { Value = Rows(value) };
+            if (value is IEnumerable<SqlDataRecord> rows)
+                return new NpgsqlParameter(name, NpgsqlDbType.Jsonb) { Value = Rows(rows) };
             if (value is DateTime) return new NpgsqlParameter(name, NpgsqlDbType.Timestamp) { Value = value };
             return new NpgsqlParameter(name, value);
         }
 
         // A table-valued parameter as a JSON array of row objects.
-        private static string Rows(object rows)
+        private static string Rows(IEnumerable<SqlDataRecord> records)
         {
             var json = new StringBuilder("[");
-            if (rows is DataTable table)
-                foreach (DataRow row in table.Rows)
-                    Row(json, table.Columns.Count, i => table.Columns[i].ColumnName, i => row[i]);
-            else if (rows is IEnumerable<SqlDataRecord> records)
-                foreach (var record in records)
-                    Row(json, record.FieldCount, record.GetName, record.GetValue);
-            return json.Append(']').ToString();
-        }
-
-        private static void Row(StringBuilder json, int count, Func<int, string> name, Func<int, object> value)
-        {
-            if (json.Length > 1) json.Append(',');
-            json.Append('{');
-            for (int i = 0; i < count; i++)
+            foreach (var record in records)
             {
-                if (i > 0) json.Append(',');
-                JsonString(json, name(i));
-                json.Append(':');
-                object v = value(i);
-                if (v == null || v is DBNull) json.Append("null");
-                else if (v is bool b) json.Append(b ? '1' : '0');
-                else if (v is DateTime d) JsonString(json, d.ToString("yyyy-MM-ddTHH:mm:ss.fff", CultureInfo.InvariantCulture));
-                else if (v is string || v is Guid || v is char) JsonString(json, v.ToString());
-                else json.Append(Convert.ToString(v, CultureInfo.InvariantCulture));
+                if (json.Length > 1) json.Append(',');
+                json.Append('{');
+                for (int i = 0; i < record.FieldCount; i++)
+                {
+                    if (i > 0) json.Append(',');
+                    JsonString(json, record.GetName(i));
+                    json.Append(':');
+                    object v = record.GetValue(i);
+                    if (v == null || v is DBNull) json.Append("null");
+                    else if (v is bool b) json.Append(b ? '1' : '0');
+                    else if (v is DateTime d) JsonString(json, d.ToString("yyyy-MM-ddTHH:mm:ss.fff", CultureInfo.InvariantCulture));
+                    else if (v is string || v is Guid || v is char) JsonString(json, v.ToString());
+                    else json.Append(Convert.ToString(v, CultureInfo.InvariantCulture));
+                }
+                json.Append('}');
             }
-            json.Append('}');
+            return json.Append(']').ToString();
         }
 
         private static void JsonString(StringBuilder json, string s)
