@@ -56,8 +56,6 @@ namespace DotNetNuke.Common
             }
         }
 
-        public static string HostPath => ApplicationPath + "/Portals/_default/";
-
         public static string HostMapPath => Path.Combine(ApplicationMapPath, "Portals", "_default") + Path.DirectorySeparatorChar;
 
         public static string ResolveUrl(string url)

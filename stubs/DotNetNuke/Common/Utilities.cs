@@ -10,7 +10,6 @@ using System.Reflection;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Web;
-using System.Web.Caching;
 using System.Xml;
 using System.Linq;
 using DotNetNuke.Entities.Modules;
@@ -59,11 +58,6 @@ namespace DotNetNuke.Common.Utilities
             if (field == null || field is DBNull) return dbNull;
             var nullValue = NullFor(field);
             return nullValue != null && nullValue.Equals(field) ? dbNull : field;
-        }
-
-        public static bool IsNull(object field)
-        {
-            return GetNull(field, DBNull.Value) is DBNull;
         }
     }
 
@@ -187,26 +181,16 @@ namespace DotNetNuke.Common.Utilities
 
         public static void SetCache(string key, object value)
         {
-            SetCache(key, value, null, DateTime.MaxValue);
+            SetCache(key, value, null);
         }
 
         public static void SetCache(string key, object value, Services.Cache.DNNCacheDependency dependency)
         {
-            SetCache(key, value, dependency, DateTime.MaxValue);
-        }
-
-        public static void SetCache(string key, object value, DateTime absoluteExpiration)
-        {
-            SetCache(key, value, null, absoluteExpiration);
-        }
-
-        private static void SetCache(string key, object value, Services.Cache.DNNCacheDependency dependency, DateTime absoluteExpiration)
-        {
             if (value == null) { RemoveCache(key); return; }
             if (Globals.IsHosted)
-                HttpRuntime.Cache.Insert(key, value, dependency?.SystemCacheDependency, absoluteExpiration == DateTime.MaxValue ? Cache.NoAbsoluteExpiration : absoluteExpiration, Cache.NoSlidingExpiration);
+                HttpRuntime.Cache.Insert(key, value, dependency?.SystemCacheDependency);
             else
-                Memory.Set(key, value, absoluteExpiration == DateTime.MaxValue ? DateTimeOffset.MaxValue : new DateTimeOffset(absoluteExpiration));
+                Memory.Set(key, value, DateTimeOffset.MaxValue);
         }
 
         public static void RemoveCache(string key)
@@ -247,11 +231,6 @@ namespace DotNetNuke.Common.Utilities
         public static bool IsHtml(string text)
         {
             return !string.IsNullOrEmpty(text) && Tag.IsMatch(text);
-        }
-
-        public static string StripTags(string html)
-        {
-            return string.IsNullOrEmpty(html) ? html ?? "" : Tag.Replace(html, " ");
         }
     }
 

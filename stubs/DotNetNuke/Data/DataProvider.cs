@@ -2,7 +2,6 @@
 // database (PostgreSQL) after replacing {databaseOwner}/{objectQualifier}; only the members the module calls.
 using System;
 using System.Data;
-using System.Text.RegularExpressions;
 
 namespace DotNetNuke.Data
 {
@@ -29,19 +28,6 @@ namespace DotNetNuke.Data
                 Services.Exceptions.Exceptions.LogException(exc);
                 return null;
             }
-        }
-
-        // Runs the statements (batches split on lines holding only GO); "" on success, else the errors.
-        public string ExecuteScript(string script)
-        {
-            var errors = "";
-            foreach (var batch in Regex.Split(Replace(script), @"^\s*GO\s*$", RegexOptions.Multiline | RegexOptions.IgnoreCase))
-            {
-                if (batch.Trim() == "") continue;
-                try { Db.Execute(batch); }
-                catch (Exception exc) { errors += exc.Message + Environment.NewLine + batch + Environment.NewLine; }
-            }
-            return errors;
         }
 
         public IDataReader GetDesktopModules()

@@ -100,10 +100,5 @@ namespace DotNetNuke.Data
             if (!row.Table.Columns.Contains(column) || row.IsNull(column)) return DateTime.MinValue;
             return Convert.ToDateTime(row[column]);
         }
-
-        public static object DbDate(DateTime value)
-        {
-            return value == DateTime.MinValue ? (object)DBNull.Value : value;
-        }
     }
 }

@@ -81,18 +81,14 @@ namespace DotNetNuke.Entities.Tabs
     {
         public int TabID { get; set; } = -1;
         public int PortalID { get; set; } = -1;
-        public int ParentId { get; set; } = -1;
         public string TabName { get; set; } = "";
-        public string Title { get; set; } = "";
         public bool IsSecure { get; set; }
-        public bool IsDeleted { get; set; }
 
         internal static TabInfo FromRow(DataRow row)
         {
             return new TabInfo
             {
-                TabID = Db.Int(row, "TabID"), PortalID = Db.Int(row, "PortalID"), ParentId = Db.Int(row, "ParentId"),
-                TabName = Db.Str(row, "TabName"), Title = Db.Str(row, "Title"), IsSecure = Db.Bool(row, "IsSecure"), IsDeleted = Db.Bool(row, "IsDeleted"),
+                TabID = Db.Int(row, "TabID"), PortalID = Db.Int(row, "PortalID"), TabName = Db.Str(row, "TabName"), IsSecure = Db.Bool(row, "IsSecure"),
             };
         }
     }

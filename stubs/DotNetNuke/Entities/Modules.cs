@@ -1,5 +1,5 @@
 // Stand-in for DotNetNuke.Entities.Modules (DNN host): module instances (dbo.Modules/TabModules), their
-// settings (dbo.ModuleSettings/TabModuleSettings), desktop modules and definitions, the module control base
+// settings (dbo.ModuleSettings), desktop modules and definitions, the module control base
 // classes with their module context, module actions; only the members the module calls.
 using System;
 using System.Collections;
@@ -11,7 +11,6 @@ using System.Web.UI;
 using DotNetNuke.Common;
 using DotNetNuke.Data;
 using DotNetNuke.Entities.Modules.Actions;
-using DotNetNuke.Entities.Modules.Definitions;
 using DotNetNuke.Entities.Portals;
 using DotNetNuke.Entities.Users;
 using DotNetNuke.Security;
@@ -43,10 +42,7 @@ namespace DotNetNuke.Entities.Modules
     public class DesktopModuleInfo
     {
         public int DesktopModuleID { get; set; } = -1;
-        public string ModuleName { get; set; } = "";
-        public string FriendlyName { get; set; } = "";
         public string FolderName { get; set; } = "";
-        public string Description { get; set; } = "";
         public string Version { get; set; } = "";
         public string BusinessControllerClass { get; set; } = "";
 
@@ -55,10 +51,7 @@ namespace DotNetNuke.Entities.Modules
             return new DesktopModuleInfo
             {
                 DesktopModuleID = Db.Int(row, "DesktopModuleID"),
-                ModuleName = Db.Str(row, "ModuleName"),
-                FriendlyName = Db.Str(row, "FriendlyName"),
                 FolderName = Db.Str(row, "FolderName"),
-                Description = Db.Str(row, "Description"),
                 Version = Db.Str(row, "Version"),
                 BusinessControllerClass = Db.Str(row, "BusinessControllerClass"),
             };
@@ -83,16 +76,13 @@ namespace DotNetNuke.Entities.Modules
     public class ModuleInfo
     {
         private Hashtable _moduleSettings;
-        private Hashtable _tabModuleSettings;
 
         public int ModuleID { get; set; } = -1;
-        public int TabModuleID { get; set; } = -1;
         public int TabID { get; set; } = -1;
         public int PortalID { get; set; } = -1;
         public int ModuleDefID { get; set; } = -1;
         public int DesktopModuleID { get; set; } = -1;
         public string ModuleTitle { get; set; } = "";
-        public string PaneName { get; set; } = "";
         public bool IsDeleted { get; set; }
 
         public DesktopModuleInfo DesktopModule => DesktopModuleController.GetDesktopModule(DesktopModuleID) ?? new DesktopModuleInfo();
@@ -104,25 +94,16 @@ namespace DotNetNuke.Entities.Modules
             set { _moduleSettings = value; }
         }
 
-        // dbo.TabModuleSettings of this module's placement on its tab.
-        public Hashtable TabModuleSettings
-        {
-            get { return _tabModuleSettings ?? (_tabModuleSettings = ModuleController.ReadSettings("TabModuleSettings", "TabModuleID", TabModuleID)); }
-            set { _tabModuleSettings = value; }
-        }
-
         internal static ModuleInfo FromRow(DataRow row)
         {
             return new ModuleInfo
             {
                 ModuleID = Db.Int(row, "ModuleID"),
-                TabModuleID = Db.Int(row, "TabModuleID"),
                 TabID = Db.Int(row, "TabID"),
                 PortalID = Db.Int(row, "PortalID"),
                 ModuleDefID = Db.Int(row, "ModuleDefID"),
                 DesktopModuleID = Db.Int(row, "DesktopModuleID"),
                 ModuleTitle = Db.Str(row, "ModuleTitle"),
-                PaneName = Db.Str(row, "PaneName"),
                 IsDeleted = Db.Bool(row, "IsDeleted"),
             };
         }
@@ -131,7 +112,7 @@ namespace DotNetNuke.Entities.Modules
     public class ModuleController
     {
         private const string Select =
-            "SELECT m.ModuleID, m.PortalID, m.ModuleDefID, m.IsDeleted, md.DesktopModuleID, tm.TabModuleID, tm.TabID, tm.PaneName," +
+            "SELECT m.ModuleID, m.PortalID, m.ModuleDefID, m.IsDeleted, md.DesktopModuleID, tm.TabID," +
             " COALESCE(tm.ModuleTitle, m.ModuleTitle) AS ModuleTitle FROM dbo.Modules m" +
             " LEFT JOIN dbo.ModuleDefinitions md ON md.ModuleDefID = m.ModuleDefID" +
             " LEFT JOIN dbo.TabModules tm ON tm.ModuleID = m.ModuleID";
@@ -175,11 +156,6 @@ namespace DotNetNuke.Entities.Modules
         {
             WriteSetting("ModuleSettings", "ModuleID", moduleId, settingName, settingValue);
         }
-
-        public void UpdateTabModuleSetting(int tabModuleId, string settingName, string settingValue)
-        {
-            WriteSetting("TabModuleSettings", "TabModuleID", tabModuleId, settingName, settingValue);
-        }
     }
 
     // What a module control knows about its instance: the configuration (ModuleInfo) and the request's portal.
@@ -194,8 +170,6 @@ namespace DotNetNuke.Entities.Modules
         public int PortalId => Configuration != null && Configuration.PortalID > -1 ? Configuration.PortalID : PortalSettings?.PortalId ?? -1;
 
         public int TabId => Configuration != null && Configuration.TabID > -1 ? Configuration.TabID : PortalSettings?.ActiveTab?.TabID ?? -1;
-
-        public int TabModuleId => Configuration?.TabModuleID ?? -1;
 
         public int ModuleId
         {
@@ -217,11 +191,7 @@ namespace DotNetNuke.Entities.Modules
             }
         }
 
-        public string EditUrl() => EditUrl("", "", "Edit");
-
         public string EditUrl(string controlKey) => EditUrl("", "", controlKey);
-
-        public string EditUrl(string keyName, string keyValue) => EditUrl(keyName, keyValue, "Edit");
 
         public string EditUrl(string keyName, string keyValue, string controlKey) => EditUrl(keyName, keyValue, controlKey, new string[0]);
 
@@ -256,14 +226,11 @@ namespace DotNetNuke.Entities.Modules
 
         public int PortalId => ModuleContext.PortalId;
         public int TabId => ModuleContext.TabId;
-        public int TabModuleId => ModuleContext.TabModuleId;
         public PortalSettings PortalSettings => ModuleContext.PortalSettings;
         public PortalAliasInfo PortalAlias => PortalSettings?.PortalAlias;
         public UserInfo UserInfo => UserController.GetCurrentUserInfo();
-        public int UserId => UserInfo.UserID;
         public bool IsEditable => ModuleContext.IsEditable;
         public int GetNextActionID => ModuleContext.GetNextActionID();
-        public string ModulePath => TemplateSourceDirectory + "/";
 
         // <control folder>/App_LocalResources/<ID> (or the control's file name when it has no ID), unless set.
         public string LocalResourceFile
@@ -336,9 +303,7 @@ namespace DotNetNuke.Entities.Modules
         public DataTable ConvertDataReaderToDataTable(IDataReader reader) => Globals.ConvertDataReaderToDataTable(reader);
         public void LogException(Exception exc) => Services.Exceptions.Exceptions.LogException(exc);
 
-        public string EditUrl() => ModuleContext.EditUrl();
         public string EditUrl(string controlKey) => ModuleContext.EditUrl(controlKey);
-        public string EditUrl(string keyName, string keyValue) => ModuleContext.EditUrl(keyName, keyValue);
         public string EditUrl(string keyName, string keyValue, string controlKey) => ModuleContext.EditUrl(keyName, keyValue, controlKey);
 
         public string EditUrl(string keyName, string keyValue, string controlKey, params string[] additionalParameters) =>
@@ -359,13 +324,8 @@ namespace DotNetNuke.Entities.Modules.Actions
 {
     public class ModuleAction
     {
-        public int ID { get; set; }
         public string Title { get; set; } = "";
-        public string CommandName { get; set; } = "";
-        public string CommandArgument { get; set; } = "";
-        public string Icon { get; set; } = "";
         public string Url { get; set; } = "";
-        public bool UseActionEvent { get; set; }
         public SecurityAccessLevel Secure { get; set; }
         public bool Visible { get; set; } = true;
         public bool NewWindow { get; set; }
@@ -375,24 +335,16 @@ namespace DotNetNuke.Entities.Modules.Actions
     {
         public ModuleAction Add(int id, string title, string cmdName, string cmdArg, string icon, string url, bool useActionEvent, SecurityAccessLevel secure, bool visible, bool newWindow)
         {
-            var action = new ModuleAction
-            {
-                ID = id, Title = title, CommandName = cmdName, CommandArgument = cmdArg, Icon = icon, Url = url,
-                UseActionEvent = useActionEvent, Secure = secure, Visible = visible, NewWindow = newWindow,
-            };
+            var action = new ModuleAction { Title = title, Url = url, Secure = secure, Visible = visible, NewWindow = newWindow };
             Add(action);
             return action;
         }
 
-        // The actions the current user may see on the module: Edit needs edit rights, Admin the
-        // portal's administrator role, Host a superuser.
+        // The actions the current user may see on the module: Edit needs edit rights, Host a superuser.
         public IEnumerable<ModuleAction> Allowed(ModuleInstanceContext context)
         {
-            var user = UserController.GetCurrentUserInfo();
-            var portal = new PortalController().GetPortal(context.PortalId);
             return this.Where(a => a.Visible && (
-                a.Secure == SecurityAccessLevel.Host ? user.IsSuperUser :
-                a.Secure == SecurityAccessLevel.Admin ? user.IsSuperUser || (portal != null && user.UserID > -1 && user.IsInRole(portal.AdministratorRoleName)) :
+                a.Secure == SecurityAccessLevel.Host ? UserController.GetCurrentUserInfo().IsSuperUser :
                 a.Secure == SecurityAccessLevel.Edit ? context.IsEditable : true));
         }
     }
@@ -402,8 +354,6 @@ namespace DotNetNuke.Entities.Modules.Definitions
 {
     public class ModuleDefinitionInfo
     {
-        public int ModuleDefID { get; set; } = -1;
-        public int DesktopModuleID { get; set; } = -1;
         public string FriendlyName { get; set; } = "";
     }
 
@@ -412,7 +362,7 @@ namespace DotNetNuke.Entities.Modules.Definitions
         public static ModuleDefinitionInfo GetModuleDefinitionByID(int moduleDefID)
         {
             return Db.First("SELECT * FROM dbo.ModuleDefinitions WHERE ModuleDefID = @ID",
-                r => new ModuleDefinitionInfo { ModuleDefID = Db.Int(r, "ModuleDefID"), DesktopModuleID = Db.Int(r, "DesktopModuleID"), FriendlyName = Db.Str(r, "FriendlyName") },
+                r => new ModuleDefinitionInfo { FriendlyName = Db.Str(r, "FriendlyName") },
                 "@ID", moduleDefID);
         }
     }

@@ -50,8 +50,6 @@ namespace DotNetNuke.Entities.Portals
         public int AdministratorId { get; set; } = -1;
         public int AdministratorRoleId { get; set; } = -1;
         public string AdministratorRoleName { get; set; } = "";
-        public int RegisteredRoleId { get; set; } = -1;
-        public string RegisteredRoleName { get; set; } = "";
         public int HomeTabId { get; set; } = -1;
 
         public string HomeDirectoryMapPath =>
@@ -73,15 +71,12 @@ namespace DotNetNuke.Entities.Portals
                 AdministratorId = Db.Int(row, "AdministratorId"),
                 AdministratorRoleId = Db.Int(row, "AdministratorRoleId"),
                 AdministratorRoleName = Db.Str(row, "AdministratorRoleName"),
-                RegisteredRoleId = Db.Int(row, "RegisteredRoleId"),
-                RegisteredRoleName = Db.Str(row, "RegisteredRoleName"),
                 HomeTabId = Db.Int(row, "HomeTabId"),
             };
         }
 
         internal const string Select =
-            "SELECT p.*, ar.RoleName AS AdministratorRoleName, rr.RoleName AS RegisteredRoleName FROM dbo.Portals p" +
-            " LEFT JOIN dbo.Roles ar ON ar.RoleID = p.AdministratorRoleId LEFT JOIN dbo.Roles rr ON rr.RoleID = p.RegisteredRoleId";
+            "SELECT p.*, ar.RoleName AS AdministratorRoleName FROM dbo.Portals p LEFT JOIN dbo.Roles ar ON ar.RoleID = p.AdministratorRoleId";
     }
 
     public interface IPortalController
@@ -120,14 +115,13 @@ namespace DotNetNuke.Entities.Portals
 
     public class PortalAliasInfo : IPortalAliasInfo
     {
-        public int PortalAliasID { get; set; } = -1;
         public int PortalID { get; set; } = -1;
         public string HTTPAlias { get; set; } = "";
         string IPortalAliasInfo.HttpAlias => HTTPAlias;
 
         internal static PortalAliasInfo FromRow(DataRow row)
         {
-            return new PortalAliasInfo { PortalAliasID = Db.Int(row, "PortalAliasID"), PortalID = Db.Int(row, "PortalID"), HTTPAlias = Db.Str(row, "HTTPAlias") };
+            return new PortalAliasInfo { PortalID = Db.Int(row, "PortalID"), HTTPAlias = Db.Str(row, "HTTPAlias") };
         }
     }
 
@@ -144,11 +138,6 @@ namespace DotNetNuke.Entities.Portals
         {
             return Db.List("SELECT * FROM dbo.PortalAlias WHERE PortalID = @PortalID ORDER BY PortalAliasID", PortalAliasInfo.FromRow, "@PortalID", portalId);
         }
-
-        public ArrayList GetPortalAliasArrayByPortalID(int portalId)
-        {
-            return new ArrayList(new List<PortalAliasInfo>(GetPortalAliasesByPortalId(portalId)));
-        }
     }
 
     // The settings of the portal a request is for. The host page puts them into
@@ -157,16 +146,11 @@ namespace DotNetNuke.Entities.Portals
     {
         public int PortalId { get; set; } = -1;
         public string PortalName { get; set; } = "";
-        public string HomeDirectory { get; set; } = "";
         public string HomeDirectoryMapPath { get; set; } = "";
         public string DefaultLanguage { get; set; } = "";
-        public string Email { get; set; } = "";
         public int AdministratorId { get; set; } = -1;
         public int AdministratorRoleId { get; set; } = -1;
         public string AdministratorRoleName { get; set; } = "";
-        public int RegisteredRoleId { get; set; } = -1;
-        public string RegisteredRoleName { get; set; } = "";
-        public int HomeTabId { get; set; } = -1;
         public PortalAliasInfo PortalAlias { get; set; }
         public TabInfo ActiveTab { get; set; } = new TabInfo();
 
@@ -187,16 +171,11 @@ namespace DotNetNuke.Entities.Portals
             if (portal == null) return;
             PortalId = portal.PortalID;
             PortalName = portal.PortalName;
-            HomeDirectory = Globals.ApplicationPath + "/" + portal.HomeDirectory.Trim('/') + "/";
             HomeDirectoryMapPath = portal.HomeDirectoryMapPath;
             DefaultLanguage = portal.DefaultLanguage;
-            Email = portal.Email;
             AdministratorId = portal.AdministratorId;
             AdministratorRoleId = portal.AdministratorRoleId;
             AdministratorRoleName = portal.AdministratorRoleName;
-            RegisteredRoleId = portal.RegisteredRoleId;
-            RegisteredRoleName = portal.RegisteredRoleName;
-            HomeTabId = portal.HomeTabId;
             if (tabId < 0) tabId = portal.HomeTabId;
             ActiveTab = (tabId < 0 ? null : new TabController().GetTab(tabId, PortalId)) ?? new TabInfo { PortalID = PortalId };
         }

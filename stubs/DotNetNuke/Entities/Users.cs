@@ -24,8 +24,6 @@ namespace DotNetNuke.Entities.Users
         public bool Approved { get; set; } = true;
         public bool LockedOut { get; set; }
         public string Password { get; set; } = "";
-        public DateTime CreatedDate { get; set; }
-        public DateTime LastLoginDate { get; set; }
     }
 
     [Serializable]
@@ -50,7 +48,6 @@ namespace DotNetNuke.Entities.Users
         public string LastName { get; set; } = "";
         public string Email { get; set; } = "";
         public bool IsSuperUser { get; set; }
-        public bool IsDeleted { get; set; }
         public int AffiliateID { get; set; } = -1;
         public UserMembership Membership { get; set; } = new UserMembership();
         public UserProfile Profile { get; set; } = new UserProfile();
@@ -98,7 +95,6 @@ namespace DotNetNuke.Entities.Users
 
         internal const string Select = "SELECT u.*, COALESCE(up.PortalId, -1) AS PortalID FROM dbo.Users u LEFT JOIN dbo.UserPortals up ON up.UserId = u.UserID";
 
-        // portalId: the portal the user is read for (superusers belong to every portal).
         internal static UserInfo FromRow(DataRow row)
         {
             var user = new UserInfo
@@ -110,7 +106,6 @@ namespace DotNetNuke.Entities.Users
                 LastName = Db.Str(row, "LastName"),
                 Email = Db.Str(row, "Email"),
                 IsSuperUser = Db.Bool(row, "IsSuperUser"),
-                IsDeleted = Db.Bool(row, "IsDeleted"),
                 AffiliateID = Db.Int(row, "AffiliateId"),
                 PortalID = Db.Int(row, "PortalID"),
             };
@@ -118,8 +113,6 @@ namespace DotNetNuke.Entities.Users
             {
                 Approved = Db.Bool(row, "IsApproved"),
                 LockedOut = Db.Bool(row, "IsLockedOut"),
-                CreatedDate = Db.Date(row, "CreatedOnDate"),
-                LastLoginDate = Db.Date(row, "LastLoginDate"),
             };
             user.Profile = new UserProfile { FirstName = user.FirstName, LastName = user.LastName, PreferredLocale = Db.Str(row, "PreferredLocale") };
             return user;
@@ -285,9 +278,5 @@ namespace DotNetNuke.Entities.Users
 
     public class UserRoleInfo : RoleInfo
     {
-        public int UserRoleID { get; set; } = -1;
-        public int UserID { get; set; } = -1;
-        public DateTime EffectiveDate { get; set; }
-        public DateTime ExpiryDate { get; set; }
     }
 }

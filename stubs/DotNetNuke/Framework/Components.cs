@@ -3,7 +3,6 @@
 // script and style sheet registration on the page; only the members the module calls.
 using System;
 using System.Collections.Concurrent;
-using System.Reflection;
 using System.Web;
 using System.Web.UI;
 using System.Web.UI.HtmlControls;
@@ -26,19 +25,14 @@ namespace DotNetNuke.ComponentModel
             return Components.TryGetValue(typeof(TContract).FullName, out var component) ? (TContract)component : default(TContract);
         }
 
-        public static TContract GetComponent<TContract>(string name)
-        {
-            return Components.TryGetValue(typeof(TContract).FullName + "|" + name, out var component) ? (TContract)component : default(TContract);
-        }
-
         public static void RegisterComponentInstance<TContract>(object instance)
         {
             Components[typeof(TContract).FullName] = instance;
         }
 
+        // Nothing looks a component up by its name: a named one serves as the contract's unless one is there.
         public static void RegisterComponentInstance<TContract>(string name, object instance)
         {
-            Components[typeof(TContract).FullName + "|" + name] = instance;
             Components.TryAdd(typeof(TContract).FullName, instance);
         }
     }
@@ -49,7 +43,6 @@ namespace DotNetNuke.Application
     public class Application
     {
         public Version Version => typeof(Application).Assembly.GetName().Version;
-        public string Name => "DotNetNuke";
     }
 
     public class DotNetNukeContext
@@ -62,32 +55,19 @@ namespace DotNetNuke.Application
 
 namespace DotNetNuke.Instrumentation
 {
+    // The module takes a logger but writes nothing to it.
     public interface ILog
     {
-        void Debug(object message);
-        void Info(object message);
-        void Warn(object message);
-        void Error(object message);
-        void Error(object message, Exception exception);
     }
 
     public class LoggerSource
     {
         public static LoggerSource Instance { get; } = new LoggerSource();
 
-        public ILog GetLogger(string name) => new TraceLogger(name);
+        public ILog GetLogger(string name) => new Logger();
 
-        // Writes to System.Diagnostics.Trace.
-        private class TraceLogger : ILog
+        private class Logger : ILog
         {
-            private readonly string _name;
-            public TraceLogger(string name) { _name = name; }
-            private void Write(string level, object message) => System.Diagnostics.Trace.WriteLine(level + " " + _name + ": " + message);
-            public void Debug(object message) => Write("DEBUG", message);
-            public void Info(object message) => Write("INFO", message);
-            public void Warn(object message) => Write("WARN", message);
-            public void Error(object message) => Write("ERROR", message);
-            public void Error(object message, Exception exception) => Write("ERROR", message + " " + exception);
         }
     }
 }
@@ -106,11 +86,6 @@ namespace DotNetNuke.Web.Client.ClientResourceManagement
             return true;
         }
 
-        public static void RegisterScript(Page page, string filePath)
-        {
-            RegisterScript(page, filePath, 100, "", "", "");
-        }
-
         public static void RegisterScript(Page page, string filePath, int priority)
         {
             RegisterScript(page, filePath, priority, "", "", "");
@@ -125,11 +100,6 @@ namespace DotNetNuke.Web.Client.ClientResourceManagement
         public static void RegisterStyleSheet(Page page, string filePath)
         {
             RegisterStyleSheet(page, filePath, 100, "", "", "");
-        }
-
-        public static void RegisterStyleSheet(Page page, string filePath, int priority)
-        {
-            RegisterStyleSheet(page, filePath, priority, "", "", "");
         }
 
         public static void RegisterStyleSheet(Page page, string filePath, int priority, string provider, string name, string version)

@@ -19,13 +19,11 @@ namespace DotNetNuke.Framework.Providers
 {
     public class Provider
     {
-        public string Name { get; }
         public string Type { get; }
         public NameValueCollection Attributes { get; } = new NameValueCollection();
 
         public Provider(XmlAttributeCollection attributes)
         {
-            Name = attributes["name"]?.Value ?? "";
             Type = attributes["type"]?.Value ?? "";
             foreach (XmlAttribute attribute in attributes)
                 if (attribute.Name != "name" && attribute.Name != "type") Attributes.Add(attribute.Name, attribute.Value);

@@ -1,7 +1,6 @@
 // Stand-in for DotNetNuke.Security.Permissions.Controls.PermissionsGrid (DNN host): a table with one row per
 // role of the portal (plus All Users and Unauthenticated Users) and one check box per permission; the
 // subclass says which boxes are checked and enabled, and receives the user's choices.
-using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
@@ -25,8 +24,6 @@ namespace DotNetNuke.Security.Permissions.Controls
             get { return _portalId > -1 ? _portalId : PortalSettings.Current?.PortalId ?? -1; }
             set { _portalId = value; }
         }
-
-        public string ResourceFile { get; set; }
 
         public int AdministratorRoleId => new PortalController().GetPortal(PortalId)?.AdministratorRoleId ?? -1;
 
@@ -62,10 +59,9 @@ namespace DotNetNuke.Security.Permissions.Controls
 
         private string CheckBoxId(RoleInfo role, int column) => "chk" + (role.RoleID < 0 ? "m" + -role.RoleID : role.RoleID.ToString()) + "_" + column;
 
-        private string PermissionTitle(PermissionInfo permission)
+        private static string PermissionTitle(PermissionInfo permission)
         {
-            var text = string.IsNullOrEmpty(ResourceFile) ? "" : Localization.GetString(permission.PermissionKey + ".Permission", ResourceFile);
-            return text != "" ? text : string.IsNullOrEmpty(permission.PermissionName) ? permission.PermissionKey : permission.PermissionName;
+            return string.IsNullOrEmpty(permission.PermissionName) ? permission.PermissionKey : permission.PermissionName;
         }
 
         protected override void CreateChildControls()

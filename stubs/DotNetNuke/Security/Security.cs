@@ -5,7 +5,6 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Data;
-using System.Linq;
 using System.Text.RegularExpressions;
 using DotNetNuke.Data;
 using DotNetNuke.Entities.Users;
@@ -14,14 +13,9 @@ namespace DotNetNuke.Security
 {
     public enum SecurityAccessLevel
     {
-        ControlPanel = -3,
-        SkinObject = -2,
-        Anonymous = -1,
         View = 0,
         Edit = 1,
-        Admin = 2,
         Host = 3,
-        ViewPermissions = 4,
     }
 
     public class PortalSecurity
@@ -29,12 +23,9 @@ namespace DotNetNuke.Security
         [Flags]
         public enum FilterFlag
         {
-            MultiLine = 1,
             NoMarkup = 2,
             NoScripting = 4,
             NoSQL = 8,
-            NoAngleBrackets = 16,
-            NoProfanity = 32,
         }
 
         private static readonly Regex ScriptBlock = new Regex(@"<script[^>]*>.*?</script\s*>", RegexOptions.IgnoreCase | RegexOptions.Singleline);
@@ -55,7 +46,6 @@ namespace DotNetNuke.Security
                 text = ScriptUrl.Replace(text, "");
             }
             if ((filterType & FilterFlag.NoMarkup) != 0) text = Markup.Replace(text, "");
-            if ((filterType & FilterFlag.NoAngleBrackets) != 0) text = text.Replace("<", "").Replace(">", "");
             if ((filterType & FilterFlag.NoSQL) != 0) text = text.Replace("'", "''");
             return text;
         }
@@ -101,7 +91,6 @@ namespace DotNetNuke.Security.Membership
         InvalidUserName = 1,
         InvalidPassword = 2,
         DuplicateUserName = 3,
-        UnexpectedError = 4,
     }
 
     public static class MembershipProviderConfig
@@ -118,14 +107,12 @@ namespace DotNetNuke.Security.Roles
         public int RoleID { get; set; } = -1;
         public int PortalID { get; set; } = -1;
         public string RoleName { get; set; } = "";
-        public string Description { get; set; } = "";
 
         internal static T Fill<T>(T role, DataRow row) where T : RoleInfo
         {
             role.RoleID = Db.Int(row, "RoleID");
             role.PortalID = Db.Int(row, "PortalID");
             role.RoleName = Db.Str(row, "RoleName");
-            role.Description = Db.Str(row, "Description");
             return role;
         }
     }
@@ -174,17 +161,9 @@ namespace DotNetNuke.Security.Roles
 
         public IList<UserRoleInfo> GetUserRoles(UserInfo user, bool includePrivate)
         {
-            return Db.List("SELECT r.*, ur.UserRoleID, ur.UserID, ur.EffectiveDate, ur.ExpiryDate FROM dbo.UserRoles ur JOIN dbo.Roles r ON r.RoleID = ur.RoleID" +
+            return Db.List("SELECT r.* FROM dbo.UserRoles ur JOIN dbo.Roles r ON r.RoleID = ur.RoleID" +
                            " WHERE ur.UserID = @UserID AND r.PortalID = @PortalID" + Current + " ORDER BY r.RoleName",
-                r =>
-                {
-                    var role = RoleInfo.Fill(new UserRoleInfo(), r);
-                    role.UserRoleID = Db.Int(r, "UserRoleID");
-                    role.UserID = Db.Int(r, "UserID");
-                    role.EffectiveDate = Db.Date(r, "EffectiveDate");
-                    role.ExpiryDate = Db.Date(r, "ExpiryDate");
-                    return role;
-                }, "@UserID", user.UserID, "@PortalID", user.PortalID);
+                r => RoleInfo.Fill(new UserRoleInfo(), r), "@UserID", user.UserID, "@PortalID", user.PortalID);
         }
     }
 }

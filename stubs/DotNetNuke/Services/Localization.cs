@@ -23,7 +23,6 @@ namespace DotNetNuke.Services.Localization
         public const string SystemLocale = "en-US";
         public const string ApplicationResourceDirectory = "~/App_GlobalResources";
         public static string SharedResourceFile => ApplicationResourceDirectory + "/SharedResources.resx";
-        public static string GlobalResourceFile => ApplicationResourceDirectory + "/GlobalResources.resx";
 
         public static string GetString(string key, string resourceFileRoot)
         {
@@ -119,15 +118,11 @@ namespace DotNetNuke.Services.Localization
     {
         public string Code { get; set; } = "";
         public string Text { get; set; } = "";
-        public string Fallback { get; set; } = "";
-        public string NativeName => CultureInfo.GetCultureInfo(Code).NativeName;
-        public string EnglishName => CultureInfo.GetCultureInfo(Code).EnglishName;
     }
 
     public class LocaleCollection : NameObjectCollectionBase
     {
         public void Add(string key, object value) => BaseAdd(key, value);
-        public object this[int index] => BaseGet(index);
         public object this[string key] => BaseGet(key);
     }
 
@@ -152,7 +147,7 @@ namespace DotNetNuke.Services.Localization
 
         private static Locale NewLocale(string code)
         {
-            return new Locale { Code = code, Text = CultureInfo.GetCultureInfo(code).NativeName, Fallback = Localization.SystemLocale };
+            return new Locale { Code = code, Text = CultureInfo.GetCultureInfo(code).NativeName };
         }
     }
 }

@@ -12,10 +12,6 @@ namespace DotNetNuke.Services.Scheduling
     {
         private readonly StringBuilder _logNotes = new StringBuilder();
 
-        public int ScheduleID { get; set; } = -1;
-        public int ScheduleHistoryID { get; set; } = -1;
-        public string TypeFullName { get; set; } = "";
-        public string FriendlyName { get; set; } = "";
         public DateTime StartDate { get; set; } = DateTime.Now;
         public DateTime EndDate { get; set; }
         public bool Succeeded { get; set; }
@@ -37,11 +33,6 @@ namespace DotNetNuke.Services.Scheduling
         public void Progressing()
         {
             Status = "Progressing";
-        }
-
-        public void Completed()
-        {
-            Status = "Completed";
         }
 
         public void Errored(Exception exception)
@@ -92,7 +83,7 @@ namespace DotNetNuke.Services.Scheduling
         // Creates the client (its constructor takes the history item), runs it and records the run.
         public static ScheduleHistoryItem RunScheduleItem(int scheduleId, string typeFullName, int timeLapse, string timeLapseMeasurement)
         {
-            var item = new ScheduleHistoryItem { ScheduleID = scheduleId, TypeFullName = typeFullName, StartDate = DateTime.Now };
+            var item = new ScheduleHistoryItem();
             try
             {
                 var type = Framework.Reflection.CreateType(typeFullName);

@@ -1,7 +1,6 @@
 // Stand-in for DotNetNuke.Services.* (DNN host): event log (dbo.EventLog), exception handling, caching
 // provider, mail text conversion, the upgrade timer; only the members the module calls.
 using System;
-using System.Collections.Generic;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Web;
@@ -40,16 +39,12 @@ namespace DotNetNuke.Services.Exceptions
 
     public class ModuleLoadException : Exception
     {
-        public ModuleLoadException() { }
         public ModuleLoadException(string message) : base(message) { }
-        public ModuleLoadException(string message, Exception inner) : base(message, inner) { }
     }
 
     public class SecurityException : Exception
     {
-        public SecurityException() { }
         public SecurityException(string message) : base(message) { }
-        public SecurityException(string message, Exception inner) : base(message, inner) { }
     }
 
     public static class Exceptions
@@ -77,11 +72,6 @@ namespace DotNetNuke.Services.Exceptions
             ProcessModuleLoadException("", ctrl, exc, true);
         }
 
-        public static void ProcessModuleLoadException(string friendlyMessage, Control ctrl, Exception exc)
-        {
-            ProcessModuleLoadException(friendlyMessage, ctrl, exc, true);
-        }
-
         // Logs the error and shows a message in place of the module's content.
         public static void ProcessModuleLoadException(string friendlyMessage, Control ctrl, Exception exc, bool displayErrorMessage)
         {
@@ -98,7 +88,7 @@ namespace DotNetNuke.Services.Exceptions
 
 namespace DotNetNuke.Services.Cache
 {
-    public class DNNCacheDependency : IDisposable
+    public class DNNCacheDependency
     {
         public System.Web.Caching.CacheDependency SystemCacheDependency { get; }
 
@@ -106,8 +96,6 @@ namespace DotNetNuke.Services.Cache
         {
             SystemCacheDependency = systemCacheDependency;
         }
-
-        public void Dispose() => SystemCacheDependency?.Dispose();
     }
 
     public class CachingProvider

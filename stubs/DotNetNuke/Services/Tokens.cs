@@ -13,17 +13,12 @@ namespace DotNetNuke.Services.Tokens
     public enum CacheLevel
     {
         notCacheable = 0,
-        secureforCaching = 5,
         fullyCacheable = 10,
     }
 
     public enum Scope
     {
-        NoSettings = 0,
-        Configuration = 1,
         DefaultSettings = 2,
-        SystemMessages = 3,
-        Debug = 4,
     }
 
     public interface IPropertyAccess

@@ -15,7 +15,6 @@ namespace DotNetNuke.UI.Utilities
         public enum ClientNamespaceReferences
         {
             dnn,
-            dnn_dom,
         }
 
         public static bool ClientAPIDisabled() => false;
@@ -59,17 +58,13 @@ namespace DotNetNuke.UI.UserControls
         }
     }
 
-    // A field label: <label for="…">Text + Suffix</label>, its text and help taken from
+    // A field label: <label for="…">text + Suffix</label>, its text and help taken from
     // <ResourceKey or ID>.Text / .Help in its own LocalResourceFile or the module's.
     public class LabelControl : UserControl
     {
-        public string Text { get; set; } = "";
-        public string HelpText { get; set; } = "";
         public string ResourceKey { get; set; } = "";
-        public string HelpKey { get; set; } = "";
         public string ControlName { get; set; } = "";
         public string Suffix { get; set; } = "";
-        public string CssClass { get; set; } = "";
         public string LocalResourceFile { get; set; }
 
         protected override void Render(HtmlTextWriter writer)
@@ -77,13 +72,12 @@ namespace DotNetNuke.UI.UserControls
             var resourceFile = string.IsNullOrEmpty(LocalResourceFile) ? ControlText.ResourceFile(this) : LocalResourceFile;
             var key = string.IsNullOrEmpty(ResourceKey) ? ID : ResourceKey;
             var target = string.IsNullOrEmpty(ControlName) ? null : NamingContainer?.FindControl(ControlName);
-            var help = ControlText.Localize(string.IsNullOrEmpty(HelpKey) ? key + ".Help" : HelpKey, resourceFile, HelpText);
+            var help = ControlText.Localize(key + ".Help", resourceFile, "");
             writer.AddAttribute(HtmlTextWriterAttribute.Id, ClientID);
             if (target != null) writer.AddAttribute(HtmlTextWriterAttribute.For, target.ClientID);
-            if (!string.IsNullOrEmpty(CssClass)) writer.AddAttribute(HtmlTextWriterAttribute.Class, CssClass);
             if (!string.IsNullOrEmpty(help)) writer.AddAttribute(HtmlTextWriterAttribute.Title, help);
             writer.RenderBeginTag(HtmlTextWriterTag.Label);
-            writer.WriteEncodedText(ControlText.Localize(key + ".Text", resourceFile, Text) + Suffix);
+            writer.WriteEncodedText(ControlText.Localize(key + ".Text", resourceFile, "") + Suffix);
             writer.RenderEndTag();
         }
     }
@@ -95,7 +89,6 @@ namespace DotNetNuke.UI.UserControls
         public string Text { get; set; } = "";
         public string ResourceKey { get; set; } = "";
         public string Section { get; set; } = "";
-        public string CssClass { get; set; } = "";
         public bool IsExpanded { get; set; } = true;
         public bool IncludeRule { get; set; }
 
@@ -112,7 +105,6 @@ namespace DotNetNuke.UI.UserControls
         {
             var target = Target;
             writer.AddAttribute(HtmlTextWriterAttribute.Id, ClientID);
-            if (!string.IsNullOrEmpty(CssClass)) writer.AddAttribute(HtmlTextWriterAttribute.Class, CssClass);
             if (target != null)
                 writer.AddAttribute(HtmlTextWriterAttribute.Onclick,
                     "var s=document.getElementById('" + target.ClientID + "');if(s){s.style.display=s.style.display=='none'?'':'none';}");

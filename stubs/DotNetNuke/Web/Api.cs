@@ -19,7 +19,6 @@ using System.Web.Http.Filters;
 using System.Web.Routing;
 using DotNetNuke.Entities.Modules;
 using DotNetNuke.Entities.Portals;
-using DotNetNuke.Entities.Users;
 
 namespace DotNetNuke.Web.Api
 {
@@ -133,8 +132,6 @@ namespace DotNetNuke.Web.Api
         public ModuleInfo ActiveModule => _activeModule;
 
         public PortalSettings PortalSettings => PortalSettings.Current;
-
-        public UserInfo UserInfo => UserController.GetCurrentUserInfo();
     }
 
     // Picks the controller by name among the namespaces the route was mapped with.
