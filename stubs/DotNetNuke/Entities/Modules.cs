@@ -126,7 +126,7 @@ namespace DotNetNuke.Entities.Modules
             return settings;
         }
 
-        private static void WriteSetting(string table, string keyColumn, int key, string name, string value)
+        internal static void WriteSetting(string table, string keyColumn, int key, string name, string value)
         {
             Db.Execute("INSERT INTO dbo." + table + " (" + keyColumn + ", SettingName, SettingValue) VALUES (@Key, @Name, @Value)" +
                        " ON CONFLICT (" + keyColumn + ", SettingName) DO UPDATE SET SettingValue = EXCLUDED.SettingValue",

@@ -5,11 +5,11 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
-using System.Data;
 using System.IO;
 using System.Linq;
 using DotNetNuke.ComponentModel;
 using DotNetNuke.Data;
+using DotNetNuke.Entities.Modules;
 using DotNetNuke.Framework;
 using DotNetNuke.Framework.Providers;
 
@@ -64,15 +64,7 @@ namespace DotNetNuke.Services.FileSystem
 
         public Hashtable FolderMappingSettings
         {
-            get
-            {
-                if (_settings != null) return _settings;
-                _settings = new Hashtable(StringComparer.OrdinalIgnoreCase);
-                if (FolderMappingID > -1)
-                    foreach (DataRow row in Db.Table("SELECT SettingName, SettingValue FROM dbo.FolderMappingsSettings WHERE FolderMappingID = @ID", "@ID", FolderMappingID).Rows)
-                        _settings[Db.Str(row, "SettingName")] = Db.Str(row, "SettingValue");
-                return _settings;
-            }
+            get { return _settings ?? (_settings = ModuleController.ReadSettings("FolderMappingsSettings", "FolderMappingID", FolderMappingID)); }
             set { _settings = value; }
         }
     }
@@ -111,9 +103,7 @@ namespace DotNetNuke.Services.FileSystem
             Db.Execute("UPDATE dbo.FolderMappings SET MappingName = @Name, FolderProviderType = @Type WHERE FolderMappingID = @ID",
                 "@Name", objFolderMapping.MappingName, "@Type", objFolderMapping.FolderProviderType, "@ID", objFolderMapping.FolderMappingID);
             foreach (DictionaryEntry setting in objFolderMapping.FolderMappingSettings)
-                Db.Execute("INSERT INTO dbo.FolderMappingsSettings (FolderMappingID, SettingName, SettingValue) VALUES (@ID, @Name, @Value)" +
-                           " ON CONFLICT (FolderMappingID, SettingName) DO UPDATE SET SettingValue = EXCLUDED.SettingValue",
-                    "@ID", objFolderMapping.FolderMappingID, "@Name", Convert.ToString(setting.Key), "@Value", Convert.ToString(setting.Value));
+                ModuleController.WriteSetting("FolderMappingsSettings", "FolderMappingID", objFolderMapping.FolderMappingID, Convert.ToString(setting.Key), Convert.ToString(setting.Value));
         }
     }
 
