@@ -38,8 +38,6 @@ namespace DotNetNuke.Framework
 
         private static UserInfo CurrentUser => UserController.GetCurrentUserInfo();
 
-        private bool IsAdmin => CurrentUser.IsSuperUser || (CurrentUser.UserID > -1 && CurrentUser.IsInRole(_portal.AdministratorRoleName));
-
         // The portal of the request's alias (PortalSettings.Current puts it into Items["PortalSettings"]),
         // and its language as the request's culture.
         protected override void InitializeCulture()
@@ -133,15 +131,14 @@ namespace DotNetNuke.Framework
             return null;
         }
 
-        // View and Anonymous controls for everybody, Edit for those who may edit the module, Admin for
-        // the portal's administrators, Host for superusers.
+        // View and Anonymous controls for everybody, Edit and Admin for those who may edit the module
+        // (the portal's administrators), Host for superusers.
         private bool MayOpen(string controlType, ModuleInstanceContext context)
         {
             switch (controlType)
             {
                 case "": case "View": case "Anonymous": return true;
-                case "Edit": return context.IsEditable;
-                case "Admin": return IsAdmin;
+                case "Edit": case "Admin": return context.IsEditable;
                 case "Host": return CurrentUser.IsSuperUser;
                 default: return false;
             }
