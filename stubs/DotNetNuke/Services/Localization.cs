@@ -93,7 +93,7 @@ namespace DotNetNuke.Services.Localization
             // The host's shared texts (DNN ships them in App_GlobalResources, which Mono cannot compile
             // here): the names of its pseudo roles, unless a file gives them.
             if (resourceFileRoot == Localization.SharedResourceFile)
-                foreach (var pair in new[] { ("AllUsers.Text", "All Users"), ("UnauthenticatedUsers.Text", "Unauthenticated Users") })
+                foreach (var pair in new[] { ("AllUsers.Text", Globals.glbRoleAllUsersName), ("UnauthenticatedUsers.Text", Globals.glbRoleUnauthUserName) })
                     if (!texts.ContainsKey(pair.Item1)) texts[pair.Item1] = pair.Item2;
             Common.Utilities.DataCache.SetCache(key, Tuple.Create(stamp, texts));
             return texts;
