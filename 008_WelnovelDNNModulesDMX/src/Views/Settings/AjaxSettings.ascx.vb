@@ -1,12 +1,10 @@
-Imports System.IO
 Imports System.Web.UI.WebControls
-Imports Welnovel.DNN.Modules.DMX.Common
 
 Namespace Views
 
     ''' <summary>
     ''' The settings of the two- and three-panel views: which root nodes the tree shows (folders,
-    ''' categories, search results) and which menus (the menu files of the module and the portal).
+    ''' categories, search results) and which menus (the portal's menu files).
     ''' </summary>
     Public Class AjaxSettings
         Inherits UI.ViewSettingsBase
@@ -26,9 +24,11 @@ Namespace Views
             chkShowCollections.Checked = settings.ShowCollectionsButton
             chkShowCategories.Checked = settings.ShowCategoriesButton
             chkShowSearch.Checked = settings.ShowSearchButton
+            ' The portal's menus (its Menu folder), the stock menus copied in first as the views do.
+            UI.MenuController.CopyNewMenus(PortalId)
             For Each list As DropDownList In New DropDownList() {ddMenu, ddAdminMenu}
                 list.Items.Clear()
-                For Each menu As String In MenuNames()
+                For Each menu As String In UI.MenuController.AvailableMenus(PortalId)
                     list.Items.Add(menu)
                 Next
             Next
@@ -43,19 +43,6 @@ Namespace Views
             settings.Menu = ddMenu.SelectedValue
             settings.AdminMenu = ddAdminMenu.SelectedValue
         End Sub
-
-        ''' <summary>The menus: the module's stock menus and the portal's own (its Menu folder), by name.</summary>
-        Private Function MenuNames() As List(Of String)
-            Dim names As New SortedSet(Of String)(StringComparer.OrdinalIgnoreCase)
-            For Each folder As String In New String() {Paths.GetModuleMapPath() & "/Resources/DefaultMenus", Paths.GetMappedPath(Paths.PathTypes.Menu, PortalId)}
-                If Directory.Exists(folder) Then
-                    For Each file As String In Directory.GetFiles(folder, "*.resources")
-                        names.Add(Path.GetFileNameWithoutExtension(file))
-                    Next
-                End If
-            Next
-            Return names.ToList()
-        End Function
 
         Private Shared Sub SelectMenu(list As DropDownList, menu As String)
             If list.Items.FindByValue(menu) Is Nothing Then list.Items.Add(menu)
