@@ -38,10 +38,6 @@ namespace Welnovel.Lucene.Net.Analysis.Standard
     /// <summary>Standard tokenizer, lower-casing, English stop words.</summary>
     public class StandardAnalyzer : Analyzer
     {
-        public StandardAnalyzer() : this(Util.Version.LUCENE_29)
-        {
-        }
-
         public StandardAnalyzer(Util.Version matchVersion)
             : base(new LA.Standard.StandardAnalyzer(matchVersion.Value))
         {

@@ -1,4 +1,4 @@
-// Stand-in for Welnovel.Lucene.Net.Search (Searcher, IndexSearcher, Query, Hits, TopDocs, ScoreDoc, Sort,
+// Stand-in for Welnovel.Lucene.Net.Search (Searcher, IndexSearcher, Query, TopDocs, ScoreDoc, Sort,
 // SortField) and Welnovel.Lucene.Net.QueryParsers.QueryParser of the module's renamed Lucene.Net 2.9, over Lucene.Net 4.8.
 using System;
 using Welnovel.Lucene.Net.Analysis;
@@ -17,8 +17,6 @@ namespace Welnovel.Lucene.Net.Search
         {
             Inner = inner;
         }
-
-        public override string ToString() => Inner.ToString();
     }
 
     public abstract class Searcher
@@ -29,9 +27,6 @@ namespace Welnovel.Lucene.Net.Search
         {
             Inner = inner;
         }
-
-        /// <summary>Every match, best first.</summary>
-        public Hits Search(Query query) => new Hits(this, query);
 
         /// <summary>The first n matches in the sort's order. As in 2.9, sorting by a field computes no scores (NaN).</summary>
         public TopDocs Search(Query query, LSearch.Filter filter, int n, Sort sort) =>
@@ -50,28 +45,6 @@ namespace Welnovel.Lucene.Net.Search
         public IndexSearcher(IndexReader r) : base(new LSearch.IndexSearcher(r.Inner))
         {
         }
-    }
-
-    /// <summary>All matches of a query, best first; as in 2.9, scores are scaled down so that none exceeds 1.</summary>
-    public sealed class Hits
-    {
-        private readonly Searcher searcher;
-        private readonly LSearch.ScoreDoc[] docs;
-        private readonly float scoreNorm;
-
-        internal Hits(Searcher searcher, Query query)
-        {
-            this.searcher = searcher;
-            var top = searcher.Inner.Search(query.Inner, Math.Max(1, searcher.Inner.IndexReader.MaxDoc));
-            docs = top.ScoreDocs;
-            scoreNorm = top.MaxScore > 1f ? 1f / top.MaxScore : 1f;
-        }
-
-        public int Length() => docs.Length;
-
-        public Document Doc(int n) => searcher.Doc(docs[n].Doc);
-
-        public float Score(int n) => docs[n].Score * scoreNorm;
     }
 
     public sealed class TopDocs
@@ -124,10 +97,6 @@ namespace Welnovel.Lucene.Net.QueryParsers
     public class QueryParser
     {
         private readonly Classic.QueryParser inner;
-
-        public QueryParser(string field, Analyzer analyzer) : this(Util.Version.LUCENE_29, field, analyzer)
-        {
-        }
 
         public QueryParser(Util.Version matchVersion, string field, Analyzer analyzer)
         {
