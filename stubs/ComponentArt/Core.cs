@@ -174,19 +174,14 @@ namespace ComponentArt.Web.UI
     public class ClientEvents
     {
         [NotifyParentProperty(true)] public ClientEvent OnCallbackComplete { get; set; }
-        [NotifyParentProperty(true)] public ClientEvent OnCallbackError { get; set; }
         [NotifyParentProperty(true)] public ClientEvent OnNodeSelect { get; set; }
         [NotifyParentProperty(true)] public ClientEvent OnNodeCheckChange { get; set; }
-        [NotifyParentProperty(true)] public ClientEvent OnNodeExpand { get; set; }
         [NotifyParentProperty(true)] public ClientEvent OnNodeDrop { get; set; }
         [NotifyParentProperty(true)] public ClientEvent OnContextMenu { get; set; }
         [NotifyParentProperty(true)] public ClientEvent OnItemSelect { get; set; }
         [NotifyParentProperty(true)] public ClientEvent OnItemDoubleClick { get; set; }
-        [NotifyParentProperty(true)] public ClientEvent OnTabSelect { get; set; }
         [NotifyParentProperty(true)] public ClientEvent OnSelectionChanged { get; set; }
         [NotifyParentProperty(true)] public ClientEvent OnResizeComplete { get; set; }
-        [NotifyParentProperty(true)] public ClientEvent OnShow { get; set; }
-        [NotifyParentProperty(true)] public ClientEvent OnClose { get; set; }
 
         /// <summary>Event name (without "On") → handler name, for the client object.</summary>
         internal Dictionary<string, string> Handlers() =>

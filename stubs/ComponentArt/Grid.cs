@@ -20,7 +20,6 @@ namespace ComponentArt.Web.UI
         public string Width { get; set; }
         public string DataCellClientTemplateId { get; set; }
         public string DataCellCssClass { get; set; }
-        public string HeadingCellCssClass { get; set; }
         /// <summary>.NET format of the field's value (e.g. "g" for a date).</summary>
         public string FormatString { get; set; }
 
@@ -115,7 +114,6 @@ namespace ComponentArt.Web.UI
             w.RenderBeginTag(HtmlTextWriterTag.Tr);
             foreach (var c in shown)
             {
-                if (!string.IsNullOrEmpty(c.HeadingCellCssClass)) w.AddAttribute(HtmlTextWriterAttribute.Class, c.HeadingCellCssClass);
                 if (!string.IsNullOrEmpty(c.Width)) w.AddStyleAttribute(HtmlTextWriterStyle.Width, c.Width);
                 w.RenderBeginTag(HtmlTextWriterTag.Th);
                 w.WriteEncodedText(c.HeadingText ?? "");

@@ -3,7 +3,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using System.Web;
 using System.Web.UI;
 using System.Web.UI.WebControls;
 using System.Xml;
@@ -13,12 +12,8 @@ namespace ComponentArt.Web.UI
     public class MenuItem : NavigationNode
     {
         public List<MenuItem> Items { get; } = new List<MenuItem>();
-        public string NavigateUrl { get; set; }
-        public string Target { get; set; }
         public string ClientSideCommand { get; set; }
         public string LookId { get; set; }
-        public bool Visible { get; set; } = true;
-        public bool IsSeparator { get; set; }
     }
 
     public class Menu : CaControl
@@ -53,16 +48,12 @@ namespace ComponentArt.Web.UI
                     case "id": item.ID = v; break;
                     case "text": item.Text = v; break;
                     case "value": item.Value = v; break;
-                    case "navigateurl": item.NavigateUrl = v; break;
-                    case "target": item.Target = v; break;
                     case "clientsidecommand": item.ClientSideCommand = v; break;
                     case "imageurl": item.ImageUrl = v; break;
                     case "tooltip": item.ToolTip = v; break;
                     case "cssclass": item.CssClass = v; break;
                     case "lookid": item.LookId = v; break;
                     case "enabled": item.Enabled = !"false".Equals(v, StringComparison.OrdinalIgnoreCase); break;
-                    case "visible": item.Visible = !"false".Equals(v, StringComparison.OrdinalIgnoreCase); break;
-                    case "isseparator": item.IsSeparator = "true".Equals(v, StringComparison.OrdinalIgnoreCase); break;
                 }
             }
             item.Items.AddRange(ReadItems(e));
@@ -82,23 +73,15 @@ namespace ComponentArt.Web.UI
         void RenderItems(HtmlTextWriter w, List<MenuItem> items)
         {
             w.RenderBeginTag(HtmlTextWriterTag.Ul);
-            foreach (var item in items.Where(i => i.Visible))
+            foreach (var item in items)
             {
-                if (item.IsSeparator)
-                {
-                    w.AddAttribute(HtmlTextWriterAttribute.Class, "ca-sep");
-                    w.RenderBeginTag(HtmlTextWriterTag.Li);
-                    w.RenderEndTag();
-                    continue;
-                }
                 w.AddAttribute(HtmlTextWriterAttribute.Class, string.Join(" ", new[] { "ca-item",
                     item.Enabled ? null : "ca-disabled", item.LookId, item.CssClass }.Where(s => !string.IsNullOrEmpty(s))));
                 w.AddAttribute("data-id", item.ID ?? "");
                 w.AddAttribute("data-value", item.Value ?? "");
                 if (!string.IsNullOrEmpty(item.ClientSideCommand)) w.AddAttribute("data-cmd", item.ClientSideCommand);
                 w.RenderBeginTag(HtmlTextWriterTag.Li);
-                w.AddAttribute(HtmlTextWriterAttribute.Href, item.Enabled && !string.IsNullOrEmpty(item.NavigateUrl) ? (item.NavigateUrl.StartsWith("~") ? VirtualPathUtility.ToAbsolute(item.NavigateUrl) : item.NavigateUrl) : "javascript:void(0)");
-                if (!string.IsNullOrEmpty(item.Target)) w.AddAttribute(HtmlTextWriterAttribute.Target, item.Target);
+                w.AddAttribute(HtmlTextWriterAttribute.Href, "javascript:void(0)");
                 if (!string.IsNullOrEmpty(item.ToolTip)) w.AddAttribute(HtmlTextWriterAttribute.Title, item.ToolTip);
                 w.RenderBeginTag(HtmlTextWriterTag.A);
                 if (!string.IsNullOrEmpty(item.ImageUrl))
@@ -112,7 +95,7 @@ namespace ComponentArt.Web.UI
                 w.WriteEncodedText(item.Text ?? "");
                 w.RenderEndTag();
                 w.RenderEndTag();
-                if (item.Items.Any(i => i.Visible)) RenderItems(w, item.Items);
+                if (item.Items.Any()) RenderItems(w, item.Items);
                 w.RenderEndTag();
             }
             w.RenderEndTag();

@@ -2,7 +2,7 @@
    stand-in controls. Each control's markup ends with CA.init(type, clientId, options). */
 (function () {
   if (window.CA) return;
-  var CA = window.CA = { objects: {}, handlers: {}, seq: {} };
+  var CA = window.CA = { objects: {}, seq: {} };
 
   function each(list, fn) { for (var i = 0; i < (list ? list.length : 0); i++) fn(list[i], i); }
   function closest(el, cls, stop) {
@@ -24,7 +24,7 @@
     '.ca-menu li ul{display:none;position:absolute;z-index:1000;background:#fff;border:1px solid #ccc;min-width:150px;top:0;left:100%}' +
     '.ca-menu-h>ul>li>ul{top:100%;left:0}.ca-menu li:hover>ul,.ca-menu li.ca-open>ul{display:block}' +
     '.ca-menu-context{background:#fff;border:1px solid #ccc}.ca-menu .ca-disabled>a{color:#999;cursor:default}' +
-    '.ca-menu .ca-sep{border-top:1px solid #ccc;margin:2px 0}.ca-popup{position:absolute;z-index:1002;background:#fff}' +
+    '.ca-popup{position:absolute;z-index:1002;background:#fff}' +
     '.ca-tab{display:inline-block;padding:3px 10px;cursor:pointer}.ca-tab.ca-selected{font-weight:bold;border-bottom:2px solid #369}' +
     '.ca-dialog{position:fixed;left:50%;top:50%;transform:translate(-50%,-50%);z-index:1001;background:#fff;border:1px solid #888;overflow:auto}' +
     '.ca-dialog-mask{position:fixed;left:0;top:0;right:0;bottom:0;z-index:1000;background:rgba(0,0,0,.3)}' +
@@ -35,14 +35,10 @@
   style.appendChild(document.createTextNode(css));
   (document.head || document.documentElement).appendChild(style);
 
-  CA.on = function (name, ev, fn) { var k = name + '|' + ev; (CA.handlers[k] = CA.handlers[k] || []).push(fn); };
+  /* Calls the handler the markup named for the event (ClientEvents-OnX); false when it returns false. */
   CA.fire = function (o, ev, args) {
-    var list = (CA.handlers[o.id + '|' + ev] || []).concat(o.sid && o.sid !== o.id ? CA.handlers[o.sid + '|' + ev] || [] : []);
     var h = o.events[ev];
-    if (h && typeof window[h] === 'function') list.push(window[h]);
-    var ok = true;
-    each(list, function (f) { if (f(o, args || {}) === false) ok = false; });
-    return ok;
+    return !(h && typeof window[h] === 'function' && window[h](o, args || {}) === false);
   };
   CA.find = function (name) {
     if (CA.objects[name]) return CA.objects[name];
@@ -84,8 +80,6 @@
   CA.CallBack = function () {};
   CA.CallBack.prototype = {
     setup: function (o) { this.url = o.url; this.loading = o.loading; },
-    get_url: function () { return this.url; },
-    set_url: function (u) { this.url = u; },
     callback: function () {
       var self = this, ps = arguments.length === 1 && arguments[0] instanceof Array ? arguments[0] : Array.prototype.slice.call(arguments);
       var body = '__CACALLBACK=' + encodeURIComponent(this.id);
@@ -101,12 +95,11 @@
           var t = document.getElementById(self.id);
           if (t) { t.innerHTML = x.responseText; CA.runScripts(t); }
           CA.fire(self, 'CallbackComplete', { response: x.responseText });
-        } else CA.fire(self, 'CallbackError', { status: x.status, response: x.responseText });
+        }
       };
       x.send(body);
     }
   };
-  CA.CallBack.prototype.Callback = CA.CallBack.prototype.callback;
 
   /* ---- TreeView ---- */
   function TNode(tree, li) { this.tree = tree; this.element = li; this.id = li.getAttribute('data-id'); }
@@ -132,7 +125,6 @@
     },
     get_nodes: function () { var t = this.tree; return kids(kid(this.element, 'UL'), 'ca-node').map(function (li) { return new TNode(t, li); }); },
     get_index: function () { return kids(this.element.parentNode, 'ca-node').indexOf(this.element); },
-    get_tree: function () { return this.tree; },
     expand: function () {
       var li = this.element, t = this.tree, url = li.getAttribute('data-url');
       li.classList.remove('ca-collapsed', 'ca-leaf');
@@ -154,7 +146,6 @@
       }
       setState(li);
       t.sync();
-      CA.fire(t, 'NodeExpand', { node: this });
     },
     collapse: function () { var li = this.element; li.classList.remove('ca-expanded'); li.classList.add('ca-collapsed'); setState(li); this.tree.sync(); },
     toggle: function () { if (this.element.classList.contains('ca-expanded')) this.collapse(); else this.expand(); },
@@ -318,20 +309,14 @@
         if (!li) return;
         var a = kid(li, 'A'), cmd = li.getAttribute('data-cmd'), sub = kid(li, 'UL');
         if (li.classList.contains('ca-disabled')) { e.preventDefault(); return; }
-        if (sub && !cmd && a.getAttribute('href') === 'javascript:void(0)') { li.classList.toggle('ca-open'); return; }
+        if (sub && !cmd) { li.classList.toggle('ca-open'); return; }
         if (CA.fire(m, 'ItemSelect', { item: mitem(li), event: e }) === false) { e.preventDefault(); return; }
         if (m.context) m.hide();
         if (cmd) { e.preventDefault(); (new Function(cmd)).call(a); }
       });
     },
     showContextMenu: function (x, y) { var el = this.element; el.style.position = 'fixed'; el.style.left = x + 'px'; el.style.top = y + 'px'; CA.openPopup(el); },
-    showContextMenuAtEvent: function (e) { this.showContextMenu(e.clientX, e.clientY); },
-    hide: function () { CA.closePopup(this.element); },
-    findItemById: function (id) {
-      var r = null;
-      each(this.element.querySelectorAll('li.ca-item'), function (li) { if (!r && li.getAttribute('data-id') === id) r = mitem(li); });
-      return r;
-    }
+    hide: function () { CA.closePopup(this.element); }
   };
 
   /* ---- Dialog ---- */
@@ -352,17 +337,12 @@
       if (this.mask) this.mask.style.display = 'block';
       this.element.style.display = 'block';
       this.w = this.element.offsetWidth; this.h = this.element.offsetHeight;
-      CA.fire(this, 'Show');
     },
     close: function () {
       if (this.mask) this.mask.style.display = 'none';
       this.element.style.display = 'none';
-      CA.fire(this, 'Close');
-    },
-    get_isShowing: function () { return this.element.style.display !== 'none'; }
+    }
   };
-  CA.Dialog.prototype.Show = CA.Dialog.prototype.show;
-  CA.Dialog.prototype.Close = CA.Dialog.prototype.close;
 
   /* ---- TabStrip / MultiPage ---- */
   function tab(a) { return { id: a.getAttribute('data-id'), value: a.getAttribute('data-value'), text: a.textContent, index: +a.getAttribute('data-index'), element: a }; }
@@ -376,14 +356,11 @@
     },
     tabs: function () { return kids(this.element, 'ca-tab'); },
     selectTab: function (a) {
-      if (CA.fire(this, 'TabSelect', { tab: tab(a) }) === false) return;
       each(this.tabs(), function (t) { t.classList.toggle('ca-selected', t === a); });
       this.field.value = 'p_' + a.getAttribute('data-id');
       var mp = this.multiPage && CA.objects[this.multiPage];
       if (mp) { if (a.getAttribute('data-pv')) mp.setPageById(a.getAttribute('data-pv')); else mp.setPageIndex(+a.getAttribute('data-index')); }
     },
-    selectTabById: function (id) { var s = this; each(this.tabs(), function (a) { if (a.getAttribute('data-id') === id) s.selectTab(a); }); },
-    selectTabByIndex: function (i) { var s = this; each(this.tabs(), function (a) { if (+a.getAttribute('data-index') === i) s.selectTab(a); }); },
     get_selectedTab: function () { var a = this.element.querySelector('.ca-tab.ca-selected'); return a ? tab(a) : null; }
   };
   CA.MultiPage = function () {};
@@ -397,8 +374,7 @@
     setPageById: function (id) {
       var s = this;
       each(this.pages(), function (p, n) { if (p.getAttribute('data-sid') === id || p.id === id) s.setPageIndex(n); });
-    },
-    get_selectedIndex: function () { return +this.field.value; }
+    }
   };
 
   /* ---- Calendar ---- */
