@@ -1,6 +1,5 @@
 // Stand-in for Syncfusion.Pdf.Parsing.PdfLoadedDocument and Syncfusion.Pdf.PdfPageBase: opening a PDF
 // file and extracting each page's text, the members the module calls, reading through PdfPig.
-using System;
 using System.Collections.Generic;
 using UglyToad.PdfPig;
 using UglyToad.PdfPig.Content;
@@ -23,7 +22,7 @@ namespace Syncfusion.Pdf
 
 namespace Syncfusion.Pdf.Parsing
 {
-    public class PdfLoadedDocument : IDisposable
+    public class PdfLoadedDocument
     {
         private readonly PdfDocument document;
 
@@ -41,9 +40,5 @@ namespace Syncfusion.Pdf.Parsing
                     yield return new PdfPageBase(page);
             }
         }
-
-        public void Close() => document.Dispose();
-
-        public void Dispose() => Close();
     }
 }

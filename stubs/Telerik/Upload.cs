@@ -34,9 +34,6 @@ namespace Telerik.Web.UI
 
         /// <summary>The file's name on the client, without its folder.</summary>
         public string FileName => Path.GetFileName(_file.FileName);
-        public int ContentLength => _file.ContentLength;
-        public string ContentType => _file.ContentType;
-        public Stream InputStream => _file.InputStream;
 
         public void SaveAs(string fileName) => _file.SaveAs(fileName);
     }

@@ -17,9 +17,7 @@ namespace iTextSharp.text.pdf
 
         public int NumberOfPages => Document.NumberOfPages;
 
-        public void Close() => Document.Dispose();
-
-        public void Dispose() => Close();
+        public void Dispose() => Document.Dispose();
     }
 }
 
