@@ -67,12 +67,7 @@ namespace ComponentArt.Web.UI
             w.AddAttribute("max", MaxDate.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture));
             w.RenderBeginTag(HtmlTextWriterTag.Input);
             w.RenderEndTag();
-            w.AddAttribute(HtmlTextWriterAttribute.Type, "hidden");
-            w.AddAttribute(HtmlTextWriterAttribute.Name, DateField);
-            w.AddAttribute(HtmlTextWriterAttribute.Id, DateField);
-            w.AddAttribute(HtmlTextWriterAttribute.Value, date == DateTime.MinValue ? "" : date.ToString("yyyy.M.d.0.0.0", CultureInfo.InvariantCulture));
-            w.RenderBeginTag(HtmlTextWriterTag.Input);
-            w.RenderEndTag();
+            WriteHidden(w, DateField, DateField, date == DateTime.MinValue ? "" : date.ToString("yyyy.M.d.0.0.0", CultureInfo.InvariantCulture));
             w.RenderEndTag();
             WriteInit(w, "Calendar", new Dictionary<string, object>
             {

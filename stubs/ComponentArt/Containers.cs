@@ -147,12 +147,7 @@ namespace ComponentArt.Web.UI
                 w.WriteEncodedText(tab.Text ?? "");
                 w.RenderEndTag();
             }
-            w.AddAttribute(HtmlTextWriterAttribute.Type, "hidden");
-            w.AddAttribute(HtmlTextWriterAttribute.Name, SelectedField);
-            w.AddAttribute(HtmlTextWriterAttribute.Id, SelectedField);
-            w.AddAttribute(HtmlTextWriterAttribute.Value, selected == null ? "" : "p_" + selected.ID);
-            w.RenderBeginTag(HtmlTextWriterTag.Input);
-            w.RenderEndTag();
+            WriteHidden(w, SelectedField, SelectedField, selected == null ? "" : "p_" + selected.ID);
             w.RenderEndTag();
             WriteInit(w, "TabStrip", new Dictionary<string, object> { ["multiPage"] = multiPage?.ClientObjectId });
         }
@@ -211,12 +206,7 @@ namespace ComponentArt.Web.UI
                 page.Shown = n++ == SelectedIndex;
                 page.RenderControl(w);
             }
-            w.AddAttribute(HtmlTextWriterAttribute.Type, "hidden");
-            w.AddAttribute(HtmlTextWriterAttribute.Name, SelectedField);
-            w.AddAttribute(HtmlTextWriterAttribute.Id, SelectedField);
-            w.AddAttribute(HtmlTextWriterAttribute.Value, SelectedIndex.ToString(CultureInfo.InvariantCulture));
-            w.RenderBeginTag(HtmlTextWriterTag.Input);
-            w.RenderEndTag();
+            WriteHidden(w, SelectedField, SelectedField, SelectedIndex.ToString(CultureInfo.InvariantCulture));
             w.RenderEndTag();
             WriteInit(w, "MultiPage", new Dictionary<string, object>());
         }

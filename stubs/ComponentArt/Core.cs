@@ -95,6 +95,17 @@ namespace ComponentArt.Web.UI
             return null;
         }
 
+        /// <summary>Writes the hidden field the client keeps the control's state in (no value attribute when value is null).</summary>
+        internal static void WriteHidden(HtmlTextWriter w, string name, string id, string value)
+        {
+            w.AddAttribute(HtmlTextWriterAttribute.Type, "hidden");
+            w.AddAttribute(HtmlTextWriterAttribute.Name, name);
+            w.AddAttribute(HtmlTextWriterAttribute.Id, id);
+            if (value != null) w.AddAttribute(HtmlTextWriterAttribute.Value, value);
+            w.RenderBeginTag(HtmlTextWriterTag.Input);
+            w.RenderEndTag();
+        }
+
         internal string PostedValue(string name)
         {
             var request = Context?.Request;

@@ -61,11 +61,7 @@ namespace ComponentArt.Web.UI
             AddCommonAttributes(w, "ca-tree");
             w.RenderBeginTag(HtmlTextWriterTag.Div);
             RenderNodes(w, Nodes);
-            w.AddAttribute(HtmlTextWriterAttribute.Type, "hidden");
-            w.AddAttribute(HtmlTextWriterAttribute.Name, DataFieldName);
-            w.AddAttribute(HtmlTextWriterAttribute.Id, ClientObjectId + "_data");
-            w.RenderBeginTag(HtmlTextWriterTag.Input);
-            w.RenderEndTag();
+            WriteHidden(w, DataFieldName, ClientObjectId + "_data", null);
             w.RenderEndTag();
             WriteInit(w, "TreeView", new Dictionary<string, object>
             {
