@@ -12,7 +12,10 @@ namespace ComponentArt.Web.UI
 {
     public class TreeViewNode : NavigationNode
     {
-        public TreeViewNodeCollection Nodes { get; } = new TreeViewNodeCollection();
+        public TreeViewNode() { Nodes = new TreeViewNodeCollection(this); }
+
+        public TreeViewNodeCollection Nodes { get; }
+        public TreeViewNode ParentNode { get; internal set; }
         public bool Expanded { get; set; }
         public bool ShowCheckBox { get; set; }
         public bool Checked { get; set; }
@@ -26,11 +29,26 @@ namespace ComponentArt.Web.UI
 
     public class TreeViewNodeCollection : Collection<TreeViewNode>
     {
+        readonly TreeViewNode _owner;
+
+        internal TreeViewNodeCollection(TreeViewNode owner) { _owner = owner; }
+
+        protected override void InsertItem(int index, TreeViewNode item)
+        {
+            item.ParentNode = _owner;
+            base.InsertItem(index, item);
+        }
+
+        protected override void SetItem(int index, TreeViewNode item)
+        {
+            item.ParentNode = _owner;
+            base.SetItem(index, item);
+        }
     }
 
     public class TreeView : CaControl, IPostBackDataHandler
     {
-        public TreeViewNodeCollection Nodes { get; } = new TreeViewNodeCollection();
+        public TreeViewNodeCollection Nodes { get; } = new TreeViewNodeCollection(null);
         public TreeViewNode SelectedNode { get; set; }
 
         /// <summary>Prefix of the nodes' ImageUrl ("~/" resolved to the application's root).</summary>
