@@ -135,13 +135,6 @@ CREATE TABLE IF NOT EXISTS dbo.ModuleSettings (
     PRIMARY KEY (ModuleID, SettingName)
 );
 
-CREATE TABLE IF NOT EXISTS dbo.TabModuleSettings (
-    TabModuleID integer NOT NULL,
-    SettingName citext NOT NULL,
-    SettingValue text,
-    PRIMARY KEY (TabModuleID, SettingName)
-);
-
 CREATE TABLE IF NOT EXISTS dbo.HostSettings (
     SettingName citext PRIMARY KEY,
     SettingValue text

@@ -506,11 +506,10 @@ LANGUAGE sql STABLE AS $$
     WHERE n.nspname = 'dbo' AND c.relkind = 'r' AND c.relname LIKE 'dmx\_%' ORDER BY c.relname
 $$;
 
--- The latest lines of the module's audit log.
-CREATE FUNCTION dbo.dmx_geteventlog()
-RETURNS TABLE (logid int, portalid int, action citext, datime timestamp, entryid int, userid int)
+-- The host's event log, newest first (the system report picks its date range and count).
+CREATE FUNCTION dbo.dmx_geteventlog() RETURNS SETOF dbo.eventlog
 LANGUAGE sql STABLE AS $$
-    SELECT l.logid, l.portalid, l.action, l.datime, l.entryid, l.userid FROM dbo.dmx_log l ORDER BY l.datime DESC, l.logid DESC LIMIT 100
+    SELECT * FROM dbo.eventlog l ORDER BY l.logcreatedate DESC, l.logeventid DESC
 $$;
 
 -- DNN's own procedure names, as the code calls them.
