@@ -34,16 +34,20 @@ namespace ComponentArt.Web.UI
 
         string DateField => ClientObjectId + "_selecteddates";
 
-        /// <summary>The date set in code, else the date posted back, else DateTime.MinValue (no date).</summary>
+        /// <summary>The date set in code, else the date posted back, else the date of the last request (kept in view
+        /// state while the calendar was not shown), else DateTime.MinValue (no date).</summary>
         public DateTime SelectedDate
         {
             get
             {
                 if (!_dateSet && Page != null && Page.IsPostBack)
                 {
-                    var m = Regex.Match(PostedValue(DateField) ?? "", @"^(\d+)\.(\d+)\.(\d+)");
+                    string posted = PostedValue(DateField);
+                    var m = Regex.Match(posted ?? "", @"^(\d+)\.(\d+)\.(\d+)");
                     if (m.Success)
                         _selectedDate = new DateTime(int.Parse(m.Groups[1].Value), int.Parse(m.Groups[2].Value), int.Parse(m.Groups[3].Value));
+                    else if (posted == null && ViewState["SelectedDate"] is DateTime kept)
+                        _selectedDate = kept;
                 }
                 return _selectedDate;
             }
@@ -51,6 +55,7 @@ namespace ComponentArt.Web.UI
             {
                 _selectedDate = value;
                 _dateSet = true;
+                ViewState["SelectedDate"] = value;
             }
         }
 

@@ -144,7 +144,7 @@ Namespace Services.SysInfo
             writer.WriteEndElement()
         End Sub
 
-        ''' <summary>The host's event log between the report's EventsStart and EventsEnd, at most MaxEvents rows.</summary>
+        ''' <summary>The host's event log from the report's EventsStart day to its EventsEnd day, at most MaxEvents rows.</summary>
         Public Shared Sub AddEventLog(ByVal writer As XmlWriter)
             Dim events As DataTable = DotNetNuke.Common.Globals.ConvertDataReaderToDataTable(DataProvider.Instance().GetEventLog())
             writer.WriteStartElement("EventLog")
@@ -152,7 +152,7 @@ Namespace Services.SysInfo
             For Each row As DataRow In events.Rows
                 Dim created As DateTime
                 If events.Columns.Contains("LogCreateDate") AndAlso DateTime.TryParse(Convert.ToString(row("LogCreateDate")), created) Then
-                    If created < _eventSettings.EventsStart OrElse created > _eventSettings.EventsEnd Then Continue For
+                    If created.Date < _eventSettings.EventsStart.Date OrElse created.Date > _eventSettings.EventsEnd.Date Then Continue For
                 End If
                 If count >= _eventSettings.MaxEvents Then Exit For
                 count += 1
