@@ -123,6 +123,18 @@ Public Class BrowseTests
         Assert.Contains("class=""dmxTitle"">board-minutes.txt</a>", results.Text)
     End Sub
 
+    ' After the Reindex script, "title, keywords and contents": the full-text provider's hits go through SearchAddResults into the results.
+    <Fact>
+    Public Sub TheViewsQuickSearchFindsADocumentByAWordOfItsContents()
+        Dim reindex = _p.Site.Send("GET", String.Format("DesktopModules/Welnovel/DMX/Admin/RunScriptExecute.aspx?PortalId={0}&TabId={1}&ModuleId={2}&Script=Reindex", _p.PortalId, _p.TwoPane.TabId, _p.TwoPane.ModuleId), _p.Admin())
+        Assert.True(reindex.Status = 200, reindex.Text)
+        Dim search = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_CommandCallBack", "quicksearch", "Monday", "core", "all", "ent0")
+        Assert.Contains("""isinerror"": ""false""", search.Text)
+        Dim session = Regex.Match(search.Headers("Set-Cookie"), "ASP\.NET_SessionId=[^;,]*").Value
+        Dim results = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_GridCallBack", "; " & session, {"searchresults"})
+        Assert.Contains("class=""dmxTitle"">board-minutes.txt</a>", results.Text)
+    End Sub
+
     <Fact>
     Public Sub TheThreePaneDetailsShowTheVersionsWithTheirDownloadLinks()
         Dim details = _p.Callback(_p.ThreePane.TabId, "Dispatch_AjaxThreePanel_DetailsCallBack", "ent" & _p.FileId)

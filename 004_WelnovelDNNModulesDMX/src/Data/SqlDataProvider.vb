@@ -1959,13 +1959,10 @@ Public Class SqlDataProvider
 
     Public Overrides Sub BulkCopyReader(tableName As String, reader As IDataReader, closeReader As Boolean, ByVal ParamArray mappings() As String)
         If reader IsNot Nothing Then
-            Using bulkCopy As New SqlBulkCopy(ConnectionString)
-                For Each mapping As String In mappings
-                    bulkCopy.ColumnMappings.Add(Left(mapping, mapping.IndexOf("="c)), Mid(mapping, mapping.IndexOf("="c) + 2))
-                Next
-                bulkCopy.DestinationTableName = DatabaseOwner & ObjectQualifier & tableName
-                bulkCopy.WriteToServer(reader)
-            End Using
+            Dim sql As String = "INSERT INTO " & DatabaseOwner & ObjectQualifier & tableName & " ([" & String.Join("], [", mappings.Select(Function(m) Mid(m, m.IndexOf("="c) + 2))) & "]) VALUES (@" & String.Join(", @", mappings.Select(Function(m) Left(m, m.IndexOf("="c)))) & ")"
+            While reader.Read()
+                SqlHelper.ExecuteNonQuery(ConnectionString, CommandType.Text, sql, mappings.Select(Function(m) New SqlParameter(Left(m, m.IndexOf("="c)), reader(Left(m, m.IndexOf("="c))))).ToArray())
+            End While
             If closeReader Then
                 reader.Close()
                 reader.Dispose()
