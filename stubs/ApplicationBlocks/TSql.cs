@@ -7,8 +7,10 @@
 //   DATEADD(unit, n, d)     (d + (n) * INTERVAL '1 unit')
 //   CAST(x AS BIT)          CAST(x AS smallint) (bit columns are smallint 0/1 in the schema)
 //   'a' + x, x + 'a'        'a' || x, x || 'a' (a + next to a string literal joins strings)
-// T-SQL that only code outside SqlHelper sends (SqlStorageProvider's DATALENGTH/SCOPE_IDENTITY, the
-// script runner's GO batches) never reaches here.
+//   statements on their own lines  a ; before a line starting INSERT, DELETE, UPDATE or END, so a
+//                           BEGIN ... END block runs as one transaction (SqlDataProvider.SetEntryCategories)
+// T-SQL that only code outside SqlHelper sends (SqlStorageProvider's DATALENGTH/SCOPE_IDENTITY) never
+// reaches here; the script runner (ExecuteScript) splits its GO batches before.
 using System;
 using System.Collections.Generic;
 using System.Text;
@@ -25,10 +27,11 @@ namespace Microsoft.ApplicationBlocks.Data
         private static readonly Regex GetDate = new Regex(@"\bGETDATE\s*\(\s*\)", RegexOptions.IgnoreCase);
         private static readonly Regex DateAdd = new Regex(@"\bDATEADD\s*\(", RegexOptions.IgnoreCase);
         private static readonly Regex AsBit = new Regex(@"\bAS\s+BIT\b", RegexOptions.IgnoreCase);
+        private static readonly Regex NextStatement = new Regex(@"(?<=\S)(?=[ \t]*(?:\r?\n[ \t]*)+(?:INSERT|DELETE|UPDATE|END)\b)", RegexOptions.IgnoreCase);
 
         public static string Rewrite(string sql)
         {
-            sql = Variables(sql);
+            sql = NextStatement.Replace(Variables(sql), ";");
             var parts = Split(sql);
             for (int i = 0; i < parts.Count; i += 2)
             {

@@ -5,6 +5,7 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports Welnovel.DNN.Modules.DMX.Data
 Imports Welnovel.DNN.Modules.DMX.Entities.Attributes
+Imports Welnovel.DNN.Modules.DMX.Entities.Categories
 Imports Welnovel.DNN.Modules.DMX.Entities.Entries
 Imports Welnovel.DNN.Modules.DMX.Security.Permissions
 Imports Xunit
@@ -135,6 +136,23 @@ Public Class EditEntryTests
         Dim letter = Child(_portal.InboxId, "letter")
         Assert.Equal("Dear reader", _portal.Download(letter.EntryId, _portal.Admin).Text)
         Assert.Equal("L-42", EntryAttributesController.GetEntryAttributesByEntry(letter.EntryId, "").Cast(Of EntryAttributeInfo)().Single(Function(a) a.AttributeId = attributeId).Value)
+    End Sub
+
+    ' Two categories ticked in the wizard are both stored; the edit screen with one of them unticked keeps the other only.
+    <Fact>
+    Public Sub TheWizardStoresTheTickedCategoriesAndAnEditKeepsTheOneLeftTicked()
+        Dim cats = {"Budget", "Harbour"}.Select(Function(n) DatabaseFixture.Scalar("INSERT INTO dbo.DMX_Categories (PortalId, CategoryName, ParentId, ViewOrder) VALUES (@p0, @p1, 0, 0) RETURNING CategoryId", _portal.PortalId, n)).ToArray()
+        Dim second = UploadedStep("plan.txt", Encoding.UTF8.GetBytes("harbour plan"))
+        Dim saved = _portal.PostBack(Wizard & _portal.InboxId, second, "Dispatch$EditEntryPB$cmdUpdate", cats.ToDictionary(Function(c) "checker_p_Cat" & c, Function(c) "on"))
+        Assert.True(saved.Status = 302, saved.Text)
+        Dim plan = Child(_portal.InboxId, "plan").EntryId
+        Dim stored = Function() CategoriesController.GetEntryCategories(_portal.PortalId, plan, "").Select(Function(c) c.CategoryId).OrderBy(Function(c) c).ToArray()
+        Assert.Equal(cats, stored())
+
+        Dim edit = "Default.aspx?Command=Core_Edit&EntryId=" & plan
+        Dim page = _portal.Send("GET", edit, _portal.Cookie()).Text.Replace("checker_p_Cat" & cats(1), "unticked")
+        Assert.True(_portal.PostBack(edit, page, "Dispatch$EditEntryPB$cmdUpdate").Status = 302)
+        Assert.Equal({cats(0)}, stored())
     End Sub
 
     ' A hard delete from the view keeps the file in the graveyard, and the recover screen brings it back.

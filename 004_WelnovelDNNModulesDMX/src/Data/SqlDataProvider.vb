@@ -550,7 +550,7 @@ Public Class SqlDataProvider
                 'try to execute the sql statement
                 Try
                     ExecuteADOScript(strSQL)
-                Catch e As SqlException
+                Catch e As System.Data.Common.DbException
                     'add the row to the error string
                     strError = strError & e.ToString & ControlChars.CrLf & ControlChars.CrLf & strSQL & ControlChars.CrLf & ControlChars.CrLf
                 End Try
@@ -569,13 +569,7 @@ Public Class SqlDataProvider
     End Function
 
     Friend Sub ExecuteADOScript(ByVal SQL As String)
-        Dim cnAdoDBConnection As New SqlConnection(ConnectionString)
-        Dim cmAdoDBCommand As New SqlCommand(SQL, cnAdoDBConnection)
-        cmAdoDBCommand.CommandTimeout = 0
-
-        cnAdoDBConnection.Open()
-        cmAdoDBCommand.ExecuteNonQuery()
-        cnAdoDBConnection.Close()
+        SqlHelper.ExecuteNonQuery(ConnectionString, CommandType.Text, SQL)
     End Sub
 
     Friend Function CleanSQL(strSQL As String) As String
