@@ -128,4 +128,22 @@ Public Class ApiTests
         End Using
     End Sub
 
+    ' A type in the site's bin that can't be loaded (its field's type is in an assembly that is not there,
+    ' as a Lucene type whose loading failed before the application restarted) leaves the others' routes mapped.
+    <Fact>
+    Public Sub TheRoutesAreMappedBesideATypeThatCannotBeLoaded()
+        Dim site = HostSite.Start("UnloadableTypeSite")
+        Dim bin = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UnloadableTypeSite", "bin")
+        Dim gone = AppDomain.CurrentDomain.DefineDynamicAssembly(New Reflection.AssemblyName("GoneTypes"), Reflection.Emit.AssemblyBuilderAccess.Run).DefineDynamicModule("GoneTypes") _
+            .DefineType("Gone", Reflection.TypeAttributes.Public Or Reflection.TypeAttributes.Sealed, GetType(ValueType)).CreateType()
+        Dim broken = AppDomain.CurrentDomain.DefineDynamicAssembly(New Reflection.AssemblyName("BrokenTypes"), Reflection.Emit.AssemblyBuilderAccess.Save, bin)
+        Dim type = broken.DefineDynamicModule("BrokenTypes", "BrokenTypes.dll").DefineType("Broken", Reflection.TypeAttributes.Public)
+        type.DefineField("gone", gone, Reflection.FieldAttributes.Public)
+        type.CreateType()
+        broken.Save("BrokenTypes.dll")
+
+        Dim response = site.Send("GET", Api & "Resources/Get")
+        Assert.True(response.Status = 200, response.Text)
+    End Sub
+
 End Class

@@ -189,6 +189,13 @@ namespace DotNetNuke.Web.Api
             return AppDomain.CurrentDomain.GetAssemblies();
         }
 
+        // A type that can't be loaded (a field's type missing, or its loading failed before) maps no routes.
+        private static bool IsRouteMapper(Type type)
+        {
+            try { return typeof(IServiceRouteMapper).IsAssignableFrom(type) && type.IsClass && !type.IsAbstract; }
+            catch (TypeLoadException) { return false; }
+        }
+
         // Once per application: every IServiceRouteMapper of the loaded assemblies maps its routes,
         // and Web API is set up to serve them.
         public static void RegisterRoutes()
@@ -203,7 +210,7 @@ namespace DotNetNuke.Web.Api
                     Type[] types;
                     try { types = assembly.GetTypes(); }
                     catch (ReflectionTypeLoadException e) { types = e.Types.Where(t => t != null).ToArray(); }
-                    foreach (var type in types.Where(t => typeof(IServiceRouteMapper).IsAssignableFrom(t) && t.IsClass && !t.IsAbstract))
+                    foreach (var type in types.Where(IsRouteMapper))
                     {
                         try { ((IServiceRouteMapper)Activator.CreateInstance(type)).RegisterRoutes(manager); }
                         catch (Exception exc) { Services.Exceptions.Exceptions.LogException(exc); }
