@@ -1,26 +1,9 @@
 Imports System.IO
 Imports System.Text
-Imports DotNetNuke.Entities.Portals
 Imports DotNetNuke.Entities.Users
-Imports DotNetNuke.Services.FileSystem
 Imports Welnovel.DNN.Modules.DMX.Data
 Imports Welnovel.DNN.Modules.DMX.Security.Permissions
 Imports Xunit
-
-''' <summary>What DNN's file manager does with a folder in a request: lists its files with their content (?folder=), after adding a file (&amp;add=name).</summary>
-Public Class FinishFolderPage
-    Inherits System.Web.UI.Page
-
-    Protected Overrides Sub OnLoad(e As EventArgs)
-        Dim folder = FolderManager.Instance.GetFolder(PortalSettings.Current.PortalId, Request("folder"))
-        If Request("add") IsNot Nothing Then FileManager.Instance.AddFile(folder, Request("add"), New MemoryStream(Encoding.UTF8.GetBytes("added")))
-        For Each file In FolderManager.Instance.GetFiles(folder)
-            Using content As New StreamReader(FileManager.Instance.GetFileContent(file))
-                Response.Write(file.FileName & ": " & content.ReadToEnd() & vbLf)
-            End Using
-        Next
-    End Sub
-End Class
 
 ''' <summary>The library folder added to DNN's file system (AddToDnn, the folder provider).</summary>
 Public Class FinishTests
@@ -32,27 +15,36 @@ Public Class FinishTests
         _a = a
     End Sub
 
-    ' AddToDnn maps a library folder as a DNN folder of the module's folder provider; DNN's folder and
-    ' file managers then list its files, read them and add one, which the module's view shows.
+    ' AddToDnn maps a library folder as a DNN folder of the module's folder provider; the host's file page
+    ' (example/Files.aspx, through DNN's folder and file managers) then lists its sub-folders and files, sends
+    ' a file's bytes and adds an uploaded file, which the module's view shows.
     <Fact>
-    Public Sub AddToDnnMapsALibraryFolderThatDnnsFileManagerListsReadsAndAddsTo()
+    Public Sub AddToDnnMapsALibraryFolderThatTheHostsFilePageListsReadsAndAddsTo()
         Dim owner = UserController.GetUserByName(_a.PortalId, _a.Administrator).UserID
         Dim library = DataProvider.Instance().AddEntry(_a.PortalId, "", 0, Now, False, "", "Collection", 0, False, True, True, "", -1, -1, Now, Guid.Empty, "", "", owner, False, "", "", 0, "", "Library", 1, 0, "", Nothing, Nothing)
+        Dim minutes = DataProvider.Instance().AddEntry(_a.PortalId, "", library, Now, False, "", "Collection", 0, False, True, True, "", -1, -1, Now, Guid.Empty, "", "", owner, False, "", "", 0, "", "Minutes", 1, 0, "", Nothing, Nothing)
         Dim report = _a.Site.AddFile(_a.PortalId, library, "report.txt", Encoding.UTF8.GetBytes("report"), owner)
         ' The provider lists what everybody may see (DNN keeps its own folder permissions).
-        EntryPermissionController.AddRolePermission(_a.PortalId, library, "VIEW", -1)
-        EntryPermissionController.AddRolePermission(_a.PortalId, report, "VIEW", -1)
+        For Each entry In {library, minutes, report}
+            EntryPermissionController.AddRolePermission(_a.PortalId, entry, "VIEW", -1)
+        Next
 
         Dim url = "Default.aspx?tabid=" & _a.TabId & "&ctl=AddToDnn&mid=" & _a.ModuleId
         Dim page = _a.Send(url, _a.Administrator)
         Assert.Contains("<option value=""" & library & """>", page.Text)
         Assert.Equal(302, _a.PostBack(url, _a.Administrator, page.Text, "AddToDnn$cmdAdd", "AddToDnn$ddFolder$ctl00=" & library, "AddToDnn$txtFolderName=Shared").Status)
 
-        File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AdminSite", "FinishFolders.aspx"), "<%@ Page Inherits=""Welnovel.DNN.Modules.DMX.Tests.FinishFolderPage"" %>")
-        Assert.Equal("report.txt: report" & vbLf, _a.Send("FinishFolders.aspx?folder=Shared", _a.Administrator).Text)
-        Dim listed = _a.Send("FinishFolders.aspx?folder=Shared&add=notes.txt", _a.Administrator).Text
-        Assert.Contains("notes.txt: added" & vbLf, listed)
-        Assert.Contains("report.txt: report" & vbLf, listed)
+        File.Copy(Path.Combine(HostSite.RepositoryRoot(), "example", "Files.aspx"), Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AdminSite", "Files.aspx"), True)
+        Dim listed = _a.Send("Files.aspx?folder=Shared/", _a.Administrator).Text
+        Assert.Contains(">Shared/Minutes/</a>", listed)
+        Assert.Contains(">report.txt</a>", listed)
+        Assert.Equal("report", _a.Send("Files.aspx?folder=Shared/&file=report.txt", _a.Administrator).Text)
+
+        Dim boundary = Guid.NewGuid.ToString("N")
+        Dim upload = Encoding.UTF8.GetBytes("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""file""; filename=""notes.txt""" & vbCrLf & vbCrLf & "added" & vbCrLf & "--" & boundary & "--" & vbCrLf)
+        Assert.Equal(302, _a.Site.Send("POST", "Files.aspx?folder=Shared/", New Dictionary(Of String, String) From {
+                         {"Cookie", _a.Site.SignIn(_a.Administrator)}, {"Content-Type", "multipart/form-data; boundary=" & boundary}}, upload).Status)
+        Assert.Equal("added", _a.Send("Files.aspx?folder=Shared/&file=notes.txt", _a.Administrator).Text)
         Assert.Contains(">notes<", _a.Send("Default.aspx?tabid=" & _a.TabId & "&EntryId=" & library, _a.Administrator).Text)
     End Sub
 

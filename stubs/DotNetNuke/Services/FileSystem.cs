@@ -1,7 +1,8 @@
 // Stand-in for DotNetNuke.Services.FileSystem (DNN host): the folder provider base a module's storage plugs
 // into (providers registered in web.config's <dotnetnuke><folder>), folder mappings with their settings
 // (dbo.FolderMappings/FolderMappingsSettings), the folders on them (dbo.Folders), and the folder and file
-// managers' calls that list, read and add files through a folder's provider; only the members the module calls.
+// managers' calls that list folders and files, read and add files through a folder's provider; only the members
+// the module and the host's file page (FilesPage) call.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -153,6 +154,8 @@ namespace DotNetNuke.Services.FileSystem
     {
         IFolderInfo AddFolder(FolderMappingInfo folderMapping, string folderPath);
         IFolderInfo GetFolder(int portalId, string folderPath);
+        IEnumerable<IFolderInfo> GetFolders(int portalId);
+        IEnumerable<IFolderInfo> GetFolders(IFolderInfo parentFolder);
         IEnumerable<IFileInfo> GetFiles(IFolderInfo folder);
     }
 
@@ -177,11 +180,31 @@ namespace DotNetNuke.Services.FileSystem
             return GetFolder(folderMapping.PortalID, folderPath);
         }
 
+        private static FolderInfo Folder(System.Data.DataRow r)
+        {
+            return new FolderInfo { FolderID = Db.Int(r, "FolderID"), PortalID = Db.Int(r, "PortalID"), FolderPath = Db.Str(r, "FolderPath"), FolderMappingID = Db.Int(r, "FolderMappingID") };
+        }
+
         public IFolderInfo GetFolder(int portalId, string folderPath)
         {
-            return Db.First("SELECT * FROM dbo.Folders WHERE PortalID = @Portal AND FolderPath = @Path",
-                r => new FolderInfo { FolderID = Db.Int(r, "FolderID"), PortalID = Db.Int(r, "PortalID"), FolderPath = Db.Str(r, "FolderPath"), FolderMappingID = Db.Int(r, "FolderMappingID") },
-                "@Portal", portalId, "@Path", FolderPath(folderPath));
+            return Db.First("SELECT * FROM dbo.Folders WHERE PortalID = @Portal AND FolderPath = @Path", Folder, "@Portal", portalId, "@Path", FolderPath(folderPath));
+        }
+
+        public IEnumerable<IFolderInfo> GetFolders(int portalId)
+        {
+            return Db.List("SELECT * FROM dbo.Folders WHERE PortalID = @Portal ORDER BY FolderPath", Folder, "@Portal", portalId);
+        }
+
+        // The sub-folders its mapping's provider lists, each recorded on that mapping (as DNN's synchronisation does).
+        public IEnumerable<IFolderInfo> GetFolders(IFolderInfo parentFolder)
+        {
+            var mapping = FolderMappingController.Instance.GetFolderMapping(parentFolder.FolderMappingID);
+            return FolderProvider.Instance(mapping.FolderProviderType).GetSubFolders(parentFolder.FolderPath, mapping).Select(path =>
+            {
+                Db.Execute("INSERT INTO dbo.Folders (PortalID, FolderPath, FolderMappingID) VALUES (@Portal, @Path, @Mapping) ON CONFLICT DO NOTHING",
+                    "@Portal", parentFolder.PortalID, "@Path", FolderPath(path), "@Mapping", mapping.FolderMappingID);
+                return GetFolder(parentFolder.PortalID, path);
+            }).ToList();
         }
 
         public IEnumerable<IFileInfo> GetFiles(IFolderInfo folder)
