@@ -2,10 +2,10 @@
 -- after the schemas; re-runnable. Portal 0 (alias localhost) with the roles Administrators and Registered
 -- Users; users host (superuser), admin (Administrators) and user (Registered Users), each with the
 -- password of its name, stored as base64(sha256(salt || password)); one tab with one instance of the
--- module, and its installed package; host settings (mail to the local SMTP sink of start.sh, allowed file
--- extensions); the module's three scheduled tasks and how often they run. Only portal 0 has a given id
--- (identities start at 1, and the tests share the database), so no sequence needs setval; the rest is
--- found by name.
+-- module, and its package (installed at the site's start); host settings (mail to the local SMTP sink of
+-- start.sh, allowed file extensions); the module's three scheduled tasks and how often they run. Only
+-- portal 0 has a given id (identities start at 1, and the tests share the database), so no sequence needs
+-- setval; the rest is found by name.
 
 INSERT INTO dbo.Portals (PortalID, PortalName, HomeDirectory, DefaultLanguage, Email)
 VALUES (0, 'Example', 'Portals/0', 'en-US', 'admin@localhost')
@@ -34,15 +34,16 @@ ON CONFLICT DO NOTHING;
 INSERT INTO dbo.Tabs (PortalID, TabName, Title)
 SELECT 0, 'Documents', 'Documents'
 WHERE NOT EXISTS (SELECT 1 FROM dbo.Tabs WHERE PortalID = 0 AND TabName = 'Documents');
-INSERT INTO dbo.DesktopModules (ModuleName, FriendlyName, FolderName, Description, Version, BusinessControllerClass)
-VALUES ('Welnovel\DMX', 'DMX', 'Welnovel/DMX', 'Document management', '06.06.01',
+-- No version yet: the site's start installs the module (its upgrade steps) and records the manifest's version.
+INSERT INTO dbo.DesktopModules (ModuleName, FriendlyName, FolderName, Description, BusinessControllerClass)
+VALUES ('Welnovel\DMX', 'DMX', 'Welnovel/DMX', 'Document management',
         'Welnovel.DNN.Modules.DMX.Framework.ModuleController, Welnovel.DNN.Modules.DMX.Core')
 ON CONFLICT (ModuleName) DO UPDATE SET FriendlyName = EXCLUDED.FriendlyName, Description = EXCLUDED.Description,
-    Version = EXCLUDED.Version, BusinessControllerClass = EXCLUDED.BusinessControllerClass
-WHERE dbo.DesktopModules.BusinessControllerClass IS NULL;
+    Version = NULL, BusinessControllerClass = EXCLUDED.BusinessControllerClass
+WHERE dbo.DesktopModules.FriendlyName IS NULL;
 -- The module's installed package (the language-pack screen asks the pack server for packs of packages by Welnovel).
-INSERT INTO dbo.Packages (Name, FriendlyName, PackageType, Version, Owner, Organization)
-SELECT 'Welnovel.DMX', 'DMX', 'Module', '06.06.01', 'Welnovel', 'Welnovel'
+INSERT INTO dbo.Packages (Name, FriendlyName, PackageType, Owner, Organization)
+SELECT 'Welnovel.DMX', 'DMX', 'Module', 'Welnovel', 'Welnovel'
 WHERE NOT EXISTS (SELECT 1 FROM dbo.Packages WHERE Name = 'Welnovel.DMX');
 INSERT INTO dbo.ModuleDefinitions (DesktopModuleID, FriendlyName)
 SELECT DesktopModuleID, 'Welnovel\DMX' FROM dbo.DesktopModules d

@@ -29,7 +29,8 @@ End Class
 ''' The example site served in-process as a web server runs it: an ASP.NET application in its own
 ''' AppDomain, each request through the whole pipeline. Its folder (under the test output folder) holds
 ''' example/web.config with the settings a test adds and without the scheduler (its timer would run the
-''' module's tasks against the shared database while tests run), example/Default.aspx (the DNN stand-in's
+''' module's tasks against the shared database while tests run) and, unless asked for, without the module
+''' installer (it would upgrade the module on the shared database), example/Default.aspx (the DNN stand-in's
 ''' host page) and Install/Install.aspx (its resource pack installer), bin with the assemblies of the test
 ''' output folder, and the module's web folder at ~/DesktopModules/Welnovel/DMX. A portal is reached
 ''' through its alias: localhost:port, or localhost/name for the application /name.
@@ -38,7 +39,7 @@ Public Class HostSite
     Inherits MarshalByRefObject
 
     ''' <summary>Lays the site out in the folder name and starts it as the application virtualPath.</summary>
-    Public Shared Function Start(name As String, Optional virtualPath As String = "/", Optional appSettings As Dictionary(Of String, String) = Nothing) As HostSite
+    Public Shared Function Start(name As String, Optional virtualPath As String = "/", Optional appSettings As Dictionary(Of String, String) = Nothing, Optional install As Boolean = False) As HostSite
         Dim root = RepositoryRoot()
         Dim web = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name)
         Process.Start("rm", "-rf """ & web & """").WaitForExit()
@@ -50,7 +51,7 @@ Public Class HostSite
         Directory.CreateDirectory(Path.Combine(web, "Install", "Language"))
         IO.File.Copy(Path.Combine(root, "example", "Install", "Install.aspx"), Path.Combine(web, "Install", "Install.aspx"))
         Dim config = XDocument.Load(Path.Combine(root, "example", "web.config"))
-        config.Descendants("add").Where(Function(a) CStr(a.Attribute("name")) = "Scheduler").Remove()
+        config.Descendants("add").Where(Function(a) CStr(a.Attribute("name")) = "Scheduler" OrElse (Not install AndAlso CStr(a.Attribute("name")) = "Install")).Remove()
         If appSettings IsNot Nothing Then
             ' The test's settings take the place of the example's settings of the same keys.
             Dim settings = config.Root.Element("appSettings")

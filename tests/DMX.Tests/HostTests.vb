@@ -14,7 +14,8 @@ Public Class HostTests
         Dim tabId = DatabaseFixture.Scalar("INSERT INTO dbo.Tabs (PortalID, TabName) VALUES (@p0, 'Documents') RETURNING TabID", portalId)
         DatabaseFixture.Scalar("UPDATE dbo.Portals SET AdministratorRoleId = @p1, RegisteredRoleId = @p2, HomeTabId = @p3 WHERE PortalID = @p0 RETURNING PortalID", portalId, admins, registered, tabId)
         DatabaseFixture.Scalar("INSERT INTO dbo.PortalAlias (PortalID, HTTPAlias) VALUES (@p0, @p1) RETURNING PortalAliasID", portalId, "localhost/" & name)
-        DatabaseFixture.Scalar("INSERT INTO dbo.DesktopModules (ModuleName, FolderName) VALUES ('Welnovel\DMX', 'Welnovel/DMX') ON CONFLICT DO NOTHING RETURNING 0")
+        DatabaseFixture.Scalar("INSERT INTO dbo.DesktopModules (ModuleName, FolderName, BusinessControllerClass) VALUES ('Welnovel\DMX', 'Welnovel/DMX'," &
+                               " 'Welnovel.DNN.Modules.DMX.Framework.ModuleController, Welnovel.DNN.Modules.DMX.Core') ON CONFLICT DO NOTHING RETURNING 0")
         DatabaseFixture.Scalar("INSERT INTO dbo.ModuleDefinitions (DesktopModuleID, FriendlyName) SELECT DesktopModuleID, ModuleName FROM dbo.DesktopModules d WHERE ModuleName = 'Welnovel\DMX'" &
                " AND NOT EXISTS (SELECT 1 FROM dbo.ModuleDefinitions m WHERE m.DesktopModuleID = d.DesktopModuleID) RETURNING 0")
         Dim moduleId = DatabaseFixture.Scalar("INSERT INTO dbo.Modules (PortalID, ModuleDefID, ModuleTitle) SELECT @p0, min(m.ModuleDefID), 'Documents' FROM dbo.ModuleDefinitions m" &
@@ -55,6 +56,30 @@ Public Class HostTests
         Dim tree = Regex.Match(view.Text, "<div id=""Dispatch_AjaxTwoPanel_TreeView1"".*?</ul>", RegexOptions.Singleline).Value
         Assert.Contains("data-id=""ent0""", tree)
         Assert.Contains("data-id=""recyclebin""", tree)
+    End Sub
+
+    ' DNN's installer on the host's start: the business controller's UpgradeModule for each version the
+    ' manifest names above the installed one, then the manifest's version; a later start does nothing.
+    <Fact>
+    Public Sub TheHostsStartUpgradesTheModuleOnceForTheManifestsVersionsAboveTheInstalledOne()
+        Dim name = "install" & Guid.NewGuid.ToString("N").Substring(0, 10)
+        AddPortal(name, Guid.NewGuid.ToString())
+        Dim installed = DotNetNuke.Entities.Modules.DesktopModuleController.GetDesktopModules(-1).Values.Single(Function(d) d.ModuleName = "Welnovel\DMX").Version
+        Dim lastLog = DatabaseFixture.Scalar("SELECT COALESCE(max(LogEventID), 0) FROM dbo.EventLog")
+        DatabaseFixture.Scalar("UPDATE dbo.DesktopModules SET Version = '05.03.02' WHERE ModuleName = 'Welnovel\DMX' RETURNING 0")
+        Try
+            Assert.Equal(200, HostSite.Start("InstallSite", "/" & name, install:=True).Send("GET", "Default.aspx").Status)
+            Dim upgrades = "SELECT count(*) FROM dbo.EventLog WHERE LogEventID > @p0 AND LogTypeKey = 'MODULE_UPDATED' AND LogProperties LIKE @p1"
+            Assert.Equal(1, DatabaseFixture.Scalar(upgrades, lastLog, "%Version: 05.03.06" & vbLf & "Results: "))
+            Assert.Equal(1, DatabaseFixture.Scalar(upgrades, lastLog, "%Version: 06.00.00" & vbLf & "Results: "))
+            Assert.Equal(2, DatabaseFixture.Scalar(upgrades, lastLog, "%"))
+            Assert.Equal(1, DatabaseFixture.Scalar("SELECT count(*) FROM dbo.DesktopModules WHERE ModuleName = 'Welnovel\DMX' AND Version = '06.06.01'"))
+
+            Assert.Equal(200, HostSite.Start("InstallSite2", "/" & name, install:=True).Send("GET", "Default.aspx").Status)
+            Assert.Equal(2, DatabaseFixture.Scalar(upgrades, lastLog, "%"))
+        Finally
+            DatabaseFixture.Scalar("UPDATE dbo.DesktopModules SET Version = @p0 WHERE ModuleName = 'Welnovel\DMX' RETURNING 0", If(CObj(installed), DBNull.Value))
+        End Try
     End Sub
 
 End Class

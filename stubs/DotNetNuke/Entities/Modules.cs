@@ -42,6 +42,7 @@ namespace DotNetNuke.Entities.Modules
     public class DesktopModuleInfo
     {
         public int DesktopModuleID { get; set; } = -1;
+        public string ModuleName { get; set; } = "";
         public string FolderName { get; set; } = "";
         public string Version { get; set; } = "";
         public string BusinessControllerClass { get; set; } = "";
@@ -51,6 +52,7 @@ namespace DotNetNuke.Entities.Modules
             return new DesktopModuleInfo
             {
                 DesktopModuleID = Db.Int(row, "DesktopModuleID"),
+                ModuleName = Db.Str(row, "ModuleName"),
                 FolderName = Db.Str(row, "FolderName"),
                 Version = Db.Str(row, "Version"),
                 BusinessControllerClass = Db.Str(row, "BusinessControllerClass"),
