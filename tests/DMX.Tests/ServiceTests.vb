@@ -218,23 +218,34 @@ Public Class ServiceTests
                                                " WHERE l.EntryId = @p0 AND l.Action = 'Edit' AND n.UserId = @p1 AND n.Template = 'CORE_NOTIFY'", document, _portal.Member.UserID))
     End Sub
 
-    ' DNN's host exports a module through its business controller (IPortable) and imports the XML
-    ' into a module of another portal: the portal's default module carries its categories and folders.
+    ' DNN's host offers Export Content and Import Content for a module whose business controller is
+    ' IPortable: the text the one gives, pasted into the other on a module of another portal, brings the
+    ' folder and its documents there (the import restarts the application: a site of its own).
     <Fact>
-    Public Sub ModuleExportImportsIntoAnotherPortalsModule()
-        Dim category = "Contracts " & Guid.NewGuid.ToString("N")
-        Welnovel.DNN.Modules.DMX.Entities.Categories.CategoriesController.AddCategory(New Welnovel.DNN.Modules.DMX.Entities.Categories.CategoryInfo With {.PortalId = _portal.PortalId, .CategoryName = category, .ParentId = 0})
-        Dim controller As DotNetNuke.Entities.Modules.IPortable = New Welnovel.DNN.Modules.DMX.Framework.ModuleController
-        Dim content = controller.ExportModule(_portal.ModuleId)
-        Assert.StartsWith("<DMX>", content)
-        Assert.Contains("<Title>Inbox</Title>", content)
-
+    Public Sub ContentExportedOnTheHostPageImportsIntoAnotherPortalsModule()
+        Dim folder = "Contracts " & Guid.NewGuid.ToString("N")
+        Dim folderId = _portal.AddFolder(folder, 0)
+        For Each title In {"lease", "service"}
+            DataProvider.Instance().AddEntry(_portal.PortalId, "", folderId, Now, False, "", "File", 1, False, True, True, "", -1, -1, Now, Guid.Empty, "", title & ".txt",
+                                             _portal.Admin.UserID, False, "", "", 0, "", title, 1, 0, "", Nothing, Nothing)
+        Next
         Dim target As New ServicePortal
-        ' The host's folder has its web.config: an import ends by touching it (the application restarts).
-        Dim config = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "web.config")
-        If Not File.Exists(config) Then File.WriteAllText(config, "<configuration />")
-        controller.ImportModule(target.ModuleId, content, "06.06.01", target.Admin.UserID)
-        Assert.NotNull(Welnovel.DNN.Modules.DMX.Entities.Categories.CategoriesController.GetCategoryByName(target.PortalId, category, ""))
+        Dim site = HostSite.Start("PortableSite")
+        Dim admin = New Dictionary(Of String, String) From {{"Cookie", site.SignIn(_portal.Admin.Username)}}
+        Dim view = site.Send("GET", "http://localhost:" & _portal.Port & "/Default.aspx", admin).Text
+        Dim export = site.Send("GET", "http://localhost:" & _portal.Port & Net.WebUtility.HtmlDecode(Text.RegularExpressions.Regex.Match(view, "href=""([^""]*)"">Export Content<").Groups(1).Value), admin).Text
+        Dim content = EditEntryTests.FormOf(export)("txtContent").Trim()
+        Assert.StartsWith("<?xml version=""1.0"" encoding=""utf-8"" ?><content type=""WelnovelDMX"" version=", content)
+
+        Dim import = "http://localhost:" & target.Port & "/Default.aspx?ctl=ImportModule&moduleid=" & target.ModuleId
+        Dim headers = New Dictionary(Of String, String) From {{"Cookie", site.SignIn(target.Admin.Username)}, {"Content-Type", "application/x-www-form-urlencoded"}}
+        Dim form = EditEntryTests.FormOf(site.Send("GET", import, headers).Text)
+        form("txtContent") = content
+        form("__EVENTTARGET") = "cmdImport"
+        Dim imported = site.Send("POST", import, headers, Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value)))))
+        Assert.True(imported.Status = 302, imported.Text)
+        Dim copy = EntriesController.GetEntryByTitle(target.PortalId, 0, folder, "", False, False)
+        Assert.Equal({"lease", "service"}, target.Titles(copy.EntryId))
     End Sub
 
 End Class

@@ -2,13 +2,16 @@
 // screens around it: the request's portal (from its alias) and tab; the tab's module instances, each in a
 // container with its actions; for ctl=<key> the module control of that key (module mid / ModuleId) as the
 // module's manifest (.dnn in its folder) maps it, shown only at the control's security level; ctl=Module:
-// the module's Settings control (ModuleSettingsBase) with Update/Cancel; ctl=Login / ctl=Logoff: sign-in
-// and sign-out; ctl=Schedule (superusers): the scheduled tasks, each with "Run now".
+// the module's Settings control (ModuleSettingsBase) with Update/Cancel; ctl=ExportModule / ctl=ImportModule
+// (moduleid, for a business controller that is IPortable): the module's content as DNN exports it, as text
+// to copy, and a box to paste such a text into for the module; ctl=Login / ctl=Logoff: sign-in and sign-out;
+// ctl=Schedule (superusers): the scheduled tasks, each with "Run now".
 using System;
 using System.Data;
 using System.Globalization;
 using System.IO;
 using System.Linq;
+using System.Text.RegularExpressions;
 using System.Threading;
 using System.Web;
 using System.Web.Security;
@@ -69,6 +72,7 @@ namespace DotNetNuke.Framework
                     break;
                 case "schedule": ShowSchedule(); break;
                 case "module": ShowModuleSettings(); break;
+                case "exportmodule": case "importmodule": ShowContent(key.ToLowerInvariant() == "importmodule"); break;
                 case "":
                     foreach (var module in new ModuleController().GetTabModules(TabId).Values) ShowModule(module, "");
                     break;
@@ -193,6 +197,11 @@ namespace DotNetNuke.Framework
                 var list = (control as IActionable)?.ModuleActions ?? new ModuleActionCollection();
                 if (context.IsEditable)
                     list.Add(context.GetNextActionID(), "Settings", "ModuleSettings.Action", "", "", Globals.NavigateURL(TabId, "Module", "ModuleId=" + module.ModuleID), false, Security.SecurityAccessLevel.Edit, true, false);
+                if (context.IsEditable && Portable(module) != null)
+                {
+                    list.Add(context.GetNextActionID(), "Import Content", "ImportModule.Action", "", "", Globals.NavigateURL(TabId, "ImportModule", "moduleid=" + module.ModuleID), false, Security.SecurityAccessLevel.Edit, true, false);
+                    list.Add(context.GetNextActionID(), "Export Content", "ExportModule.Action", "", "", Globals.NavigateURL(TabId, "ExportModule", "moduleid=" + module.ModuleID), false, Security.SecurityAccessLevel.Edit, true, false);
+                }
                 var links = list.Allowed(context).Where(a => !string.IsNullOrEmpty(a.Url))
                     .Select(a => "<li><a href=\"" + HttpUtility.HtmlAttributeEncode(a.Url) + "\"" + (a.NewWindow ? " target=\"_blank\"" : "") + ">" + HttpUtility.HtmlEncode(a.Title) + "</a></li>");
                 Add(actions, "<ul class=\"dnnActions\">" + string.Concat(links) + "</ul>");
@@ -216,6 +225,54 @@ namespace DotNetNuke.Framework
             };
             container.Controls.Add(update);
             Add(container, " <a class=\"CommandButton\" href=\"" + Globals.NavigateURL(TabId) + "\">Cancel</a>");
+        }
+
+        // The module's business controller (DesktopModules.BusinessControllerClass) where it is IPortable.
+        private static IPortable Portable(ModuleInfo module)
+        {
+            var name = module.DesktopModule.BusinessControllerClass;
+            return string.IsNullOrEmpty(name) ? null : Reflection.CreateObject(name, name) as IPortable;
+        }
+
+        // Export: <content type="(module name, letters and digits)" version="(installed)">(ExportModule)</content>
+        // in a box to copy. Import: such a text, pasted, of the same type goes to ImportModule as DNN hands it.
+        private void ShowContent(bool import)
+        {
+            var module = RequestedModule();
+            if (module == null) { Add(ContentPane, "<p>No module for this control.</p>"); return; }
+            if (!new ModuleInstanceContext { Configuration = module }.IsEditable) { Denied(); return; }
+            var portable = Portable(module);
+            if (portable == null) { Add(ContentPane, "<p>The module has no content to export or import.</p>"); return; }
+            var type = Regex.Replace(module.DesktopModule.ModuleName, "[^A-Za-z0-9]", "");
+            var panel = new Panel { CssClass = "DnnModule DnnModule-" + module.ModuleID };
+            var content = new TextBox { ID = "txtContent", TextMode = TextBoxMode.MultiLine, Rows = 20, Columns = 100 };
+            var message = new Label { CssClass = "NormalRed" };
+            Add(panel, "<h2 class=\"Head\">" + (import ? "Import Content" : "Export Content") + ": " + HttpUtility.HtmlEncode(module.ModuleTitle) + "</h2><p>");
+            panel.Controls.Add(content);
+            Add(panel, "</p>");
+            if (import)
+            {
+                var cmdImport = new LinkButton { ID = "cmdImport", Text = "Import", CssClass = "CommandButton" };
+                cmdImport.Click += (sender, e) =>
+                {
+                    var document = new XmlDocument();
+                    try { document.LoadXml(content.Text.Trim()); }
+                    catch (XmlException) { message.Text = "The text is not an export of a module's content."; return; }
+                    if (document.DocumentElement.Name != "content" || document.DocumentElement.GetAttribute("type") != type)
+                    {
+                        message.Text = "The text is not an export of this module's content (" + HttpUtility.HtmlEncode(type) + ").";
+                        return;
+                    }
+                    portable.ImportModule(module.ModuleID, document.DocumentElement.InnerXml, document.DocumentElement.GetAttribute("version"), CurrentUser.UserID);
+                    Response.Redirect(Globals.NavigateURL(module.TabID), true);
+                };
+                panel.Controls.Add(cmdImport);
+            }
+            else if (!IsPostBack)
+                content.Text = "<?xml version=\"1.0\" encoding=\"utf-8\" ?><content type=\"" + type + "\" version=\"" + module.DesktopModule.Version + "\">" + portable.ExportModule(module.ModuleID) + "</content>";
+            Add(panel, " <a class=\"CommandButton\" href=\"" + Globals.NavigateURL(TabId) + "\">Cancel</a> ");
+            panel.Controls.Add(message);
+            ContentPane.Controls.Add(panel);
         }
 
         // Only a local address (one path on this site) is a place to return to after signing in.
