@@ -4,6 +4,7 @@ Imports System.Text.RegularExpressions
 Imports System.Xml.Linq
 Imports Newtonsoft.Json.Linq
 Imports Welnovel.DNN.Modules.DMX.Data
+Imports Welnovel.DNN.Modules.DMX.Entities.Attributes
 Imports Welnovel.DNN.Modules.DMX.Entities.Entries
 Imports Welnovel.DNN.Modules.DMX.Security.Permissions
 Imports Welnovel.DNN.Modules.DMX.Services.Search
@@ -165,6 +166,34 @@ Public Class BrowseTests
         Assert.StartsWith("text/xml", reply.Headers("Content-Type"))
         Dim item = XDocument.Parse(reply.Text).Descendants("item").Single(Function(i) i.Element("title").Value = "board-minutes.txt")
         Assert.EndsWith("Command=Core_Download&EntryId=" & _p.FileId, item.Element("link").Value)
+    End Sub
+
+    ' Up moves an attribute within its folder (a portal-wide one in between); breaking inheritance below
+    ' copies the folder's attributes with keys of their own, and the feed, which reads them by key, still answers.
+    <Fact>
+    Public Sub AttributesMoveWithinTheirFolderAndCopiesBreakingInheritanceKeepTheFeedWorking()
+        Dim add = Function(collection As Integer, name As String, order As Integer) AttributesController.AddAttribute(New AttributeInfo With {
+                      .PortalId = _p.PortalId, .Addon = "Core", .AttributeName = name, .CollectionId = collection, .ValueType = "String", .ShowInUI = True, .ViewOrder = order})
+        add(_p.FolderId, "Ward", 0)
+        add(_p.FolderId, "Bed", 1)
+        add(-1, "Region", 0)
+        Dim child = DataProvider.Instance().AddEntry(_p.PortalId, "", _p.FolderId, Now, False, "", "Collection", 0, False, True, True, "", -1, -1, Now, Guid.Empty, "", "", _p.AdminId, False, "", "", 0, "", "Annex", 1, 0, "", Nothing, Nothing)
+        Dim post = Function(collection As Integer, target As String) As String
+                       Dim url = "Default.aspx?tabid=" & _p.TwoPane.TabId & "&ctl=Attributes&mid=" & _p.TwoPane.ModuleId & "&CollectionId=" & collection
+                       Dim form = EditEntryTests.FormOf(_p.Site.Send("GET", url, _p.Admin()).Text)
+                       If target.EndsWith("chkInherit") Then form.Remove(target)
+                       form("__EVENTTARGET") = target
+                       Dim headers = _p.Admin()
+                       headers("Content-Type") = "application/x-www-form-urlencoded"
+                       Return _p.Site.Send("POST", url, headers, Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value))))).Text
+                   End Function
+        Dim names = Function(page As String) Regex.Matches(page, "<span class=""Normal"">(\w+) \(").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray()
+        Assert.Equal({"Bed", "Ward"}, names(post(_p.FolderId, "Attributes$dlAttributes$ctl02$cmdUp")))
+
+        Assert.Equal({"Bed", "Ward"}, names(post(child, "Attributes$chkInherit")))
+        Assert.Equal(0, DatabaseFixture.Scalar("SELECT count(*) - count(DISTINCT key) FROM dbo.dmx_attributes WHERE portalid = @p0", _p.PortalId))
+        Dim feed = _p.Site.Send("GET", String.Format("DesktopModules/Welnovel/DMX/DmxRss.aspx?PortalId={0}&TabId={1}&ModuleId={2}", _p.PortalId, _p.TwoPane.TabId, _p.TwoPane.ModuleId), _p.Admin())
+        Assert.Equal(200, feed.Status)
     End Sub
 
     ' Without query.dll (not Windows) there is no IFilter: a PDF's text comes from the PDF reader.

@@ -137,8 +137,9 @@ Namespace Admin
                         ' get attribute
                         Dim att = AttributesController.GetAttribute(CInt(dr("AttributeId")), "")
 
-                        ' change the collectionid
+                        ' change the collectionid; the copy gets a key of its own (AddAttribute's default)
                         att.CollectionId = _collectionId
+                        att.Key = ""
 
                         ' add new attribute
                         Dim newId = AttributesController.AddAttribute(att)

@@ -109,11 +109,13 @@ LANGUAGE sql STABLE AS $$
     ORDER BY a.vieworder, a.attributeid
 $$;
 
--- Moves the attribute Displacement places up (negative) or down in the view order of its portal.
+-- Moves the attribute Displacement places up (negative) or down in the view order of its folder (each
+-- folder, and the portal-wide scope, numbers its own from 0, as the attributes screen does).
 CREATE FUNCTION dbo.dmx_moveattribute(p_portalid int, p_attributeid int, p_displacement int) RETURNS void
 LANGUAGE plpgsql AS $$
 DECLARE
-    ids int[] := ARRAY(SELECT attributeid FROM dbo.dmx_attributes WHERE portalid = p_portalid ORDER BY vieworder, attributeid);
+    ids int[] := ARRAY(SELECT attributeid FROM dbo.dmx_attributes WHERE portalid = p_portalid
+                       AND collectionid = (SELECT collectionid FROM dbo.dmx_attributes WHERE attributeid = p_attributeid) ORDER BY vieworder, attributeid);
     pos int := array_position(ids, p_attributeid);
     target int;
 BEGIN
@@ -121,7 +123,7 @@ BEGIN
     target := least(greatest(pos + p_displacement, 1), array_length(ids, 1));
     ids := array_remove(ids, p_attributeid);
     ids := ids[1:target - 1] || p_attributeid || ids[target:];
-    UPDATE dbo.dmx_attributes a SET vieworder = o.n FROM unnest(ids) WITH ORDINALITY o (id, n) WHERE a.attributeid = o.id;
+    UPDATE dbo.dmx_attributes a SET vieworder = o.n - 1 FROM unnest(ids) WITH ORDINALITY o (id, n) WHERE a.attributeid = o.id;
 END $$;
 
 CREATE FUNCTION dbo.dmx_getattributelocalizations(p_attributeid int) RETURNS TABLE (locale citext, attributename citext)
