@@ -148,6 +148,29 @@ Public Class AdminTests
         Assert.Contains("<originalfilename>notes.txt</originalfilename>", File.ReadAllText(kept(0)))
     End Sub
 
+    ' CheckS3 asks the portal's S3-compatible endpoint (the stand-in of build.sh): it lists the bucket and
+    ' finds, and deletes as asked, an object that no entry names.
+    <Fact>
+    Public Sub CheckS3ListsTheBucketOfTheConfiguredEndpointAndFindsAnOrphan()
+        For Each address In {"/dmx-check-tests", "/dmx-check-tests/orphan.txt"}
+            Dim request = WebRequest.Create("http://127.0.0.1:5055" & address)
+            request.Method = "PUT"
+            request.GetResponse().Close()
+        Next
+        Dim settings = Storage.S3StorageProvider.ProviderSettings.GetProviderSettings(_a.PortalId)
+        settings.UseAmazon = False
+        settings.ServiceUrl = "http://127.0.0.1:5055"
+        settings.ForcePathStyle = True
+        settings.AccessKeyId = "testing"
+        settings.SecretAccessKey = "testing"
+        settings.BucketName = "dmx-check-tests"
+        settings.UpdateSettings()
+        Dim report = _a.Send(String.Format("DesktopModules/Welnovel/DMX/Admin/RunScriptExecute.aspx?PortalId={0}&TabId={1}&ModuleId={2}&Script=CheckS3&DeleteOrphans=True",
+                                           _a.PortalId, _a.TabId, _a.ModuleId), _a.Administrator).Text
+        Assert.Contains("Found 1 items in bucket", report)
+        Assert.Contains("Item orphan.txt has no entry in DMX. Deleting: ", report)
+    End Sub
+
     ' The command editor offers every control of the modules' folders.
     <Fact>
     Public Sub CommandEditorOffersTheModulesControls()

@@ -61,6 +61,25 @@ Public Class ProviderS3StorageTests
         Assert.Null(StorageProvider.Instance(_portalId).RetrieveFile(entry))
     End Sub
 
+    ' The signed link names the endpoint's own scheme (http here) and serves the stored bytes; Amazon's stays https.
+    <Fact>
+    Public Sub TheSignedLinkOfAnHttpEndpointServesTheFile()
+        Dim request As WebRequest = WebRequest.Create(Endpoint & "/dmx-provider-tests")
+        request.Method = "PUT"
+        request.GetResponse().Close()
+        UseBucket("dmx-provider-tests")
+        Dim entry As EntryInfo = Store("served through the signed link")
+        Dim link As String = StorageProvider.Instance(_portalId).RetrieveDirectLink(_portalId, entry.Entry, "notes.txt", "text/plain")
+        Assert.StartsWith(Endpoint & "/dmx-provider-tests/file_", link)
+        Assert.Equal("served through the signed link", New WebClient().DownloadString(link))
+        StorageProvider.Instance(_portalId).DeleteFile(_portalId, entry)
+
+        Dim settings As S3Settings = S3Settings.GetProviderSettings(_portalId)
+        settings.UseAmazon = True
+        settings.UpdateSettings()
+        Assert.StartsWith("https://", New S3StorageProvider.S3StorageProvider().RetrieveDirectLink(_portalId, entry.Entry, "notes.txt", "text/plain"))
+    End Sub
+
     <Fact>
     Public Sub FallsBackToTheFileProviderWhenTheBucketRefusesTheFile()
         UseBucket("dmx-no-such-bucket")

@@ -372,7 +372,7 @@ Public Class S3StorageProvider
                 ' The URL is valid for RedirectTimeout minutes; a setting of 10 gives a link that
                 ' expires ten minutes after it is created. The bucket is the configured one, while
                 ' the key comes from the composite key.
-                Dim s3Request As New GetPreSignedUrlRequest With {.BucketName = s3Config.BucketName, .Expires = Now.AddMinutes(s3Config.RedirectTimeout), .Key = ba.FileKey, .Protocol = S3.Protocol.HTTPS, .ResponseHeaderOverrides = responseOverrides, .Verb = S3.HttpVerb.GET}
+                Dim s3Request As New GetPreSignedUrlRequest With {.BucketName = s3Config.BucketName, .Expires = Now.AddMinutes(s3Config.RedirectTimeout), .Key = ba.FileKey, .Protocol = If(Not s3Config.UseAmazon AndAlso s3Config.ServiceUrl.StartsWith("http://", StringComparison.OrdinalIgnoreCase), S3.Protocol.HTTP, S3.Protocol.HTTPS), .ResponseHeaderOverrides = responseOverrides, .Verb = S3.HttpVerb.GET}
 
                 Return GetService(portalId).GetPreSignedURL(s3Request)
             Case Else
@@ -469,10 +469,8 @@ Public Class S3StorageProvider
                 ' The bucket listing is written to a dated temp file in the scripts folder, which
                 ' is removed at the end of the check.
                 Dim bucketListFile As String = Paths.GetMappedPath(Paths.PathTypes.Scripts) & "_temp_" & Format(Now, "yyyyMMdd") & "_bucketlist.config"
-                ' This client is built from the key, secret and region only, unlike GetService.
-                ' The S3-compatible endpoint, HTTP scheme, path-style and custom signing region
-                ' settings are not applied here.
-                Dim service As New S3.AmazonS3Client(s3Config.AccessKeyId, s3Config.SecretAccessKey, s3Config.Region)
+                ' The portal's client (GetService): Amazon's, or the S3-compatible endpoint of the settings.
+                Dim service As S3.AmazonS3Client = GetService(portalId)
 
                 UI.Utilities.WriteFeedbackFormat(output, 1, True, "Retrieving contents of bucket {0}", s3Config.BucketName)
                 Dim allItems As New List(Of String)
