@@ -130,6 +130,19 @@ Public Class BrowseTests
         Assert.Contains("/DesktopModules/Welnovel/DMX/API/Entries/Download?PortalId=" & _p.PortalId & "&amp;TabId=" & _p.ThreePane.TabId & "&amp;EntryId=" & _p.FileId & """>board-minutes.txt</a>", details.Text)
     End Sub
 
+    ' The details dialog of the two-pane view shows the details control's tab; "View" only where the type has a view control.
+    <Fact>
+    Public Sub TheTwoPaneDetailsDialogShowsTheDetailsAndViewIsOfferedOnlyWithAViewControl()
+        Dim details = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_ViewCallBack", "800", "600", "ent" & _p.FileId, "details")
+        Assert.Contains("data-pv=""Core_Details"">Details</a>", details.Text)
+        Assert.Contains("&amp;EntryId=" & _p.FileId & """>board-minutes.txt</a>", details.Text)
+
+        Dim menu = Function() _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_ContextMenuCallBack", "ent" & _p.FolderId, "ent" & _p.FileId).Text
+        Assert.DoesNotContain("dmxMenu(&#39;view&#39;)", menu())
+        DatabaseFixture.Scalar("UPDATE dbo.dmx_extensions SET viewcontrol = 'Welnovel/DMX/Controls/View/Properties.ascx' WHERE portalid = @p0 AND extensionkey = 'File.Txt' RETURNING 0", _p.PortalId)
+        Assert.Contains("dmxMenu(&#39;view&#39;)", menu())
+    End Sub
+
     <Fact>
     Public Sub TheSearchViewFindsADocumentByItsTitle()
         Dim form = _p.Site.Send("GET", "Default.aspx?tabid=" & _p.SearchView.TabId, _p.Admin()).Text

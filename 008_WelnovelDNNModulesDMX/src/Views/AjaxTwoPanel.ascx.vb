@@ -567,6 +567,8 @@ Partial Class AjaxTwoPanel
                                     .NodeId = "ent" & entry.EntryId.ToString
                                     .ModuleConfiguration = ModuleConfiguration
                                     .ModuleContext.Configuration = ModuleConfiguration
+                                    ' The dialog is rendered outside the page, so the control's own Load does not bind it.
+                                    .DataBind()
                                 End With
                                 ' load the control and set its identifier
                                 Dim pageView As New ComponentArt.Web.UI.PageView

@@ -378,7 +378,8 @@ LANGUAGE sql STABLE AS $$
             xmlattributes(e.collectionid AS "CollectionId", e.deleted AS "Deleted", e.entry AS "Entry", e.entryid AS "EntryId",
                           e.entrytype AS "EntryType", e.filesize AS "FileSize", e.lastversionid AS "LastVersionId",
                           e.portalid AS "PortalId", e.owner AS "Owner", e.version AS "Version", e.isapproved AS "IsApproved",
-                          CASE WHEN e.lockeduntil > LOCALTIMESTAMP THEN 1 ELSE 0 END AS "IsLocked"),
+                          CASE WHEN e.lockeduntil > LOCALTIMESTAMP THEN 1 ELSE 0 END AS "IsLocked",
+                          (SELECT x.viewcontrol FROM dbo.dmx_extensions x WHERE x.portalid = e.portalid AND x.extensionkey = e.entrytype) AS "ViewControl"),
             (SELECT xmlagg(xmlelement(name "Permission", xmlattributes(k.permissionkey AS "PermissionKey")) ORDER BY k.permissionkey)
              FROM (SELECT DISTINCT pt.permissionkey FROM dbo.dmx_permissions pt
                    WHERE (dbo.dmx_fn_isdocadmin(e.portalid, p_userid) AND pt.portalid = e.portalid)

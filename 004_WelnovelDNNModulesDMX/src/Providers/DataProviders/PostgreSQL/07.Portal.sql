@@ -38,7 +38,8 @@ LANGUAGE sql AS $$
     WHERE NOT EXISTS (SELECT 1 FROM dbo.dmx_extensions e WHERE e.portalid = p_portalid AND e.extensionkey = x.extensionkey);
 
     -- The tree and grid's content providers (Custom orders them, NodePattern picks the tree nodes they
-    -- serve) and the commands the menus and links call (Command=Core_X; Download goes on to the Web API);
+    -- serve), the details dialog's tabs (DetailsPage.*, likewise) and the commands the menus and links
+    -- call (Command=Core_X; Download goes on to the Web API);
     -- the administration screens only for the portal's administrators (superusers until the portal names
     -- its administrator role).
     INSERT INTO dbo.dmx_extensions (portalid, accessrights, addon, controltoload, custom, extensionkey, isprivate, nodepattern,
@@ -51,6 +52,7 @@ LANGUAGE sql AS $$
         ('Contents.Categories', 'Welnovel.DNN.Modules.DMX.Entities.Categories.CategoriesController, Welnovel.DNN.Modules.DMX.Core', '2', '^cat\d+$', false),
         ('Contents.Search', 'Welnovel.DNN.Modules.DMX.Services.Search.SearchController, Welnovel.DNN.Modules.DMX.Core', '3', '^searchresults$', false),
         ('Contents.Approval', 'Welnovel.DNN.Modules.DMX.Services.Approval.ApprovalController, Welnovel.DNN.Modules.DMX.Core', '4', '^nonapproved', false),
+        ('DetailsPage.Details', 'Welnovel/DMX/Controls/Details.ascx', '1', '^ent\d+$', false),
         ('Command.Edit', '{defaultedit}', NULL, NULL, false),
         ('Command.Download', 'Welnovel/DMX/API/Entries/Download', NULL, NULL, false),
         ('Command.Mail', 'Welnovel/DMX/Apps/Mail.ascx', NULL, NULL, false),
