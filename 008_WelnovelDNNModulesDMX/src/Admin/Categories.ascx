@@ -19,7 +19,7 @@
         <a href="javascript:dmxCatMove(1)" class="CommandButton"><%= LocalizeString("cmdDown") %></a> |
         <a href="javascript:dmxCatOutdent()" class="CommandButton"><%= LocalizeString("cmdLeft") %></a>
     </p>
-    <ComponentArt:TreeView ID="tvCategories" runat="server" CssClass="TreeView" Height="400" Width="100%" />
+    <ComponentArt:TreeView ID="tvCategories" runat="server" CssClass="TreeView" ImagesBaseUrl="~/DesktopModules/Welnovel/DMX/images/16/" Height="400" Width="100%" />
     <p>
         <asp:LinkButton ID="cmdUpdate" runat="server" CssClass="CommandButton" resourcekey="cmdUpdate" />&nbsp;
         <asp:LinkButton ID="cmdCancel" runat="server" CssClass="CommandButton" resourcekey="cmdCancel" CausesValidation="false" />&nbsp;
