@@ -3,7 +3,7 @@
 <table class="dmxForm">
         <tr valign="top">
             <td class="SubHead"><dnn:LabelControl ID="plRepLoc" runat="server" ControlName="optDMXDefault" ResourceKey="plRepLoc" Suffix=":" /></td>
-            <td><asp:RadioButton ID="optDMXDefault" runat="server" GroupName="RepLoc" AutoPostBack="true" /> <asp:Label ID="lblDefText" runat="server" CssClass="Normal" resourcekey="lblDefText" /><br /><asp:RadioButton ID="optDMXExternal" runat="server" GroupName="RepLoc" AutoPostBack="true" /> <asp:TextBox ID="txtDMXExternal" runat="server" Width="300" /> <asp:CustomValidator ID="valDMXExternal" runat="server" ControlToValidate="txtDMXExternal" ValidateEmptyText="true" Display="Dynamic" CssClass="NormalRed" /></td>
+            <td><asp:RadioButton ID="optDMXDefault" runat="server" GroupName="RepLoc" AutoPostBack="true" /> <asp:Label ID="lblDefText" runat="server" CssClass="Normal" resourcekey="lblDefText" /><br /><asp:RadioButton ID="optDMXExternal" runat="server" GroupName="RepLoc" AutoPostBack="true" resourcekey="optDMXExternal" /> <asp:TextBox ID="txtDMXExternal" runat="server" Width="300" /> <asp:CustomValidator ID="valDMXExternal" runat="server" ControlToValidate="txtDMXExternal" ValidateEmptyText="true" Display="Dynamic" CssClass="NormalRed" /></td>
         </tr>
         <tr>
             <td class="SubHead"><dnn:LabelControl ID="plSubDir" runat="server" ControlName="cboSubDir" ResourceKey="plSubDir" Suffix=":" /></td>
