@@ -137,6 +137,35 @@ Public Class EditEntryTests
         Assert.Equal("L-42", EntryAttributesController.GetEntryAttributesByEntry(letter.EntryId, "").Cast(Of EntryAttributeInfo)().Single(Function(a) a.AttributeId = attributeId).Value)
     End Sub
 
+    ' Each upload provider offered, chosen on the upload settings screen, takes a file through the wizard:
+    ' the jQuery one (the default, chosen last) through its Web API, the others with the wizard's postback.
+    <Fact>
+    Public Sub EachUploadProviderOfferedTakesAFileThroughTheWizard()
+        Dim offered = Welnovel.DNN.Modules.DMX.Framework.ProvidersController.GetProviders(Welnovel.DNN.Modules.DMX.Framework.ProvidersController.ProviderType.UploadProvider).Values.Select(Function(p) p.ProviderName).ToArray()
+        Assert.Equal({"JsUploadProvider", "AspnetUploadProvider", "CAUploadProvider", "RadUploadProvider"}, offered)
+        Dim screen = "Default.aspx?ctl=UploadSettings&mid=" & _portal.ModuleId & "&Provider="
+        For Each name In offered.Skip(1).Concat(offered.Take(1))
+            Dim chosen = _portal.PostBack(screen & name, _portal.Send("GET", screen & name, _portal.Cookie()).Text, "UploadSettings$cmdUpdate")
+            Assert.True(chosen.Status = 302, chosen.Text)
+            Dim second As String
+            If name = "JsUploadProvider" Then
+                second = UploadedStep("via-" & name & ".txt", Encoding.UTF8.GetBytes("sent with " & name))
+            Else
+                Dim form = FormOf(_portal.Send("GET", Wizard & _portal.InboxId, _portal.Cookie()).Text), boundary = "----" & Guid.NewGuid().ToString("N")
+                form("__EVENTTARGET") = "Dispatch$EditEntryPB$cmdNext"
+                ' The file part: its name carries the file name.
+                form("Dispatch$EditEntryPB$ctlUpload$ctl00$ctlUpload""; filename=""via-" & name & ".txt") = "sent with " & name
+                Dim headers = _portal.Cookie()
+                headers("Content-Type") = "multipart/form-data; boundary=" & boundary
+                second = _portal.Send("POST", Wizard & _portal.InboxId, headers, Encoding.UTF8.GetBytes(String.Concat(form.Select(Function(f) "--" & boundary & vbCrLf &
+                             "Content-Disposition: form-data; name=""" & f.Key & """" & vbCrLf & vbCrLf & f.Value & vbCrLf)) & "--" & boundary & "--" & vbCrLf)).Text
+            End If
+            Dim saved = _portal.PostBack(Wizard & _portal.InboxId, second, "Dispatch$EditEntryPB$cmdUpdate")
+            Assert.True(saved.Status = 302, name & ": " & saved.Text)
+            Assert.Equal("sent with " & name, _portal.Download(Child(_portal.InboxId, "via-" & name).EntryId, _portal.Admin).Text)
+        Next
+    End Sub
+
     ' A hard delete from the view keeps the file in the graveyard, and the recover screen brings it back.
     <Fact>
     Public Sub AHardDeletedFileComesBackThroughTheRecoverScreen()

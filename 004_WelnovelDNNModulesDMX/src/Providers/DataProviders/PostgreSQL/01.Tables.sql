@@ -314,8 +314,9 @@ SELECT v.id, v.provider, v.name, v.type FROM (VALUES
     (6, 'Welnovel.DNN.Modules.DMX.Services.Upload.JsUploadProvider.JsUploadProvider, Welnovel.DNN.Modules.DMX', 'JsUploadProvider', 3),
     (7, 'Welnovel.DNN.Modules.DMX.Services.Upload.AspnetUploadProvider.AspnetUploadProvider, Welnovel.DNN.Modules.DMX', 'AspnetUploadProvider', 3),
     (8, 'Welnovel.DNN.Modules.DMX.Services.Upload.CAUploadProvider.CAUploadProvider, Welnovel.DNN.Modules.DMX', 'CAUploadProvider', 3),
-    (9, 'Welnovel.DNN.Modules.DMX.Services.Upload.RadUploadProvider.RadUploadProvider, Welnovel.DNN.Modules.DMX', 'RadUploadProvider', 3),
-    (10, 'Welnovel.DNN.Modules.DMX.Services.Upload.SLUploadProvider.SLUploadProvider, Welnovel.DNN.Modules.DMX', 'SilverlightUploadProvider', 3)
+    (9, 'Welnovel.DNN.Modules.DMX.Services.Upload.RadUploadProvider.RadUploadProvider, Welnovel.DNN.Modules.DMX', 'RadUploadProvider', 3)
 ) v (id, provider, name, type)
 WHERE NOT EXISTS (SELECT 1 FROM dbo.dmx_providers p WHERE p.providername = v.name);
+-- The Silverlight upload provider is not offered: its uploader control is not in the repository.
+DELETE FROM dbo.dmx_providers WHERE providername = 'SilverlightUploadProvider';
 DO $$ BEGIN PERFORM setval(pg_get_serial_sequence('dbo.dmx_providers', 'providerid'), (SELECT max(providerid) FROM dbo.dmx_providers)); END $$;
