@@ -76,6 +76,16 @@ Public Class WebDavTests
     End Sub
 
     <Fact>
+    Public Sub ProppatchStoresTheKeywordsAndACustomProperty()
+        Dim id = Document("Budget")
+        Assert.Equal(207, site.Send("PROPPATCH", "/dmxdav.axd/Shared/Budget.pdf", "<?xml version=""1.0""?><d:propertyupdate xmlns:d=""DAV:"" xmlns:x=""urn:test""><d:set><d:prop>" &
+                                    "<x:Keywords>costs</x:Keywords><x:Colour>green</x:Colour></d:prop></d:set></d:propertyupdate>").Status)
+        Assert.Equal("costs", Stored(id).Keywords)
+        Dim reply = site.Send("PROPFIND", "/dmxdav.axd/Shared/Budget.pdf", "<?xml version=""1.0""?><d:propfind xmlns:d=""DAV:"" xmlns:x=""urn:test""><d:prop><x:Colour/></d:prop></d:propfind>", headers:={"Depth", "0"})
+        Assert.Contains("<Colour xmlns=""urn:test"">green</Colour>", reply.Text)
+    End Sub
+
+    <Fact>
     Public Sub ARequestWithoutCredentialsGetsABasicChallenge()
         Dim reply = site.Send("PROPFIND", "/dmxdav.axd/", signedIn:=False, headers:={"Depth", "0"})
         Assert.Equal(401, reply.Status)

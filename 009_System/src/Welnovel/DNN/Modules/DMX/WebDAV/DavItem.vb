@@ -343,7 +343,7 @@ Friend Class DavItem
                                 prop.Value = "0"
                             End If
                         Case Else
-                            Dim attrib As Entities.Attributes.EntryAttributeInfo = Entry.GetAttribute(prop.Name, prop.Namespace)
+                            Dim attrib As Entities.Attributes.EntryAttributeInfo = If(Entry.GetAttribute(prop.Name, prop.Namespace), Entry.GetAttribute("WebDAV_" & prop.Name, prop.Namespace))
                             If attrib IsNot Nothing Then
                                 prop.Value = attrib.Value
                             End If
@@ -393,9 +393,11 @@ Friend Class DavItem
         If delProps IsNot Nothing Then
             For i As Integer = 0 To delProps.Count - 1
                 Entry.DeleteAttribute(delProps(i).Name, delProps(i).Namespace)
+                Entry.DeleteAttribute("WebDAV_" & delProps(i).Name, delProps(i).Namespace)
                 response.AddResponses(New PropResponse(delProps(i), New OkResponse))
             Next
         End If
+        EntriesController.UpdateEntry(Entry, False, False, True, False)
         Return response
     End Function
 
