@@ -137,6 +137,27 @@ Public Class ServiceTests
         Assert.Equal("4567", Encoding.UTF8.GetString(Convert.FromBase64String(chunk.Value)))
     End Sub
 
+    ' SetEntry of an existing entry (as GetEntry gave it, with new keywords) writes it, keeps its
+    ' permissions and attributes, and logs the edit.
+    <Fact>
+    Public Sub SoapSetEntryUpdatesAnExistingEntryAndKeepsItsPermissionsAndAttributes()
+        Dim id = ApiSite.Site.AddFile(_portal.PortalId, _portal.InboxId, "budget.txt", Encoding.UTF8.GetBytes("budget"), _portal.Admin.UserID)
+        Welnovel.DNN.Modules.DMX.Security.Permissions.EntryPermissionController.AddUserPermission(_portal.PortalId, id, "VIEW", _portal.Member.UserID)
+        Dim attributeId = Welnovel.DNN.Modules.DMX.Entities.Attributes.AttributesController.AddAttribute(New Welnovel.DNN.Modules.DMX.Entities.Attributes.AttributeInfo With {
+            .PortalId = _portal.PortalId, .Addon = "Core", .AttributeName = "Cost centre", .CollectionId = -1, .Key = "CostCentre", .ValueType = "String"})
+        DataProvider.Instance().AddEntryAttribute(attributeId, id, "CC-7")
+
+        Dim entry = Soap("GetEntry", "<EntryId>" & id & "</EntryId>")
+        entry.Name = entry.Name.Namespace + "Entry"
+        entry.SetElementValue(entry.Name.Namespace + "Keywords", "costs")
+        Assert.Equal(id.ToString(), Soap("SetEntry", entry.ToString()).Value)
+        Dim stored = EntriesController.GetEntry(_portal.PortalId, id)
+        Assert.Equal("costs", stored.Keywords)
+        Assert.True(Welnovel.DNN.Modules.DMX.Security.Permissions.EntryPermissionController.HasEntryPermission(_portal.PortalId, id, "VIEW", _portal.Member.UserID))
+        Assert.Equal("CC-7", stored.CustomAttributes.Cast(Of Welnovel.DNN.Modules.DMX.Entities.Attributes.EntryAttributeInfo)().Single().Value)
+        Assert.Equal(1, DatabaseFixture.Scalar("SELECT count(*) FROM dbo.DMX_Log WHERE EntryId = @p0 AND Action = 'Edit'", id))
+    End Sub
+
     ' ImportExecute.aspx (where the import screen sends the administrator) imports the files and
     ' sub-folders of a server folder into the repository folder; empty files are skipped.
     <Fact>

@@ -400,7 +400,7 @@ Namespace Webservice
                 SearchProvider.Instance(_portalId).AddDocument(objEntryInfo)
             Else
                 SearchProvider.Instance(_portalId).ModifyDocument(objEntryInfo)
-                Entries.EntriesController.UpdateEntry(objEntryInfo)
+                Entries.EntriesController.UpdateEntry(objEntryInfo, False, False, False, False)
             End If
             LoggingController.Log(_portalId, objEntryInfo.EntryId, _user.UserID, strAction)
             Return objEntryInfo.EntryId
