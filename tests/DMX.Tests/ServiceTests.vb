@@ -239,6 +239,66 @@ Public Class ServiceTests
                                                " WHERE l.EntryId = @p0 AND l.Action = 'Edit' AND n.UserId = @p1 AND n.Template = 'CORE_NOTIFY'", document, _portal.Member.UserID))
     End Sub
 
+    ' Mail me (the view's command) mails the user the selected documents, listed and zipped, as the log
+    ' type MailMe of a new portal says. The mail goes to the host's SMTP server, the example's sink on
+    ' 127.0.0.1:2525: this test listens there itself when nothing else does, and reads the mail.
+    <Fact>
+    Public Sub MailMeMailsTheSelectedDocumentsToTheUser()
+        DatabaseFixture.Scalar("INSERT INTO dbo.HostSettings (SettingName, SettingValue) VALUES ('SMTPServer', '127.0.0.1:2525') ON CONFLICT DO NOTHING RETURNING 0")
+        DatabaseFixture.Scalar("UPDATE dbo.Portals SET Email = 'office@example.com' WHERE PortalID = @p0 RETURNING PortalID", _portal.PortalId)
+        Dim ids = {"timetable", "rota"}.Select(Function(t) ApiSite.Site.AddFile(_portal.PortalId, _portal.InboxId, t & ".txt", Encoding.UTF8.GetBytes(t), _portal.Admin.UserID)).ToArray()
+        For Each id In ids
+            Welnovel.DNN.Modules.DMX.Security.Permissions.EntryPermissionController.AddUserPermission(_portal.PortalId, id, "VIEW", _portal.Member.UserID)
+        Next
+        Dim mails As New List(Of String), sink As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 2525)
+        Try
+            sink.Start()
+            Threading.Tasks.Task.Run(Sub() Receive(sink, mails))
+        Catch ex As Net.Sockets.SocketException
+            sink = Nothing
+        End Try
+        Try
+            Dim headers = _portal.Cookie(_portal.Member)
+            headers("Content-Type") = "application/x-www-form-urlencoded"
+            Dim reply = _portal.Send("POST", "Default.aspx", headers, Encoding.UTF8.GetBytes("__CACALLBACK=Dispatch_AjaxTwoPanel_CommandCallBack&__CAPARAM=mailme&__CAPARAM=ent" & String.Join(",ent", ids)))
+            Assert.True(reply.Text.Contains("The documents were sent to " & _portal.Member.Email), reply.Text)
+            If sink IsNot Nothing Then
+                Dim mail = mails.Single(Function(m) m.Contains("To: " & _portal.Member.Email))
+                Assert.Contains("timetable.txt (version 1", mail)
+                Assert.Contains("rota.txt (version 1", mail)
+                Assert.Contains("filename=Files.zip", mail)
+                Assert.DoesNotMatch("\[\w+:\w+\]", mail)
+            End If
+        Finally
+            sink?.Stop()
+        End Try
+    End Sub
+
+    ' A plain SMTP server: keeps each message it takes until the listener stops.
+    Private Shared Sub Receive(listener As Net.Sockets.TcpListener, mails As List(Of String))
+        Do
+            Using client = listener.AcceptTcpClient(), reader As New StreamReader(client.GetStream()), writer As New StreamWriter(client.GetStream()) With {.AutoFlush = True, .NewLine = vbCrLf}
+                writer.WriteLine("220 test")
+                Dim line = reader.ReadLine()
+                Do Until line Is Nothing OrElse line.StartsWith("QUIT")
+                    If line = "DATA" Then
+                        writer.WriteLine("354 go on")
+                        Dim mail As New StringBuilder
+                        line = reader.ReadLine()
+                        Do Until line Is Nothing OrElse line = "."
+                            mail.AppendLine(line)
+                            line = reader.ReadLine()
+                        Loop
+                        mails.Add(mail.ToString())
+                    End If
+                    writer.WriteLine("250 OK")
+                    line = reader.ReadLine()
+                Loop
+                writer.WriteLine("221 bye")
+            End Using
+        Loop
+    End Sub
+
     ' DNN's host exports a module through its business controller (IPortable) and imports the XML
     ' into a module of another portal: the portal's default module carries its categories and folders.
     <Fact>

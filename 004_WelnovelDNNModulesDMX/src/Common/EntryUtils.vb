@@ -66,6 +66,7 @@ Public Class EntryUtils
       Dim lt As LogTypeInfo = LogTypesController.GetLogType("MailMe", PortalId)
       If lt.NotifySelf = "" Then Throw New Exception("No Template Specified for MailMe")
       Dim n As New Notification(PortalId, lt.NotifySelf, receivingUser)
+      n.ExtraPropertySources("editor") = sendingUser
       For Each i As Integer In Selection
          n.EntryIDList.Add(i)
          ' Each entry is logged as mailed before Send runs, so the log entries exist whatever Send

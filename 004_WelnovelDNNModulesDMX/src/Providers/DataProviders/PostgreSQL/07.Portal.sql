@@ -81,12 +81,15 @@ LANGUAGE sql AS $$
            'DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources', 0
     WHERE NOT EXISTS (SELECT 1 FROM dbo.dmx_extensions e WHERE e.portalid = p_portalid AND e.extensionkey = 'EntryProcessor.Thumbnail.Image');
 
-    INSERT INTO dbo.dmx_logtypes (portalid, logtypekey, resourcefile)
-    SELECT p_portalid, k, 'DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources'
+    -- Mail me (EntryUtils.MailEntries) mails the user the documents with the template NotifySelf names; a
+    -- portal made before it had one gets it.
+    INSERT INTO dbo.dmx_logtypes (portalid, logtypekey, resourcefile, attachfile, notifyself)
+    SELECT p_portalid, k, 'DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources', (k = 'MailMe')::int, CASE WHEN k = 'MailMe' THEN 'CORE_NOTIFY' END
     FROM unnest(ARRAY['Add', 'Edit', 'Delete', 'Undelete', 'HardDelete', 'Move', 'Lock', 'Unlock', 'Download', 'Approve',
                       'Import', 'MailDoc', 'MailLink', 'MailMe', 'ReceiveDoc', 'ReceiveLink', 'SyncIn', 'SyncOut', 'Synchronize',
                       'Subscribe', 'Unsubscribe']) k
-    WHERE NOT EXISTS (SELECT 1 FROM dbo.dmx_logtypes t WHERE t.portalid = p_portalid AND t.logtypekey = k);
+    ON CONFLICT (portalid, logtypekey) DO UPDATE SET attachfile = excluded.attachfile, notifyself = excluded.notifyself
+    WHERE dmx_logtypes.notifyself IS NULL AND excluded.notifyself IS NOT NULL;
 $$;
 
 CREATE FUNCTION dbo.dmx_fn_portaladded() RETURNS trigger
