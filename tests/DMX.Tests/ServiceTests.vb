@@ -137,6 +137,27 @@ Public Class ServiceTests
         Assert.Equal("4567", Encoding.UTF8.GetString(Convert.FromBase64String(chunk.Value)))
     End Sub
 
+    ' SetEntry of an existing entry (as GetEntry gave it, with new keywords) writes it, keeps its
+    ' permissions and attributes, and logs the edit.
+    <Fact>
+    Public Sub SoapSetEntryUpdatesAnExistingEntryAndKeepsItsPermissionsAndAttributes()
+        Dim id = ApiSite.Site.AddFile(_portal.PortalId, _portal.InboxId, "budget.txt", Encoding.UTF8.GetBytes("budget"), _portal.Admin.UserID)
+        Welnovel.DNN.Modules.DMX.Security.Permissions.EntryPermissionController.AddUserPermission(_portal.PortalId, id, "VIEW", _portal.Member.UserID)
+        Dim attributeId = Welnovel.DNN.Modules.DMX.Entities.Attributes.AttributesController.AddAttribute(New Welnovel.DNN.Modules.DMX.Entities.Attributes.AttributeInfo With {
+            .PortalId = _portal.PortalId, .Addon = "Core", .AttributeName = "Cost centre", .CollectionId = -1, .Key = "CostCentre", .ValueType = "String"})
+        DataProvider.Instance().AddEntryAttribute(attributeId, id, "CC-7")
+
+        Dim entry = Soap("GetEntry", "<EntryId>" & id & "</EntryId>")
+        entry.Name = entry.Name.Namespace + "Entry"
+        entry.SetElementValue(entry.Name.Namespace + "Keywords", "costs")
+        Assert.Equal(id.ToString(), Soap("SetEntry", entry.ToString()).Value)
+        Dim stored = EntriesController.GetEntry(_portal.PortalId, id)
+        Assert.Equal("costs", stored.Keywords)
+        Assert.True(Welnovel.DNN.Modules.DMX.Security.Permissions.EntryPermissionController.HasEntryPermission(_portal.PortalId, id, "VIEW", _portal.Member.UserID))
+        Assert.Equal("CC-7", stored.CustomAttributes.Cast(Of Welnovel.DNN.Modules.DMX.Entities.Attributes.EntryAttributeInfo)().Single().Value)
+        Assert.Equal(1, DatabaseFixture.Scalar("SELECT count(*) FROM dbo.DMX_Log WHERE EntryId = @p0 AND Action = 'Edit'", id))
+    End Sub
+
     ' ImportExecute.aspx (where the import screen sends the administrator) imports the files and
     ' sub-folders of a server folder into the repository folder; empty files are skipped.
     <Fact>
@@ -216,6 +237,66 @@ Public Class ServiceTests
         RunNow("Services.Schedule.ScheduledTask")
         Assert.Equal(1, DatabaseFixture.Scalar("SELECT count(*) FROM dbo.DMX_Notifications n JOIN dbo.DMX_Log l ON l.LogId = n.LogId" &
                                                " WHERE l.EntryId = @p0 AND l.Action = 'Edit' AND n.UserId = @p1 AND n.Template = 'CORE_NOTIFY'", document, _portal.Member.UserID))
+    End Sub
+
+    ' Mail me (the view's command) mails the user the selected documents, listed and zipped, as the log
+    ' type MailMe of a new portal says. The mail goes to the host's SMTP server, the example's sink on
+    ' 127.0.0.1:2525: this test listens there itself when nothing else does, and reads the mail.
+    <Fact>
+    Public Sub MailMeMailsTheSelectedDocumentsToTheUser()
+        DatabaseFixture.Scalar("INSERT INTO dbo.HostSettings (SettingName, SettingValue) VALUES ('SMTPServer', '127.0.0.1:2525') ON CONFLICT DO NOTHING RETURNING 0")
+        DatabaseFixture.Scalar("UPDATE dbo.Portals SET Email = 'office@example.com' WHERE PortalID = @p0 RETURNING PortalID", _portal.PortalId)
+        Dim ids = {"timetable", "rota"}.Select(Function(t) ApiSite.Site.AddFile(_portal.PortalId, _portal.InboxId, t & ".txt", Encoding.UTF8.GetBytes(t), _portal.Admin.UserID)).ToArray()
+        For Each id In ids
+            Welnovel.DNN.Modules.DMX.Security.Permissions.EntryPermissionController.AddUserPermission(_portal.PortalId, id, "VIEW", _portal.Member.UserID)
+        Next
+        Dim mails As New List(Of String), sink As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 2525)
+        Try
+            sink.Start()
+            Threading.Tasks.Task.Run(Sub() Receive(sink, mails))
+        Catch ex As Net.Sockets.SocketException
+            sink = Nothing
+        End Try
+        Try
+            Dim headers = _portal.Cookie(_portal.Member)
+            headers("Content-Type") = "application/x-www-form-urlencoded"
+            Dim reply = _portal.Send("POST", "Default.aspx", headers, Encoding.UTF8.GetBytes("__CACALLBACK=Dispatch_AjaxTwoPanel_CommandCallBack&__CAPARAM=mailme&__CAPARAM=ent" & String.Join(",ent", ids)))
+            Assert.True(reply.Text.Contains("The documents were sent to " & _portal.Member.Email), reply.Text)
+            If sink IsNot Nothing Then
+                Dim mail = mails.Single(Function(m) m.Contains("To: " & _portal.Member.Email))
+                Assert.Contains("timetable.txt (version 1", mail)
+                Assert.Contains("rota.txt (version 1", mail)
+                Assert.Contains("filename=Files.zip", mail)
+                Assert.DoesNotMatch("\[\w+:\w+\]", mail)
+            End If
+        Finally
+            sink?.Stop()
+        End Try
+    End Sub
+
+    ' A plain SMTP server: keeps each message it takes until the listener stops.
+    Private Shared Sub Receive(listener As Net.Sockets.TcpListener, mails As List(Of String))
+        Do
+            Using client = listener.AcceptTcpClient(), reader As New StreamReader(client.GetStream()), writer As New StreamWriter(client.GetStream()) With {.AutoFlush = True, .NewLine = vbCrLf}
+                writer.WriteLine("220 test")
+                Dim line = reader.ReadLine()
+                Do Until line Is Nothing OrElse line.StartsWith("QUIT")
+                    If line = "DATA" Then
+                        writer.WriteLine("354 go on")
+                        Dim mail As New StringBuilder
+                        line = reader.ReadLine()
+                        Do Until line Is Nothing OrElse line = "."
+                            mail.AppendLine(line)
+                            line = reader.ReadLine()
+                        Loop
+                        mails.Add(mail.ToString())
+                    End If
+                    writer.WriteLine("250 OK")
+                    line = reader.ReadLine()
+                Loop
+                writer.WriteLine("221 bye")
+            End Using
+        Loop
     End Sub
 
     ' DNN's host offers Export Content and Import Content for a module whose business controller is
