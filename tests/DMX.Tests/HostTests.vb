@@ -67,6 +67,8 @@ Public Class HostTests
         Dim installed = DotNetNuke.Entities.Modules.DesktopModuleController.GetDesktopModules(-1).Values.Single(Function(d) d.ModuleName = "Welnovel\DMX").Version
         Dim lastLog = DatabaseFixture.Scalar("SELECT COALESCE(max(LogEventID), 0) FROM dbo.EventLog")
         DatabaseFixture.Scalar("UPDATE dbo.DesktopModules SET Version = '05.03.02' WHERE ModuleName = 'Welnovel\DMX' RETURNING 0")
+        ' The host's database version, as the example's seed gives it (the 06.00.00 step reads it).
+        DatabaseFixture.Scalar("INSERT INTO dbo.Version (Major, Minor, Build) SELECT 9, 0, 0 WHERE NOT EXISTS (SELECT 1 FROM dbo.Version) RETURNING 0")
         Try
             Assert.Equal(200, HostSite.Start("InstallSite", "/" & name, install:=True).Send("GET", "Default.aspx").Status)
             Dim upgrades = "SELECT count(*) FROM dbo.EventLog WHERE LogEventID > @p0 AND LogTypeKey = 'MODULE_UPDATED' AND LogProperties LIKE @p1"

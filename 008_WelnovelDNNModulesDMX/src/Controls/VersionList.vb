@@ -39,7 +39,7 @@ Namespace Controls
             versions.Columns.Add("FileSize", GetType(Long))
             versions.Columns.Add("OriginalFileName", GetType(String))
             versions.Columns.Add("Url", GetType(String))
-            For Each version As EntryInfo In EntriesController.GetVersionList(PortalId, Entry.LastVersionId, Locale).OrderByDescending(Function(v) v.Version)
+            For Each version As EntryInfo In EntriesController.GetVersionList(PortalId, Entry.LastVersionId, UserId, Locale).OrderByDescending(Function(v) v.Version)
                 versions.Rows.Add(version.Version, version.LastModified, version.FileSize, version.OriginalFileName, DownloadUrl(version.EntryId))
             Next
             _grid.DataSource = versions
