@@ -57,23 +57,14 @@ Public Class ProviderS3StorageTests
         Using reader As New StreamReader(StorageProvider.Instance(_portalId).RetrieveFile(entry))
             Assert.Equal("stored in the bucket", reader.ReadToEnd())
         End Using
-        StorageProvider.Instance(_portalId).DeleteFile(_portalId, entry)
-        Assert.Null(StorageProvider.Instance(_portalId).RetrieveFile(entry))
-    End Sub
-
-    ' The signed link names the endpoint's own scheme (http here) and serves the stored bytes; Amazon's stays https.
-    <Fact>
-    Public Sub TheSignedLinkOfAnHttpEndpointServesTheFile()
-        Dim request As WebRequest = WebRequest.Create(Endpoint & "/dmx-provider-tests")
-        request.Method = "PUT"
-        request.GetResponse().Close()
-        UseBucket("dmx-provider-tests")
-        Dim entry As EntryInfo = Store("served through the signed link")
+        ' The signed link names the endpoint's own scheme (http here) and serves the stored bytes.
         Dim link As String = StorageProvider.Instance(_portalId).RetrieveDirectLink(_portalId, entry.Entry, "notes.txt", "text/plain")
         Assert.StartsWith(Endpoint & "/dmx-provider-tests/file_", link)
-        Assert.Equal("served through the signed link", New WebClient().DownloadString(link))
+        Assert.Equal("stored in the bucket", New WebClient().DownloadString(link))
         StorageProvider.Instance(_portalId).DeleteFile(_portalId, entry)
+        Assert.Null(StorageProvider.Instance(_portalId).RetrieveFile(entry))
 
+        ' Amazon's own link stays https.
         Dim settings As S3Settings = S3Settings.GetProviderSettings(_portalId)
         settings.UseAmazon = True
         settings.UpdateSettings()
