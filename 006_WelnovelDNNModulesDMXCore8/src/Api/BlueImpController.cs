@@ -140,9 +140,14 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Api {
                 randomkey = GetNewFilekey();
             }
             var path = UploadFilePath(randomkey);
+            long offset = 0;
+            Match range = Regex.Match(context.Request.Headers["Content-Range"] ?? "", @"bytes (\d+)-");
+            if (range.Success) offset = Convert.ToInt64(range.Groups[1].Value);
 
             using (var inputStream = context.Request.Files[0].InputStream) {
-                using (System.IO.FileStream fs = new FileStream(path, FileMode.Append, FileAccess.Write)) {
+                using (System.IO.FileStream fs = new FileStream(path, FileMode.OpenOrCreate, FileAccess.Write)) {
+                    if (offset < fs.Length) fs.SetLength(offset);
+                    fs.Seek(offset, SeekOrigin.Begin);
                     var buffer = new byte[1024];
 
                     var l = inputStream.Read(buffer, 0, 1024);
@@ -183,9 +188,12 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Api {
                 //something else was accessing that file at time of copy - happens on Windws 7
                 Thread.Sleep(500);
                 UploadWholeFile(file, ref statuses, retries - 1);
+                return;
             }
             catch (Exception e) {
                 Exceptions.LogException(e);
+                AddErrorToStatuses(ref statuses, fileName, e.Message);
+                return;
             }
 
             statuses.Add(new FilesStatus(fileName, randomkey, file.ContentLength));
