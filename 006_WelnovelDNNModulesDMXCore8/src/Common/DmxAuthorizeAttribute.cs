@@ -35,21 +35,21 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Common
 				return true;
 			}
 
-			User = HttpContextSource.Current.Request.IsAuthenticated ? Security.DMXUser.GetCurrentUser() : new Security.DMXUser();
+			var user = HttpContextSource.Current.Request.IsAuthenticated ? Security.DMXUser.GetCurrentUser() : new Security.DMXUser();
 
 			if (SecurityLevel == SecurityAccessLevel.Authenticated)
 			{
-				return User.UserID != -1;
+				return user.UserID != -1;
 			}
 
 			var entryId = Globals.FindInt(context.ActionContext.Request, "entryId");
 
-			var cc = new ContextSecurity(User, entryId);
+			var cc = new ContextSecurity(user, entryId);
 
 			switch (this.SecurityLevel)
 			{
 				case SecurityAccessLevel.Host:
-					return User.IsSuperUser;
+					return user.IsSuperUser;
 				case SecurityAccessLevel.Admin:
 					return cc.IsAdmin;
 				case SecurityAccessLevel.Edit:
@@ -62,7 +62,7 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Common
 					if (entryId == -1)
 					{
 						var collectionId = Globals.FindInt(context.ActionContext.Request, "collectionId");
-						var cc2 = new ContextSecurity(User, collectionId);
+						var cc2 = new ContextSecurity(user, collectionId);
 						return cc2.CanAdd;
 					}
 					return cc.CanEdit;
