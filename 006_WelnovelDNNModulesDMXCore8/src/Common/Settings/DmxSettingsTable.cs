@@ -34,6 +34,7 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Common.Settings {
         private int _portalId = -1;
 
         public DmxSettingsTable(int portalId) {
+            _portalId = portalId;
             foreach(var key in ManagedKeys) {
                 CompleteKeys.Add(SettingPrefix + key);
             }
