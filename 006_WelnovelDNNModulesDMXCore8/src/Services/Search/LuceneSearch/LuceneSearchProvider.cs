@@ -73,6 +73,7 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Services.Search.LuceneSearch
         /// </summary>
         private string LuceneBasePath(int PortalId)
         {
+            string _luceneBasePath = string.Empty;
             if (string.IsNullOrEmpty(_luceneBasePath))
             {
                 try
@@ -443,14 +444,14 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Services.Search.LuceneSearch
                 switch(SearchTerm.Inclusion)
                 {
                     case IncludeType.AllWords:
-                        foreach (string word in SearchTerm.SearchString.Split(' '))
+                        foreach (string word in escapedQueryString.Split(' '))
                         {
                             queryToParse += String.Format(" AND contents:{0}", word);
                         }
                         break;
                     case IncludeType.AnyWord:
                         
-                        foreach (string word in SearchTerm.SearchString.Split(' '))
+                        foreach (string word in escapedQueryString.Split(' '))
                         {
                             queryToParse += String.Format(" OR contents:{0}", word);
                         }
@@ -459,7 +460,7 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Services.Search.LuceneSearch
                     case IncludeType.ExactPhrase:
                         // ExactPhrase removes surrounding quotes from the input and wraps it in
                         // its own quotes.
-                        queryToParse +=  String.Format(" AND contents:\"{0}\"", SearchTerm.SearchString.Trim('"'));
+                        queryToParse +=  String.Format(" AND contents:\"{0}\"", QueryParser.Escape(SearchTerm.SearchString.Trim('"')));
                         break;
                     // RegExp leaves the query empty.
                     case IncludeType.RegExp:
