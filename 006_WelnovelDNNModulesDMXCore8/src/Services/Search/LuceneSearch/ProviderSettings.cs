@@ -24,8 +24,8 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Services.Search.LuceneSearch
         public ProviderSettings(int PortalId) : base(PortalId)
         {
 
-                this.ReadValue(SettingPrefix + "SearchDescending",SearchDescending);
-                this.ReadValue(SettingPrefix + "MaxContentsSearchResults", MaxContentsSearchResults);
+                SearchDescending = this.ReadValue(SettingPrefix + "SearchDescending",SearchDescending);
+                MaxContentsSearchResults = this.ReadValue(SettingPrefix + "MaxContentsSearchResults", MaxContentsSearchResults);
 
         }
 
