@@ -76,8 +76,7 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Services.Search.LuceneSearch
 
 
         /// <summary>
-        /// Close releases the searcher and reader. Dispose only clears references, so Close has to
-        /// be called to free the index files.
+        /// Close releases the searcher and reader. Dispose calls Close and then clears references.
         /// </summary>
         public void Close()
         {
@@ -114,27 +113,8 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Services.Search.LuceneSearch
 
         public bool NextResult()
         {
-            current++;
-            if (current < hits.TotalHits)
-            {
-                scoreDoc = hits.ScoreDocs[current];
-                doc = searcher.Doc(scoreDoc.Doc);
-
-                // A hit with the same entry id as the one before is skipped. Because the hits are
-                // sorted by entryid, this collapses both copies of an entry into one row.
-                if (this.GetInt64(1) == _lastEntryId)
-                {
-                    return this.NextResult();
-                }
-                _lastEntryId = this.GetInt64(1);
-
-                return true;
-
-            }
-            else
-            {
-                return false;
-            }
+            // There is only one result set; rows are advanced by Read.
+            return false;
         }
 
         /// <summary>
@@ -449,7 +429,7 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Services.Search.LuceneSearch
             {
                 if (disposing)
                 {
-
+                    Close();
 
                     highlighter = null;
                     scoreDoc = null;
@@ -479,7 +459,7 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Services.Search.LuceneSearch
         /// Joins up to four fragments of at most 75 characters each with " ... ". The text is
         /// HTML-encoded first, and only then are the [b] markers turned into &lt;b&gt; tags, so
         /// that only the highlight markers become markup. The final pattern strips every character
-        /// except word characters, whitespace and . , ! ? &lt; &gt; /.
+        /// except word characters, whitespace and . , ! ? &lt; &gt; / &amp; # ;.
         /// </summary>
         private string GetHighlightedText()
         {
@@ -497,7 +477,7 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Services.Search.LuceneSearch
                         );
                 }
             }
-            return Regex.Replace(string.Join(" ... ", fargments), @"[^\w\d\s\.,!\?\<\>/]", "");
+            return Regex.Replace(string.Join(" ... ", fargments), @"[^\w\d\s\.,!\?\<\>/&#;]", "");
         }
 
         /// <summary>
