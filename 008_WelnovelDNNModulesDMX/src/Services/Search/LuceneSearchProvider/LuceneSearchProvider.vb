@@ -40,6 +40,7 @@ Namespace Services.Search.LuceneSearchProvider
 
     Private ReadOnly Property LuceneBasePath(ByVal PortalId As Integer) As String
       Get
+        Dim _luceneBasePath As String = String.Empty
         If String.IsNullOrEmpty(_luceneBasePath) Then
           ' A failed cache read is ignored, and the path is rebuilt from the pattern below.
           Try
@@ -312,19 +313,19 @@ Namespace Services.Search.LuceneSearchProvider
 
       Select Case SearchTerm.Inclusion
         Case IncludeType.Must
-          Dim substrings As String() = SearchTerm.SearchString.Split(New [Char]() {" "c})
+          Dim substrings As String() = escapedString.Split(New [Char]() {" "c})
           For Each substring As String In substrings
             luceneQuery += (String.Format(" AND contents:{0}", substring))
           Next
           Exit Select
         Case IncludeType.MayBe
-          Dim substrings As String() = SearchTerm.SearchString.Split(New [Char]() {" "c})
+          Dim substrings As String() = escapedString.Split(New [Char]() {" "c})
           For Each substring As String In substrings
             luceneQuery += (String.Format(" OR contents:{0}", substring))
           Next
           Exit Select
         Case IncludeType.MustNot
-          luceneQuery += (String.Format(" AND contents:""{0}""", SearchTerm.SearchString.Trim(""""c)))
+          luceneQuery += (String.Format(" AND contents:""{0}""", QueryParser.Escape(SearchTerm.SearchString.Trim(""""c))))
           Exit Select
         Case IncludeType.Special
           Exit Select
