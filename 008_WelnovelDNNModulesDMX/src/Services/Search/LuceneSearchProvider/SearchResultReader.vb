@@ -104,18 +104,7 @@ Namespace Services.Search.LuceneSearchProvider
         End Property
 
         Public Function NextResult() As Boolean Implements IDataReader.NextResult
-            current += 1
-            If current < hits.totalHits Then
-                scoreDoc = hits.scoreDocs(current)
-                doc = searcher.Doc(scoreDoc.doc)
-                ' Same duplicate skip as Read. It shares current and _lastEntryId with Read.
-                If GetInt64(1) = _lastEntryId Then
-                    Return NextResult()
-                Else
-                    _lastEntryId = GetInt64(1)
-                    Return True
-                End If
-            End If
+            ' There is only one result set; rows are advanced by Read.
             Return False
         End Function
 
@@ -413,9 +402,9 @@ Namespace Services.Search.LuceneSearchProvider
         ' IDisposable
         Protected Overridable Sub Dispose(disposing As Boolean)
             If Not Me.disposedValue Then
-                ' This only drops references. Close is what releases the searcher and reader, so
-                ' call Close before Dispose.
+                ' Close releases the searcher and reader; then the references are dropped.
                 If disposing Then
+                    Close()
                     highlighter = Nothing
                     scoreDoc = Nothing
                     doc = Nothing
