@@ -54,6 +54,7 @@ Partial Public Class LuceneSearchProvider
     ''' </summary>
     Private ReadOnly Property LuceneBasePath(ByVal PortalId As Integer) As String
         Get
+            Dim _luceneBasePath As String = String.Empty
             ' The resolved path is cached under "IndexBasePath" plus the portal id, so later
             ' calls skip the portal lookup.
             If _luceneBasePath = String.Empty Then
