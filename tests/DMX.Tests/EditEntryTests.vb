@@ -52,8 +52,9 @@ Public Class EditEntryTests
         Return form
     End Function
 
-    ' The jQuery uploader's request: the file to API/BlueImp/UploadFile under the upload id, for the folder.
-    Private Sub UploadToTheApi(uploadId As String, fileName As String, content As Byte())
+    ' The jQuery uploader's request: the file to API/BlueImp/UploadFile under the upload id, for the folder;
+    ' a chunk of it names its byte range ("bytes 0-5/12") and the file.
+    Private Sub UploadToTheApi(uploadId As String, fileName As String, content As Byte(), Optional range As String = Nothing)
         Dim token = Guid.NewGuid().ToString("N"), boundary = "----" & token
         Dim head = Encoding.UTF8.GetBytes("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""files[]""; filename=""" & fileName & """" & vbCrLf &
                                           "Content-Type: application/octet-stream" & vbCrLf & vbCrLf)
@@ -63,6 +64,10 @@ Public Class EditEntryTests
                        "collectionId=" & _portal.InboxId, "ModuleId=" & _portal.ModuleId}
             headers(h.Split("="c)(0)) = h.Substring(h.IndexOf("="c) + 1)
         Next
+        If range IsNot Nothing Then
+            headers("Content-Range") = range
+            headers("Content-Disposition") = "attachment; filename=""" & fileName & """"
+        End If
         Dim reply = _portal.Send("POST", "DesktopModules/Welnovel/DMX/API/BlueImp/UploadFile", headers, head.Concat(content).Concat(Encoding.UTF8.GetBytes(vbCrLf & "--" & boundary & "--" & vbCrLf)).ToArray())
         Assert.True(reply.Status = 200 AndAlso reply.Text.Contains(fileName), reply.Text)
     End Sub
@@ -71,6 +76,10 @@ Public Class EditEntryTests
     Private Function UploadedStep(fileName As String, content As Byte()) As String
         Dim uploadId = "upl" & Guid.NewGuid().ToString("N")
         UploadToTheApi(uploadId, fileName, content)
+        Return NextStep(uploadId)
+    End Function
+
+    Private Function NextStep(uploadId As String) As String
         Dim first = _portal.Send("GET", Wizard & _portal.InboxId, _portal.Cookie()).Text
         Dim second = _portal.PostBack(Wizard & _portal.InboxId, first, "Dispatch$EditEntryPB$cmdNext", New Dictionary(Of String, String) From {{"uploadid", uploadId}})
         Assert.True(second.Status = 200 AndAlso second.Text.Contains("ctlCoreMetaData$steTitle"), second.Text)
@@ -119,6 +128,18 @@ Public Class EditEntryTests
         Assert.True(folder.IsCollection)
         Assert.Equal("contents of agenda.txt", _portal.Download(Child(folder.EntryId, "agenda").EntryId, _portal.Admin).Text)
         Assert.Equal("contents of annex/budget.txt", _portal.Download(Child(Child(folder.EntryId, "annex").EntryId, "budget").EntryId, _portal.Admin).Text)
+    End Sub
+
+    ' A file the uploader sends in chunks keeps its bytes when a chunk is sent again (as a resumed upload does).
+    <Fact>
+    Public Sub AFileUploadedInChunksKeepsItsBytesWhenAChunkIsSentAgain()
+        Dim uploadId = "upl" & Guid.NewGuid().ToString("N")
+        For Each range In {"bytes 0-5/12", "bytes 6-11/12", "bytes 6-11/12"}
+            UploadToTheApi(uploadId, "chunks.txt", Encoding.UTF8.GetBytes("first second".Substring(CInt(range.Substring(6, 1)), 6)), range)
+        Next
+        Dim saved = _portal.PostBack(Wizard & _portal.InboxId, NextStep(uploadId), "Dispatch$EditEntryPB$cmdUpdate")
+        Assert.True(saved.Status = 302, saved.Text)
+        Assert.Equal("first second", _portal.Download(Child(_portal.InboxId, "chunks").EntryId, _portal.Admin).Text)
     End Sub
 
     ' A custom attribute of the uploaded file's type shows in the wizard and keeps the value typed.

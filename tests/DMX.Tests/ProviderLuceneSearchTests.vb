@@ -28,13 +28,16 @@ Public Class ProviderLuceneSearchTests
                                                          .OriginalFileName = "doc" & i & ".txt"}, file)
             Next
 
-            Dim found As New List(Of Integer)
-            Using hits As IDataReader = provider.Search(portalId, "s1", New SearchTerm With {.SearchString = "zebra", .Inclusion = IncludeType.Must})
-                While hits.Read()
-                    found.Add(CInt(hits("EntryId")))
-                End While
-            End Using
-            Assert.Equal(New Integer() {701}, found.ToArray())
+            ' A question mark typed after a word is part of the question, not a wildcard.
+            For Each words In {"zebra", "zebra crossing?"}
+                Dim found As New List(Of Integer)
+                Using hits As IDataReader = provider.Search(portalId, "s1", New SearchTerm With {.SearchString = words, .Inclusion = IncludeType.Must})
+                    While hits.Read()
+                        found.Add(CInt(hits("EntryId")))
+                    End While
+                End Using
+                Assert.Equal(New Integer() {701}, found.ToArray())
+            Next
         Finally
             Directory.Delete(folder, True)
         End Try
