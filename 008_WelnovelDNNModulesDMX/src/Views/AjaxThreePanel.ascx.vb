@@ -106,27 +106,27 @@ Namespace Views
             tabRegularSearch.Text = Localization.GetString("tabRegularSearch", LocalResourceFile)
 
             Dim initSizes As String = Localization.GetString("SplitterInitialSizes.Text", LocalResourceFile)
-            Dim initExptions() As String = Nothing
+            Dim nodeList() As String = Nothing
 
             If Query.EntryId < 1 Then
-                ReDim initExptions(0)
-                initExptions(0) = "ent" & RootId.ToString
+                ReDim nodeList(0)
+                nodeList(0) = "ent" & RootId.ToString
                 initSizes = initSizes & "|"
             ElseIf Query.RequestedEntry.EntryType.StartsWith("Collection") Then
-                ReDim initExptions(0)
-                initExptions(0) = "ent" & Query.RequestedEntry.EntryId.ToString
-                initSizes = initSizes & initExptions(0) & "|"
+                ReDim nodeList(0)
+                nodeList(0) = "ent" & Query.RequestedEntry.EntryId.ToString
+                initSizes = initSizes & nodeList(0) & "|"
             Else
-                ReDim initExptions(1)
-                initExptions(0) = "ent" & Query.RequestedEntry.CollectionId.ToString
-                initExptions(1) = "ent" & Query.RequestedEntry.EntryId.ToString
-                initSizes = initSizes & initExptions(0) & "|" & Query.RequestedEntry.EntryId.ToString()
+                ReDim nodeList(1)
+                nodeList(0) = "ent" & Query.RequestedEntry.CollectionId.ToString
+                nodeList(1) = "ent" & Query.RequestedEntry.EntryId.ToString
+                initSizes = initSizes & nodeList(0) & "|" & Query.RequestedEntry.EntryId.ToString()
             End If
             If IsPostBack = False Then
                 hidStuff.Text = initSizes
             End If
 
-            Dim currentReq As New Framework.CurrentRequest(PortalId, Me, User, Locale, False, RequestFixedXml, initExptions)
+            Dim currentReq As New Framework.CurrentRequest(PortalId, Me, User, Locale, False, RequestFixedXml, nodeList)
 
             mnuMain.LoadXml(Common.Globals.XslTransform(UI.MenuController.MenuXsl(Settings.ModuleSettings.Menu, PortalId, ModuleId), XslParams, currentReq.Xml, lclErrorMenu))
             If Settings.ModuleSettings.AdminMenu <> "" Then
@@ -305,10 +305,10 @@ Namespace Views
 #Region "TreeViewInitialization"
 
         Private Sub initTreeView()
-            Dim initStuff As String = hidStuff.Text
+            Dim clientState As String = hidStuff.Text
             Dim selectId As String = ""
-            If initStuff.Contains("|") Then
-                Dim InitArray() As String = initStuff.Split("|")
+            If clientState.Contains("|") Then
+                Dim InitArray() As String = clientState.Split("|")
 
                 If InitArray.Length > 6 Then
                     selectId = InitArray(6)
@@ -319,7 +319,7 @@ Namespace Views
 
         Private Sub initTreeView(ByVal selectedId As String)
 
-            Dim exceptionList As Hashtable = Nothing
+            Dim nodeChain As Hashtable = Nothing
 
             Dim coll As DataView
 
@@ -343,9 +343,9 @@ Namespace Views
             End If
 
             If IsNumeric(selectedId) Or selectedId.StartsWith("ent") Then
-                exceptionList = Common.EntryUtils.GetCollectionNodeChain(PortalId, Integer.Parse(Mid(selectedId, 4)))
+                nodeChain = Common.EntryUtils.GetCollectionNodeChain(PortalId, Integer.Parse(Mid(selectedId, 4)))
             ElseIf selectedId.StartsWith("cat") Then
-                exceptionList = Common.CategoryUtils.GetCategoryNodeChain(PortalId, Integer.Parse(Mid(selectedId, 4)))
+                nodeChain = Common.CategoryUtils.GetCategoryNodeChain(PortalId, Integer.Parse(Mid(selectedId, 4)))
             End If
 
             TreeView1.Nodes.Clear()
@@ -360,7 +360,7 @@ Namespace Views
                     Dim rootnodes As List(Of ComponentArt.Web.UI.TreeViewNode) = contentCtrl.GetRootNodes(PortalSettings, TabId, ModuleId, RootId, Settings.ModuleSettings, User, User.IsDocAdmin)
                     For Each node As ComponentArt.Web.UI.TreeViewNode In rootnodes
                         TreeView1.Nodes.Add(node)
-                        contentCtrl.AddContentsToTreeNode(PortalSettings, TabId, ModuleId, Settings.ModuleSettings, User, User.IsDocAdmin, node.ID, Nothing, node, exceptionList)
+                        contentCtrl.AddContentsToTreeNode(PortalSettings, TabId, ModuleId, Settings.ModuleSettings, User, User.IsDocAdmin, node.ID, Nothing, node, nodeChain)
                     Next
                 End If
             Next
@@ -415,7 +415,7 @@ Namespace Views
                         cb.Save()
 
                     Case "regularsearch"
-                        Dim AScope As Integer = -1
+                        Dim searchFolderId As Integer = -1
                         Dim searchList As New List(Of SearchTerm)
                         Dim SearchTermInput As String
                         Dim searchterm As SearchTerm
@@ -445,7 +445,7 @@ Namespace Views
                         Next
                         If e.Parameters(19) = "folder" Then
                             Try
-                                AScope = CInt(e.Parameters(20).Replace("ent", ""))
+                                searchFolderId = CInt(e.Parameters(20).Replace("ent", ""))
                             Catch
                             End Try
 
@@ -454,7 +454,7 @@ Namespace Views
                         If e.Parameters(17) <> "AND" Then
                             bAND = False
                         End If
-                        Services.Search.SearchController.Search(PortalId, Locale, Services.Search.SearchController.SearchId(), searchList, bAND, AScope, e.Parameters(18) = "false", Not User.IsDocAdmin, False)
+                        Services.Search.SearchController.Search(PortalId, Locale, Services.Search.SearchController.SearchId(), searchList, bAND, searchFolderId, e.Parameters(18) = "false", Not User.IsDocAdmin, False)
                     Case "quicksearch"
                         Dim searchList As New List(Of SearchTerm)
                         Dim words As ListItemCollection = Services.Search.SearchController.SearchTerms(PortalId, Locale)
@@ -481,19 +481,19 @@ Namespace Views
 
                                 Next
                         End Select
-                        Dim AScope As Integer = -1
+                        Dim searchFolderId As Integer = -1
                         If e.Parameters(3) = "folder" Then
                             Try
-                                AScope = CInt(e.Parameters(4).Replace("ent", ""))
-                                If AScope = -2 Then
-                                    AScope = RootId
+                                searchFolderId = CInt(e.Parameters(4).Replace("ent", ""))
+                                If searchFolderId = -2 Then
+                                    searchFolderId = RootId
                                 End If
                             Catch
                             End Try
 
                         End If
 
-                        Services.Search.SearchController.Search(PortalId, Locale, Services.Search.SearchController.SearchId(), searchList, False, AScope, True, Not User.IsDocAdmin, False)
+                        Services.Search.SearchController.Search(PortalId, Locale, Services.Search.SearchController.SearchId(), searchList, False, searchFolderId, True, Not User.IsDocAdmin, False)
                     Case "delete"
                         EntriesController.ChangeDeleteStatus(PortalId, User, ArgsList, EntriesController.DeleteAction.Softdelete)
                     Case "recover"
@@ -582,17 +582,17 @@ Namespace Views
 
         Private Sub ViewCallBack_Callback(ByVal sender As System.Object, ByVal e As ComponentArt.Web.UI.CallBackEventArgs) Handles ViewCallBack.Callback
 
-            Dim x As Integer = Integer.Parse(e.Parameters(0))
-            Dim y As Integer = Integer.Parse(e.Parameters(1))
-            Dim nodeID As Integer
+            Dim width As Integer = Integer.Parse(e.Parameters(0))
+            Dim height As Integer = Integer.Parse(e.Parameters(1))
+            Dim entryId As Integer
             If IsNumeric(e.Parameters(2)) Then
-                nodeID = e.Parameters(2)
+                entryId = e.Parameters(2)
             Else
-                nodeID = Mid(e.Parameters(2), 4)
+                entryId = Mid(e.Parameters(2), 4)
             End If
-            Dim entry As EntryInfo = EntriesController.GetEntry(PortalId, nodeID, System.Threading.Thread.CurrentThread.CurrentCulture.Name, True, True)
+            Dim entry As EntryInfo = EntriesController.GetEntry(PortalId, entryId, System.Threading.Thread.CurrentThread.CurrentCulture.Name, True, True)
 
-            If (Not EntryPermissionController.HasEntryPermission(PortalId, nodeID, DefaultPermissionTypes.VIEW, UserId)) AndAlso (Not User.IsDocAdmin) Then
+            If (Not EntryPermissionController.HasEntryPermission(PortalId, entryId, DefaultPermissionTypes.VIEW, UserId)) AndAlso (Not User.IsDocAdmin) Then
                 Return
             End If
 
@@ -600,9 +600,9 @@ Namespace Views
                 Exit Sub
             End If
 
-            Dim PageId As String = "view"
+            Dim displayMode As String = "view"
             If e.Parameters.Length > 3 Then
-                PageId = e.Parameters(3).ToLower
+                displayMode = e.Parameters(3).ToLower
             End If
 
             Dim View As New ComponentArt.Web.UI.Dialog
@@ -620,7 +620,7 @@ Namespace Views
             Dim hDelta As Integer = UI.Utilities.GetDialogOffsetWidth("ViewDialog")
             Dim vDelta As Integer = UI.Utilities.GetDialogOffsetHeight("ViewDialog")
 
-            Select Case PageId
+            Select Case displayMode
                 Case "view"
 
                     Dim ctrl As String = entry.Extension.ViewControl
@@ -632,14 +632,14 @@ Namespace Views
                             .ModuleConfiguration = ModuleConfiguration
                             .ModuleContext.Configuration = ModuleConfiguration
                             .Entry = entry
-                            .RenderWidth = Math.Min(.PreferredWidth, x - hDelta)
-                            .RenderHeight = Math.Min(.PreferredHeight, y - vDelta)
+                            .RenderWidth = Math.Min(.PreferredWidth, width - hDelta)
+                            .RenderHeight = Math.Min(.PreferredHeight, height - vDelta)
                             .LoadMe()
                         End With
                         View.Content = UI.Utilities.GetDialogContentFrame("ViewDialog", objViewer, AppPath)
 
-                        View.Width = Math.Min(objViewer.PreferredWidth + hDelta, x)
-                        View.Height = Math.Min(objViewer.PreferredHeight + vDelta, y)
+                        View.Width = Math.Min(objViewer.PreferredWidth + hDelta, width)
+                        View.Height = Math.Min(objViewer.PreferredHeight + vDelta, height)
 
                     End If
                 Case "properties"
@@ -651,14 +651,14 @@ Namespace Views
                         .ModuleConfiguration = ModuleConfiguration
                         .ModuleContext.Configuration = ModuleConfiguration
                         .Entry = entry
-                        .RenderWidth = Math.Min(.PreferredWidth, x - hDelta)
-                        .RenderHeight = Math.Min(.PreferredHeight, y - vDelta)
+                        .RenderWidth = Math.Min(.PreferredWidth, width - hDelta)
+                        .RenderHeight = Math.Min(.PreferredHeight, height - vDelta)
                         .LoadMe()
                     End With
                     View.Content = UI.Utilities.GetDialogContentFrame("ViewDialog", objViewer, AppPath)
 
-                    View.Width = Math.Min(objViewer.PreferredWidth + hDelta, x)
-                    View.Height = Math.Min(objViewer.PreferredHeight + vDelta, y)
+                    View.Width = Math.Min(objViewer.PreferredWidth + hDelta, width)
+                    View.Height = Math.Min(objViewer.PreferredHeight + vDelta, height)
 
                 Case Else
                     View.Content = New ComponentArt.Web.UI.DialogContent

@@ -111,31 +111,31 @@ Partial Class AjaxTwoPanel
             ' Field 6 is read back by initTreeView() as the node to select, and field 7 holds an
             ' entry id. Example: entry 42 in collection 7 gives "192|589|439|589|||ent7|42". With
             ' no entry, fields 6 and 7 stay empty.
-            Dim sStuff As String = "192|589|439|589|||"
+            Dim sClientState As String = "192|589|439|589|||"
             Dim sNodeList() As String = Nothing
             ' The node list passed to CurrentRequest has one element for the root or a collection.
             ' For a single entry it has two: the parent collection, then the entry.
             If Query.EntryId < 1 Then
                 ReDim sNodeList(0)
                 sNodeList(0) = "ent" & RootId.ToString
-                sStuff = sStuff & "|"
+                sClientState = sClientState & "|"
             Else
                 If Query.RequestedEntry.EntryType.StartsWith("Collection") Then
                     ReDim sNodeList(0)
                     sNodeList(0) = "ent" & Query.RequestedEntry.EntryId.ToString
-                    sStuff = sStuff & sNodeList(0) & "|"
+                    sClientState = sClientState & sNodeList(0) & "|"
                 Else
                     ReDim sNodeList(1)
                     sNodeList(0) = "ent" & Query.RequestedEntry.CollectionId.ToString
                     sNodeList(1) = "ent" & Query.RequestedEntry.EntryId.ToString
-                    sStuff = sStuff & sNodeList(0) & "|" & Query.RequestedEntry.EntryId.ToString
+                    sClientState = sClientState & sNodeList(0) & "|" & Query.RequestedEntry.EntryId.ToString
                 End If
             End If
 
             ' Only the first load writes this. On postback the posted text is kept, so
             ' initTreeView() with no argument reopens whatever node field 6 now names.
             If Not IsPostBack Then
-                hidStuff.Text = sStuff
+                hidStuff.Text = sClientState
             End If
 
             Dim cr As New CurrentRequest(PortalId, Me, User, Locale, False, RequestFixedXml, sNodeList)
@@ -648,10 +648,10 @@ Partial Class AjaxTwoPanel
     ''' selection is empty.
     ''' </summary>
     Private Sub initTreeView()
-        Dim stuff As String = hidStuff.Text
+        Dim clientState As String = hidStuff.Text
         Dim selectedId As String = ""
-        If stuff.Contains("|") Then
-            Dim words() As String = stuff.Split("|")
+        If clientState.Contains("|") Then
+            Dim words() As String = clientState.Split("|")
             If words.Length > 6 Then selectedId = words(6)
         End If
         initTreeView(selectedId)
