@@ -24,12 +24,12 @@ Public Class ProviderSettings
     ''' changes persist only after UpdateSettings.
     ''' </summary>
     Public Shared Function GetProviderSettings(ByVal PortalId As Integer) As ProviderSettings
-        Dim myS As ProviderSettings = DataCache.GetCache(CacheKey(PortalId))
-        If myS Is Nothing Then
-            myS = New ProviderSettings(PortalId)
-            DataCache.SetCache(CacheKey(PortalId), myS)
+        Dim settings As ProviderSettings = DataCache.GetCache(CacheKey(PortalId))
+        If settings Is Nothing Then
+            settings = New ProviderSettings(PortalId)
+            DataCache.SetCache(CacheKey(PortalId), settings)
         End If
-        Return myS
+        Return settings
     End Function
 
     Public Shared Function CacheKey(ByVal PortalId As Integer) As String

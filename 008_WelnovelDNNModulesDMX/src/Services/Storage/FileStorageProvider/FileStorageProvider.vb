@@ -236,12 +236,12 @@ Public Class FileStorageProvider
     Protected Overrides Function StoreFile(ByVal portalId As Integer, ByVal file As System.IO.Stream, ByVal originalFilename As String) As String
         ' -1 means the source length is unknown because the stream cannot seek. In that case, and
         ' for an empty source, the size check is skipped.
-        Dim nullLength As Long = -1
+        Dim sourceLength As Long = -1
         If file.CanSeek Then
             If file.Position <> 0 Then
                 file.Seek(0, SeekOrigin.Begin)
             End If
-            nullLength = file.Length
+            sourceLength = file.Length
         End If
         Dim settings As Welnovel.DNN.Modules.DMX.Services.Storage.FileStorageProvider.ProviderSettings = ProviderSettings.GetProviderSettings(portalId)
         ' Backslash is the escape character in .NET date formats, so separators are swapped to "_"
@@ -272,7 +272,7 @@ Public Class FileStorageProvider
         Catch
             LoggingController.LogMessage(SimpleLogger.Level.Info, "Could not set attributes")
         End Try
-        If Not IO.File.Exists(strPath & fileName) OrElse (nullLength > 0 And New FileInfo(strPath & fileName).Length <> nullLength) Then
+        If Not IO.File.Exists(strPath & fileName) OrElse (sourceLength > 0 And New FileInfo(strPath & fileName).Length <> sourceLength) Then
             Return ""
         Else
             Return strSubDir & fileName
@@ -284,7 +284,7 @@ Public Class FileStorageProvider
 
         ' The length is read before copying, because the source may be deleted below when moveFile
         ' is set.
-        Dim nullLength As Long = (New FileInfo(filePath)).Length
+        Dim sourceLength As Long = (New FileInfo(filePath)).Length
 
         Dim settings As ProviderSettings = ProviderSettings.GetProviderSettings(portalId)
         Dim strSubDir As String = IIf(settings.SubDirString = "", "", Now.ToString(settings.SubDirString.Replace("\", "_")).Replace("_", "/"))
@@ -309,7 +309,7 @@ Public Class FileStorageProvider
             End Try
         End If
 
-        If Not IO.File.Exists(strPath & fileName) OrElse Not New FileInfo(strPath & fileName).Length = nullLength Then
+        If Not IO.File.Exists(strPath & fileName) OrElse Not New FileInfo(strPath & fileName).Length = sourceLength Then
             Return ""
         Else
             LoggingController.LogMessage(SimpleLogger.Level.Info, "Done with {0}", strSubDir & fileName)
@@ -390,8 +390,8 @@ Public Class FileStorageProvider
     ''' keys.
     ''' </summary>
     Public Overrides Sub ScheduledCleanup(ByVal portalId As Integer)
-        Dim FBP As String = FileBasePath(portalId)
-        CheckFolder(portalId, FBP, FBP)
+        Dim basePath As String = FileBasePath(portalId)
+        CheckFolder(portalId, basePath, basePath)
     End Sub
 
     Public Overrides ReadOnly Property SupportSeeks As Boolean

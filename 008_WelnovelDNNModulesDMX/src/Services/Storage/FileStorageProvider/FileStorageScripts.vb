@@ -24,11 +24,11 @@ Public Class FileStorageScripts
                         ' "File" are touched. An exception on one entry is reported, and the loop
                         ' goes on to the next.
                         If entryInfo.StorageProviderID = 1 AndAlso entryInfo.EntryType.StartsWith("File") Then
-                            Dim twain As String = entryInfo.OriginalFileName
+                            Dim originalFileName As String = entryInfo.OriginalFileName
                             ' Mid is 1-based and LastIndexOf 0-based, so the dot is kept:
                             ' "report.pdf" gives ".pdf". A name without a dot makes Mid throw,
                             ' which is reported as an error for that entry.
-                            Dim extension As String = Mid(twain, twain.LastIndexOf(".") + 1)
+                            Dim extension As String = Mid(originalFileName, originalFileName.LastIndexOf(".") + 1)
                             Dim check As String = entryInfo.Entry
 
                             ' The comparison ignores case, so ".PDF" and ".pdf" count as equal.

@@ -352,11 +352,11 @@ Public Class S3StorageProvider
     ''' <remarks></remarks>
     Public Overrides Function RetrieveDirectLink(ByVal portalId As Integer, ByVal fileKey As String, ByVal fileName As String, ByVal mimeType As String) As String
         Dim s3Config = ProviderSettings.GetProviderSettings(portalId)
-        Dim redirectionMechnism As String = s3Config.RedirectionMechanism
+        Dim redirectionMechanism As String = s3Config.RedirectionMechanism
 
         ' Matching is case-sensitive. Only "NONE" and "SECURE" are recognised, and every other
         ' value gets an unsigned URL.
-        Select Case redirectionMechnism
+        Select Case redirectionMechanism
             Case "NONE"
                 ' An empty string means no direct link is available.
                 Return ""
@@ -509,11 +509,11 @@ Public Class S3StorageProvider
 
                 Dim allPortalItems As New List(Of DmxItem)
 
-                Dim providerList As String = Paths.GetMappedPath(Paths.PathTypes.Scripts) & "_temp_" & Format(Now, "yyyyMMdd") & "_portallist.config"
+                Dim portalListFile As String = Paths.GetMappedPath(Paths.PathTypes.Scripts) & "_temp_" & Format(Now, "yyyyMMdd") & "_portallist.config"
                 ' The database query is limited to entries stored with this provider, looked up by
                 ' its lower-cased name.
                 Dim providerId = ProvidersController.GetProviders(ProvidersController.ProviderType.StorageProvider).Item(Me.ProviderName.ToLower()).ProviderID
-                Using portalListWriter As New StreamWriter(providerList)
+                Using portalListWriter As New StreamWriter(portalListFile)
                     Using dr As IDataReader = DataProvider.Instance().GetEntriesByPortal(portalSettings.PortalId, -1, True, -1, False, False, False, False, False, True, "", "WHERE e.StorageProviderId=" & providerId.ToString, "")
                         While dr.Read()
                             Dim entryId = CType(dr("EntryId"), Integer)
@@ -550,12 +550,12 @@ Public Class S3StorageProvider
                         UI.Utilities.WriteFeedbackFormat(output, 1, True, "{0} (EntryId {1}) is missing from the bucket!", item.Key, item.EntryId)
                         ' FileKey could have been stored beforehand with one of the HttpServerUtility Encoding methods (dmx legacy)
                         ' So we check those one by one
-                        Dim encOrEncPath As String
+                        Dim legacyKey As String
                         ' HttpServerUtility.UrlEncode Method is included here for legacy reasons, you should not be using this for S3 keys, as a slash / will not be encoded.
-                        encOrEncPath = HttpUtility.UrlEncode(item.Key)
+                        legacyKey = HttpUtility.UrlEncode(item.Key)
                         ' If the key has nothing to encode, the encoded form equals the key that
                         ' was just found missing, so this branch is skipped.
-                        If allItems.Contains(encOrEncPath) Then
+                        If allItems.Contains(legacyKey) Then
 
                             ' File keys stored by UploadController now use PathUtils.Instance.FormatFolderPath(directoryName) 
                             ' When they are uploaded. This fact is only matters for migrating extension to a different server and/or
@@ -563,15 +563,15 @@ Public Class S3StorageProvider
                             ' This code corrects FileKeys stored with HttpUtility.UrlEncode to match what PathUtils.Instance.FormatFolderPath(directoryName)
                             ' would have generated.
 
-                            UI.Utilities.WriteFeedbackFormat(output, 1, False, "But it is stored as {0}. So we need to repair this.", encOrEncPath)
+                            UI.Utilities.WriteFeedbackFormat(output, 1, False, "But it is stored as {0}. So we need to repair this.", legacyKey)
                             ' copy to folder name correct with PathUtils.Instance.FormatFolderPath(directoryName)
-                            Dim cpReq As New CopyObjectRequest() With {.DestinationBucket = item.Bucket, .DestinationKey = item.Key, .SourceBucket = item.Bucket, .SourceKey = encOrEncPath}
+                            Dim cpReq As New CopyObjectRequest() With {.DestinationBucket = item.Bucket, .DestinationKey = item.Key, .SourceBucket = item.Bucket, .SourceKey = legacyKey}
                             ' The old object is deleted only after the copy succeeds, so a failed
                             ' copy leaves it in place.
                             Try
                                 service.CopyObject(cpReq)
                                 ' delete old version
-                                Dim delReq As New DeleteObjectRequest() With {.BucketName = item.Bucket, .Key = encOrEncPath}
+                                Dim delReq As New DeleteObjectRequest() With {.BucketName = item.Bucket, .Key = legacyKey}
                                 service.DeleteObject(delReq)
                             Catch ex As Exception
                                 UI.Utilities.WriteSuccessError(output, False)
@@ -583,8 +583,8 @@ Public Class S3StorageProvider
 
                         ' Both the encoded and the decoded form are tried for the same entry, so
                         ' either legacy form is repaired.
-                        encOrEncPath = HttpUtility.UrlDecode(item.Key)
-                        If allItems.Contains(encOrEncPath) Then
+                        legacyKey = HttpUtility.UrlDecode(item.Key)
+                        If allItems.Contains(legacyKey) Then
 
                             ' For version of PacMan Hotfix v9.66 (which we had to revert on Jan 4. 2022)
                             ' FileKeys that were stored with PathUtils.Instance.FormatFolderPath(directoryName) 
@@ -593,13 +593,13 @@ Public Class S3StorageProvider
                             ' turning on WebSiteVirtualRoot setting. Therefore all non-ascii keys should be encoded with HttpUtility.UrlEncode.
                             ' Long story extra short: once you applied hotfix v9.66, you should no longer downgrade AND re-apply it!
 
-                            UI.Utilities.WriteFeedbackFormat(output, 1, False, "But it is stored as {0}. So we need to repair this.", encOrEncPath)
+                            UI.Utilities.WriteFeedbackFormat(output, 1, False, "But it is stored as {0}. So we need to repair this.", legacyKey)
                             ' copy to folder name correct with PathUtils.Instance.FormatFolderPath(directoryName)
-                            Dim cpReq As New CopyObjectRequest() With {.DestinationBucket = item.Bucket, .DestinationKey = item.Key, .SourceBucket = item.Bucket, .SourceKey = encOrEncPath}
+                            Dim cpReq As New CopyObjectRequest() With {.DestinationBucket = item.Bucket, .DestinationKey = item.Key, .SourceBucket = item.Bucket, .SourceKey = legacyKey}
                             Try
                                 service.CopyObject(cpReq)
                                 ' delete old version
-                                Dim delReq As New DeleteObjectRequest() With {.BucketName = item.Bucket, .Key = encOrEncPath}
+                                Dim delReq As New DeleteObjectRequest() With {.BucketName = item.Bucket, .Key = legacyKey}
                                 service.DeleteObject(delReq)
                             Catch ex As Exception
                                 UI.Utilities.WriteSuccessError(output, False)
@@ -653,8 +653,8 @@ Public Class S3StorageProvider
                 If File.Exists(bucketListFile) Then
                     File.Delete(bucketListFile)
                 End If
-                If File.Exists(providerList) Then
-                    File.Delete(providerList)
+                If File.Exists(portalListFile) Then
+                    File.Delete(portalListFile)
                 End If
 
         End Select
