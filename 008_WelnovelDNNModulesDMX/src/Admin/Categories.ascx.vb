@@ -74,11 +74,11 @@ Namespace Admin
                 module1.User = Me.User
                 module1.Query = Me.Query
                 module1.ModuleConfiguration = Me.ModuleConfiguration
-                With DirectCast(module1, DotNetNuke.Entities.Modules.PortalModuleBase)
+                With module1
                     .ModuleContext.Configuration = Me.ModuleConfiguration
                     .ID = IO.Path.GetFileNameWithoutExtension("Categories")
                 End With
-                plhLegacy.Controls.Add(DirectCast(module1, Control))
+                plhLegacy.Controls.Add(module1)
 
                 Exit Sub
             End If
@@ -91,11 +91,11 @@ Namespace Admin
                 module1.User = Me.User
                 module1.Query = Me.Query
                 module1.ModuleConfiguration = Me.ModuleConfiguration
-                With DirectCast(module1, DotNetNuke.Entities.Modules.PortalModuleBase)
+                With module1
                     .ModuleContext.Configuration = Me.ModuleConfiguration
                     .ID = IO.Path.GetFileNameWithoutExtension("Categories")
                 End With
-                plhLegacy.Controls.Add(DirectCast(module1, Control))
+                plhLegacy.Controls.Add(module1)
 
                 Exit Sub
             End If
