@@ -115,9 +115,9 @@ Partial Public Class GetHelp
             .Body = plainText
         End With
 
-        Dim dataAddress As New Attachment(Welnovel.DNN.Modules.DMX.Services.SysInfo.Common.GetReportMapPath)
-        dataAddress.Name = "SysInfo.zip"
-        oMail.Attachments.Add(dataAddress)
+        Dim sysInfoAttachment As New Attachment(Welnovel.DNN.Modules.DMX.Services.SysInfo.Common.GetReportMapPath)
+        sysInfoAttachment.Name = "SysInfo.zip"
+        oMail.Attachments.Add(sysInfoAttachment)
 
         Dim SendResult As String
         SendResult = Welnovel.DNN.Modules.DMX.Services.Notification.NotificationController.SendMail(Me.PortalId, oMail)

@@ -30,8 +30,7 @@ Namespace UI.WebControls
         ''' </summary>
         Public Property ListBoxWidth() As String
             Get
-                Dim colorVal As String = Convert.ToString(ViewState(Me.ClientID & "_ListBoxWidth"))
-                Return colorVal
+                Return Convert.ToString(ViewState(Me.ClientID & "_ListBoxWidth"))
             End Get
             Set(ByVal Value As String)
                 _ListBoxWidth = Value
@@ -40,8 +39,7 @@ Namespace UI.WebControls
 
         Public Property ListBoxHeight() As String
             Get
-                Dim colorVal As String = Convert.ToString(ViewState(Me.ClientID & "_ListBoxHeight"))
-                Return colorVal
+                Return Convert.ToString(ViewState(Me.ClientID & "_ListBoxHeight"))
             End Get
             Set(ByVal Value As String)
                 _ListBoxHeight = Value
@@ -270,13 +268,13 @@ Namespace UI.WebControls
         Implements System.Collections.IComparer.Compare
 
             ' Anything other than a ListItem in the list throws InvalidCastException here.
-            Dim thex As ListItem = CType(x, ListItem)
-            Dim they As ListItem = CType(y, ListItem)
+            Dim xItem As ListItem = CType(x, ListItem)
+            Dim yItem As ListItem = CType(y, ListItem)
 
             ' Compare the list items on Text property
             Dim caseInsensitiveComparer As New CaseInsensitiveComparer
             Return caseInsensitiveComparer.Compare( _
-                thex.Text, they.Text)
+                xItem.Text, yItem.Text)
         End Function 'Compare
 
     End Class 'ListItemComparer
