@@ -97,8 +97,6 @@ Namespace Edits
                     If Query.RequestedEntry.IsCollection Then
                         _showUpload = False
                     End If
-                    Dim attributes = AttributesController.GetAttributeList(PortalId, Query.RequestedEntry.EntryType, Locale)
-                    Dim attributesCount = attributes.Count
                     _showCustom = AttributesController.HasAttributesAvailable(PortalId, Query.RequestedEntry.EntryType, Locale)
                     If Not _newVersion Then _showUpload = False
                 End If
@@ -562,7 +560,7 @@ Namespace Edits
             If _showCategories Then
             End If
 
-            Dim l As New List(Of EntryInfo)
+            Dim savedEntries As New List(Of EntryInfo)
             If operation = "Add" Then
                 ' Each upload becomes its own entry by reusing the same _currentEntry. With one
                 ' file the title and type from the metadata step are kept. With several, each
@@ -590,7 +588,7 @@ Namespace Edits
                         _currentEntry.LastVersionId = -1
                         Dim entryId As Integer = EntriesController.AddEntry(_currentEntry)
                         SearchProvider.Instance(PortalId).AddDocument(_currentEntry)
-                        l.Add(EntriesController.GetEntry(PortalId, _currentEntry.EntryId))
+                        savedEntries.Add(EntriesController.GetEntry(PortalId, _currentEntry.EntryId))
                         _currentEntry.EntryId = entryId
 
 
@@ -624,7 +622,7 @@ Namespace Edits
                 Else
                     Dim entryId As Integer = EntriesController.AddEntry(_currentEntry)
                     SearchProvider.Instance(PortalId).AddDocument(_currentEntry)
-                    l.Add(EntriesController.GetEntry(PortalId, _currentEntry.EntryId))
+                    savedEntries.Add(EntriesController.GetEntry(PortalId, _currentEntry.EntryId))
                     _currentEntry.EntryId = entryId
 
                     Try
@@ -657,10 +655,10 @@ Namespace Edits
                         .StorageProviderID = firstUpload.StorageProviderID
                     End With
                 End If
-                ' Save first, then reload into l for logging, then update the search index and
+                ' Save first, then reload into savedEntries for logging, then update the search index and
                 ' drop old versions.
                 EntriesController.UpdateEntry(_currentEntry)
-                l.Add(EntriesController.GetEntry(PortalId, _currentEntry.EntryId))
+                savedEntries.Add(EntriesController.GetEntry(PortalId, _currentEntry.EntryId))
                 SearchProvider.Instance(PortalId).ModifyDocument(_currentEntry)
                 EntriesController.RemoveOldVersions(_currentEntry)
 
@@ -691,7 +689,7 @@ Namespace Edits
 
             ' Runs for every saved entry, one per upload on a multi-file add. A zip is unpacked
             ' only when the user chose it and the type, compared in lower case, is file.zip.
-            For Each entry As EntryInfo In l
+            For Each entry As EntryInfo In savedEntries
                 LoggingController.Log(PortalSettings.PortalId, entry.EntryId, UserId, operation)
                 If _showCustom Then ctlCustomAttributes.AfterSubmit(entry)
                 If _showPermissions AndAlso ctlPermissions.Unify Then EntryPermissionController.UnifyPermissions(entry, ctlPermissions.CurrentUserId)
