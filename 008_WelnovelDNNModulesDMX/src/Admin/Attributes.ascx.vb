@@ -279,9 +279,9 @@ Namespace Admin
 
                 ' parse entryTypes to list
                 Dim entryTypes = txtEntryTypes.Text.Split(";"c)
-                Dim l = New List(Of String)(entryTypes.Length)
-                l.AddRange(entryTypes)
-                .EntryTypes = l
+                Dim entryTypeList = New List(Of String)(entryTypes.Length)
+                entryTypeList.AddRange(entryTypes)
+                .EntryTypes = entryTypeList
 
             End With
 

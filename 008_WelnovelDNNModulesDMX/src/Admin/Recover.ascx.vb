@@ -123,18 +123,18 @@ Public Class Recover
                                     If tvDocuments.FindNodeById("ent" & s) IsNot Nothing Then
                                         nd = tvDocuments.FindNodeById("ent" & s)
                                     Else
-                                        Dim nd2 As New TreeViewNode
-                                        With nd2
-                                            Dim ei2 = EntriesController.GetEntry(PortalId, Integer.Parse(s))
+                                        Dim newNode As New TreeViewNode
+                                        With newNode
+                                            Dim pathEntry = EntriesController.GetEntry(PortalId, Integer.Parse(s))
                                             .ID = "ent" & s
-                                            .Text = ei2.Title
+                                            .Text = pathEntry.Title
                                             .ShowCheckBox = False
                                             If nd Is Nothing Then
-                                                tvDocuments.Nodes.Add(nd2)
+                                                tvDocuments.Nodes.Add(newNode)
                                             Else
-                                                nd.Nodes.Add(nd2)
+                                                nd.Nodes.Add(newNode)
                                             End If
-                                            nd = nd2
+                                            nd = newNode
                                         End With
                                     End If
                                 End If
@@ -176,10 +176,10 @@ Public Class Recover
     Public Sub RecoverNode(ByRef node As TreeViewNode, ByVal CollectionId As Integer, recoverList As Dictionary(Of Integer, DeletedEntry))
         ' Node IDs carry an "ent" prefix, so Mid from position 4 yields the entry id, e.g.
         ' "ent123" gives 123.
-        Dim ent = Integer.Parse(Mid(node.ID, 4))
+        Dim entryId = Integer.Parse(Mid(node.ID, 4))
 
         If node.ShowCheckBox AndAlso node.Checked Then
-            Dim de = recoverList(ent)
+            Dim de = recoverList(entryId)
             Dim ei As New EntryInfo
             With ei
                 .CollectionId = CollectionId
@@ -213,17 +213,17 @@ Public Class Recover
 
             ' Keep the old id: other deleted entries still point at it as their parent until
             ' relinked below.
-            Dim ent2 = ent
-            ' From here ent is the new id, so the children visited below are restored under the
+            Dim oldEntryId = entryId
+            ' From here entryId is the new id, so the children visited below are restored under the
             ' restored entry.
-            ent = EntriesController.AddEntry(ei)
+            entryId = EntriesController.AddEntry(ei)
 
             'Fix all other config files that have this collection as a parent
             For Each df As DeletedEntry In recoverList.Values
-                If df.CollectionId = ent2 Then
-                    df.Xml.SelectSingleNode("entry/collectionid").InnerText = ent.ToString
+                If df.CollectionId = oldEntryId Then
+                    df.Xml.SelectSingleNode("entry/collectionid").InnerText = entryId.ToString
                     df.Xml.Save(df.GraveyardFile & ".config")
-                    df.CollectionId = ent
+                    df.CollectionId = entryId
                 End If
             Next
 
@@ -239,7 +239,7 @@ Public Class Recover
         ' Children of unchecked or non-checkbox nodes get this node's own id as their parent. For
         ' an ancestor that still exists, that is its live entry id.
         For Each n As TreeViewNode In node.Nodes
-            Call RecoverNode(n, ent, recoverList)
+            Call RecoverNode(n, entryId, recoverList)
         Next
 
     End Sub
