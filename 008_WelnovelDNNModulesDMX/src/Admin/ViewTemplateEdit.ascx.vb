@@ -336,9 +336,9 @@ Partial Public Class ViewTemplateEdit
             If Fullpath Then
                 list.Add(f)
             Else
-                Dim base As String
-                base = Mid(f, basepath.Length + 1)
-                list.Add(base)
+                Dim relativePath As String
+                relativePath = Mid(f, basepath.Length + 1)
+                list.Add(relativePath)
             End If
 
         Next

@@ -239,7 +239,6 @@ Partial Public Class Mail
 
         'Get Roles
         If Settings.PortalSettings.MailLinkShowRoles Then
-            Dim rolesController As New RoleController
             For Each li As System.Web.UI.WebControls.ListItem In chkRoles.Items
                 If li.Selected Then
                     For Each userForRole As UserInfo In DotNetNuke.Framework.ServiceLocator(Of DotNetNuke.Security.Roles.IRoleController, DotNetNuke.Security.Roles.RoleController).Instance.GetUsersByRole(PortalId, li.Text)
@@ -256,8 +255,8 @@ Partial Public Class Mail
             Dim selectedUserId As Integer
             Dim selectedUser As UserInfo
 
-            For Each email As ListItem In lbUsers.Items
-                selectedUserId = Integer.Parse(email.Value)
+            For Each userItem As ListItem In lbUsers.Items
+                selectedUserId = Integer.Parse(userItem.Value)
                 selectedUser = UserController.GetUserById(PortalId, selectedUserId)
                 If Not selectedUser Is Nothing And Not docMailer.Addressees.Contains(selectedUser) Then
                     docMailer.Addressees.Add(selectedUser)
@@ -267,8 +266,8 @@ Partial Public Class Mail
 
         'Add Free addresses
         If Settings.PortalSettings.MailLinkShowFree Then
-            Dim allFrom() As String = txtTo.Text.Replace(vbCrLf, ";").Replace(",", ";").Split(";"c)
-            For Each strAddress As String In allFrom
+            Dim toAddresses() As String = txtTo.Text.Replace(vbCrLf, ";").Replace(",", ";").Split(";"c)
+            For Each strAddress As String In toAddresses
                 If Not strAddress.Trim = "" Then
                     docMailer.AddEmailAddress(strAddress)
                 End If

@@ -151,11 +151,11 @@ Namespace Controls
       EntryToUpdate.Remarks = lteRemarks.DefaultText
       EntryToUpdate.RemarksLocalizations = lteRemarks.GetLocalizedTexts
       EntryToUpdate.EntryType = ddEntryType.SelectedValue
-      Dim tmp2 As Integer
+      Dim versionsToKeep As Integer
       ' A blank or non-numeric value leaves the entry's VersionsToKeep unchanged.
       If txtVersionsToKeep.Text.Trim <> "" Then
-        If Integer.TryParse(txtVersionsToKeep.Text.Trim, tmp2) Then
-          EntryToUpdate.VersionsToKeep = tmp2
+        If Integer.TryParse(txtVersionsToKeep.Text.Trim, versionsToKeep) Then
+          EntryToUpdate.VersionsToKeep = versionsToKeep
         End If
       End If
 
