@@ -85,7 +85,7 @@ Namespace Controls.Admin
 
             Dim TemplateEntry As New EntryInfo
             With TemplateEntry
-                .Author = CType(User, DotNetNuke.Entities.Users.UserInfo).DisplayName
+                .Author = User.DisplayName
                 .CollectionId = ImportCollectionID
                 .Deleted = False
                 .IsApproved = True

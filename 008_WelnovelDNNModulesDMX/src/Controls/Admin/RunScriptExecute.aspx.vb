@@ -63,7 +63,7 @@ Public Class RunScriptExecute
             If node.InnerText.ToLower = "admin" Then
                 check = User.IsInGodMode
             ElseIf node.InnerText.ToLower = "host" Then
-                check = CType(User, UserInfo).IsSuperUser
+                check = User.IsSuperUser
             Else
                 Dim perm As String = node.InnerText
                 ' Any other permission name is matched in upper case, and god mode also passes.
