@@ -190,9 +190,9 @@ Namespace Admin
                 ' Uses the values now in the form, not the saved record. Splitting on ";" gives an
                 ' empty entry for empty text or a trailing ";", so the reparse call then runs with
                 ' "".
-                Dim t As String = ddTypes.SelectedValue & "." & txtType.Text
+                Dim extensionKey As String = ddTypes.SelectedValue & "." & txtType.Text
                 For Each ext As String In txtExtensions.Text.Trim.Split(";"c)
-                        DataProvider.Instance().ReparseDMXFileTypes(PortalId, t, ext)
+                        DataProvider.Instance().ReparseDMXFileTypes(PortalId, extensionKey, ext)
                 Next
 
         End Sub
@@ -275,11 +275,11 @@ Namespace Admin
 
                 For Each strFile In IO.Directory.GetFiles(Request.MapPath(ApplicationPath & "/" & strRoot), "*.ascx")
                         strFile = strRoot.Replace("\"c, "/"c) & "/" & Path.GetFileName(strFile)
-                        Dim e As String = strFile
+                        Dim controlPath As String = strFile
                         ' Drops the 15-character "desktopmodules/" prefix, so
                         ' "DesktopModules/DMX/View.ascx" gets the value "DMX/View.ascx".
-                        If e.ToLower.StartsWith("desktopmodules/") Then e = Mid(e, 16)
-                        ddControls.Items.Add(New ListItem(strFile, e))
+                        If controlPath.ToLower.StartsWith("desktopmodules/") Then controlPath = Mid(controlPath, 16)
+                        ddControls.Items.Add(New ListItem(strFile, controlPath))
                 Next
 
         End Sub
