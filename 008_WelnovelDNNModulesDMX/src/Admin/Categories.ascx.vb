@@ -231,7 +231,7 @@ Namespace Admin
         ''' which is why CategoryId is written as a string.
         ''' </summary>
         Private Function GetTempCategory(node As TreeViewNode) As Entities.Categories.CategoryInfo
-            Dim jsonData As String = CType(node, NavigationNode).Value
+            Dim jsonData As String = node.Value
             Dim categoryIdString As String = ""
             Dim categoryNameLocalizations As New LocalizedText
 

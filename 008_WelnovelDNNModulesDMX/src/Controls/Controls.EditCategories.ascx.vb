@@ -57,7 +57,7 @@ Partial Public Class EditCategories
         Dim categoryView As New DataView(Categories, "ParentId = " + Math.Max(RootId, 0).ToString, "ViewOrder, CategoryName", DataViewRowState.CurrentRows)
 
         For Each row As DataRowView In categoryView
-            Dim rootnode As New ComponentArt.Web.UI.TreeViewNode
+            Dim rootnode As ComponentArt.Web.UI.TreeViewNode
             rootnode = CreateNode(CType(row("CategoryId"), Integer), row("CategoryName").ToString, "", "DMXRootTreeNode")
             ' "Cat" + id must match the "checker_p_Cat" request key read in UpdateNodeRecursive.
             rootnode.ID = "Cat" + CType(row("CategoryId"), String).Trim()
