@@ -61,7 +61,7 @@ Namespace Admin
 
 		End Sub
 
-		Private Sub dgAttributes_EditCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs) Handles dgExtensions.EditCommand
+		Private Sub dgExtensions_EditCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs) Handles dgExtensions.EditCommand
 
 			Dim id As String = CStr(e.CommandArgument)
 			' The id has the form "addon:key". The text before the first colon is dropped, and the
