@@ -66,7 +66,6 @@ Partial Public Class Settings
 	Private Sub cmdTest_Click( sender As Object,  e As EventArgs) Handles cmdTest.Click
     Try
       Dim service As IAmazonS3 = GetService()
-      Dim buckets As New List(Of S3Bucket)
 
 
       Dim response As ListBucketsResponse
@@ -76,18 +75,18 @@ Partial Public Class Settings
 
       ' The test only proceeds if the trimmed name exactly matches a bucket listed for these
       ' credentials. Otherwise no message is written and lblResponse keeps its previous text.
-      Dim HasBucket As S3Bucket = response.Buckets.Find(Function(x) x.BucketName = txtBucketName.Text.Trim)
-      If HasBucket IsNot Nothing Then
-        Dim request1 As New PutObjectRequest
-        request1.BucketName = txtBucketName.Text.Trim
+      Dim testBucket As S3Bucket = response.Buckets.Find(Function(x) x.BucketName = txtBucketName.Text.Trim)
+      If testBucket IsNot Nothing Then
+        Dim putRequest As New PutObjectRequest
+        putRequest.BucketName = txtBucketName.Text.Trim
         ' Writes and then deletes an object under this fixed key, so any existing object with that
         ' key in the bucket is overwritten and then removed.
-        request1.Key = "DMX_Test"
-        request1.ContentBody = "Testing this from DMX"
+        putRequest.Key = "DMX_Test"
+        putRequest.ContentBody = "Testing this from DMX"
         ' Uses the checkbox as currently posted, so the unsaved chunk-encoding choice is what gets
         ' tested.
-        request1.UseChunkEncoding = chkUseChunkEncoding.Checked
-        service.PutObject(request1)
+        putRequest.UseChunkEncoding = chkUseChunkEncoding.Checked
+        service.PutObject(putRequest)
         Dim deleteRequest As New DeleteObjectRequest
         deleteRequest.BucketName = txtBucketName.Text.Trim
         deleteRequest.Key = "DMX_Test"
