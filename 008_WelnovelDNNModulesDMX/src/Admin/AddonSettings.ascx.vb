@@ -37,7 +37,6 @@ Partial Public Class AddonSettings
     ''' </summary>
     Private Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Init
         Dim objExtensions As DataView = Framework.ExtensionController.GetExtensions(PortalId, UserId)
-        Dim objSettings As New Hashtable
         ' Only option add-ons the current user can run and that are not private get a tab.
         objExtensions.RowFilter = "ExtensionKey LIKE 'Options.*' AND CanExecute AND IsPrivate=0"
         If objExtensions.Count = 0 Then

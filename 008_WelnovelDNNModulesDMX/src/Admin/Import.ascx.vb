@@ -86,14 +86,14 @@ Namespace Admin
             ' NoAccess message. This only happens if Exists has not already succeeded.
             Try
                 'Test for read permissions
-                Dim fi As New DirectoryInfo(txtDirectory.Text)
-                If fi.Exists Then
+                Dim importFolder As New DirectoryInfo(txtDirectory.Text)
+                If importFolder.Exists Then
                     message = String.Format(Localization.GetString("CanRead", LocalResourceFile), txtDirectory.Text) & "<br />"
                     accessGranted = True
 
                     ' An empty folder still counts as readable and only adds a notice. Subfolders
                     ' count as content.
-                    If fi.GetFiles().Length = 0 AndAlso fi.GetDirectories().Length = 0 Then
+                    If importFolder.GetFiles().Length = 0 AndAlso importFolder.GetDirectories().Length = 0 Then
                         message &= Localization.GetString("NoFiles", LocalResourceFile)
                     End If
                 End If

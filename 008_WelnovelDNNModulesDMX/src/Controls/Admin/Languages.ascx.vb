@@ -130,9 +130,9 @@ Namespace Controls.Admin
                 cmdDownload.Enabled = False
                 trLanguagePacks.Visible = False
                 ddLocale.Enabled = False
-                Dim grid As New ComponentArt.Web.UI.CallBackContent
-                grid.Controls.Add(New LiteralControl(String.Format("<pre>{0}</pre>", Common.Globals.ReadFile(ReportFile).Replace(vbCrLf, "<br />"))))
-                cbFeedBack.Content = grid
+                Dim feedbackContent As New ComponentArt.Web.UI.CallBackContent
+                feedbackContent.Controls.Add(New LiteralControl(String.Format("<pre>{0}</pre>", Common.Globals.ReadFile(ReportFile).Replace(vbCrLf, "<br />"))))
+                cbFeedBack.Content = feedbackContent
                 ' The list is written before the thread starts.
                 Using tw As New StreamWriter(InstallList, False)
                     For Each download As String In downloads
