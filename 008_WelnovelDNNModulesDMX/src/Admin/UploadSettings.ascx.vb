@@ -57,12 +57,12 @@ Namespace Admin
                 ' Creates the provider only to ask for its settings control path. A name missing
                 ' from _providers throws, and the Catch leaves the panel without provider
                 ' settings.
-                Dim ProviderClass As String = (DirectCast(CreateObject(_providers(_providerName).Provider, _providerName), Services.Upload.UploadProvider)).SettingsControl
+                Dim settingsControlPath As String = (DirectCast(CreateObject(_providers(_providerName).Provider, _providerName), Services.Upload.UploadProvider)).SettingsControl
 
                 ' An empty path means the provider has no settings of its own.
-                If Not ProviderClass = "" Then
+                If Not settingsControlPath = "" Then
 
-                    _settingsCtl = DirectCast(LoadControl(ProviderClass), ModuleSettingsBase)
+                    _settingsCtl = DirectCast(LoadControl(settingsControlPath), ModuleSettingsBase)
                     With _settingsCtl
                         .ModuleConfiguration = ModuleConfiguration
                         .ModuleContext.Configuration = ModuleConfiguration
