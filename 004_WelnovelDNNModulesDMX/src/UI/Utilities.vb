@@ -248,7 +248,7 @@ Namespace UI
         ''' <remarks></remarks>
         Public Shared Function GetDialogWidth(ByVal ResourceName As String, ByVal InsideWidth As Integer, _
          ByVal ScreenWidth As Integer) As Unit
-            Dim width As Integer = CType(InsideWidth, Integer)
+            Dim width As Integer = InsideWidth
             Dim strWidth As String
 
             strWidth = DotNetNuke.Services.Localization.Localization.GetString(ResourceName + ".WidthOffset", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources")
@@ -260,7 +260,7 @@ Namespace UI
 
                 width = width + Integer.Parse(strWidth)
             End If
-            Return Unit.Pixel(CType(width, Integer))
+            Return Unit.Pixel(width)
         End Function
 
         ''' <summary>
@@ -270,7 +270,7 @@ Namespace UI
         ''' <remarks></remarks>
         Public Shared Function GetDialogHeight(ByVal ResourceName As String, ByVal InsideHeight As Integer, _
          ByVal ScreenHeight As Integer) As Unit
-            Dim height As Integer = CType(InsideHeight, Integer)
+            Dim height As Integer = InsideHeight
             Dim strHeight As String
 
             strHeight = DotNetNuke.Services.Localization.Localization.GetString(ResourceName + ".HeightOffset", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources")
@@ -280,7 +280,7 @@ Namespace UI
                 height = height + Integer.Parse(strHeight)
             End If
 
-            Return Unit.Pixel(CType(height, Integer))
+            Return Unit.Pixel(height)
         End Function
 
         ''' <summary>

@@ -191,7 +191,7 @@ Namespace Entities.Categories
                 prevCatId = catRow("CategoryId")
             Next
 
-            Return CategoriesController.GetCategory(CInt(prevCatId), Me.PortalId, "")
+            Return CategoriesController.GetCategory(prevCatId, Me.PortalId, "")
         End Function
 
         Public Function GetNextSibling() As CategoryInfo
@@ -208,7 +208,7 @@ Namespace Entities.Categories
                 End If
             Next
 
-            Return CategoriesController.GetCategory(CInt(nextCatId), Me.PortalId, "")
+            Return CategoriesController.GetCategory(nextCatId, Me.PortalId, "")
         End Function
 
         Public Sub MoveUp()

@@ -157,7 +157,7 @@ Namespace Security.ApplicationPermissions
                 reader.ReadToFollowing(ElementName)
             End If
             If (reader.NodeType = System.Xml.XmlNodeType.Element) Then
-                Return CType(reader.ReadElementContentAsString(), String)
+                Return reader.ReadElementContentAsString()
             Else
                 Return ""
             End If

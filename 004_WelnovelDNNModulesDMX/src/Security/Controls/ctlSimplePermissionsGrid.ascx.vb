@@ -300,7 +300,7 @@ Partial Public Class SimplePermissionsGrid
         Dim newSimplePermissions As Permissions.SimplePermissionCollection
         Dim index As Integer
         Dim objPermission As Permissions.SimplePermissionInfo
-        Dim permissionID As Integer = CType(permission, DotNetNuke.Security.Permissions.PermissionInfo).PermissionID
+        Dim permissionID As Integer = permission.PermissionID
         newSimplePermissions = New Permissions.SimplePermissionCollection
 
         ' The collection is rebuilt. Entries for this permission and role are collapsed to one

@@ -430,7 +430,7 @@ Namespace Security.Permissions
                 ' A non-matching element in the list throws InvalidCastException before anything
                 ' after it is added.
                 Dim o As PermissionPermissionInfo = CType(PermissionPermissions(index), PermissionPermissionInfo)
-                Add(CType(o, PermissionInfo))
+                Add(o)
             Next
         End Sub
         Public Sub New()
@@ -554,7 +554,7 @@ Namespace Security.Permissions
                 .RoleId = RoleId
                 .UserId = UserId
             End With
-            Add(CType(ep, PermissionInfo))
+            Add(ep)
         End Sub
 #End Region
 
