@@ -358,12 +358,11 @@ Namespace Framework
         End Function
 
         Public Shared Function RoleIdStringToRoles(ByVal PortalId As Integer, ByVal RoleIdString As String) As String
-            Dim objRoleIdString As String = RoleIdString
             Dim roleString As String = ""
 
             ' Example: "5;-1" gives "<name of role 5>;-1;"; the output always ends with ";". An
             ' empty or non-numeric part makes CInt throw.
-            Dim roleids() As String = objRoleIdString.Trim(";"c).Split(";"c)
+            Dim roleids() As String = RoleIdString.Trim(";"c).Split(";"c)
 
             For Each roleId As String In roleids
                 roleString = roleString & RoleIdToRole(PortalId, CInt(roleId)) & ";"

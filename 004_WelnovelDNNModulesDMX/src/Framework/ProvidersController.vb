@@ -67,9 +67,7 @@ Public Class ProvidersController
 
     Public Shared Function AddProvider(ByVal objProvider As ProviderInfo) As Integer
 
-        Dim objResult As Integer
-        objResult = Data.DataProvider.Instance().AddProvider(objProvider.Provider, objProvider.ProviderName, objProvider.ProviderType)
-        Return objResult
+        Return Data.DataProvider.Instance().AddProvider(objProvider.Provider, objProvider.ProviderName, objProvider.ProviderType)
 
     End Function
 

@@ -32,8 +32,7 @@ Namespace Entities.Categories
         Public Shared Function GetCategory(CategoryId As Integer, PortalId As Integer, Locale As [String]) As CategoryInfo
             ' Id 0 returns an in-memory root without querying the data provider. Any other id
             ' returns Nothing when no row is found.
-            Dim objCategory = If(CategoryId = 0, New CategoryInfo(0, PortalId, "Categories", 0, 0), FillCategoryInfo(DataProvider.Instance().GetCategory(CategoryId, Locale)))
-            Return objCategory
+            Return If(CategoryId = 0, New CategoryInfo(0, PortalId, "Categories", 0, 0), FillCategoryInfo(DataProvider.Instance().GetCategory(CategoryId, Locale)))
         End Function
 
         Public Shared Function AddCategory(objCategory As CategoryInfo) As Integer
