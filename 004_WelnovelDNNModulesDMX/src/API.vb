@@ -24,7 +24,7 @@ Public Class API
                                            ByVal useOriginalFilename As Boolean) As Entries.EntryInfo
 
         If useOriginalFilename Then
-            Return Entries.EntriesController.GetEntryByOriginalFilename(portalId, -10, entryId, fileName, locale, True, True)
+            Return Entries.EntriesController.GetEntryByOriginalFilename(portalId, Common.Globals.glbUserNothing, entryId, fileName, locale, True, True)
         Else
             Return Entries.EntriesController.GetEntryByTitle(portalId, entryId, fileName, locale, True, True)
         End If

@@ -862,7 +862,7 @@ Public Class SqlDataProvider
     End Function
 
     Public Overrides Function GetAllPortalCollections(PortalId As Integer, Locale As String) As IDataReader
-        Return SqlHelper.ExecuteReader(ConnectionString, DatabaseOwner & ObjectQualifier & "DMX_GetAllPortalCollections", New Object() {PortalId, -10, Locale})
+        Return SqlHelper.ExecuteReader(ConnectionString, DatabaseOwner & ObjectQualifier & "DMX_GetAllPortalCollections", New Object() {PortalId, Common.Globals.glbUserNothing, Locale})
     End Function
 
     Public Overrides Function GetAllPortalCollections(PortalId As Integer, UserId As Integer, Locale As String) As IDataReader
@@ -886,7 +886,7 @@ Public Class SqlDataProvider
     End Function
 
     Public Overrides Function GetEntryByTitle(PortalId As Integer, Title As String, Locale As String) As IDataReader
-        Return SqlHelper.ExecuteReader(ConnectionString, DatabaseOwner & ObjectQualifier & "DMX_GetEntryByTitle", New Object() {PortalId, -10, Title, Locale})
+        Return SqlHelper.ExecuteReader(ConnectionString, DatabaseOwner & ObjectQualifier & "DMX_GetEntryByTitle", New Object() {PortalId, Common.Globals.glbUserNothing, Title, Locale})
     End Function
 
     Public Overrides Function GetEntryByTitle(PortalId As Integer, UserId As Integer, Title As String, Locale As String) As IDataReader

@@ -278,7 +278,7 @@ Namespace Framework
                             ToPermission.RoleId = RoleToRoleId(PortalId, ToPermission.RoleName)
                             If ToPermission.RoleId = -1 Then RemovePermission = True
                         End If
-                        If ToPermission.UserId > -10 Then
+                        If ToPermission.UserId > Common.Globals.glbUserNothing Then
                             ToPermission.UserId = UserToUserId(PortalId, ToPermission.Username)
                             If ToPermission.UserId = -1 Then RemovePermission = True
                         End If

@@ -148,7 +148,7 @@ Public Class ExtensionController
             udExtensions = DotNetNuke.Common.Globals.ConvertDataReaderToDataTable(rCommand)
 
             ' clear security
-            If UserId = -10 Then
+            If UserId = Common.Globals.glbUserNothing Then
                 udExtensions.Columns.Add("CanExecute", GetType(Boolean), "True")
             Else
                 udExtensions.Columns.Add("CanExecute", GetType(Boolean), SecurityController.GetRoleFilter(PortalId, UserId, "AccessRights"))

@@ -544,7 +544,7 @@ Namespace Entities.Entries
 		''' </summary>
 		Public Shared Function GetEntryByTitle(PortalId As Integer, CollectionId As Integer, Title As String, Locale As String, IncludePermissions As Boolean, IncludeAttributes As Boolean) As EntryInfo
 
-			Using dr As System.Data.IDataReader = DataProvider.Instance().GetEntryByTitleInCollection(PortalId, -10, CollectionId, Title, Locale)
+			Using dr As System.Data.IDataReader = DataProvider.Instance().GetEntryByTitleInCollection(PortalId, Common.Globals.glbUserNothing, CollectionId, Title, Locale)
 
 				If dr.Read Then
 

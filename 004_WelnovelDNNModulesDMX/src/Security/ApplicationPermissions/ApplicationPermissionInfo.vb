@@ -62,8 +62,8 @@ Public Class ApplicationPermissionInfo
         Private _PortalId As Integer = -1
         Private _Expires As DateTime
         Private _PermissionId As Integer = -1
-        Private _RoleId As Integer = -4
-        Private _UserId As Integer = -10
+        Private _RoleId As Integer = Common.Globals.glbRoleNothing
+        Private _UserId As Integer = Common.Globals.glbUserNothing
 
 #End Region
 

@@ -308,7 +308,7 @@ Namespace Security.Controls
                 objApplicationPermission.RoleName = roleName
                 objApplicationPermission.AllowAccess = allowAccess
                 ' Role entries are stored with user id -10 and an empty display name.
-                objApplicationPermission.UserId = -10
+                objApplicationPermission.UserId = Common.Globals.glbUserNothing
                 objApplicationPermission.DisplayName = Null.NullString
 
                 _applicationPermissions.Add(objApplicationPermission)
@@ -346,7 +346,7 @@ Namespace Security.Controls
                 objApplicationPermission.PermissionKey = permission.PermissionKey
                 objApplicationPermission.PortalId = PortalId
                 objApplicationPermission.ResourceFile = permission.ResourceFile
-                objApplicationPermission.RoleId = -4
+                objApplicationPermission.RoleId = Common.Globals.glbRoleNothing
                 objApplicationPermission.RoleName = Null.NullString
                 objApplicationPermission.AllowAccess = allowAccess
                 objApplicationPermission.UserId = userId

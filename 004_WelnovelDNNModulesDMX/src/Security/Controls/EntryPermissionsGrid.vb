@@ -345,7 +345,7 @@ Public Class EntryPermissionsGrid
         Protected Overrides Function GetUsers() As ArrayList
             Dim EntryUsers As ArrayList = New ArrayList
             For Each perm As EntryPermissionInfo In _entryPermissions
-                If perm.UserId <> -10 Then
+                If perm.UserId <> Common.Globals.glbUserNothing Then
                     Dim addUser As Boolean = False
 
                     For Each entryUser As UserInfo In EntryUsers
@@ -476,7 +476,7 @@ Public Class EntryPermissionsGrid
                 objEntryPermission.AllowAccess = allowAccess
                 ' -10 marks this as a role row; GetUsers relies on it to leave role rows out of
                 ' the user list.
-                objEntryPermission.UserId = -10
+                objEntryPermission.UserId = Common.Globals.glbUserNothing
                 objEntryPermission.DisplayName = Null.NullString
                 _entryPermissions.Add(objEntryPermission)
             End If
@@ -505,7 +505,7 @@ Public Class EntryPermissionsGrid
                 objEntryPermission.PortalId = permission.PortalId
                 objEntryPermission.ResourceFile = permission.ResourceFile
                 objEntryPermission.EntryId = Me.EntryID
-                objEntryPermission.RoleId = -4
+                objEntryPermission.RoleId = Common.Globals.glbRoleNothing
                 objEntryPermission.RoleName = Null.NullString
                 objEntryPermission.AllowAccess = allowAccess
                 objEntryPermission.UserId = userId
@@ -539,7 +539,7 @@ Public Class EntryPermissionsGrid
                     objEntryPermission.PortalId = permission.PortalId
                     objEntryPermission.ResourceFile = permission.ResourceFile
                     objEntryPermission.EntryId = Me.EntryID
-                    objEntryPermission.RoleId = -4
+                    objEntryPermission.RoleId = Common.Globals.glbRoleNothing
                     objEntryPermission.RoleName = Null.NullString
 
                     If permission.PermissionKey = DefaultPermissionTypes.VIEW Then

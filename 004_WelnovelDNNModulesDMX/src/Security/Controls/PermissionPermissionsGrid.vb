@@ -304,7 +304,7 @@ Namespace Security.Controls
                 objPermissionPermission.RoleName = roleName
                 objPermissionPermission.AllowAccess = allowAccess
                 ' New role entries get user id -10 and an empty display name.
-                objPermissionPermission.UserId = -10
+                objPermissionPermission.UserId = Common.Globals.glbUserNothing
                 objPermissionPermission.DisplayName = Null.NullString
 
                 _permissionPermissions.Add(objPermissionPermission)
@@ -341,7 +341,7 @@ Namespace Security.Controls
                 objPermissionPermission.PermissionKey = permission.PermissionKey
                 objPermissionPermission.PortalId = PortalId
                 objPermissionPermission.ResourceFile = permission.ResourceFile
-                objPermissionPermission.RoleId = -4
+                objPermissionPermission.RoleId = Common.Globals.glbRoleNothing
                 objPermissionPermission.RoleName = Null.NullString
                 objPermissionPermission.AllowAccess = allowAccess
                 objPermissionPermission.UserId = userId

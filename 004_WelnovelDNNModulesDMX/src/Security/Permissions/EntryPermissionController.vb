@@ -38,7 +38,7 @@ Namespace Security.Permissions
                     ' a username match is only counted on user rows. VB Or/And evaluate both
                     ' sides, so the current user is always fetched.
                     If objEntryPermission.PermissionKey = PermissionKey _
-                    AndAlso (DotNetNuke.Security.PortalSecurity.IsInRoles(objEntryPermission.RoleName) Or DotNetNuke.Framework.ServiceLocator(Of DotNetNuke.Entities.Users.IUserController, DotNetNuke.Entities.Users.UserController).Instance.GetCurrentUserInfo.Username = objEntryPermission.Username And objEntryPermission.UserId <> -10) _
+                    AndAlso (DotNetNuke.Security.PortalSecurity.IsInRoles(objEntryPermission.RoleName) Or DotNetNuke.Framework.ServiceLocator(Of DotNetNuke.Entities.Users.IUserController, DotNetNuke.Entities.Users.UserController).Instance.GetCurrentUserInfo.Username = objEntryPermission.Username And objEntryPermission.UserId <> Common.Globals.glbUserNothing) _
                     AndAlso (objEntryPermission.Expires > Now Or objEntryPermission.Expires = Date.MinValue) Then
                         hasPerm = True
                         Exit For
@@ -58,7 +58,7 @@ Namespace Security.Permissions
                     ' Same rule as the overload above, but checked against the given user instead
                     ' of the current request.
                     If objEntryPermission.PermissionKey = PermissionKey _
-                     AndAlso (User.IsInRole(objEntryPermission.RoleName) Or User.Username = objEntryPermission.Username And objEntryPermission.UserId <> -10) _
+                     AndAlso (User.IsInRole(objEntryPermission.RoleName) Or User.Username = objEntryPermission.Username And objEntryPermission.UserId <> Common.Globals.glbUserNothing) _
                      AndAlso (objEntryPermission.Expires > Now Or objEntryPermission.Expires = Date.MinValue) Then
                         hasPerm = True
                         Exit For
@@ -131,7 +131,7 @@ Namespace Security.Permissions
             ' throws before anything is written.
             Dim PermissionId As Integer = PermissionsController.GetPermission(PermissionKey, PortalId).PermissionId
             ' Written as allowed, with Null.NullDate as expiry.
-            DataProvider.Instance().AddEntryPermission(PortalId, True, EntryId, Null.NullDate, PermissionId, -4, UserId)
+            DataProvider.Instance().AddEntryPermission(PortalId, True, EntryId, Null.NullDate, PermissionId, Common.Globals.glbRoleNothing, UserId)
         End Sub
         Public Shared Sub AddRolePermission(PortalId As Integer, _
                                             EntryId As Integer, _
@@ -140,7 +140,7 @@ Namespace Security.Permissions
             Dim PermissionId As Integer = PermissionsController.GetPermission(PermissionKey, PortalId).PermissionId
             ' The user slot gets -10, the same value the role rows in GetRootCollectionPermissions
             ' use.
-            DataProvider.Instance().AddEntryPermission(PortalId, True, EntryId, Null.NullDate, PermissionId, RoleId, -10)
+            DataProvider.Instance().AddEntryPermission(PortalId, True, EntryId, Null.NullDate, PermissionId, RoleId, Common.Globals.glbUserNothing)
         End Sub
         Public Shared Sub UpdateEntryPermissions(entry As EntryInfo)
             DataProvider.Instance().SetEntryPermissions(entry.PortalId, entry.EntryId, entry.Permissions)
@@ -362,7 +362,7 @@ Namespace Security.Permissions
                 objEntryPermission.RoleId = AdminRoleId
                 ' -10 in the user slot marks this as a role row, so HasEntryPermission never
                 ' matches it by username.
-                objEntryPermission.UserId = -10
+                objEntryPermission.UserId = Common.Globals.glbUserNothing
                 col.Add(objEntryPermission)
 
                 'Give all user view permissions
@@ -374,7 +374,7 @@ Namespace Security.Permissions
                         objEntryPermission1.PermissionKey = objPermission.PermissionKey
                         objEntryPermission1.PortalId = PortalId
                         objEntryPermission1.RoleId = -1 'Get all users
-                        objEntryPermission1.UserId = -10
+                        objEntryPermission1.UserId = Common.Globals.glbUserNothing
                         col.Add(objEntryPermission1)
                     End If
                 End If
@@ -388,7 +388,7 @@ Namespace Security.Permissions
         Public Shared Sub UnifyPermissions(PortalId As Integer, _
                                            EntryId As Integer)
             ' Without a user, -10 is passed as UserId.
-            DataProvider.Instance().UnifyPermissions(PortalId, EntryId, -10)
+            DataProvider.Instance().UnifyPermissions(PortalId, EntryId, Common.Globals.glbUserNothing)
         End Sub
         Public Shared Sub UnifyPermissions(PortalId As Integer, _
                                            EntryId As Integer, _

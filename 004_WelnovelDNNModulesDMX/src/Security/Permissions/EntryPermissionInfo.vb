@@ -132,7 +132,7 @@ Namespace Security.Permissions
         ''' <returns></returns>
         ''' <remarks></remarks>
         <DataMember>
-        Public Property RoleId() As Integer = -4
+        Public Property RoleId() As Integer = Common.Globals.glbRoleNothing
 
         ''' <summary>
         ''' Gets and sets the UserId
@@ -141,7 +141,7 @@ Namespace Security.Permissions
         ''' <returns></returns>
         ''' <remarks></remarks>
         <DataMember>
-        Public Property UserId() As Integer = -10
+        Public Property UserId() As Integer = Common.Globals.glbUserNothing
 
         <DataMember>
         Public Property Username() As String = ""
@@ -163,12 +163,12 @@ Namespace Security.Permissions
             ' These assignments run after the property initializers and override them. A new
             ' record starts with AllowAccess False, and EntryId becomes Null.NullInteger instead
             ' of -1.
-            _RoleId = -4
+            _RoleId = Common.Globals.glbRoleNothing
             _AllowAccess = False
             _RoleName = Null.NullString
             ' The defaults -4 and -10 are below every id the collection treats as a role (> -1) or
             ' user (> -1), so an unset id is never read as either.
-            _UserId = -10
+            _UserId = Common.Globals.glbUserNothing
             _Username = Null.NullString
             _DisplayName = Null.NullString
         End Sub
@@ -179,10 +179,10 @@ Namespace Security.Permissions
         ''' </summary>
         Public Sub New(pi As PermissionInfo)
             _EntryId = Null.NullInteger
-            _RoleId = -4
+            _RoleId = Common.Globals.glbRoleNothing
             _AllowAccess = False
             _RoleName = Null.NullString
-            _UserId = -10
+            _UserId = Common.Globals.glbUserNothing
             _Username = Null.NullString
             _DisplayName = Null.NullString
             ' Expires is not taken from pi and keeps its default Date value.

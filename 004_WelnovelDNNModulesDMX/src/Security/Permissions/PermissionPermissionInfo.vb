@@ -288,10 +288,10 @@ Namespace Security.Permissions
         Public Sub New()
             ' Both constructors start from the same role, user and name defaults. Expires stays at
             ' DateTime.MinValue until set.
-            _RoleId = -4
+            _RoleId = Common.Globals.glbRoleNothing
             _AllowAccess = False
             _RoleName = Null.NullString
-            _UserId = -10
+            _UserId = Common.Globals.glbUserNothing
             _Username = Null.NullString
             _DisplayName = Null.NullString
 
@@ -303,10 +303,10 @@ Namespace Security.Permissions
         ''' </summary>
         ''' -----------------------------------------------------------------------------
         Public Sub New(ByVal pi As PermissionInfo)
-            _RoleId = -4
+            _RoleId = Common.Globals.glbRoleNothing
             _AllowAccess = False
             _RoleName = Null.NullString
-            _UserId = -10
+            _UserId = Common.Globals.glbUserNothing
             _Username = Null.NullString
             _DisplayName = Null.NullString
 
