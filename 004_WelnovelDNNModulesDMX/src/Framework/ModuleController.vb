@@ -267,12 +267,12 @@ Public Class ModuleController
 										' The old setting is a semicolon-separated list of role
 										' ids. Empty or non-numeric items are skipped, and a
 										' failure for one role does not stop the others.
-										Dim SockPuppetRoles = Common.Globals.GetAString(dr("SettingValue")).Split(";"c)
-										For Each roleName As String In SockPuppetRoles
-											If Not roleName = "" AndAlso IsNumeric(roleName) Then
+										Dim WebDAVRoleIds = Common.Globals.GetAString(dr("SettingValue")).Split(";"c)
+										For Each roleId As String In WebDAVRoleIds
+											If Not roleId = "" AndAlso IsNumeric(roleId) Then
 												Dim roleNumber As Integer
 												Try
-													roleNumber = Integer.Parse(roleName)
+													roleNumber = Integer.Parse(roleId)
 													Dim ApplPermInfo As New Security.ApplicationPermissions.ApplicationPermissionInfo() With {.PermissionId = WebDAVPermission.PermissionId, .RoleId = roleNumber}
 													Security.ApplicationPermissions.ApplicationPermissionsController.SetApplicationPermission(ApplPermInfo)
 												Catch ex As Exception
