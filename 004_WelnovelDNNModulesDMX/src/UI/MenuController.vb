@@ -307,9 +307,9 @@ Public Class MenuController
                 Dim includeXsl As New XmlDocument()
                 ' Each remaining include must exist and be well-formed XML, or the rewrite throws.
                 includeXsl.Load(HttpContext.Current.Server.MapPath(path))
-                Dim nsm2 As New XmlNamespaceManager(includeXsl.NameTable)
-                nsm2.AddNamespace("xsl", "http://www.w3.org/1999/XSL/Transform")
-                For Each subnode As XmlNode In includeXsl.SelectNodes("xsl:stylesheet/xsl:template", nsm2)
+                Dim includeNsm As New XmlNamespaceManager(includeXsl.NameTable)
+                includeNsm.AddNamespace("xsl", "http://www.w3.org/1999/XSL/Transform")
+                For Each subnode As XmlNode In includeXsl.SelectNodes("xsl:stylesheet/xsl:template", includeNsm)
 
                     If subnode.Attributes("name") IsNot Nothing Then
                         included.Add(subnode.Attributes("name").InnerText, href)

@@ -220,9 +220,9 @@ Namespace Services.Mail
         ''' Only the DataMember properties are written.
         ''' </summary>
         Public Sub WriteJSON(ByRef s As Stream)
-            Dim ser1 As New DataContractJsonSerializer(GetType(DirectAccessKeyInfo))
+            Dim serializer As New DataContractJsonSerializer(GetType(DirectAccessKeyInfo))
             ' Serialize this object to the stream.
-            ser1.WriteObject(s, Me)
+            serializer.WriteObject(s, Me)
         End Sub
 #End Region
 

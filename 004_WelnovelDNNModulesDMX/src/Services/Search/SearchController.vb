@@ -126,7 +126,7 @@ Namespace Services.Search
                 End If
             Next
 
-            Dim searchTerms2 As New List(Of SearchTerm)
+            Dim databaseTerms As New List(Of SearchTerm)
 
             For Each st As SearchTerm In sterms
                 ' "contents" is the only field answered by the full-text search provider, one term
@@ -135,15 +135,15 @@ Namespace Services.Search
                 If st.Field = "contents" Then
                     Data.DataProvider.Instance().SearchAddResults(PortalId, SearchId, SearchProvider.Instance(PortalId).Search(PortalId, SearchId, st))
                 Else
-                    searchTerms2.Add(st)
+                    databaseTerms.Add(st)
                 End If
             Next
 
             ' This runs after each batch of result writes, before LimitSearch.
             Data.DataProvider.Instance().SearchResultsClean(SearchId)
 
-            If searchTerms2.Count > 0 Then
-                Data.DataProvider.Instance().Search(PortalId, Locale, SearchId, searchTerms2, InclusiveJoin)
+            If databaseTerms.Count > 0 Then
+                Data.DataProvider.Instance().Search(PortalId, Locale, SearchId, databaseTerms, InclusiveJoin)
                 Data.DataProvider.Instance().SearchResultsClean(SearchId)
             End If
 
