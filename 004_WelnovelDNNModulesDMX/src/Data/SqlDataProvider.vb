@@ -1824,9 +1824,9 @@ Public Class SqlDataProvider
     Public Function GetEntryBaseSql(PortalId As Integer, IncludeExtension As Boolean, IncludeRemarks As Boolean, IncludeAttributes As Boolean, IncludePermission As Boolean, IncludeSubscription As Boolean, ExtraFields As String) As String
         Dim sql As String = ""
         If IncludeSubscription Then
-            Dim ExtraFields2 As String = ", CAST (CASE WHEN UserSubs.EntryId > -1 THEN 1 ELSE 0 END AS BIT) AS Subscribed"
-            ExtraFields2 &= ", CAST (CASE WHEN UserSubs.LastAccess < e.LastModified THEN 1 ELSE 0 END AS BIT) AS Changed"
-            sql = GetEntryBaseSql(PortalId, IncludeExtension, IncludeRemarks, IncludeAttributes, ExtraFields2 & ExtraFields)
+            Dim SubscriptionFields As String = ", CAST (CASE WHEN UserSubs.EntryId > -1 THEN 1 ELSE 0 END AS BIT) AS Subscribed"
+            SubscriptionFields &= ", CAST (CASE WHEN UserSubs.LastAccess < e.LastModified THEN 1 ELSE 0 END AS BIT) AS Changed"
+            sql = GetEntryBaseSql(PortalId, IncludeExtension, IncludeRemarks, IncludeAttributes, SubscriptionFields & ExtraFields)
             sql &= " LEFT JOIN {databaseOwner}{objectQualifier}DMX_Subscriptions UserSubs ON UserSubs.UserId=@UserId AND UserSubs.EntryId=e.EntryId"
         Else
             sql = GetEntryBaseSql(PortalId, IncludeExtension, IncludeRemarks, IncludeAttributes, ExtraFields)

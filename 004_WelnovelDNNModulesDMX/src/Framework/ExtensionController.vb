@@ -249,12 +249,12 @@ Public Class ExtensionController
 
         Dim aDetailedTypes As String() = sType.Split(".")
         Dim sCheck As String
-        Dim sL As String = ""
+        Dim typePrefix As String = ""
         Dim sCriteria As String = "EntryTypes IS NULL"
 
         For Each sCheck In aDetailedTypes
-            sL = sL & CStr(IIf(sL = "", "", ".")) & sCheck
-            sCriteria = sCriteria & " OR ';'+EntryTypes+';' LIKE '%;" & sL.Replace("'", "''") & ";%'"
+            typePrefix = typePrefix & CStr(IIf(typePrefix = "", "", ".")) & sCheck
+            sCriteria = sCriteria & " OR ';'+EntryTypes+';' LIKE '%;" & typePrefix.Replace("'", "''") & ";%'"
         Next
 
         Return "(" & sCriteria & ")"

@@ -666,15 +666,15 @@ Namespace Entities.Entries
             RemarksLocalizations.ReadXml(xEntry.SelectSingleNode("RemarksLocalizations"))
 
             'permissions
-            Dim xo As New EntryPermissionCollection
+            Dim importedPermissions As New EntryPermissionCollection
             ' Role ids differ between portals, so permissions are matched by role name and given
             ' the target portal's RoleId. Permissions with no role name, or with a role the portal
             ' lacks, are dropped.
-            xo.ReadXml(xEntry.SelectSingleNode("Permissions"))
+            importedPermissions.ReadXml(xEntry.SelectSingleNode("Permissions"))
             Permissions = New EntryPermissionCollection
 
             Dim roles = Security.SecurityController.PortalRolesLookupDictionary(PortalId)
-            For Each p As EntryPermissionInfo In xo
+            For Each p As EntryPermissionInfo In importedPermissions
                 p.PortalId = PortalId
                 If p.RoleName <> "" AndAlso roles.ContainsKey(p.RoleName) Then
                     p.RoleId = roles(p.RoleName)

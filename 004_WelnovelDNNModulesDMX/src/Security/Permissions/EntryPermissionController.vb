@@ -368,14 +368,14 @@ Namespace Security.Permissions
                 'Give all user view permissions
                 If objPermission.PermissionKey = DefaultPermissionTypes.VIEW Then
                     If IncludeAllUsersView Then
-                        Dim objEntryPermission1 As New EntryPermissionInfo(objPermission)
-                        objEntryPermission1.AllowAccess = True
-                        objEntryPermission1.PermissionId = objPermission.PermissionId
-                        objEntryPermission1.PermissionKey = objPermission.PermissionKey
-                        objEntryPermission1.PortalId = PortalId
-                        objEntryPermission1.RoleId = -1 'Get all users
-                        objEntryPermission1.UserId = Common.Globals.glbUserNothing
-                        col.Add(objEntryPermission1)
+                        Dim objAllUsersViewPermission As New EntryPermissionInfo(objPermission)
+                        objAllUsersViewPermission.AllowAccess = True
+                        objAllUsersViewPermission.PermissionId = objPermission.PermissionId
+                        objAllUsersViewPermission.PermissionKey = objPermission.PermissionKey
+                        objAllUsersViewPermission.PortalId = PortalId
+                        objAllUsersViewPermission.RoleId = -1 'Get all users
+                        objAllUsersViewPermission.UserId = Common.Globals.glbUserNothing
+                        col.Add(objAllUsersViewPermission)
                     End If
                 End If
             Next
