@@ -1890,11 +1890,11 @@ Public Class SqlDataProvider
         If Not IncludeDeleted Then
             sql &= " AND e.Deleted=0"
         End If
-        Dim CPath As String = ""
+        Dim CollectionPath As String = ""
         If CollectionId > 0 Then
             Using entry As IDataReader = GetEntry(CollectionId, "")
                 If entry.Read Then
-                    CPath = entry("Path")
+                    CollectionPath = entry("Path")
                     sql &= " AND e.Path LIKE @Path+'%'"
                 End If
             End Using
@@ -1907,8 +1907,8 @@ Public Class SqlDataProvider
                 sql &= " ORDER BY " & Sort
             End If
         End If
-        If CPath <> "" Then
-            Return ExecuteSQL(sql, GetInputParameter("PortalId", PortalId), GetInputParameter("CategoryId", CategoryId), GetInputParameter("UserId", UserId), GetInputParameter("Locale", Locale), GetInputParameter("Path", CPath))
+        If CollectionPath <> "" Then
+            Return ExecuteSQL(sql, GetInputParameter("PortalId", PortalId), GetInputParameter("CategoryId", CategoryId), GetInputParameter("UserId", UserId), GetInputParameter("Locale", Locale), GetInputParameter("Path", CollectionPath))
         Else
             Return ExecuteSQL(sql, GetInputParameter("PortalId", PortalId), GetInputParameter("CategoryId", CategoryId), GetInputParameter("UserId", UserId), GetInputParameter("Locale", Locale))
         End If

@@ -117,9 +117,9 @@ Public Class Maintenance
                         files.Add(file)
                     End If
                 Next
-                Dim fx As String = String.Concat(HostLogFolder, "/Archive/")
-                If Not Directory.Exists(fx) Then Directory.CreateDirectory(fx)
-                Compression.AddFilesToZip(String.Concat(fx, ThresholdDate.ToString("yyyy-MM"), ".resources"), files, True)
+                Dim archiveFolder As String = String.Concat(HostLogFolder, "/Archive/")
+                If Not Directory.Exists(archiveFolder) Then Directory.CreateDirectory(archiveFolder)
+                Compression.AddFilesToZip(String.Concat(archiveFolder, ThresholdDate.ToString("yyyy-MM"), ".resources"), files, True)
 
                 ' First day of last month. A run in March archives portal logs created before 1
                 ' February, so last month's logs stay until the next month.
@@ -134,9 +134,9 @@ Public Class Maintenance
                                 files.Add(fi.FullName)
                             End If
                         Next
-                        fx = Path.Combine(di.FullName, "Archive")
-                        If Not Directory.Exists(fx) Then Directory.CreateDirectory(fx)
-                        Compression.AddFilesToZip(String.Concat(fx, "/", ThresholdDate.ToString("yyyy-MM"), ".resources"), files, True)
+                        archiveFolder = Path.Combine(di.FullName, "Archive")
+                        If Not Directory.Exists(archiveFolder) Then Directory.CreateDirectory(archiveFolder)
+                        Compression.AddFilesToZip(String.Concat(archiveFolder, "/", ThresholdDate.ToString("yyyy-MM"), ".resources"), files, True)
                     Catch ex As Exception
                         msg.AppendLine(String.Format("Error occurred cleaning log files in portal {0:d}: {1}, {2}", p.PortalID, ex.Message, ex.StackTrace))
                     End Try

@@ -191,18 +191,18 @@ Namespace Services.Notification
         ''' returns the empty Date, so callers must treat a year below 2008 as "never harvested".
         ''' </summary>
         Public Shared Function GetLastHarvestTime() As Date
-            Dim E_Date As Date
+            Dim lastHarvestTime As Date
             Using dr As IDataReader = DataProvider.Instance().GetHostSetting(LastHarvestSettingName)
                 If dr IsNot Nothing Then
                     While dr.Read
                         ' Only the first row is read.
-                        E_Date = CDate(Globals.DateDeserialize(CType(dr("SettingValue"), String)))
+                        lastHarvestTime = CDate(Globals.DateDeserialize(CType(dr("SettingValue"), String)))
                         Exit While
                     End While
                 End If
             End Using
             'If no harvest has been done yet, set harvest time to now
-            If E_Date = Nothing Then
+            If lastHarvestTime = Nothing Then
                 Try
                     DataProvider.Instance().AddHostSetting(LastHarvestSettingName, Globals.DateSerialize(Now))
                 Catch ex As Exception
@@ -210,7 +210,7 @@ Namespace Services.Notification
                     DataProvider.Instance().UpdateHostSetting(LastHarvestSettingName, Globals.DateSerialize(Now))
                 End Try
             End If
-            Return E_Date
+            Return lastHarvestTime
         End Function
 
         Public Shared Sub SetNewHarvestTime(newTime As Date)

@@ -29,12 +29,12 @@ Public Class IFilterController
             Return False
         End If
         Dim Info As New FileInfo(FilePath)
-        Dim Len As Long = Info.Length
+        Dim fileLength As Long = Info.Length
         Dim bytes() As Byte
-        Using stream2 As FileStream = New FileStream(FilePath, FileMode.Open, FileAccess.Read)
-            Using fileReader As BinaryReader = New BinaryReader(stream2)
+        Using stream As FileStream = New FileStream(FilePath, FileMode.Open, FileAccess.Read)
+            Using fileReader As BinaryReader = New BinaryReader(stream)
                 ' Files of 2 GiB or more overflow CInt here.
-                bytes = fileReader.ReadBytes(CInt(Len))
+                bytes = fileReader.ReadBytes(CInt(fileLength))
             End Using
         End Using
         Dim ip As IntPtr
