@@ -437,35 +437,35 @@ Namespace Entities.Entries
 			UpdateEntry(MainEntry)
 
 			'Swap EntryAttributes and Logs (now Mixed then)
-			Dim oEntryAttribCol As New ArrayList
+			Dim swappedItems As New ArrayList
 
 			For Each TmpEntryAttribute As EntryAttributeInfo In EntryAttributesController.GetEntryAttributesByEntry(EntryId, "")
 				TmpEntryAttribute.EntryId = OldVersionId
-				oEntryAttribCol.Add(TmpEntryAttribute)
+				swappedItems.Add(TmpEntryAttribute)
 			Next
 			For Each TmpEntryAttribute As EntryAttributeInfo In EntryAttributesController.GetEntryAttributesByEntry(OldVersionId, "")
 				TmpEntryAttribute.EntryId = EntryId
-				oEntryAttribCol.Add(TmpEntryAttribute)
+				swappedItems.Add(TmpEntryAttribute)
 			Next
 
 			'Update the new items in DB
-			For Each TmpEntryAttribute As EntryAttributeInfo In oEntryAttribCol
+			For Each TmpEntryAttribute As EntryAttributeInfo In swappedItems
 				EntryAttributesController.UpdateEntryAttribute(TmpEntryAttribute)
 			Next
 
 			'Swap Logs
-			oEntryAttribCol = New ArrayList
+			swappedItems = New ArrayList
 			For Each TmpLogInfo As LogInfo In LogsController.GetLogsByEntry(EntryId, -1)
 				TmpLogInfo.EntryId = OldVersionId
-				oEntryAttribCol.Add(TmpLogInfo)
+				swappedItems.Add(TmpLogInfo)
 			Next
 			For Each TmpLogInfo As LogInfo In LogsController.GetLogsByEntry(OldVersionId, -1)
 				TmpLogInfo.EntryId = EntryId
-				oEntryAttribCol.Add(TmpLogInfo)
+				swappedItems.Add(TmpLogInfo)
 			Next
 
 			'Update the new items in DB
-			For Each TmpLogInfo As LogInfo In oEntryAttribCol
+			For Each TmpLogInfo As LogInfo In swappedItems
 				LogsController.UpdateLog(TmpLogInfo)
 			Next
 
