@@ -189,8 +189,8 @@ Public Class Compression
             If File.Exists(zipFilePath) Then
                 File.Move(zipFilePath, zipFilePath & ".tmp")
                 Using z = New ZipArchive(File.Create(zipFilePath), ZipArchiveMode.Create)
-                    Using y = New ZipArchive(File.OpenRead(zipFilePath & ".tmp"), ZipArchiveMode.Read)
-                        For Each ze In y.Entries
+                    Using oldZip = New ZipArchive(File.OpenRead(zipFilePath & ".tmp"), ZipArchiveMode.Read)
+                        For Each ze In oldZip.Entries
                             If Not files.Contains(ze.FullName) Then
                                 Dim zeOut As ZipArchiveEntry = z.CreateEntry(ze.FullName)
                                 Using zeStream As Stream = zeOut.Open
