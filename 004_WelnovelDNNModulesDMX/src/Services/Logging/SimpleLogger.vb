@@ -61,7 +61,7 @@ Public Class SimpleLogger
         Me._bAppend = bAppend
         Me._debugMode = bDebugMode
         ' 48 = Error + Fatal (16 + 32). Debug mode enables every level.
-        If _debugMode Then Me._levels = 65535 Else Me._levels = 48
+        If _debugMode Then Me._levels = Level.All Else Me._levels = 48
     End Sub
 
 
