@@ -862,7 +862,7 @@ Public Class SqlDataProvider
     End Function
 
     Public Overrides Function GetAllPortalCollections(PortalId As Integer, Locale As String) As IDataReader
-        Return SqlHelper.ExecuteReader(ConnectionString, DatabaseOwner & ObjectQualifier & "DMX_GetAllPortalCollections", New Object() {PortalId, -10, Locale})
+        Return SqlHelper.ExecuteReader(ConnectionString, DatabaseOwner & ObjectQualifier & "DMX_GetAllPortalCollections", New Object() {PortalId, Common.Globals.glbUserNothing, Locale})
     End Function
 
     Public Overrides Function GetAllPortalCollections(PortalId As Integer, UserId As Integer, Locale As String) As IDataReader
@@ -886,7 +886,7 @@ Public Class SqlDataProvider
     End Function
 
     Public Overrides Function GetEntryByTitle(PortalId As Integer, Title As String, Locale As String) As IDataReader
-        Return SqlHelper.ExecuteReader(ConnectionString, DatabaseOwner & ObjectQualifier & "DMX_GetEntryByTitle", New Object() {PortalId, -10, Title, Locale})
+        Return SqlHelper.ExecuteReader(ConnectionString, DatabaseOwner & ObjectQualifier & "DMX_GetEntryByTitle", New Object() {PortalId, Common.Globals.glbUserNothing, Title, Locale})
     End Function
 
     Public Overrides Function GetEntryByTitle(PortalId As Integer, UserId As Integer, Title As String, Locale As String) As IDataReader
@@ -1824,9 +1824,9 @@ Public Class SqlDataProvider
     Public Function GetEntryBaseSql(PortalId As Integer, IncludeExtension As Boolean, IncludeRemarks As Boolean, IncludeAttributes As Boolean, IncludePermission As Boolean, IncludeSubscription As Boolean, ExtraFields As String) As String
         Dim sql As String = ""
         If IncludeSubscription Then
-            Dim ExtraFields2 As String = ", CAST (CASE WHEN UserSubs.EntryId > -1 THEN 1 ELSE 0 END AS BIT) AS Subscribed"
-            ExtraFields2 &= ", CAST (CASE WHEN UserSubs.LastAccess < e.LastModified THEN 1 ELSE 0 END AS BIT) AS Changed"
-            sql = GetEntryBaseSql(PortalId, IncludeExtension, IncludeRemarks, IncludeAttributes, ExtraFields2 & ExtraFields)
+            Dim SubscriptionFields As String = ", CAST (CASE WHEN UserSubs.EntryId > -1 THEN 1 ELSE 0 END AS BIT) AS Subscribed"
+            SubscriptionFields &= ", CAST (CASE WHEN UserSubs.LastAccess < e.LastModified THEN 1 ELSE 0 END AS BIT) AS Changed"
+            sql = GetEntryBaseSql(PortalId, IncludeExtension, IncludeRemarks, IncludeAttributes, SubscriptionFields & ExtraFields)
             sql &= " LEFT JOIN {databaseOwner}{objectQualifier}DMX_Subscriptions UserSubs ON UserSubs.UserId=@UserId AND UserSubs.EntryId=e.EntryId"
         Else
             sql = GetEntryBaseSql(PortalId, IncludeExtension, IncludeRemarks, IncludeAttributes, ExtraFields)
@@ -1890,11 +1890,11 @@ Public Class SqlDataProvider
         If Not IncludeDeleted Then
             sql &= " AND e.Deleted=0"
         End If
-        Dim CPath As String = ""
+        Dim CollectionPath As String = ""
         If CollectionId > 0 Then
             Using entry As IDataReader = GetEntry(CollectionId, "")
                 If entry.Read Then
-                    CPath = entry("Path")
+                    CollectionPath = entry("Path")
                     sql &= " AND e.Path LIKE @Path+'%'"
                 End If
             End Using
@@ -1907,8 +1907,8 @@ Public Class SqlDataProvider
                 sql &= " ORDER BY " & Sort
             End If
         End If
-        If CPath <> "" Then
-            Return ExecuteSQL(sql, GetInputParameter("PortalId", PortalId), GetInputParameter("CategoryId", CategoryId), GetInputParameter("UserId", UserId), GetInputParameter("Locale", Locale), GetInputParameter("Path", CPath))
+        If CollectionPath <> "" Then
+            Return ExecuteSQL(sql, GetInputParameter("PortalId", PortalId), GetInputParameter("CategoryId", CategoryId), GetInputParameter("UserId", UserId), GetInputParameter("Locale", Locale), GetInputParameter("Path", CollectionPath))
         Else
             Return ExecuteSQL(sql, GetInputParameter("PortalId", PortalId), GetInputParameter("CategoryId", CategoryId), GetInputParameter("UserId", UserId), GetInputParameter("Locale", Locale))
         End If

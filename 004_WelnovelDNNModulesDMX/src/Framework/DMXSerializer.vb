@@ -278,7 +278,7 @@ Namespace Framework
                             ToPermission.RoleId = RoleToRoleId(PortalId, ToPermission.RoleName)
                             If ToPermission.RoleId = -1 Then RemovePermission = True
                         End If
-                        If ToPermission.UserId > -10 Then
+                        If ToPermission.UserId > Common.Globals.glbUserNothing Then
                             ToPermission.UserId = UserToUserId(PortalId, ToPermission.Username)
                             If ToPermission.UserId = -1 Then RemovePermission = True
                         End If
@@ -358,12 +358,11 @@ Namespace Framework
         End Function
 
         Public Shared Function RoleIdStringToRoles(ByVal PortalId As Integer, ByVal RoleIdString As String) As String
-            Dim objRoleIdString As String = RoleIdString
             Dim roleString As String = ""
 
             ' Example: "5;-1" gives "<name of role 5>;-1;"; the output always ends with ";". An
             ' empty or non-numeric part makes CInt throw.
-            Dim roleids() As String = objRoleIdString.Trim(";"c).Split(";"c)
+            Dim roleids() As String = RoleIdString.Trim(";"c).Split(";"c)
 
             For Each roleId As String In roleids
                 roleString = roleString & RoleIdToRole(PortalId, CInt(roleId)) & ";"

@@ -148,7 +148,7 @@ Public Class ExtensionController
             udExtensions = DotNetNuke.Common.Globals.ConvertDataReaderToDataTable(rCommand)
 
             ' clear security
-            If UserId = -10 Then
+            If UserId = Common.Globals.glbUserNothing Then
                 udExtensions.Columns.Add("CanExecute", GetType(Boolean), "True")
             Else
                 udExtensions.Columns.Add("CanExecute", GetType(Boolean), SecurityController.GetRoleFilter(PortalId, UserId, "AccessRights"))
@@ -249,12 +249,12 @@ Public Class ExtensionController
 
         Dim aDetailedTypes As String() = sType.Split(".")
         Dim sCheck As String
-        Dim sL As String = ""
+        Dim typePrefix As String = ""
         Dim sCriteria As String = "EntryTypes IS NULL"
 
         For Each sCheck In aDetailedTypes
-            sL = sL & CStr(IIf(sL = "", "", ".")) & sCheck
-            sCriteria = sCriteria & " OR ';'+EntryTypes+';' LIKE '%;" & sL.Replace("'", "''") & ";%'"
+            typePrefix = typePrefix & CStr(IIf(typePrefix = "", "", ".")) & sCheck
+            sCriteria = sCriteria & " OR ';'+EntryTypes+';' LIKE '%;" & typePrefix.Replace("'", "''") & ";%'"
         Next
 
         Return "(" & sCriteria & ")"
