@@ -217,7 +217,7 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
                         ' With hard delete on, a deleted file is removed and replaced by a fresh
                         ' entry instead of being revived with its old history.
                         If item.Deleted AndAlso Common.Settings.PortalSettings.GetPortalSettings(Entry.PortalId).WebDavHardDelete Then
-                            item.Entry.HardDelete(CType(Nothing, Security.DMXUser))
+                            item.Entry.HardDelete(Nothing)
                             resource = New DavResourceItem(NewEntry(name), Me)
                         Else
                             resource = item

@@ -37,7 +37,7 @@ Friend Class DavItem
         Get
             LicenseController.CheckLicense()
             If Entry.EntryId = 0 Then
-                Return (CType(New DMXUser, DMXUser)).IsDocAdmin
+                Return (New DMXUser).IsDocAdmin
             Else
                 Return Entry.CanAdd(UserId)
             End If
@@ -48,7 +48,7 @@ Friend Class DavItem
         Get
             LicenseController.CheckLicense()
             If Entry.EntryId = 0 Then
-                Return (CType(New DMXUser, DMXUser)).IsDocAdmin
+                Return (New DMXUser).IsDocAdmin
             Else
                 Return Entry.CanEdit(UserId)
             End If
