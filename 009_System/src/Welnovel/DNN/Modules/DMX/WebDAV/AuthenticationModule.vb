@@ -98,14 +98,14 @@ Public Class AuthenticationModule
                 Else
                     If _request.AuthorizationMethod = AuthenticationRequest.AuthMethod.Digest Then
                         'Create the DigestAuthentication object from the request
-                        Dim _digestAuth As New DigestAuthentication(_request.DigestAuthentication)
+                        Dim digestAuth As New DigestAuthentication(_request.DigestAuthentication)
                         'Auth worked as expected
-                        If _digestAuth.IsValid Then
+                        If digestAuth.IsValid Then
                             ' A valid digest replaces Context.User for the rest of the pipeline.
-                            _app.Context.User = _digestAuth.User
+                            _app.Context.User = digestAuth.User
                             Return
                             'The Digest nonce is stale (time/count expired)
-                        ElseIf _digestAuth.IsNonceStale Then
+                        ElseIf digestAuth.IsNonceStale Then
                             ' 421 marks a stale nonce. app_OnEndRequest turns it into 401 with
                             ' stale=true, so the client can retry with a fresh nonce without
                             ' prompting the user. An invalid digest that is not stale falls
@@ -116,9 +116,9 @@ Public Class AuthenticationModule
                     End If
 
                     If _request.AuthorizationMethod = AuthenticationRequest.AuthMethod.Basic Then
-                        Dim _basicAuth As New BasicAuthentication(_request.BasicAuthentication)
-                        If _basicAuth.IsValid Then
-                            _app.Context.User = _basicAuth.User
+                        Dim basicAuth As New BasicAuthentication(_request.BasicAuthentication)
+                        If basicAuth.IsValid Then
+                            _app.Context.User = basicAuth.User
                             Return
                         End If
                     End If
