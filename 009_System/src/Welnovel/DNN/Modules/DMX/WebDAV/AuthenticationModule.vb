@@ -81,7 +81,7 @@ Public Class AuthenticationModule
             Else
                 If _request.DavCookiePresent Then
                     partners.Framework.Logger.FileLogger.WriteMessage(partners.Framework.Logger.LogLevel.Info, "Dmxdav cookie exists.")
-                    Dim user As New DotNetNuke.Entities.Users.UserInfo
+                    Dim user As DotNetNuke.Entities.Users.UserInfo
                     ' The username comes from the cookie; this branch does no further credential
                     ' check. If no portal user has that name, the lookup result is stored as it
                     ' is.
@@ -91,7 +91,7 @@ Public Class AuthenticationModule
                 ElseIf _request.DNNCookieExists And _request.PortalSettings IsNot Nothing Then
                     ' The name is read from the current Context.User, not from the WebDAV cookie.
                     partners.Framework.Logger.FileLogger.WriteMessage(partners.Framework.Logger.LogLevel.Info, "Retrieving identity from DNN cookie with username: " + System.Web.HttpContext.Current.User.Identity.Name)
-                    Dim MyUser As New DotNetNuke.Entities.Users.UserInfo
+                    Dim MyUser As DotNetNuke.Entities.Users.UserInfo
                     MyUser = DotNetNuke.Entities.Users.UserController.GetUserByName(_request.PortalSettings.PortalId, System.Web.HttpContext.Current.User.Identity.Name)
                     System.Web.HttpContext.Current.Items("UserInfo") = MyUser
                     Return

@@ -30,7 +30,6 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
         End Sub
 
         Private Sub AuthenticateRequest()
-				Dim useruc As New UserController()
 				Portal = PortalSettings.Current
 				If Not HttpContext.Current.Request.UserHostAddress Is Nothing Then
 						IPAddress = HttpContext.Current.Request.UserHostAddress

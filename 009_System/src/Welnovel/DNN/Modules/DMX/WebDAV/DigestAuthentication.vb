@@ -59,7 +59,6 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
 						Exit Sub
 				End If
 
-				Dim useruc = New UserController()
 
 				'choose which username to authenticate with
 				Dim user As UserInfo = UserController.GetUserByName(Request.PortalId, Request.CleanUsername)
