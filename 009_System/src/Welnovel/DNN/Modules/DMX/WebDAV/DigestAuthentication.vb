@@ -144,21 +144,21 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
 		'''<summary>Computes the MD5 hash of the passed string and returns the binhex version.</summary>
         Private Shared Function CreateMD5HashBinHex(ByVal val As String) As String
 				'unicode -> bytes
-				Dim b As Byte()
-				Dim item As String
+				Dim hashBytes As Byte()
+				Dim binHex As String
 				FileLogger.WriteMessage(LogLevel.Debug, String.Format("Creating Hash for a value of {0} characters", val.Length))
 				FileLogger.WriteMessage(LogLevel.Debug, String.Format("Back and forth: {0} characters", Text.Encoding.Default.GetString(Text.Encoding.Default.GetBytes(val)).Length))
 
 				'compute the md5 hash
-				b = md5.ComputeHash(Text.Encoding.Default.GetBytes(val))
+				hashBytes = md5.ComputeHash(Text.Encoding.Default.GetBytes(val))
 
 				'bytes -> binhex
-				item = ""
+				binHex = ""
 				For i As Integer = 0 To 16 - 1
-						item = item + String.Format("{0:x02}", b(i))
+						binHex = binHex + String.Format("{0:x02}", hashBytes(i))
 				Next
 
-				Return item
+				Return binHex
 
         End Function
 
@@ -169,13 +169,13 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
 				Dim rawNonce As Byte()
 				Dim expirationDateString As String
 				Dim expirationDate As DateTime
-				Dim randLength As Integer
+				Dim paddingLength As Integer
 
-				randLength = (nonce.Length Mod 4)
-				If randLength > 0 Then
-						randLength = 4 - randLength
+				paddingLength = (nonce.Length Mod 4)
+				If paddingLength > 0 Then
+						paddingLength = 4 - paddingLength
 				End If
-				nonce64 = nonce.PadRight(nonce.Length + randLength, "="c)
+				nonce64 = nonce.PadRight(nonce.Length + paddingLength, "="c)
 
 				'convert nonce into dateTime
 				Try
