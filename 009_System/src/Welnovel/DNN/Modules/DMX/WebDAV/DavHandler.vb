@@ -40,10 +40,10 @@ Public Class DavHandler
                 Return
             End If
             'Set log level
-            Dim _hostSettings As Common.Settings.HostSettings = Common.Settings.HostSettings.GetHostSettings
+            Dim hostSettings As Common.Settings.HostSettings = Common.Settings.HostSettings.GetHostSettings
             ' Sets the logging level for the whole process on every request. Messages above were
             ' written under the previous level.
-            If _hostSettings.Debug Then
+            If hostSettings.Debug Then
                 partners.Framework.Logger.FileLogger.Level = partners.Framework.Logger.LogLevel.Debug
             Else
                 partners.Framework.Logger.FileLogger.Level = partners.Framework.Logger.LogLevel.Off
