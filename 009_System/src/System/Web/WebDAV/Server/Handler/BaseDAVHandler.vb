@@ -60,14 +60,14 @@ Namespace System.Web.WebDAV.Server.Handler
         ' A missing item gets a lock-null resource under its parent, so the parent must exist and
         ' support folder locks.
         If item Is Nothing Then ' LockNull
-          Dim parentName As String = ""
-          Dim parent As IFolder = GetParentAndName(RequestPath, parentName)
+          Dim itemName As String = ""
+          Dim parent As IFolder = GetParentAndName(RequestPath, itemName)
           RequireParentExists(parent)
           Dim lockParent As IFolderLock = TryCast(parent, IFolderLock)
           If TypeOf parent IsNot IFolderLock Then
             Throw New DavException(405, "Method Not Allowed")
           End If
-          response = lockParent.CreateLockNull(parentName, linfo)
+          response = lockParent.CreateLockNull(itemName, linfo)
         Else
           Dim lockItem As ILock = TryCast(item, ILock)
           If TypeOf item IsNot ILock Then

@@ -44,16 +44,16 @@ Namespace System.Web.WebDAV.Server.Handler
 			Else
 				' Item does not exist, determine the parent in which to create this resource.
 				Dim parentFolder As IFolder
-				Dim parentName As String = ""
+				Dim itemName As String = ""
 
 				' Get the parent folder and name from the request path
-				parentFolder = GetParentAndName(RequestPath, parentName)
+				parentFolder = GetParentAndName(RequestPath, itemName)
 
 				' Verify that the parent folder exists where it should.
 				RequireParentExists(parentFolder)
 
 				' Create the resource.
-				result = parentFolder.CreateResource(parentName, m_request.InputStream, m_request.ContentType)
+				result = parentFolder.CreateResource(itemName, m_request.InputStream, m_request.ContentType)
 			End If
 			' The status from the item's result is passed through unchanged.
 			SetStatus(result.Code, result.Description)
