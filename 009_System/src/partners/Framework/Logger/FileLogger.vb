@@ -53,7 +53,7 @@ Namespace partners.Framework.Logger
 
             ' Off drops everything. Otherwise a message is written only when its level's value is
             ' at least Level's, so LogLevel values must rise with severity.
-            If m_logLevel = LogLevel.Off OrElse CInt(m_logLevel) > CInt(level) Then
+            If m_logLevel = LogLevel.Off OrElse m_logLevel > level Then
                 Exit Sub
             End If
             'We need to the folder properties with the log path
