@@ -71,37 +71,37 @@ End Class
 Public Class BrowseTests
     Implements IClassFixture(Of BrowsePortal)
 
-    Private ReadOnly _p As BrowsePortal
+    Private ReadOnly _portal As BrowsePortal
 
     Public Sub New(portal As BrowsePortal)
-        _p = portal
+        _portal = portal
     End Sub
 
     <Fact>
     Public Sub TheTwoPaneGridListsAFoldersEntriesByTitleAndTheTreeLoadsItsSubfoldersOnExpand()
-        Dim grid = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_GridCallBack", "ent" & _p.FolderId)
+        Dim grid = _portal.Callback(_portal.TwoPane.TabId, "Dispatch_AjaxTwoPanel_GridCallBack", "ent" & _portal.FolderId)
         Assert.Equal(200, grid.Status)
-        Assert.Contains("<a href=""javascript:dmxOpen('" & _p.FileId & "')"" class=""dmxTitle"">board-minutes.txt</a>", grid.Text)
+        Assert.Contains("<a href=""javascript:dmxOpen('" & _portal.FileId & "')"" class=""dmxTitle"">board-minutes.txt</a>", grid.Text)
 
-        Dim children = _p.Site.Send("GET", "DesktopModules/Welnovel/DMX/GetTreeviewContents.aspx?NodeId=ent0&TabId=" & _p.TwoPane.TabId & "&ModuleId=" & _p.TwoPane.ModuleId, _p.Admin())
-        Assert.Matches("<li class=""[^""]*"" data-id=""ent" & _p.FolderId & """", children.Text)
+        Dim children = _portal.Site.Send("GET", "DesktopModules/Welnovel/DMX/GetTreeviewContents.aspx?NodeId=ent0&TabId=" & _portal.TwoPane.TabId & "&ModuleId=" & _portal.TwoPane.ModuleId, _portal.Admin())
+        Assert.Matches("<li class=""[^""]*"" data-id=""ent" & _portal.FolderId & """", children.Text)
     End Sub
 
     <Fact>
     Public Sub TheMenusOfferTheCommandsOfTheSelectedDocument()
-        Dim menu = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_MenuCallBack", "ent" & _p.FolderId, "ent" & _p.FileId)
+        Dim menu = _portal.Callback(_portal.TwoPane.TabId, "Dispatch_AjaxTwoPanel_MenuCallBack", "ent" & _portal.FolderId, "ent" & _portal.FileId)
         Assert.Contains("dmxMenu(&#39;download&#39;)", menu.Text)
-        Dim context = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_ContextMenuCallBack", "ent" & _p.FolderId, "ent" & _p.FileId)
+        Dim context = _portal.Callback(_portal.TwoPane.TabId, "Dispatch_AjaxTwoPanel_ContextMenuCallBack", "ent" & _portal.FolderId, "ent" & _portal.FileId)
         Assert.Contains("dmxMenu(&#39;renameentry&#39;)", context.Text)
     End Sub
 
     <Fact>
     Public Sub RenameThroughTheViewsCommandRenamesTheEntry()
-        Dim folder = DataProvider.Instance().AddEntry(_p.PortalId, "", _p.FolderId, Now, False, "", "Collection", 0, False, True, True, "", -1, -1, Now, Guid.Empty, "", "", _p.AdminId, False, "", "", 0, "", "Drafts", 1, 0, "", Nothing, Nothing)
-        Dim reply = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_CommandCallBack", "renameentry", "ent" & folder, "Final drafts")
+        Dim folder = DataProvider.Instance().AddEntry(_portal.PortalId, "", _portal.FolderId, Now, False, "", "Collection", 0, False, True, True, "", -1, -1, Now, Guid.Empty, "", "", _portal.AdminId, False, "", "", 0, "", "Drafts", 1, 0, "", Nothing, Nothing)
+        Dim reply = _portal.Callback(_portal.TwoPane.TabId, "Dispatch_AjaxTwoPanel_CommandCallBack", "renameentry", "ent" & folder, "Final drafts")
         Dim result = JObject.Parse(Regex.Match(reply.Text, "cbresult = (.*);</script>").Groups(1).Value)("result")
         Assert.Equal("false", CStr(result("isinerror")))
-        Assert.Equal("Final drafts", EntriesController.GetEntry(_p.PortalId, folder).Title)
+        Assert.Equal("Final drafts", EntriesController.GetEntry(_portal.PortalId, folder).Title)
     End Sub
 
     ' The client runs the result as script: a message with quotes or line breaks (an exception's text) must stay one string.
@@ -115,71 +115,71 @@ Public Class BrowseTests
 
     <Fact>
     Public Sub TheViewsSearchOnTitleFillsTheSearchResultsNode()
-        Dim search = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_CommandCallBack", "regularsearch",
+        Dim search = _portal.Callback(_portal.TwoPane.TabId, "Dispatch_AjaxTwoPanel_CommandCallBack", "regularsearch",
                                  "title", "All", "board", "false", "title", "All", "", "false", "title", "All", "", "false", "title", "All", "", "false",
                                  "AND", "false", "all", "ent0")
         Assert.Contains("""isinerror"": ""false""", search.Text)
         Dim session = Regex.Match(search.Headers("Set-Cookie"), "ASP\.NET_SessionId=[^;,]*").Value
-        Dim results = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_GridCallBack", "; " & session, {"searchresults"})
+        Dim results = _portal.Callback(_portal.TwoPane.TabId, "Dispatch_AjaxTwoPanel_GridCallBack", "; " & session, {"searchresults"})
         Assert.Contains("class=""dmxTitle"">board-minutes.txt</a>", results.Text)
     End Sub
 
     ' After the Reindex script, "title, keywords and contents": the full-text provider's hits go through SearchAddResults into the results.
     <Fact>
     Public Sub TheViewsQuickSearchFindsADocumentByAWordOfItsContents()
-        Dim reindex = _p.Site.Send("GET", String.Format("DesktopModules/Welnovel/DMX/Admin/RunScriptExecute.aspx?PortalId={0}&TabId={1}&ModuleId={2}&Script=Reindex", _p.PortalId, _p.TwoPane.TabId, _p.TwoPane.ModuleId), _p.Admin())
+        Dim reindex = _portal.Site.Send("GET", String.Format("DesktopModules/Welnovel/DMX/Admin/RunScriptExecute.aspx?PortalId={0}&TabId={1}&ModuleId={2}&Script=Reindex", _portal.PortalId, _portal.TwoPane.TabId, _portal.TwoPane.ModuleId), _portal.Admin())
         Assert.True(reindex.Status = 200, reindex.Text)
-        Dim search = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_CommandCallBack", "quicksearch", "Monday", "core", "all", "ent0")
+        Dim search = _portal.Callback(_portal.TwoPane.TabId, "Dispatch_AjaxTwoPanel_CommandCallBack", "quicksearch", "Monday", "core", "all", "ent0")
         Assert.Contains("""isinerror"": ""false""", search.Text)
         Dim session = Regex.Match(search.Headers("Set-Cookie"), "ASP\.NET_SessionId=[^;,]*").Value
-        Dim results = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_GridCallBack", "; " & session, {"searchresults"})
+        Dim results = _portal.Callback(_portal.TwoPane.TabId, "Dispatch_AjaxTwoPanel_GridCallBack", "; " & session, {"searchresults"})
         Assert.Contains("class=""dmxTitle"">board-minutes.txt</a>", results.Text)
     End Sub
 
     <Fact>
     Public Sub TheThreePaneDetailsShowTheVersionsWithTheirDownloadLinks()
-        Dim details = _p.Callback(_p.ThreePane.TabId, "Dispatch_AjaxThreePanel_DetailsCallBack", "ent" & _p.FileId)
-        Assert.Contains("/DesktopModules/Welnovel/DMX/API/Entries/Download?PortalId=" & _p.PortalId & "&amp;TabId=" & _p.ThreePane.TabId & "&amp;EntryId=" & _p.FileId & """>board-minutes.txt</a>", details.Text)
+        Dim details = _portal.Callback(_portal.ThreePane.TabId, "Dispatch_AjaxThreePanel_DetailsCallBack", "ent" & _portal.FileId)
+        Assert.Contains("/DesktopModules/Welnovel/DMX/API/Entries/Download?PortalId=" & _portal.PortalId & "&amp;TabId=" & _portal.ThreePane.TabId & "&amp;EntryId=" & _portal.FileId & """>board-minutes.txt</a>", details.Text)
     End Sub
 
     ' The details dialog of the two-pane view shows the details control's tab; "View" only where the type has a view control.
     <Fact>
     Public Sub TheTwoPaneDetailsDialogShowsTheDetailsAndViewIsOfferedOnlyWithAViewControl()
-        Dim details = _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_ViewCallBack", "800", "600", "ent" & _p.FileId, "details")
+        Dim details = _portal.Callback(_portal.TwoPane.TabId, "Dispatch_AjaxTwoPanel_ViewCallBack", "800", "600", "ent" & _portal.FileId, "details")
         Assert.Contains("data-pv=""Core_Details"">Details</a>", details.Text)
-        Assert.Contains("&amp;EntryId=" & _p.FileId & """>board-minutes.txt</a>", details.Text)
+        Assert.Contains("&amp;EntryId=" & _portal.FileId & """>board-minutes.txt</a>", details.Text)
 
-        Dim menu = Function() _p.Callback(_p.TwoPane.TabId, "Dispatch_AjaxTwoPanel_ContextMenuCallBack", "ent" & _p.FolderId, "ent" & _p.FileId).Text
+        Dim menu = Function() _portal.Callback(_portal.TwoPane.TabId, "Dispatch_AjaxTwoPanel_ContextMenuCallBack", "ent" & _portal.FolderId, "ent" & _portal.FileId).Text
         Assert.DoesNotContain("dmxMenu(&#39;view&#39;)", menu())
-        DatabaseFixture.Scalar("UPDATE dbo.dmx_extensions SET viewcontrol = 'Welnovel/DMX/Controls/View/Properties.ascx' WHERE portalid = @p0 AND extensionkey = 'File.Txt' RETURNING 0", _p.PortalId)
+        DatabaseFixture.Scalar("UPDATE dbo.dmx_extensions SET viewcontrol = 'Welnovel/DMX/Controls/View/Properties.ascx' WHERE portalid = @p0 AND extensionkey = 'File.Txt' RETURNING 0", _portal.PortalId)
         Assert.Contains("dmxMenu(&#39;view&#39;)", menu())
     End Sub
 
     <Fact>
     Public Sub TheSearchViewFindsADocumentByItsTitle()
-        Dim form = _p.Site.Send("GET", "Default.aspx?tabid=" & _p.SearchView.TabId, _p.Admin()).Text
-        Dim headers = _p.Admin()
+        Dim form = _portal.Site.Send("GET", "Default.aspx?tabid=" & _portal.SearchView.TabId, _portal.Admin()).Text
+        Dim headers = _portal.Admin()
         headers("Content-Type") = "application/x-www-form-urlencoded"
         Dim post = "__EVENTTARGET=Dispatch%24Search%24cmdSearch&__EVENTARGUMENT=&__VIEWSTATE=" & HostTests.Field(form, "__VIEWSTATE") &
                    "&__EVENTVALIDATION=" & HostTests.Field(form, "__EVENTVALIDATION") & "&Dispatch%24Search%24dd1Field=title&Dispatch%24Search%24dd1Selection=All" &
                    "&Dispatch%24Search%24txt1Search=board&Dispatch%24Search%24ddCombination=AND"
-        Dim results = _p.Site.Send("POST", "Default.aspx?tabid=" & _p.SearchView.TabId, headers, Encoding.UTF8.GetBytes(post))
+        Dim results = _portal.Site.Send("POST", "Default.aspx?tabid=" & _portal.SearchView.TabId, headers, Encoding.UTF8.GetBytes(post))
         Assert.Equal(200, results.Status)
-        Assert.Matches("<a class=""NormalBold"" href=""[^""]*EntryId=" & _p.FileId & """>board-minutes.txt</a>", results.Text)
+        Assert.Matches("<a class=""NormalBold"" href=""[^""]*EntryId=" & _portal.FileId & """>board-minutes.txt</a>", results.Text)
     End Sub
 
     <Fact>
     Public Sub TheDownloadCommandGoesOnToTheWebApiDownload()
-        Dim reply = _p.Site.Send("GET", "Default.aspx?tabid=" & _p.TwoPane.TabId & "&Command=Core_Download&EntryId=" & _p.FileId, _p.Admin())
+        Dim reply = _portal.Site.Send("GET", "Default.aspx?tabid=" & _portal.TwoPane.TabId & "&Command=Core_Download&EntryId=" & _portal.FileId, _portal.Admin())
         Assert.Equal(302, reply.Status)
         Dim location = reply.Headers("Location")
         Assert.Contains("/DesktopModules/Welnovel/DMX/API/Entries/Download?", location)
-        Assert.Equal("The board met on Monday.", _p.Site.Send("GET", location, _p.Admin()).Text)
+        Assert.Equal("The board met on Monday.", _portal.Site.Send("GET", location, _portal.Admin()).Text)
     End Sub
 
     <Fact>
     Public Sub TheModuleSettingsOfferTheViewsAndTheViewsOwnSettings()
-        Dim settings = _p.Site.Send("GET", "Default.aspx?tabid=" & _p.TwoPane.TabId & "&ctl=Module&ModuleId=" & _p.TwoPane.ModuleId, _p.Admin()).Text
+        Dim settings = _portal.Site.Send("GET", "Default.aspx?tabid=" & _portal.TwoPane.TabId & "&ctl=Module&ModuleId=" & _portal.TwoPane.ModuleId, _portal.Admin()).Text
         Assert.Contains("value=""Welnovel/DMX/Views/AjaxThreePanel.ascx""", settings)
         Assert.Contains("value=""Welnovel/DMX/Views/Search.ascx""", settings)
         Assert.Contains("name=""Settings$ViewSettings$chkShowCollections""", settings)
@@ -187,10 +187,10 @@ Public Class BrowseTests
 
     <Fact>
     Public Sub TheRssFeedListsTheDocumentsWithDownloadLinks()
-        Dim reply = _p.Site.Send("GET", String.Format("DesktopModules/Welnovel/DMX/DmxRss.aspx?PortalId={0}&TabId={1}&ModuleId={2}", _p.PortalId, _p.TwoPane.TabId, _p.TwoPane.ModuleId), _p.Admin())
+        Dim reply = _portal.Site.Send("GET", String.Format("DesktopModules/Welnovel/DMX/DmxRss.aspx?PortalId={0}&TabId={1}&ModuleId={2}", _portal.PortalId, _portal.TwoPane.TabId, _portal.TwoPane.ModuleId), _portal.Admin())
         Assert.StartsWith("text/xml", reply.Headers("Content-Type"))
         Dim item = XDocument.Parse(reply.Text).Descendants("item").Single(Function(i) i.Element("title").Value = "board-minutes.txt")
-        Assert.EndsWith("Command=Core_Download&EntryId=" & _p.FileId, item.Element("link").Value)
+        Assert.EndsWith("Command=Core_Download&EntryId=" & _portal.FileId, item.Element("link").Value)
     End Sub
 
     ' Up moves an attribute within its folder (a portal-wide one in between); breaking inheritance below
@@ -198,43 +198,43 @@ Public Class BrowseTests
     <Fact>
     Public Sub AttributesMoveWithinTheirFolderAndCopiesBreakingInheritanceKeepTheFeedWorking()
         Dim add = Function(collection As Integer, name As String, order As Integer) AttributesController.AddAttribute(New AttributeInfo With {
-                      .PortalId = _p.PortalId, .Addon = "Core", .AttributeName = name, .CollectionId = collection, .ValueType = "String", .ShowInUI = True, .ViewOrder = order})
-        add(_p.FolderId, "Ward", 0)
-        add(_p.FolderId, "Bed", 1)
+                      .PortalId = _portal.PortalId, .Addon = "Core", .AttributeName = name, .CollectionId = collection, .ValueType = "String", .ShowInUI = True, .ViewOrder = order})
+        add(_portal.FolderId, "Ward", 0)
+        add(_portal.FolderId, "Bed", 1)
         add(-1, "Region", 0)
-        Dim child = DataProvider.Instance().AddEntry(_p.PortalId, "", _p.FolderId, Now, False, "", "Collection", 0, False, True, True, "", -1, -1, Now, Guid.Empty, "", "", _p.AdminId, False, "", "", 0, "", "Annex", 1, 0, "", Nothing, Nothing)
+        Dim child = DataProvider.Instance().AddEntry(_portal.PortalId, "", _portal.FolderId, Now, False, "", "Collection", 0, False, True, True, "", -1, -1, Now, Guid.Empty, "", "", _portal.AdminId, False, "", "", 0, "", "Annex", 1, 0, "", Nothing, Nothing)
         Dim post = Function(collection As Integer, target As String) As String
-                       Dim url = "Default.aspx?tabid=" & _p.TwoPane.TabId & "&ctl=Attributes&mid=" & _p.TwoPane.ModuleId & "&CollectionId=" & collection
-                       Dim form = EditEntryTests.FormOf(_p.Site.Send("GET", url, _p.Admin()).Text)
+                       Dim url = "Default.aspx?tabid=" & _portal.TwoPane.TabId & "&ctl=Attributes&mid=" & _portal.TwoPane.ModuleId & "&CollectionId=" & collection
+                       Dim form = EditEntryTests.FormOf(_portal.Site.Send("GET", url, _portal.Admin()).Text)
                        If target.EndsWith("chkInherit") Then form.Remove(target)
                        form("__EVENTTARGET") = target
-                       Dim headers = _p.Admin()
+                       Dim headers = _portal.Admin()
                        headers("Content-Type") = "application/x-www-form-urlencoded"
-                       Return _p.Site.Send("POST", url, headers, Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value))))).Text
+                       Return _portal.Site.Send("POST", url, headers, Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value))))).Text
                    End Function
         Dim names = Function(page As String) Regex.Matches(page, "<span class=""Normal"">(\w+) \(").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray()
-        Assert.Equal({"Bed", "Ward"}, names(post(_p.FolderId, "Attributes$dlAttributes$ctl02$cmdUp")))
+        Assert.Equal({"Bed", "Ward"}, names(post(_portal.FolderId, "Attributes$dlAttributes$ctl02$cmdUp")))
 
         Assert.Equal({"Bed", "Ward"}, names(post(child, "Attributes$chkInherit")))
-        Assert.Equal(0, DatabaseFixture.Scalar("SELECT count(*) - count(DISTINCT key) FROM dbo.dmx_attributes WHERE portalid = @p0", _p.PortalId))
-        Dim feed = _p.Site.Send("GET", String.Format("DesktopModules/Welnovel/DMX/DmxRss.aspx?PortalId={0}&TabId={1}&ModuleId={2}", _p.PortalId, _p.TwoPane.TabId, _p.TwoPane.ModuleId), _p.Admin())
+        Assert.Equal(0, DatabaseFixture.Scalar("SELECT count(*) - count(DISTINCT key) FROM dbo.dmx_attributes WHERE portalid = @p0", _portal.PortalId))
+        Dim feed = _portal.Site.Send("GET", String.Format("DesktopModules/Welnovel/DMX/DmxRss.aspx?PortalId={0}&TabId={1}&ModuleId={2}", _portal.PortalId, _portal.TwoPane.TabId, _portal.TwoPane.ModuleId), _portal.Admin())
         Assert.Equal(200, feed.Status)
     End Sub
 
     ' Without query.dll (not Windows) there is no IFilter: a PDF's text comes from the PDF reader.
     <Fact>
     Public Sub APdfsTextIsIndexedAndFoundByAWordOfIt()
-        Dim provider = SearchProvider.Instance(_p.PortalId)
+        Dim provider = SearchProvider.Instance(_portal.PortalId)
         Dim file = Path.Combine(Path.GetTempPath(), "browse-" & Guid.NewGuid.ToString("N") & ".pdf")
         IO.File.WriteAllBytes(file, Pdf("Quarterly report of the pelican harbour"))
         Try
-            provider.AddDocument(New EntryInfo With {.PortalId = _p.PortalId, .EntryId = _p.FileId + 1000000, .EntryType = "File.Pdf", .FileSize = 600, .OriginalFileName = "report.pdf"}, file)
+            provider.AddDocument(New EntryInfo With {.PortalId = _portal.PortalId, .EntryId = _portal.FileId + 1000000, .EntryType = "File.Pdf", .FileSize = 600, .OriginalFileName = "report.pdf"}, file)
         Finally
             IO.File.Delete(file)
         End Try
-        Using hits As IDataReader = provider.Search(_p.PortalId, "browse", New SearchTerm With {.SearchString = "pelican", .Inclusion = IncludeType.Must})
+        Using hits As IDataReader = provider.Search(_portal.PortalId, "browse", New SearchTerm With {.SearchString = "pelican", .Inclusion = IncludeType.Must})
             Assert.True(hits.Read())
-            Assert.Equal(_p.FileId + 1000000, CInt(hits("EntryId")))
+            Assert.Equal(_portal.FileId + 1000000, CInt(hits("EntryId")))
         End Using
     End Sub
 
