@@ -92,31 +92,31 @@ End Class
 Public Class AdminTests
     Implements IClassFixture(Of AdminSite)
 
-    Private ReadOnly _a As AdminSite
+    Private ReadOnly _adminSite As AdminSite
 
     Public Sub New(site As AdminSite)
-        _a = site
+        _adminSite = site
     End Sub
 
     Private Function Screen(key As String) As String
-        Return String.Format("Default.aspx?tabid={0}&ctl={1}&mid={2}", _a.TabId, key, _a.ModuleId)
+        Return String.Format("Default.aspx?tabid={0}&ctl={1}&mid={2}", _adminSite.TabId, key, _adminSite.ModuleId)
     End Function
 
     ' The pack server lists the German pack of the module's package; the screen downloads it and has the
     ' site's installer (called back over HTTP) put its resource file in place.
     <Fact>
     Public Sub LanguagesDownloadsAndInstallsTheChosenPack()
-        Dim url = "http://localhost:" & _a.Port & "/" & _a.Name & "/" & Screen("Languages")
-        Dim page = _a.Send(url, _a.Superuser)
+        Dim url = "http://localhost:" & _adminSite.Port & "/" & _adminSite.Name & "/" & Screen("Languages")
+        Dim page = _adminSite.Send(url, _adminSite.Superuser)
         Assert.True(page.Status = 200, page.Text)
-        Dim listed = _a.PostBack(url, _a.Superuser, page.Text, "Languages$ddLocale", "Languages$ddLocale=de-DE").Text
+        Dim listed = _adminSite.PostBack(url, _adminSite.Superuser, page.Text, "Languages$ddLocale", "Languages$ddLocale=de-DE").Text
         Dim pack = Regex.Match(listed, "name=""SelectedDownloads"" value=""([^""]*)""").Groups(1).Value
         Assert.StartsWith("http://127.0.0.1:", pack)
         Assert.EndsWith("|de-DE|Welnovel.DMX|06.06.01", pack)
 
-        Dim installed = Path.Combine(_a.Root, "008_WelnovelDNNModulesDMX", "src", "Admin", "App_LocalResources", "Languages.ascx.de-DE.resx")
+        Dim installed = Path.Combine(_adminSite.Root, "008_WelnovelDNNModulesDMX", "src", "Admin", "App_LocalResources", "Languages.ascx.de-DE.resx")
         Try
-            _a.PostBack(url, _a.Superuser, listed, "Languages$cmdDownload", "Languages$ddLocale=de-DE", "SelectedDownloads=" & pack)
+            _adminSite.PostBack(url, _adminSite.Superuser, listed, "Languages$cmdDownload", "Languages$ddLocale=de-DE", "SelectedDownloads=" & pack)
             For i = 1 To 60
                 If File.Exists(installed) Then Exit For
                 Threading.Thread.Sleep(500)
@@ -131,19 +131,19 @@ Public Class AdminTests
     ' the file and its entry's description (.config, what Recover lists) in the graveyard.
     <Fact>
     Public Sub ScriptsMakeThumbnailsAndKeepHardDeletedEntriesInTheGraveyard()
-        Dim owner = UserController.GetUserByName(_a.PortalId, _a.Administrator).UserID
-        Dim run = Function(script As String) _a.Send(String.Format("DesktopModules/Welnovel/DMX/Admin/RunScriptExecute.aspx?PortalId={0}&TabId={1}&ModuleId={2}&Script={3}",
-                                                                   _a.PortalId, _a.TabId, _a.ModuleId, script), _a.Administrator).Text
-        Dim picture = _a.Site.AddFile(_a.PortalId, 0, "picture.png", Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mNk+M9QDwADhgGAWjR9awAAAABJRU5ErkJggg=="), owner)
-        Dim notes = _a.Site.AddFile(_a.PortalId, 0, "notes.txt", Encoding.UTF8.GetBytes("notes"), owner)
+        Dim owner = UserController.GetUserByName(_adminSite.PortalId, _adminSite.Administrator).UserID
+        Dim run = Function(script As String) _adminSite.Send(String.Format("DesktopModules/Welnovel/DMX/Admin/RunScriptExecute.aspx?PortalId={0}&TabId={1}&ModuleId={2}&Script={3}",
+                                                                   _adminSite.PortalId, _adminSite.TabId, _adminSite.ModuleId, script), _adminSite.Administrator).Text
+        Dim picture = _adminSite.Site.AddFile(_adminSite.PortalId, 0, "picture.png", Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mNk+M9QDwADhgGAWjR9awAAAABJRU5ErkJggg=="), owner)
+        Dim notes = _adminSite.Site.AddFile(_adminSite.PortalId, 0, "notes.txt", Encoding.UTF8.GetBytes("notes"), owner)
 
         Assert.Contains("Processing picture.png (EntryId " & picture & ")", run("GenerateThumbnails"))
-        Dim thumbnail = Welnovel.DNN.Modules.DMX.Entities.Entries.EntriesController.GetEntry(_a.PortalId, picture).Thumbnail
-        Assert.True(File.Exists(_a.PortalFolder("Thumbnails", thumbnail)), thumbnail)
+        Dim thumbnail = Welnovel.DNN.Modules.DMX.Entities.Entries.EntriesController.GetEntry(_adminSite.PortalId, picture).Thumbnail
+        Assert.True(File.Exists(_adminSite.PortalFolder("Thumbnails", thumbnail)), thumbnail)
 
         DatabaseFixture.Scalar("UPDATE dbo.dmx_entries SET deleted = 1 WHERE entryid = @p0 RETURNING 0", notes)
         Assert.Contains("Hard deleting entry " & notes, run("EmptyRecycleBin"))
-        Dim kept = Directory.GetFiles(_a.PortalFolder("Graveyard"), notes & "-*.config")
+        Dim kept = Directory.GetFiles(_adminSite.PortalFolder("Graveyard"), notes & "-*.config")
         Assert.Single(kept)
         Assert.Contains("<originalfilename>notes.txt</originalfilename>", File.ReadAllText(kept(0)))
     End Sub
@@ -157,7 +157,7 @@ Public Class AdminTests
             request.Method = "PUT"
             request.GetResponse().Close()
         Next
-        Dim settings = Storage.S3StorageProvider.ProviderSettings.GetProviderSettings(_a.PortalId)
+        Dim settings = Storage.S3StorageProvider.ProviderSettings.GetProviderSettings(_adminSite.PortalId)
         settings.UseAmazon = False
         settings.ServiceUrl = "http://127.0.0.1:5055"
         settings.ForcePathStyle = True
@@ -165,8 +165,8 @@ Public Class AdminTests
         settings.SecretAccessKey = "testing"
         settings.BucketName = "dmx-check-tests"
         settings.UpdateSettings()
-        Dim report = _a.Send(String.Format("DesktopModules/Welnovel/DMX/Admin/RunScriptExecute.aspx?PortalId={0}&TabId={1}&ModuleId={2}&Script=CheckS3&DeleteOrphans=True",
-                                           _a.PortalId, _a.TabId, _a.ModuleId), _a.Administrator).Text
+        Dim report = _adminSite.Send(String.Format("DesktopModules/Welnovel/DMX/Admin/RunScriptExecute.aspx?PortalId={0}&TabId={1}&ModuleId={2}&Script=CheckS3&DeleteOrphans=True",
+                                           _adminSite.PortalId, _adminSite.TabId, _adminSite.ModuleId), _adminSite.Administrator).Text
         Assert.Contains("Found 1 items in bucket", report)
         Assert.Contains("Item orphan.txt has no entry in DMX. Deleting: ", report)
     End Sub
@@ -174,21 +174,21 @@ Public Class AdminTests
     ' The command editor offers every control of the modules' folders.
     <Fact>
     Public Sub CommandEditorOffersTheModulesControls()
-        Dim page = _a.Send(Screen("Extensions"), _a.Administrator)
-        Dim adding = _a.PostBack(Screen("Extensions"), _a.Administrator, page.Text, "Extensions$cmdAdd")
+        Dim page = _adminSite.Send(Screen("Extensions"), _adminSite.Administrator)
+        Dim adding = _adminSite.PostBack(Screen("Extensions"), _adminSite.Administrator, page.Text, "Extensions$cmdAdd")
         Assert.Contains("<option value=""Welnovel/DMX/Apps/Mail.ascx"">DesktopModules/Welnovel/DMX/Apps/Mail.ascx</option>", adding.Text)
     End Sub
 
     ' A copy of the system template becomes the portal's own; the web.config screen is the host's only.
     <Fact>
     Public Sub ViewTemplateManagerCopiesTheSystemTemplateIntoThePortal()
-        Dim url = "Default.aspx?tabid=" & _a.TabId & "&Command=ViewTemplateEdit"
-        Dim page = _a.Send(url, _a.Administrator)
+        Dim url = "Default.aspx?tabid=" & _adminSite.TabId & "&Command=ViewTemplateEdit"
+        Dim page = _adminSite.Send(url, _adminSite.Administrator)
         Assert.True(page.Status = 200, page.Text)
-        _a.PostBack(url, _a.Administrator, page.Text, "Dispatch$ViewTemplateEdit$cmdCopy", "Dispatch$ViewTemplateEdit$ddTemplates=[G]Default", "Dispatch$ViewTemplateEdit$txtCopy=mine")
-        Assert.True(File.Exists(_a.PortalFolder("ViewTemplates", "mine", "Entry.resources")))
+        _adminSite.PostBack(url, _adminSite.Administrator, page.Text, "Dispatch$ViewTemplateEdit$cmdCopy", "Dispatch$ViewTemplateEdit$ddTemplates=[G]Default", "Dispatch$ViewTemplateEdit$txtCopy=mine")
+        Assert.True(File.Exists(_adminSite.PortalFolder("ViewTemplates", "mine", "Entry.resources")))
 
-        Dim refused = _a.Send("Default.aspx?tabid=" & _a.TabId & "&Command=WebConfig", _a.Administrator)
+        Dim refused = _adminSite.Send("Default.aspx?tabid=" & _adminSite.TabId & "&Command=WebConfig", _adminSite.Administrator)
         Assert.Equal(500, refused.Status)
         Assert.Contains("No Access", refused.Text)
     End Sub
