@@ -44,20 +44,20 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Common
 
 		public static int FindInt(HttpRequestMessage requestMessage,string key)
 		{
-			string searchKey = null;
+			string rawValue = null;
 			IEnumerable<string> headerValues;
 			if (requestMessage.Headers.TryGetValues(key, out headerValues))
 			{
-				searchKey = headerValues.FirstOrDefault();
+				rawValue = headerValues.FirstOrDefault();
 			}
-			if (string.IsNullOrEmpty(searchKey))
+			if (string.IsNullOrEmpty(rawValue))
 			{
 				if (requestMessage.RequestUri != null)
 				{
-					searchKey = HttpUtility.ParseQueryString(requestMessage.RequestUri.Query)[key];
+					rawValue = HttpUtility.ParseQueryString(requestMessage.RequestUri.Query)[key];
 				}
 			}
-			if (!int.TryParse(searchKey, out var intValue))
+			if (!int.TryParse(rawValue, out var intValue))
 			{
 				return Null.NullInteger;
 			}
