@@ -86,13 +86,13 @@ Public Class IFilterProcessor
                     While Scode = IFilterReturnCodes.S_OK
                         ' GetText reads this as the buffer capacity in characters and overwrites
                         ' it with the count actually written, so it is reset before every call.
-                        Dim flagsPtr As UInteger = 65536UI
-                        Dim chunkBuffer As New StringBuilder(CInt(flagsPtr))
-                        Scode = Filter.GetText(flagsPtr, chunkBuffer)
-                        If flagsPtr > 0 AndAlso chunkBuffer.Length > 0 Then
-                            ' Only the first flagsPtr characters are appended, the count this call
+                        Dim charCount As UInteger = 65536UI
+                        Dim chunkBuffer As New StringBuilder(CInt(charCount))
+                        Scode = Filter.GetText(charCount, chunkBuffer)
+                        If charCount > 0 AndAlso chunkBuffer.Length > 0 Then
+                            ' Only the first charCount characters are appended, the count this call
                             ' wrote.
-                            FileContents.Append(chunkBuffer.ToString(0, CInt(flagsPtr)))
+                            FileContents.Append(chunkBuffer.ToString(0, CInt(charCount)))
                             ' The space keeps words at piece and chunk boundaries from running
                             ' together in the index.
                             FileContents.Append(" ")
