@@ -104,17 +104,17 @@ Partial Public Class ItemCreate
                     Select Case ctlURL.UrlType
                         Case "T"
                             Try
-                                ' For a page link ac holds a tab id; a non-numeric value is
+                                ' For a page link Url holds a tab id; a non-numeric value is
                                 ' reported through ThrowError with the parse message.
-                                .Entry = Globals.NavigateURL(Integer.Parse(ctlURL.ac))
+                                .Entry = Globals.NavigateURL(Integer.Parse(ctlURL.Url))
                             Catch exc As Exception
                                 ThrowError(exc.Message)
                             End Try
                         Case Else
-                            If ctlURL.ac = "" Then
+                            If ctlURL.Url = "" Then
                                 ThrowError(Localization.GetString("MustSpecifyUrl.Error", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources"))
                             Else
-                                .Entry = ctlURL.ac
+                                .Entry = ctlURL.Url
                             End If
 
                     End Select
@@ -184,7 +184,7 @@ Partial Public Class ItemCreate
             End If
 
             If CurrentEntry.EntryType.StartsWith("Hyperlink") Then
-                ctlURL.ac = CurrentEntry.Entry
+                ctlURL.Url = CurrentEntry.Entry
             End If
         End If
 

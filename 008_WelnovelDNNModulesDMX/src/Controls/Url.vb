@@ -4,8 +4,8 @@ Imports System.Web.UI.WebControls
 Namespace Controls
 
     ''' <summary>
-    ''' The link of a hyperlink entry: UrlType "U" (an address, ac holds it) or "T" (a page of the
-    ''' portal, ac holds its tab id), chosen with two radio buttons; ac is typed in one text box.
+    ''' The link of a hyperlink entry: UrlType "U" (an address, Url holds it) or "T" (a page of the
+    ''' portal, Url holds its tab id), chosen with two radio buttons; Url is typed in one text box.
     ''' Texts: "UrlTypeU.Text" / "UrlTypeT.Text" in the shared resources.
     ''' </summary>
     Public Class Url
@@ -32,7 +32,7 @@ Namespace Controls
             End Get
         End Property
 
-        Public Property ac As String
+        Public Property Url As String
             Get
                 EnsureChildControls()
                 Return _text.Text.Trim
