@@ -8,17 +8,17 @@ Namespace Common
 Public Module StringExtensions
 
     <Extension()> _
-     Public Function Repeat(ByVal chatToRepeat As Char, repeat__1 As Integer) As String
-        Return New String(chatToRepeat, repeat__1)
+     Public Function Repeat(ByVal charToRepeat As Char, count As Integer) As String
+        Return New String(charToRepeat, count)
     End Function
 
 
     <Extension()> _
-     Public Function Repeat(ByVal stringToRepeat As String, repeat__1 As Integer) As String
+     Public Function Repeat(ByVal stringToRepeat As String, count As Integer) As String
         ' "ab".Repeat(3) gives "ababab" and a count of 0 gives ""; a negative count throws here,
         ' because the capacity cannot be negative.
-        Dim sb = New StringBuilder(repeat__1 * stringToRepeat.Length)
-        For i As Integer = 0 To repeat__1 - 1
+        Dim sb = New StringBuilder(count * stringToRepeat.Length)
+        For i As Integer = 0 To count - 1
             sb.Append(stringToRepeat)
         Next
         Return sb.ToString()
