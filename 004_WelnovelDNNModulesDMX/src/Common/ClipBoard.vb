@@ -43,7 +43,7 @@ Public Class ClipBoard
     Public Function ToXml(ByVal UserId As Integer, ByVal Locale As String, ByVal IncludeFullPath As Boolean) As String
         If _entryIds.Length = 0 Then Return ""
         ' Commas become semicolons for the controller, e.g. "12,7," is passed as "12;7;".
-        Return EntriesController.GetEntryListXml(_entryIds.Replace(",", ";"), CInt(_portalId), IncludeFullPath, UserId, Locale)
+        Return EntriesController.GetEntryListXml(_entryIds.Replace(",", ";"), _portalId, IncludeFullPath, UserId, Locale)
     End Function
     ''' <summary>
     ''' Takes one id or a list split by commas or semicolons, each part with an optional "ent"
@@ -56,11 +56,11 @@ Public Class ClipBoard
             If IsNumeric(objects) Then
                 Add(Int32.Parse(objects))
             ElseIf objects.IndexOf(",") > -1 Then
-                For Each item In objects.Split(CType(",", Char))
+                For Each item In objects.Split(","c)
                     Add(item)
                 Next
             ElseIf objects.IndexOf(";") > -1 Then
-                For Each item In objects.Split(CType(";", Char))
+                For Each item In objects.Split(";"c)
                     Add(item)
                 Next
             End If
@@ -74,11 +74,11 @@ Public Class ClipBoard
             If IsNumeric(objects) Then
                 Remove(Int32.Parse(objects))
             ElseIf objects.IndexOf(",") > -1 Then
-                For Each item In objects.Split(CType(",", Char))
+                For Each item In objects.Split(","c)
                     Remove(item)
                 Next
             ElseIf objects.IndexOf(";") > -1 Then
-                For Each item In objects.Split(CType(";", Char))
+                For Each item In objects.Split(";"c)
                     Remove(item)
                 Next
             End If
