@@ -862,7 +862,7 @@ Namespace Common
         Public Function GetPortalSettings() As PortalSettings
             Dim _portalSettings As PortalSettings = Nothing
             Try
-                _portalSettings = CType(PortalSettings.Current, PortalSettings)
+                _portalSettings = PortalSettings.Current
             Catch ex As Exception
             End Try
             If _portalSettings Is Nothing Then
