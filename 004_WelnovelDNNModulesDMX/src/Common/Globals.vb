@@ -868,14 +868,14 @@ Namespace Common
             If _portalSettings Is Nothing Then
                 If HttpContext.Current IsNot Nothing Then
                     'THis is a hack to resolve some issues with getting the correct portal alias setting someitmes
-                    Dim faultyWebAliasName As String = Nothing
-                    faultyWebAliasName = HttpContext.Current.Request.Url.Host.ToLower
+                    Dim requestAliasName As String = Nothing
+                    requestAliasName = HttpContext.Current.Request.Url.Host.ToLower
                     Dim objPortalAlias As PortalAliasInfo = Nothing
-                    objPortalAlias = PortalAliasController.Instance.GetPortalAlias(faultyWebAliasName)
+                    objPortalAlias = PortalAliasController.Instance.GetPortalAlias(requestAliasName)
                     If objPortalAlias Is Nothing Then
-                        faultyWebAliasName = DotNetNuke.Common.Globals.GetDomainName(HttpContext.Current.Request, True)
-                        faultyWebAliasName = faultyWebAliasName.Trim("/"c)
-                        objPortalAlias = PortalAliasController.Instance.GetPortalAlias(faultyWebAliasName)
+                        requestAliasName = DotNetNuke.Common.Globals.GetDomainName(HttpContext.Current.Request, True)
+                        requestAliasName = requestAliasName.Trim("/"c)
+                        objPortalAlias = PortalAliasController.Instance.GetPortalAlias(requestAliasName)
                     End If
                     If objPortalAlias IsNot Nothing Then
                         _portalSettings = New PortalSettings(Null.NullInteger, objPortalAlias)
