@@ -402,9 +402,8 @@ Namespace Common
                 If TypeOf x Is String Then
                     ' Only the first 19 characters are parsed, so a trailing "Z" or fractional
                     ' seconds from the stored format are dropped before conversion.
-                    Dim Temp = Left(CType(x, String), 19)
                     Try
-                        Return CType(Temp, DateTime)
+                        Return CType(Left(CType(x, String), 19), DateTime)
                     Catch ex As Exception
                         Return dateDefault
                     End Try
