@@ -737,7 +737,7 @@ Namespace Common.Settings
                             Dim tokenReplace As New RequestTokenReplace(HttpContext.Current.Request)
                             ' Tokens are replaced from the current request. The same object later
                             ' supplies GroupId for the grants.
-                            Dim RootPattern2 As String = tokenReplace.ReplaceEnvironmentTokens(RootPattern)
+                            Dim resolvedRootPattern As String = tokenReplace.ReplaceEnvironmentTokens(RootPattern)
 
                             Dim entryCollectionPermissions As EntryPermissionCollection = Nothing
                             ' Fetched once before the loop. It is used only for collections
@@ -746,17 +746,17 @@ Namespace Common.Settings
                                 entryCollectionPermissions = EntryPermissionController.GetAdminCollectionPermissions(portalId)
                             End If
 
-                            Dim aliases() As String = RootPattern2.Split("/"c)
-                            For Each alias1 As String In aliases
+                            Dim segments() As String = resolvedRootPattern.Split("/"c)
+                            For Each segment As String In segments
                                 ' An empty segment returns the stored root at once and caches
                                 ' nothing, so the walk repeats on the next request. "a//b" gives
                                 ' one, and so does a token that is replaced by nothing.
-                                If alias1 = "" Then
+                                If segment = "" Then
                                     Return _RootId
                                 Else
                                     ' Each segment is looked up by title under the entry found for
                                     ' the previous segment, starting from the stored root.
-                                    Dim e As EntryInfo = EntriesController.GetEntryByTitle(portalId, currentRootId, alias1, "", False, False)
+                                    Dim e As EntryInfo = EntriesController.GetEntryByTitle(portalId, currentRootId, segment, "", False, False)
                                     If e Is Nothing Then
 
                                         ' With AutoCreateRoot off, a missing segment drops the
@@ -764,9 +764,9 @@ Namespace Common.Settings
                                         ' segment found so far.
                                         If AutoCreateRoot Then
                                             If AutoInheritPermission Then
-                                                currentRootId = EntriesController.MakeCollection(portalId, currentRootId, alias1, Nothing, True)
+                                                currentRootId = EntriesController.MakeCollection(portalId, currentRootId, segment, Nothing, True)
                                             Else
-                                                currentRootId = EntriesController.MakeCollection(portalId, currentRootId, alias1, Nothing, True, entryCollectionPermissions)
+                                                currentRootId = EntriesController.MakeCollection(portalId, currentRootId, segment, Nothing, True, entryCollectionPermissions)
                                             End If
                                         Else
                                             currentRootId = _RootId
