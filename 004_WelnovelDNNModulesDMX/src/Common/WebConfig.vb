@@ -328,9 +328,9 @@ Namespace Common
             xmlNode = xmlDoc.SelectSingleNode("//system.webServer/handlers")
             If xmlNode IsNot Nothing Then
                 'remove any handler with the same name, arbitrary pieces must be unique
-                Dim xmlTmp As XmlNode = xmlNode.SelectSingleNode("add[@name='" + Name + "']")
-                If xmlTmp IsNot Nothing Then
-                    xmlNode.RemoveChild(xmlTmp)
+                Dim sameNameEntry As XmlNode = xmlNode.SelectSingleNode("add[@name='" + Name + "']")
+                If sameNameEntry IsNot Nothing Then
+                    xmlNode.RemoveChild(sameNameEntry)
                 End If
 
                 xmlElement = xmlDoc.CreateElement("add")
@@ -400,9 +400,9 @@ Namespace Common
             End If
 
             If xmlNode IsNot Nothing Then
-                Dim xmlTmp As XmlNode = xmlNode.SelectSingleNode("add[@name='" + Name + "']")
-                If xmlTmp IsNot Nothing Then
-                    xmlNode.RemoveChild(xmlTmp)
+                Dim sameNameEntry As XmlNode = xmlNode.SelectSingleNode("add[@name='" + Name + "']")
+                If sameNameEntry IsNot Nothing Then
+                    xmlNode.RemoveChild(sameNameEntry)
                 End If
                 xmlElement = xmlDoc.CreateElement("add")
                 xmlElement.SetAttribute("name", Name)
