@@ -14,12 +14,12 @@ RedirectUrl As String = ""
         Public Entry As EntryInfo = Nothing
         Public Sub New(ByVal PortalId As Integer, ByVal EntryId As Integer, ByVal User As DMXUser, _
                        ByVal DirectAccessKey As String, ByVal ParseOutputMethod As Boolean, ByVal RequestedDownloadMethod As String)
-            Dim da As Boolean = False
+            Dim directAccessGranted As Boolean = False
             ' A direct access key replaces EntryId, and when it resolves it also grants viewing at
             ' the CanView check.
             If DirectAccessKey <> "" Then
                 EntryId = DirectAccessKeysController.DirectAccess(PortalId, DirectAccessKey)
-                If EntryId > -1 Then da = True
+                If EntryId > -1 Then directAccessGranted = True
             End If
             Entry = EntriesController.GetEntry(PortalId, EntryId)
             If Entry Is Nothing Then ErrorCode = 404 : Return
@@ -54,7 +54,7 @@ RedirectUrl As String = ""
                     End If
                 End If
             End If
-            CanView = Entry.CanView(User.UserID) Or User.IsSuperUser Or da
+            CanView = Entry.CanView(User.UserID) Or User.IsSuperUser Or directAccessGranted
             If Not CanView Then ErrorCode = 401
         End Sub
     End Class
