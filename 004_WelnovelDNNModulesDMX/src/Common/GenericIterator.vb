@@ -56,7 +56,7 @@ Public Class GenericIterator(Of T)
         Throw New NotImplementedException("Iterator cannot be reset")
     End Sub
 
-    Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+    Private Function NonGenericGetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
         Return Me.GetEnumerator()
     End Function
 
