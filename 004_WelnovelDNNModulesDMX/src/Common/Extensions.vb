@@ -23,7 +23,7 @@ Public Module Extensions
 
         ' The format is applied with the current culture, so "d" gives a culture-specific short
         ' date.
-        Return Convert.ToDateTime(input).ToString(format)
+        Return input.Value.ToString(format)
 
 
     End Function
