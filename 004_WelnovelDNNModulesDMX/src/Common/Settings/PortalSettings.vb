@@ -955,7 +955,6 @@ Namespace Common.Settings
                         _defaultPortalAlias = Globals.GetPortalSettings().PortalAlias.HTTPAlias
                     Catch ex As Exception
                         _defaultPortalAlias = Nothing
-                        Dim pController As New PortalAliasController
                         For Each pa As DotNetNuke.Abstractions.Portals.IPortalAliasInfo In PortalAliasController.Instance.GetPortalAliasesByPortalId(PortalId)
                             ' choose the first, with preference of publicly accessible http aliases.
                             _defaultPortalAlias = pa.HttpAlias
