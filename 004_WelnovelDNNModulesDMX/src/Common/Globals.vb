@@ -402,9 +402,8 @@ Namespace Common
                 If TypeOf x Is String Then
                     ' Only the first 19 characters are parsed, so a trailing "Z" or fractional
                     ' seconds from the stored format are dropped before conversion.
-                    Dim Temp = Left(CType(x, String), 19)
                     Try
-                        Return CType(Temp, DateTime)
+                        Return CType(Left(CType(x, String), 19), DateTime)
                     Catch ex As Exception
                         Return dateDefault
                     End Try
@@ -862,20 +861,20 @@ Namespace Common
         Public Function GetPortalSettings() As PortalSettings
             Dim _portalSettings As PortalSettings = Nothing
             Try
-                _portalSettings = CType(PortalSettings.Current, PortalSettings)
+                _portalSettings = PortalSettings.Current
             Catch ex As Exception
             End Try
             If _portalSettings Is Nothing Then
                 If HttpContext.Current IsNot Nothing Then
                     'THis is a hack to resolve some issues with getting the correct portal alias setting someitmes
-                    Dim faultyWebAliasName As String = Nothing
-                    faultyWebAliasName = HttpContext.Current.Request.Url.Host.ToLower
+                    Dim requestAliasName As String = Nothing
+                    requestAliasName = HttpContext.Current.Request.Url.Host.ToLower
                     Dim objPortalAlias As PortalAliasInfo = Nothing
-                    objPortalAlias = PortalAliasController.Instance.GetPortalAlias(faultyWebAliasName)
+                    objPortalAlias = PortalAliasController.Instance.GetPortalAlias(requestAliasName)
                     If objPortalAlias Is Nothing Then
-                        faultyWebAliasName = DotNetNuke.Common.Globals.GetDomainName(HttpContext.Current.Request, True)
-                        faultyWebAliasName = faultyWebAliasName.Trim("/"c)
-                        objPortalAlias = PortalAliasController.Instance.GetPortalAlias(faultyWebAliasName)
+                        requestAliasName = DotNetNuke.Common.Globals.GetDomainName(HttpContext.Current.Request, True)
+                        requestAliasName = requestAliasName.Trim("/"c)
+                        objPortalAlias = PortalAliasController.Instance.GetPortalAlias(requestAliasName)
                     End If
                     If objPortalAlias IsNot Nothing Then
                         _portalSettings = New PortalSettings(Null.NullInteger, objPortalAlias)
