@@ -15,7 +15,7 @@ as_postgres "psql -tAc \"SELECT 1 FROM pg_roles WHERE rolname = 'dmx'\"" | grep 
   || as_postgres "psql -qc \"CREATE USER dmx WITH PASSWORD 'dmx'\""
 as_postgres "psql -tAc \"SELECT 1 FROM pg_database WHERE datname = 'dmx'\"" | grep -q 1 \
   || as_postgres "psql -qc 'CREATE DATABASE dmx OWNER dmx'"
-schemas=(stubs/DotNetNuke/Schema.sql 004_WelnovelDNNModulesDMX/src/Providers/DataProviders/PostgreSQL/*.sql)
+schemas=(stubs/DotNetNuke/Schema.sql Welnovel.DNN.Modules.DMX.Core/src/Providers/DataProviders/PostgreSQL/*.sql)
 stamp=$(cat "${schemas[@]}" | md5sum | cut -c1-32)
 export PGPASSWORD=dmx PGOPTIONS='-c client_min_messages=warning'
 db() { psql -h 127.0.0.1 -U dmx -d dmx -qAt -v ON_ERROR_STOP=1 "$@"; }

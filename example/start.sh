@@ -35,11 +35,11 @@ db -1 -f "$here/seed.sql" >/dev/null
 
 dotnet build DMX.sln -nologo -clp:ErrorsOnly
 rm -rf "$here/bin" && mkdir "$here/bin"
-for part in 004_WelnovelDNNModulesDMX 006_WelnovelDNNModulesDMXCore8 008_WelnovelDNNModulesDMX 009_System; do
+for part in Welnovel.DNN.Modules.DMX.Core Welnovel.DNN.Modules.DMX.Core8 Welnovel.DNN.Modules.DMX Welnovel.DNN.Modules.DMX.WebDAV; do
   cp "$root/$part"/src/bin/Debug/*.dll "$root/$part"/src/bin/Debug/*.pdb "$here/bin/"
 done
 mkdir -p "$here/DesktopModules/Welnovel"
-ln -sfn ../../../008_WelnovelDNNModulesDMX/src "$here/DesktopModules/Welnovel/DMX"
+ln -sfn ../../../Welnovel.DNN.Modules.DMX/src "$here/DesktopModules/Welnovel/DMX"
 
 jquery=$here/Resources/Shared/Scripts/jquery
 if [ ! -f "$jquery/jquery-ui.min.css" ]; then

@@ -1,4 +1,4 @@
-// Stand-in for the language-pack server (DMX_LanguagePackServer; 004 Services/Localization/LanguagePacks
+// Stand-in for the language-pack server (DMX_LanguagePackServer; Welnovel.DNN.Modules.DMX.Core/src/Services/Localization/LanguagePacks
 // and PackInstaller), a small working replacement serving the packs of a folder, one folder a pack:
 // <packs>/<package name>/<locale>/, its files laid out by their path from the site root.
 // - POST .../Packs.ashx?cmd=list with the form fields locale and objects (the installed packages, a DataTable

@@ -114,7 +114,7 @@ Public Class AdminTests
         Assert.StartsWith("http://127.0.0.1:", pack)
         Assert.EndsWith("|de-DE|Welnovel.DMX|06.06.01", pack)
 
-        Dim installed = Path.Combine(_adminSite.Root, "008_WelnovelDNNModulesDMX", "src", "Admin", "App_LocalResources", "Languages.ascx.de-DE.resx")
+        Dim installed = Path.Combine(_adminSite.Root, "Welnovel.DNN.Modules.DMX", "src", "Admin", "App_LocalResources", "Languages.ascx.de-DE.resx")
         Try
             _adminSite.PostBack(url, _adminSite.Superuser, listed, "Languages$cmdDownload", "Languages$ddLocale=de-DE", "SelectedDownloads=" & pack)
             For i = 1 To 60

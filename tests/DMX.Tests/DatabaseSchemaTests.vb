@@ -29,7 +29,7 @@ Public Class DatabaseSchemaTests
 
     ' "DMX_GetEntry/2" for every SqlHelper call (and the one raw SqlCommand) in SqlDataProvider.vb.
     Private Shared Function ProcedureCalls() As List(Of String)
-        Dim source = File.ReadAllText(Path.Combine(HostSite.RepositoryRoot(), "004_WelnovelDNNModulesDMX", "src", "Data", "SqlDataProvider.vb"))
+        Dim source = File.ReadAllText(Path.Combine(HostSite.RepositoryRoot(), "Welnovel.DNN.Modules.DMX.Core", "src", "Data", "SqlDataProvider.vb"))
         Dim result As New List(Of String)
         For Each m As Match In Regex.Matches(source, "SqlHelper\.Execute\w+\([^,]+,\s*DatabaseOwner & ObjectQualifier & ""(\w+)""([^\r\n]*)")
             Dim rest = m.Groups(2).Value.Trim()

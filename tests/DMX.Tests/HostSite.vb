@@ -60,7 +60,7 @@ Public Class HostSite
         End If
         config.Save(Path.Combine(web, "web.config"))
         Directory.CreateDirectory(Path.Combine(web, "DesktopModules", "Welnovel"))
-        Process.Start("ln", String.Format("-s ""{0}"" ""{1}""", Path.Combine(root, "008_WelnovelDNNModulesDMX", "src"), Path.Combine(web, "DesktopModules", "Welnovel", "DMX"))).WaitForExit()
+        Process.Start("ln", String.Format("-s ""{0}"" ""{1}""", Path.Combine(root, "Welnovel.DNN.Modules.DMX", "src"), Path.Combine(web, "DesktopModules", "Welnovel", "DMX"))).WaitForExit()
         Return CType(ApplicationHost.CreateApplicationHost(GetType(HostSite), virtualPath, web), HostSite)
     End Function
 

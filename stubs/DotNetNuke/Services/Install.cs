@@ -1,5 +1,5 @@
 // Stand-in for DotNetNuke.Services.Install.Install, the DNN host's ~/Install/Install.aspx, in the one mode
-// the module calls (the language-pack installer, 004 Services/Localization/LanguagePacks.vb):
+// the module calls (the language-pack installer, Welnovel.DNN.Modules.DMX.Core/src/Services/Localization/LanguagePacks.vb):
 // mode=installresources installs the resource packs waiting in ~/Install/Language (ResourcePack.*.zip, the
 // resource files named by their path from the site root) and deletes each pack once it is installed.
 // ModuleInstaller (named in web.config's modules): DNN's module installer at the application's start.
