@@ -30,7 +30,6 @@ Partial Public Class LuceneSearchProvider
     ''' portal id in LuceneBasePath, so either placeholder may appear in this pattern.
     ''' </summary>
     Private _luceneBasePathPattern As String = "[HOMEDIRECTORY]\DMX\Lucene\"
-    Private _luceneBasePath As String = String.Empty
     ''' <summary>
     ''' Entries whose FileSize is at or above this value (100 × 1024 × 1024) are still indexed,
     ''' but without their extracted text.

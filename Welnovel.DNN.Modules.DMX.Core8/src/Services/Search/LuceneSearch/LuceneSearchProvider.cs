@@ -36,7 +36,6 @@ namespace Welnovel.DNN.Modules.DMX.Core8.Services.Search.LuceneSearch
         /// result without a drive root (":\") is taken as relative to the application folder.
         /// </summary>
         private string _luceneBasePathPattern = @"[HOMEDIRECTORY]\DMX\Lucene\";
-        private string _luceneBasePath = string.Empty;
         /// <summary>
         /// The file size limit is 100 MiB (100 * 1024 * 1024 bytes). Files at or above it are
         /// indexed by id fields only, with no extracted contents.

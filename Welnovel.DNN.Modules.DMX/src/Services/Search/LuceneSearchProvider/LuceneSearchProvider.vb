@@ -21,7 +21,6 @@ Namespace Services.Search.LuceneSearchProvider
     Inherits SearchProvider
 
     Dim _luceneBasePathPattern As String = "[HOMEDIRECTORY]/DMX/Lucene/"
-    Dim _luceneBasePath As String = String.Empty
     Dim _maxFileLength As Long = 100 * 1024 * 1024
     Dim _providerId As Integer = -1
 
