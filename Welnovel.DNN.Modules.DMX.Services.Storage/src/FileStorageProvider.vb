@@ -76,7 +76,9 @@ Public Class FileStorageProvider
                 End If
 
                 'set the cache of the Hashtable
-                _fileBasePaths.Add(PortalId, basePath)
+                SyncLock _fileBasePaths.SyncRoot
+                    _fileBasePaths(PortalId) = basePath
+                End SyncLock
                 DataCache.SetCache("FileBasePaths", _fileBasePaths)
             End If
             Return _fileBasePaths(PortalId)
@@ -135,7 +137,7 @@ Public Class FileStorageProvider
             Do
                 intReadSize = File.Read(bytStore, 0, intStoreSize)
                 OutStream.Write(bytStore, 0, intReadSize)
-                If intReadSize < intStoreSize Then
+                If intReadSize <= 0 Then
                     Exit Do
                 End If
             Loop
