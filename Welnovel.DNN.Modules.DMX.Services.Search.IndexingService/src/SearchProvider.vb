@@ -162,7 +162,7 @@ Public Class IndexingServiceSearchProvider
                         Next
                         SearchStatement = Mid(SearchStatement, 6)
                     Else
-                        SearchStatement = SearchWord & "(Contents, ''""" & CleanSQL(CleanSQL(t.SearchString)) & """'')"
+                        SearchStatement = SearchWord & "(Contents, ''""" & CleanSQL(CleanSQL(t.SearchString.Replace("""", ""))) & """'')"
                     End If
                     Dim Settings As New ProviderSettings(PortalId)
                     Dim LinkedServer As New Common.LinkedServer(Settings.IndexCatalog)
@@ -170,7 +170,7 @@ Public Class IndexingServiceSearchProvider
                     If LinkedServer.Server = "" Then
                         Statement &= "EXISTS(SELECT * FROM OPENQUERY([" & LinkedServer.Catalog & "], 'SELECT Path, Rank FROM SCOPE() WHERE " & SearchStatement & "') AS Docs"
                     Else
-                        Statement &= "EXISTS(SELECT * FROM OPENQUERY(" & LinkedServer.LocalAlias & ", 'SELECT Path, Rank FROM " & LinkedServer.Server & "." & LinkedServer.Catalog & "..SCOPE() WHERE " & SearchStatement & "') AS Docs"
+                        Statement &= "EXISTS(SELECT * FROM OPENQUERY([" & LinkedServer.Catalog.Replace("]", "]]") & "], 'SELECT Path, Rank FROM " & LinkedServer.Server & "." & LinkedServer.Catalog & "..SCOPE() WHERE " & SearchStatement & "') AS Docs"
                     End If
                     Statement &= " WHERE '" & CleanSQL((New FileStorageProvider).FileBasePath(PortalId).ToLower()) & "' + e.Entry = Docs.Path)"
                     SubTable = True
@@ -243,6 +243,7 @@ Public Class IndexingServiceSearchProvider
                 End If
             End Using
         Catch ex As Exception
+            Exceptions.LogException(ex)
         End Try
         Return results
     End Function
