@@ -53,7 +53,7 @@ Public Class ClipBoard
         Try
             If objects.Trim = "" Then Exit Sub
             If objects.IndexOf("ent") > -1 Then Add(objects.Replace("ent", ""))
-            If IsNumeric(objects) Then
+            If IsNumeric(objects) AndAlso objects.IndexOf(",") = -1 Then
                 Add(Int32.Parse(objects))
             ElseIf objects.IndexOf(",") > -1 Then
                 For Each item In objects.Split(","c)
@@ -71,7 +71,7 @@ Public Class ClipBoard
         Try
             If objects.Trim = "" Then Exit Sub
             If objects.IndexOf("ent") > -1 Then Remove(objects.Replace("ent", ""))
-            If IsNumeric(objects) Then
+            If IsNumeric(objects) AndAlso objects.IndexOf(",") = -1 Then
                 Remove(Int32.Parse(objects))
             ElseIf objects.IndexOf(",") > -1 Then
                 For Each item In objects.Split(","c)
