@@ -178,13 +178,14 @@ Public Class Configuration
         ' The leading // matches the first handlers section anywhere, including one inside a
         ' location element.
         Dim objNode As XmlNode = objConfigDoc.SelectSingleNode("//system.webServer/handlers")
+        If objNode Is Nothing Then Exit Sub
 
         ' ChildNodes also returns comments and remove or clear entries, so only add elements are
         ' examined.
         For Each objChild As XmlNode In objNode.ChildNodes
             If objChild.Name.ToLower = "add" Then
                 ' Matches when "welnovel" appears in either the type or the name, in any case.
-                If objChild.Attributes("type").InnerText.ToLower.IndexOf("welnovel") > -1 Or _
+                If (objChild.Attributes("type") IsNot Nothing AndAlso objChild.Attributes("type").InnerText.ToLower.IndexOf("welnovel") > -1) OrElse _
                     objChild.Attributes("name").InnerText.ToLower.IndexOf("welnovel") > -1 Then
                     If objChild.Attributes("preCondition") IsNot Nothing Then
                         ' Only this exact string is rewritten. Dropping runtimeVersionv2.0 lets
