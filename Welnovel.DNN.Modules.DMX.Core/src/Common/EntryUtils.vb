@@ -85,8 +85,8 @@ Public Class EntryUtils
       Return SaveEntryToDisk(Entry, filename)
    End Function
    Public Shared Function SaveEntryToDisk(Entry As EntryInfo, filename As String) As String
-      ' OpenOrCreate does not truncate an existing file.
-      Using fs As FileStream = File.Open(filename, FileMode.OpenOrCreate)
+      ' Create truncates an existing file.
+      Using fs As FileStream = File.Open(filename, FileMode.Create)
          Using s = StorageProvider.Instance(Entry.PortalId).RetrieveFile(Entry)
             Common.Globals.CopyBigStream(s, fs)
          End Using
@@ -150,7 +150,7 @@ Public Class EntryUtils
                   UI.Utilities.WriteFeedback(feedbackWriter, 1, "Writing file " + targetFile + "... ")
                End If
                Try
-                  SaveEntryToDisk(objEntry, targetFile)
+                  SaveEntryToDiskLongPathSupport(objEntry, targetFile)
                   If Not feedbackWriter Is Nothing Then
                      UI.Utilities.WriteSuccessError(feedbackWriter, True)
                   End If
