@@ -158,9 +158,12 @@ Namespace Common
             ' 25000 are read at a time. The loop ends when Read returns 0.
             Dim buf(bufferSize) As Byte
             Dim i As Integer
+            Dim dec As Decoder = System.Text.Encoding.UTF8.GetDecoder()
+            Dim chars(System.Text.Encoding.UTF8.GetMaxCharCount(bufferSize)) As Char
             Do
                 i = str.Read(buf, 0, bufferSize)
-                sb.Append(System.Text.Encoding.UTF8.GetString(buf, 0, i))
+                Dim n As Integer = dec.GetChars(buf, 0, i, chars, 0, i = 0)
+                sb.Append(chars, 0, n)
             Loop While i <> 0
             Return sb.ToString
         End Function
@@ -755,7 +758,11 @@ Namespace Common
             strBuilder.Append(propValue)
 
             strBuilder.Append("</")
-            strBuilder.Append(propName.ToLower)
+            If lowerCaseElementName Then
+                strBuilder.Append(propName.ToLower)
+            Else
+                strBuilder.Append(propName)
+            End If
             strBuilder.Append(">")
         End Sub
         Public Function ContainsInvalidChars(ByVal filename As String) As Boolean
@@ -889,7 +896,7 @@ Namespace Common
         Public Sub CopyBigFile(ByVal sourcePath As String, ByVal destinationPath As String)
             ' FileShare.Delete lets other code delete the source while it is being copied.
             Using sourceStream As New FileStream(sourcePath, FileMode.Open, FileAccess.Read, FileShare.Delete)
-                Using destinationStream As New FileStream(destinationPath, FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
+                Using destinationStream As New FileStream(destinationPath, FileMode.Create, FileAccess.Write, FileShare.None)
                     CopyBigStream(sourceStream, destinationStream)
                 End Using
             End Using
