@@ -850,13 +850,16 @@ Namespace Common.Settings
 
         Private _DefaultPortalAlias As String = ""
         ''' <summary>
-        ''' An empty alias is filled lazily from the current request's portal settings.
+        ''' An empty alias is filled lazily from the current request's portal settings when that
+        ''' request is for this portal.
         ''' </summary>
         Public Property DefaultPortalAlias As String
             Get
                 If _DefaultPortalAlias = "" Then
                     Try
-                        _DefaultPortalAlias = Globals.GetPortalSettings().PortalAlias.HTTPAlias
+                        Dim objCurrentSettings As DotNetNuke.Entities.Portals.PortalSettings = Globals.GetPortalSettings()
+                        If objCurrentSettings.PortalId <> PortalId Then Throw New InvalidOperationException()
+                        _DefaultPortalAlias = objCurrentSettings.PortalAlias.HTTPAlias
                     Catch ex As Exception
                         _DefaultPortalAlias = Nothing
                         Dim objPortalAliasController As New PortalAliasController()
