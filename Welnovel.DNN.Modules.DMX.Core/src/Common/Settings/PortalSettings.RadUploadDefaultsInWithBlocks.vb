@@ -801,6 +801,7 @@ Namespace Common.Settings
             Get
                 If _defaultPortalAlias = "" Then 'First time
                     Try
+                        If Globals.GetPortalSettings.PortalId <> Me.PortalId Then Throw New ArgumentException("PortalId")
                         _defaultPortalAlias = Globals.GetPortalSettings.PortalAlias.HTTPAlias
                     Catch ex As Exception
                         _defaultPortalAlias = Nothing
