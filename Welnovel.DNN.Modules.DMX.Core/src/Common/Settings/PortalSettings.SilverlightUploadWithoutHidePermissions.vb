@@ -981,10 +981,13 @@ Namespace Common.Settings
                 ' An empty field means the alias is unknown. In Visual Basic, Nothing = "" is
                 ' True, so if the fallback below finds no alias, the lookup runs again on the next
                 ' read. The first attempt reads the alias from DotNetNuke's current portal
-                ' settings, which can fail when there is no request context; the Catch then walks
-                ' this portal's aliases.
+                ' settings, which fails when there is no request context or the request belongs to
+                ' another portal; the Catch then walks this portal's aliases.
                 If _defaultPortalAlias = "" Then
                     Try
+                        If Globals.GetPortalSettings().PortalId <> PortalId Then
+                            Throw New InvalidOperationException("Current portal differs.")
+                        End If
                         _defaultPortalAlias = Globals.GetPortalSettings().PortalAlias.HTTPAlias
                     Catch ex As Exception
                         _defaultPortalAlias = Nothing
