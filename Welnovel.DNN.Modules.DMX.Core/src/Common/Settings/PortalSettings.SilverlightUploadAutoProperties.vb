@@ -113,6 +113,7 @@ Namespace Common.Settings
             Me.ReadValue(Of Boolean)("UseGraveYard", _UseGraveYard)
             Me.ReadValue(Of Boolean)("UsePageGuide", _UsePageGuide)
             Me.ReadValue(Of Boolean)("MoveKeepOldPermissions", _MoveKeepOldPermissions)
+            Me.ReadValue(Of String)("NotificationsFromAddress", _NotificationsFromAddress)
             Me.ReadValue(Of Integer)("ThumbnailWidth", _ThumbnailWidth)
             Me.ReadValue(Of Integer)("ThumbnailHeight", _ThumbnailHeight)
             ' ThumbnailType is stored by enum name, the same form UpdateSettings writes.
