@@ -948,11 +948,13 @@ Namespace Common.Settings
             Get
                 ' An empty or Nothing field triggers resolution, because VB's = treats Nothing as
                 ' "". The first try takes the alias of the portal in the current request context,
-                ' not one looked up by PortalId. Only if that throws does the loop walk this
-                ' portal's own aliases.
+                ' when that portal is this one. If it throws or belongs to another portal, the
+                ' loop walks this portal's own aliases.
                 If _defaultPortalAlias = "" Then
                     Try
-                        _defaultPortalAlias = Globals.GetPortalSettings().PortalAlias.HTTPAlias
+                        Dim requestSettings As DotNetNuke.Entities.Portals.PortalSettings = Globals.GetPortalSettings()
+                        If requestSettings.PortalId <> PortalId Then Throw New InvalidOperationException("The current request belongs to another portal.")
+                        _defaultPortalAlias = requestSettings.PortalAlias.HTTPAlias
                     Catch ex As Exception
                         _defaultPortalAlias = Nothing
                         For Each pa As DotNetNuke.Abstractions.Portals.IPortalAliasInfo In PortalAliasController.Instance.GetPortalAliasesByPortalId(PortalId)
