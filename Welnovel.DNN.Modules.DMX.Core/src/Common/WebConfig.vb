@@ -595,7 +595,7 @@ Namespace Common
             If idx = -1 Then
                 'intact node found
                 GetOrCreateNode = xmlDoc.SelectSingleNode(nodePath)
-                Exit Function
+                If GetOrCreateNode IsNot Nothing OrElse prevIdx = 0 Then Exit Function
             End If
 
             'get here when Node was judged to be missing
