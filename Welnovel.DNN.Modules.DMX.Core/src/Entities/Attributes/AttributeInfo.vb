@@ -287,7 +287,7 @@ Namespace Entities.Attributes
         ''' <summary>
         ''' Builds a single self-closing element with every field as an XML attribute. For example,
         ''' ToXml("Item") with AttributeId 5 starts "&lt;Item AttributeId="5"". Values are inserted
-        ''' as given.
+        ''' with XML special characters escaped.
         ''' </summary>
         Public Function ToXml(ByVal elementName As String) As String
             Dim xml As StringBuilder = New StringBuilder
@@ -313,7 +313,7 @@ Namespace Entities.Attributes
 
         Private Sub AddAttribute(ByRef xml As StringBuilder, ByVal attributeName As String, ByVal attributeValue As String)
             xml.Append(" " & attributeName)
-            xml.Append("=""" & attributeValue & """")
+            xml.Append("=""" & System.Security.SecurityElement.Escape(attributeValue) & """")
         End Sub
 
         ''' <summary>
