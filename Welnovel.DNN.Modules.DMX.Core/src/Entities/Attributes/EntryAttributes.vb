@@ -315,7 +315,7 @@ Public Class EntryAttributesCollection
     End Property
 
     ''' <summary>
-    ''' Maps each entry's lookup key to its position in List. Only Add writes to it.
+    ''' Maps each entry's lookup key to its position in List. Add, Insert, Remove and CompareTo write to it.
     ''' </summary>
     Private _index As New Dictionary(Of String, Integer)
 
@@ -373,10 +373,12 @@ Public Class EntryAttributesCollection
 
     Public Sub Insert(ByVal index As Integer, ByVal value As EntryAttributeInfo)
         List.Insert(index, value)
+        RebuildIndex()
     End Sub
 
     Public Sub Remove(ByVal value As EntryAttributeInfo)
         List.Remove(value)
+        RebuildIndex()
     End Sub
 
     Public Function Contains(ByVal value As EntryAttributeInfo) As Boolean
@@ -389,8 +391,30 @@ Public Class EntryAttributesCollection
         End If
         InnerList.Sort(New CompareEntryAttributes())
         objEntryAttributesCollection.InnerList.Sort(New CompareEntryAttributes())
+        RebuildIndex()
+        objEntryAttributesCollection.RebuildIndex()
+        Dim comparer As New CompareEntryAttributes()
+        For i As Integer = 0 To InnerList.Count - 1
+            If comparer.Compare(InnerList(i), objEntryAttributesCollection.InnerList(i)) <> 0 Then Return False
+        Next
         Return True
     End Function
+
+    Private Sub RebuildIndex()
+        _index.Clear()
+        For c As Integer = 0 To List.Count - 1
+            Dim value As EntryAttributeInfo = CType(List(c), EntryAttributeInfo)
+            Dim key As String
+            If value.Attribute Is Nothing OrElse value.Attribute.Key Is Nothing Then
+                key = "Unknown" + c.ToString
+            ElseIf value.Attribute.Key = "" Then
+                key = "att" + value.AttributeId.ToString
+            Else
+                key = value.Attribute.Key
+            End If
+            If Not _index.ContainsKey(key) Then _index.Add(key, c)
+        Next
+    End Sub
 
 #End Region
 
@@ -421,6 +445,7 @@ Public Class EntryAttributesCollection
         Dim _att As EntryAttributeInfo = Item(strPropertyName)
 
         If Not _att Is Nothing Then
+            If String.IsNullOrEmpty(_att.Value) Then Return String.Empty
 
             ' ValueType is matched case-insensitively against AttributeTypes. "Select" and unknown
             ' types fall to Case Else and return the raw Value unformatted.
@@ -466,7 +491,7 @@ Public Class EntryAttributesCollection
             reader.ReadToFollowing(ElementName)
         End If
         If reader.NodeType = XmlNodeType.Element Then
-            Return reader.ReadElementContentAsString
+            Return reader.ReadOuterXml
         Else
             Return ""
         End If
@@ -515,6 +540,7 @@ Public Class EntryAttributesCollection
             Try
                 ' The element name comes from the Key. An entry whose Key cannot be written as an
                 ' element name is left out of the output.
+                XmlConvert.VerifyNCName(_att.Attribute.Key)
                 writer.WriteElementString(_att.Attribute.Key, _att.Value)
             Catch ex As Exception
 
@@ -534,8 +560,18 @@ Public Class CompareEntryAttributes
     End Sub
 
     Public Function Compare(ByVal x As [Object], ByVal y As [Object]) As Integer Implements IComparer.Compare
-        Return Nothing
+        Dim ax As EntryAttributeInfo = CType(x, EntryAttributeInfo)
+        Dim ay As EntryAttributeInfo = CType(y, EntryAttributeInfo)
+        Dim result As Integer = ax.AttributeId.CompareTo(ay.AttributeId)
+        If result = 0 Then result = String.CompareOrdinal(KeyOf(ax), KeyOf(ay))
+        If result = 0 Then result = String.CompareOrdinal(ax.Value, ay.Value)
+        Return result
 
+    End Function
+
+    Private Shared Function KeyOf(ByVal value As EntryAttributeInfo) As String
+        If value.Attribute Is Nothing Then Return Nothing
+        Return value.Attribute.Key
     End Function
 End Class
 End Namespace
