@@ -71,7 +71,13 @@ Namespace Entities.Attributes
         End Function
 
         Public Shared Function GetAttributeListForEntry(ByVal PortalId As Integer, ByVal CollectionId As Integer, ByVal EntryId As Integer, ByVal EntryType As String, IncludePrivate As Boolean, OnlyApplies As Boolean, ByVal Locale As String) As Dictionary(Of Integer, EntryAttributeInfo)
-            Return FillEntryAttributeInfoDictionaryIntegerIndexed(DataProvider.Instance.GetAttributeListForEntry(PortalId, CollectionId, EntryId, EntryType, IncludePrivate, Locale))
+            Dim objCol As Dictionary(Of Integer, EntryAttributeInfo) = FillEntryAttributeInfoDictionaryIntegerIndexed(DataProvider.Instance.GetAttributeListForEntry(PortalId, CollectionId, EntryId, EntryType, IncludePrivate, Locale))
+            If OnlyApplies Then
+                For Each attributeId As Integer In New List(Of Integer)(objCol.Keys)
+                    If Not objCol(attributeId).Applies Then objCol.Remove(attributeId)
+                Next
+            End If
+            Return objCol
         End Function
 
         ''' <summary>
