@@ -57,9 +57,11 @@ Namespace Entities.Categories
             DataProvider.Instance().UpdateCategory(objCategory.PortalId, objCategory.CategoryId, objCategory.CategoryName, objCategory.ParentId, objCategory.ViewOrder)
 
             ' update any localized names
-            For Each Locale As [String] In objCategory.CategoryNameLocalizations.Keys
-                DataProvider.Instance().SetCategoryLocalization(objCategory.CategoryId, Locale, objCategory.CategoryNameLocalizations(Locale))
-            Next
+            If includeLocalizations Then
+                For Each Locale As [String] In objCategory.CategoryNameLocalizations.Keys
+                    DataProvider.Instance().SetCategoryLocalization(objCategory.CategoryId, Locale, objCategory.CategoryNameLocalizations(Locale))
+                Next
+            End If
         End Sub
 
         Public Shared Sub DeleteCategory(CategoryId As Integer)
@@ -100,7 +102,9 @@ Namespace Entities.Categories
                 Case CategoryTreeTransformationType.Unorderlist
                     ' The stylesheet is read from a resource embedded in this assembly. Only
                     ' Unorderlist loads one.
-                    xslDoc.Load(XmlReader.Create(New StreamReader(System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("Welnovel.DNN.Modules.DMX.UnorderedList.xsl"))))
+                    Using xslStreamReader As New StreamReader(System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("Welnovel.DNN.Modules.DMX.UnorderedList.xsl")), xslReader As XmlReader = XmlReader.Create(xslStreamReader)
+                        xslDoc.Load(xslReader)
+                    End Using
             End Select
 
             Dim xslArgs As New XsltArgumentList()
@@ -479,6 +483,7 @@ Namespace Entities.Categories
                     End With
                 Next
             Catch ex As Exception
+                Exceptions.LogException(ex)
             End Try
         End Sub
 
@@ -530,7 +535,7 @@ Namespace Entities.Categories
                     End If
 
                     [out].Append("{")
-                    [out].Append(String.Format("""title"": ""{0}"",", category.CategoryName.Trim()))
+                    [out].Append(String.Format("""title"": ""{0}"",", System.Web.HttpUtility.JavaScriptStringEncode(category.CategoryName.Trim())))
                     [out].Append(String.Format("""key"": ""{0}"",", category.CategoryId))
                     [out].Append("""icon"": false,")
                     [out].Append("""expand"": true,")
