@@ -351,7 +351,7 @@ Namespace Entities.Categories
                 s.Write(dta, 0, ms.Length - 1)
             End Using
 
-            Using strw As New System.IO.StreamWriter(s)
+            Using strw As New System.IO.StreamWriter(s, New System.Text.UTF8Encoding(False, True), 1024, True)
                 ' A MaxLevel of 0 means no depth limit. CurrentLevel starts at 0, so the default
                 ' Levels of 1 writes the root's direct subcategories, and those children (level 1)
                 ' get no Categories member.
