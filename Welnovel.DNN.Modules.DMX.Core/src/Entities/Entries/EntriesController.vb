@@ -289,7 +289,8 @@ Namespace Entities.Entries
 			If Entry.IsLocked And (Entry.LockedBy <> UserId) Then
 				Throw New Exception("ItemLockedMove.Error")
 			End If
-			MoveEntry(PortalId, EntryId, NewCollectionId)
+			Dim moveResult As String = MoveEntry(PortalId, EntryId, NewCollectionId)
+			If moveResult <> "" Then Return moveResult
 			LoggingController.Log(PortalId, EntryId, UserId, "Move")
 			Return ""
 
@@ -660,7 +661,7 @@ Namespace Entities.Entries
 				Else
 					If .FileSize = 0 Or .Version < 1 Then
 						.Version = 1
-						Action = "Edit"
+						If .EntryId <= 0 Then Action = "Add" Else Action = "Edit"
 						logActions = False
 					Else
 						.Version = BackupEntry(.PortalId, .EntryId)
@@ -753,8 +754,9 @@ Namespace Entities.Entries
 
 			LoggingController.Log(Entry.PortalId, Entry.EntryId, UserId, "Download")
 
-			Dim fileStream As Stream = StorageProvider.Instance(Entry.PortalId).RetrieveFile(Entry)
-			CopyBigStream(fileStream, stream)
+			Using fileStream As Stream = StorageProvider.Instance(Entry.PortalId).RetrieveFile(Entry)
+				CopyBigStream(fileStream, stream)
+			End Using
 			Return True
 
 		End Function
