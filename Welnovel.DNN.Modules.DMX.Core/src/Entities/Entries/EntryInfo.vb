@@ -292,7 +292,7 @@ Namespace Entities.Entries
 
         Public Function FolderPath(ByVal urlEncode As Boolean, ByVal Locale As String) As String
             Dim l = FullPath(urlEncode, Locale)
-            Return Left(l, l.LastIndexOf("/") - 1)
+            Return Left(l, Math.Max(l.LastIndexOf("/"), 0))
         End Function
 
         Public Sub DavRenameEntry(newName As String)
@@ -649,7 +649,7 @@ Namespace Entities.Entries
             If D("Owner") IsNot Nothing Then Owner = DMXSerializer.UserToUserId(PortalId, CStr(D("Owner")))
             D.ReadValue("Path", Path)
             D.ReadValue("PermissionsOnlyByAdmin", PermissionsOnlyByAdmin)
-            D.ReadValue("PortalId", PortalId)
+            Me.PortalId = PortalId
             D.ReadValue("State", State)
             D.ReadValue("Version", Version)
             D.ReadValue("VersionsToKeep", VersionsToKeep)
@@ -734,11 +734,14 @@ Namespace Entities.Entries
             writer.WriteElementString("Entry", Entry)
             writer.WriteElementString("EntryType", EntryType)
             writer.WriteElementString("FileSize", FileSize.ToString())
-
+            writer.WriteElementString("InheritAttributes", InheritAttributes.ToString())
             writer.WriteElementString("IsApproved", IsApproved.ToString())
             writer.WriteElementString("Keywords", Keywords)
             writer.WriteElementString("LastModified", LastModified.ToString())
             writer.WriteElementString("LastVersionId", LastVersionId.ToString())
+            writer.WriteElementString("LockedBy", LockedBy.ToString())
+            writer.WriteElementString("LockedUntil", LockedUntil.ToString())
+            writer.WriteElementString("LockKey", LockKey.ToString())
             writer.WriteElementString("MD5Hash", MD5Hash)
             writer.WriteStartElement("OriginalFileName") : writer.WriteCData(OriginalFileName) : writer.WriteEndElement()
             ' Owner is written as a user name, not an id, so an import into another portal can map
@@ -779,12 +782,17 @@ Namespace Entities.Entries
 
             writer.WriteStartElement("Entries")
             ' Child entries are written nested inside this entry and recurse through their own
-            ' children. A child that throws is skipped so the rest of the export continues, though
-            ' it may leave partial output in the writer.
+            ' children. Each child is written to a buffer first, so a child that throws is logged
+            ' and skipped without leaving partial output, and the rest of the export continues.
             For Each myEntry As EntryInfo In EntriesController.GetCollectionContents(PortalId, EntryId, -1, True, "", True, True, False, False, "")
                 Try
-                    myEntry.WriteXml(writer)
+                    Dim childXml As New StringBuilder
+                    Using childWriter As XmlWriter = XmlWriter.Create(childXml, New XmlWriterSettings With {.OmitXmlDeclaration = True, .ConformanceLevel = ConformanceLevel.Fragment})
+                        myEntry.WriteXml(childWriter)
+                    End Using
+                    writer.WriteRaw(childXml.ToString())
                 Catch e As Exception
+                    Exceptions.LogException(e)
                 End Try
             Next
             writer.WriteEndElement()
@@ -808,7 +816,7 @@ Namespace Entities.Entries
                 s.Write(json, 0, ms.Length - 1)
             End Using
 
-            Using metadataWriter As New StreamWriter(s)
+            Using metadataWriter As New StreamWriter(s, New UTF8Encoding(False, True), 1024, True)
                 ' MaxLevel 0 means there is no depth limit. Otherwise children are listed while
                 ' CurrentLevel is below MaxLevel. Example: with MaxLevel 1 the root at level 0
                 ' lists its children, and those children, at level 1, list none.
@@ -1051,9 +1059,9 @@ Namespace Entities.Entries
                 Case "extensionkey" : Return DotNetNuke.Services.Tokens.PropertyAccess.FormatString(Extension.ExtensionKey, strFormat)
                 Case "icon16" : Return DotNetNuke.Services.Tokens.PropertyAccess.FormatString(Extension.Icon16, strFormat)
                 Case "icon16html" : Return Extension.Icon16Html
-                ' True only when "/" appears after the first character. Example: "/images/a.png"
-                ' gives False, while "images/a.png" gives True.
-                Case "icon16isclass" : Return Globals.FormatBoolean(Extension.Icon16.IndexOf("/") > 0, strFormat)
+                ' True only when no "/" appears. Example: "/images/a.png" and "images/a.png"
+                ' give False, while a class name gives True.
+                Case "icon16isclass" : Return Globals.FormatBoolean(Extension.Icon16.IndexOf("/") < 0, strFormat)
                 Case "icon32" : Return DotNetNuke.Services.Tokens.PropertyAccess.FormatString(Extension.Icon32, strFormat)
                 Case "icon32html" : Return Extension.Icon32Html
                 Case "icon32isclass" : Return Globals.FormatBoolean(Extension.Icon32.IndexOf("/") > 0, strFormat)
@@ -1079,7 +1087,7 @@ Namespace Entities.Entries
 
         Public ReadOnly Property Cacheability() As DotNetNuke.Services.Tokens.CacheLevel Implements DotNetNuke.Services.Tokens.IPropertyAccess.Cacheability
             Get
-                Return DotNetNuke.Services.Tokens.CacheLevel.fullyCacheable
+                Return DotNetNuke.Services.Tokens.CacheLevel.notCacheable
             End Get
         End Property
 
@@ -1443,6 +1451,7 @@ Namespace Entities.Entries
                 .LastModified = LastModified,
                 .LastVersionId = LastVersionId,
                 .LockedBy = LockedBy,
+                .LockedUntil = LockedUntil,
                 .LockKey = LockKey,
                 .MD5Hash = MD5Hash,
                 .OriginalFileName = OriginalFileName,
