@@ -263,7 +263,7 @@ Namespace Framework
 
         Private Sub AddAttribute(ByRef xml As System.Text.StringBuilder, ByVal attributeName As String, ByVal attributeValue As String)
             xml.Append(" " & attributeName)
-            xml.Append("=""" & attributeValue & """")
+            xml.Append("=""" & System.Security.SecurityElement.Escape(attributeValue) & """")
         End Sub
 
         Public Sub WriteJSON(ByRef s As System.IO.Stream)
