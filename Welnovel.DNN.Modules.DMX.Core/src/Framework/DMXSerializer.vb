@@ -103,8 +103,13 @@ Namespace Framework
                             ' An entry that fails to serialize is left out, and the export carries
                             ' on with the rest.
                             Try
-                                objEntry.WriteXml(writer)
+                                Dim entryXml As New StringBuilder
+                                Using entryWriter As XmlWriter = XmlWriter.Create(entryXml, settings)
+                                    objEntry.WriteXml(entryWriter)
+                                End Using
+                                writer.WriteRaw(entryXml.ToString())
                             Catch ex As Exception
+                                DotNetNuke.Services.Exceptions.Exceptions.LogException(ex)
                             End Try
                         Next
                     End If
@@ -190,6 +195,7 @@ Namespace Framework
                     objMS.UpdateSettings()
                 End If
             Catch
+                Throw
             End Try
 
             Welnovel.DNN.Modules.DMX.Common.Configuration.Touch()
