@@ -45,7 +45,7 @@ Public Class ExtensionController
     Public Shared Function GetExtensionList(PortalId As Int32, UserId As Int32, ExtensionPattern As String, Optional ByVal IncludeAddonInValue As Boolean = False, Optional ByVal IncludePrivateForAddon As String = Nothing) As Hashtable
         ' Every argument is part of the key, so each combination of pattern, user and flags is
         ' cached as its own table.
-        Dim CacheKey As String = "CommandsPortal" & PortalId & "User" & UserId.ToString() & "Type" & ExtensionPattern & "InclAddon" & IncludeAddonInValue.ToString() & "Private" & IncludePrivateForAddon
+        Dim CacheKey As String = "CommandsPortal" & PortalId & "User" & UserId.ToString() & "Type" & ExtensionPattern & "InclAddon" & IncludeAddonInValue.ToString() & "Private" & IncludePrivateForAddon & "Locale" & System.Threading.Thread.CurrentThread.CurrentUICulture.ToString().ToLower()
         Dim objPortals As Hashtable = Nothing
         Dim objCache As Object
         Dim doExtensions As DataView
@@ -88,7 +88,7 @@ Public Class ExtensionController
             For Each Row As DataRowView In doExtensions
                 Dim sName As String
                 ' get the name of the extension
-                sName = Localization.GetString(CStr(Row("ExtensionKey")), CStr(Row("ResourceFile")))
+                sName = Localization.GetString(CStr(Row("ExtensionKey")), Common.Globals.GetAString(Row("ResourceFile")))
                 ' fallback
                 If sName Is Nothing Then
                     sName = CType(Row("ExtensionKey"), String)
