@@ -162,6 +162,7 @@ Namespace Framework
         End Function
         Public Sub ReadXml(reader As XmlReader) Implements IXmlSerializable.ReadXml
             Try
+                Dim startDepth As Integer = reader.Depth
 
                 ' Reads are forward-only, so these calls must follow the element order WriteXml
                 ' uses. If an element is missing, the scan runs to the end of the input and every
@@ -189,6 +190,11 @@ Namespace Framework
                 Dim sViewByDefault As String = readElement(reader, "ViewByDefault")
                 Boolean.TryParse(sViewByDefault, ViewByDefault)
                 ViewControl = readElement(reader, "ViewControl")
+                While reader.Depth > startDepth AndAlso reader.Read()
+                End While
+                If reader.Depth = startDepth AndAlso reader.NodeType = XmlNodeType.EndElement Then
+                    reader.ReadEndElement()
+                End If
 
 
             Catch exc As Exception
@@ -311,7 +317,7 @@ Namespace Framework
         ''' </summary>
         Private Sub AddAttribute(ByRef xml As StringBuilder, attributeName As String, attributeValue As String)
             xml.Append(" " & attributeName)
-            xml.Append("=" & """" & attributeValue & """")
+            xml.Append("=" & """" & System.Security.SecurityElement.Escape(attributeValue) & """")
         End Sub
 
         ''' <summary>
@@ -443,7 +449,6 @@ Namespace Framework
                 End If
             End Get
             Set(value As String)
-                _Icon32 = value
             End Set
         End Property
 
