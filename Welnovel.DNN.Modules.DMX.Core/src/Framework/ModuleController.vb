@@ -81,7 +81,7 @@ Public Class CurrentRequest
 
 		If BrowserBrand <> "IE" Then
 			'We do some extra IE detection
-			Dim isIE11 = System.Text.RegularExpressions.Regex.Match(BrowserBrand, "Trident\/(\d+\.\d+)")
+			Dim isIE11 = System.Text.RegularExpressions.Regex.Match(If(HttpContext.Current.Request.UserAgent, ""), "Trident\/(\d+\.\d+)")
 			' When matched, the brand becomes "IE" and the version is the Trident number, for
 			' example "Trident/7.0" gives "7.0".
 			If isIE11.Success Then
@@ -276,6 +276,7 @@ Public Class ModuleController
 													Dim ApplPermInfo As New Security.ApplicationPermissions.ApplicationPermissionInfo() With {.PermissionId = WebDAVPermission.PermissionId, .RoleId = roleNumber}
 													Security.ApplicationPermissions.ApplicationPermissionsController.SetApplicationPermission(ApplPermInfo)
 												Catch ex As Exception
+													Exceptions.LogException(New Exception("Cannot store the WebDAV permission for role " & roleId & " in portal " & portal.PortalID.ToString & ". You must set it yourself.", ex))
 
 												End Try
 
