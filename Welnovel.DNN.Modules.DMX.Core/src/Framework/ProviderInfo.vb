@@ -200,6 +200,10 @@ Public Class ProviderInfo
     ''' </summary>
     Public Sub ReadXml(ByVal reader As System.Xml.XmlReader) Implements System.Xml.Serialization.IXmlSerializable.ReadXml
         Try
+            ' Step inside the wrapper element, which shares its name with the Provider child.
+            If reader.NodeType = XmlNodeType.Element AndAlso reader.Name = "Provider" AndAlso Not reader.IsEmptyElement Then
+                reader.ReadToDescendant("ProviderID")
+            End If
             Provider = readElement(reader, "Provider")
             ProviderName = readElement(reader, "ProviderName")
             Dim _ProviderType As String = readElement(reader, "ProviderType")
