@@ -635,8 +635,8 @@ Namespace Framework
                         End If
 
                     ElseIf _parameters(strPropertyName) IsNot Nothing Then
-                        ' Any other token that names a request parameter returns its raw value.
-                        Return _parameters(strPropertyName)
+                        ' Any other token that names a request parameter returns its HTML-encoded value.
+                        Return HttpUtility.HtmlEncode(_parameters(strPropertyName))
 
                     ElseIf strPropertyName.StartsWith("!") Then
                         ' reversed boolean indicator 
