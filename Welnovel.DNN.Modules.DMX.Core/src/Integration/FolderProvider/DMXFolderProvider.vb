@@ -315,6 +315,8 @@ Namespace Integration.FolderProvider
 
             If entry.CanEdit(User.UserID) Then
                 entry.Delete()
+            Else
+                Throw New Exception("User not allowed to delete folder")
             End If
 
         End Sub
