@@ -317,7 +317,7 @@ Public Property UserId() As Integer
             End If
             Dim npi = DirectCast(obj, ApplicationPermissionInfo)
             Return AllowAccess = npi.AllowAccess And
-            Expires > Now And
+            Expires = npi.Expires And
             PortalId = npi.PortalId And
             RoleId = npi.RoleId And
             UserId = npi.UserId And
