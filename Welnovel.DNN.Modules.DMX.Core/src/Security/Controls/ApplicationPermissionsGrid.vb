@@ -385,7 +385,7 @@ Namespace Security.Controls
                     objApplicationPermission.PermissionKey = permission.PermissionKey
                     objApplicationPermission.PortalId = PortalId
                     objApplicationPermission.ResourceFile = permission.ResourceFile
-                    objApplicationPermission.RoleId = Null.NullInteger
+                    objApplicationPermission.RoleId = Common.Globals.glbRoleNothing
                     objApplicationPermission.RoleName = Null.NullString
                     If permission.PermissionKey = DefaultPermissionTypes.VIEW Then
                         objApplicationPermission.AllowAccess = True
