@@ -379,7 +379,7 @@ Namespace Security.Controls
                     objPermissionPermission.PermissionKey = permission.PermissionKey
                     objPermissionPermission.PortalId = PortalId
                     objPermissionPermission.ResourceFile = permission.ResourceFile
-                    objPermissionPermission.RoleId = Null.NullInteger
+                    objPermissionPermission.RoleId = Common.Globals.glbRoleNothing
                     objPermissionPermission.RoleName = Null.NullString
                     If permission.PermissionKey = DefaultPermissionTypes.VIEW Then
                         objPermissionPermission.AllowAccess = True
