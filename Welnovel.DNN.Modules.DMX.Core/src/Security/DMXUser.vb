@@ -93,9 +93,9 @@ Namespace Security
                 End If
             End If
 
-            ' Anonymous users take the portal from the current request. Without request settings
+            ' Anonymous users without a portal take the portal from the current request. Without request settings
             ' the method exits, leaving ApplicationPermissions as Nothing and all flags False.
-            If UserID = -1 Then
+            If UserID = -1 AndAlso PortalID = Null.NullInteger Then
                 Try
                     PortalID = PortalController.Instance.GetCurrentPortalSettings().PortalId
                 Catch ex As Exception
@@ -125,7 +125,7 @@ Namespace Security
 #Region "Public Functions"
 
         Public Function HasPermission(ByVal permissionKey As String) As Boolean
-            Return ApplicationPermissions.Contains(permissionKey)
+            Return ApplicationPermissions IsNot Nothing AndAlso ApplicationPermissions.Contains(permissionKey)
         End Function
 
 #End Region
