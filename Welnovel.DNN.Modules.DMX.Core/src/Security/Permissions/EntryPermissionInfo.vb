@@ -218,7 +218,7 @@ Namespace Security.Permissions
             Dim rp As EntryPermissionInfo = DirectCast(obj, EntryPermissionInfo)
 
             Return AllowAccess = rp.AllowAccess And _
-                Expires > Now() And _
+                Expires = rp.Expires And _
                 EntryId = rp.EntryId And _
                 RoleId = rp.RoleId And _
                 UserId = rp.UserId And _
@@ -351,20 +351,6 @@ Namespace Security.Permissions
             xml.Append(elementName)
 
             ' write out Attributes
-            AddAttribute(xml, "AllowAccess", AllowAccess.ToString())
-            AddAttribute(xml, "EntryId", EntryId.ToString())
-            AddAttribute(xml, "Expires", Expires.ToString())
-            AddAttribute(xml, "PermissionId", PermissionId.ToString())
-            AddAttribute(xml, "PortalId", PortalId.ToString())
-            AddAttribute(xml, "RoleId", RoleId.ToString())
-            AddAttribute(xml, "UserId", UserId.ToString())
-            AddAttribute(xml, "Addon", Addon)
-            AddAttribute(xml, "PermissionKey", PermissionKey)
-            AddAttribute(xml, "ResourceFile", ResourceFile)
-            AddAttribute(xml, "Username", Username)
-            AddAttribute(xml, "DisplayName", DisplayName)
-            AddAttribute(xml, "RoleName", RoleName)
-
             AddAttribute(xml, "AllowAccess", AllowAccess.ToString())
             AddAttribute(xml, "EntryId", EntryId.ToString())
             AddAttribute(xml, "Expires", Expires.ToUniversalTime.ToString("u"))
