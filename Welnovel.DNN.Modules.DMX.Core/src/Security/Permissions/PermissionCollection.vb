@@ -58,7 +58,8 @@ Namespace Security.Permissions
     End Sub
 
     Public Function Contains(ByVal item As KeyValuePair(Of String, PermissionInfo)) As Boolean Implements ICollection(Of KeyValuePair(Of String, PermissionInfo)).Contains
-      Return _permissions.ContainsValue(item.Value)
+      Dim value As PermissionInfo = Nothing
+      Return _permissions.TryGetValue(item.Key, value) AndAlso EqualityComparer(Of PermissionInfo).Default.Equals(value, item.Value)
     End Function
 
     Public Sub CopyTo(ByVal array() As KeyValuePair(Of String, PermissionInfo), ByVal arrayIndex As Integer) Implements ICollection(Of KeyValuePair(Of String, PermissionInfo)).CopyTo
@@ -77,10 +78,12 @@ Namespace Security.Permissions
     End Property
 
     Public Function Remove(ByVal item As KeyValuePair(Of String, PermissionInfo)) As Boolean Implements ICollection(Of KeyValuePair(Of String, PermissionInfo)).Remove
-      If _permissions.ContainsKey(item.Key) Then
+      If Contains(item) Then
         _permissions.Remove(item.Key)
         _isDirty = True
+        Return True
       End If
+      Return False
     End Function
 
     Public Sub Add(ByVal key As String, ByVal value As PermissionInfo) Implements IDictionary(Of String, PermissionInfo).Add
@@ -133,7 +136,9 @@ Namespace Security.Permissions
       If _permissions.ContainsKey(key) Then
         _permissions.Remove(key)
         _isDirty = True
+        Return True
       End If
+      Return False
     End Function
 
     Public Function TryGetValue(ByVal key As String, ByRef value As PermissionInfo) As Boolean Implements IDictionary(Of String, PermissionInfo).TryGetValue
