@@ -194,7 +194,7 @@ Namespace Security.Permissions
         Friend Sub AddAttribute(ByRef xml As System.Text.StringBuilder, attributeName As String, attributeValue As String)
             xml.Append(" " & attributeName)
             ' A Nothing value concatenates as an empty string, giving attributeName="".
-            xml.Append("=""" & attributeValue & """")
+            xml.Append("=""" & System.Security.SecurityElement.Escape(attributeValue) & """")
         End Sub
 
         ''' <summary>
@@ -286,10 +286,12 @@ Namespace Security.Permissions
         ''' Always returns the same value as PermissionKey.
         ''' </summary>
         <DataMember>
-        Public ReadOnly Property PermissionName() As String
+        Public Property PermissionName() As String
             Get
                 Return _PermissionKey
             End Get
+            Private Set(ByVal Value As String)
+            End Set
         End Property
 
         Public Property IsAllowedToEdit() As Boolean
