@@ -367,7 +367,7 @@ Namespace Security.Permissions
             Dim p As PermissionPermissionInfo = CType(obj, PermissionPermissionInfo)
             ' Addon, PermissionKey and the name fields take no part in the comparison.
             Return Me.AllowAccess = p.AllowAccess And _
-            Me.Expires > Now() And _
+            Me.Expires = p.Expires And _
             Me.PortalId = p.PortalId And _
             Me.RoleId = p.RoleId And _
             Me.UserId = p.UserId And _
@@ -428,25 +428,6 @@ Namespace Security.Permissions
             sb.Append(elementName)
 
             'PermissionInfo
-            AddAttribute(sb, "PermissionId", Me.PermissionId.ToString)
-            AddAttribute(sb, "RoleId", Me.RoleId.ToString)
-            AddAttribute(sb, "PortalId", Me.PortalId.ToString)
-
-            'PermissionPermissionInfo
-            AddAttribute(sb, "AllowAccess", Me.AllowAccess.ToString)
-            AddAttribute(sb, "Expires", Me.Expires.ToString)
-            AddAttribute(sb, "UserId", Me.UserId.ToString)
-
-            'FPInfo
-            AddAttribute(sb, "Addon", Me.Addon)
-
-            'PermissionInfo
-            AddAttribute(sb, "PermissionKey", Me.PermissionKey)
-            AddAttribute(sb, "ResourceFile", Me.ResourceFile)
-            AddAttribute(sb, "Username", Me.Username)
-            AddAttribute(sb, "DisplayName", Me.DisplayName)
-            AddAttribute(sb, "RoleName", Me.RoleName)
-
             AddAttribute(sb, "PermissionId", Me.PermissionId.ToString)
             AddAttribute(sb, "RoleId", Me.RoleId.ToString)
             AddAttribute(sb, "PortalId", Me.PortalId.ToString)
