@@ -229,7 +229,7 @@ Namespace Security.Permissions
       ElseIf Roles.Trim.Length > 0 Then
         strRoles = Globals.GetRoleName(Convert.ToInt32(Roles.Trim))
       End If
-      If Not strRoles.StartsWith(";") Then
+      If Not strRoles.EndsWith(";") Then
         strRoles &= ";"
       End If
       Return strRoles
