@@ -22,7 +22,7 @@ Namespace Security
 
         Public Shared Function GetBaseRoleFilter(ByVal PortalId As Integer, ByVal UserId As Integer) As String
             'Try to get the base Role filter from cache
-            Dim _CacheKey As String = "BaseRoleFilter" & UserId.ToString()
+            Dim _CacheKey As String = "BaseRoleFilter" & PortalId.ToString() & "_" & UserId.ToString()
             Dim _Ret As String = Nothing
             Try
                 _Ret = CStr(DataCache.GetCache(_CacheKey))
@@ -55,9 +55,12 @@ Namespace Security
                     End If
                 End If
 
-                ' Anonymous or unknown users get only the All Users clause.
+                ' Unknown users get only the All Users clause; anonymous users also get Unauthenticated Users.
                 If _Ret Is Nothing Then
                     _Ret = "';'+[%ROLEFIELD%] LIKE '%;-1;%'"
+                    If UserId = -1 Then
+                        _Ret = _Ret & " OR ';'+[%ROLEFIELD%] LIKE '%;-3;%'"
+                    End If
                 End If
 
                 'Save the filter to the cache
