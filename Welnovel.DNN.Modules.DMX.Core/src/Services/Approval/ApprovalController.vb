@@ -141,6 +141,7 @@ Namespace Services.Approval
             Return Nothing
         End Select
       Catch e As Exception
+        DotNetNuke.Services.Exceptions.Exceptions.LogException(e)
         Return Nothing
       End Try
 
