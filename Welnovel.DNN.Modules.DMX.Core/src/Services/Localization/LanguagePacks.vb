@@ -93,7 +93,7 @@ Namespace Services.Localization
                     w.Url = packinfo(0)
                     Using webStream As IO.Stream = w.GetBinaryResponse(Nothing)
                         If webStream IsNot Nothing Then
-                            Using fileStream As IO.FileStream = IO.File.Open(packfile, IO.FileMode.OpenOrCreate)
+                            Using fileStream As IO.FileStream = IO.File.Open(packfile, IO.FileMode.Create)
                                 Dim bytes As Byte() = New Byte(10000) {}
                                 Dim numBytesRead As Integer = 1
                                 Try
@@ -104,6 +104,10 @@ Namespace Services.Localization
                                         bytes = New Byte(10000) {}
                                     Loop
                                 Catch ex As Exception
+                                    fileStream.Close()
+                                    IO.File.Delete(packfile)
+                                    LogFormat("Could not download pack {0}: {1}", packfile, ex.Message)
+                                    Continue For
                                 End Try
                                 fileStream.Flush()
                             End Using
@@ -118,8 +122,8 @@ Namespace Services.Localization
                 r.Url = _installUrl
                 Using sw As New IO.StreamWriter(_reportFile, True)
                     Dim installStatus As String = r.GetResponse()
-                    installStatus = Mid(installStatus, installStatus.IndexOf("<h1>Installing Resources</h1>") + 1)
-                    installStatus = Left(installStatus, installStatus.IndexOf("<h2>Installation Complete</h2>"))
+                    If installStatus.IndexOf("<h1>Installing Resources</h1>") >= 0 Then installStatus = Mid(installStatus, installStatus.IndexOf("<h1>Installing Resources</h1>") + 1)
+                    If installStatus.IndexOf("<h2>Installation Complete</h2>") >= 0 Then installStatus = Left(installStatus, installStatus.IndexOf("<h2>Installation Complete</h2>"))
                     sw.Write(installStatus)
                     sw.Write("<h2>Installation Complete</h2>")
                 End Using
