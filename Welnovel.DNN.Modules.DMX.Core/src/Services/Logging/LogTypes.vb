@@ -205,7 +205,7 @@ Namespace Services.Logging
         End Function
         Private Sub AddAttribute(ByRef xml As System.Text.StringBuilder, ByVal attributeName As String, ByVal attributeValue As String)
             xml.Append(" " & attributeName)
-            xml.Append("=""" & attributeValue & """")
+            xml.Append("=""" & System.Security.SecurityElement.Escape(attributeValue) & """")
         End Sub
         ''' <summary>
         ''' Every DataMember property is written as one JSON object at the stream's current
