@@ -65,6 +65,7 @@ Public Class LoggingController
     ''' One logger per application name, created on first use.
     ''' </summary>
     Private Shared Loggers As System.Collections.Generic.Dictionary(Of String, SimpleLogger)
+    Private Shared ReadOnly LoggersLock As New Object()
 
     Public Shared Sub LogMessage(messageLevel As SimpleLogger.Level, message As String)
         LogMessage(-1, LogApplications.DMX, Nothing, messageLevel, message)
@@ -87,6 +88,7 @@ Public Class LoggingController
     Public Shared Sub LogMessage(PortalId As Integer, Application As String, exc As System.Exception, messageLevel As SimpleLogger.Level, message As String)
         ' Any failure while logging is swallowed, so diagnostics never throw into the caller.
         Try
+            SyncLock LoggersLock
             If Application Is Nothing Then Application = LogApplications.DMX
             If Loggers Is Nothing Then Loggers = New System.Collections.Generic.Dictionary(Of String, SimpleLogger)
             Dim Logger As SimpleLogger = Nothing
@@ -135,6 +137,7 @@ Public Class LoggingController
                     End If
                 End If
             End If
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub
