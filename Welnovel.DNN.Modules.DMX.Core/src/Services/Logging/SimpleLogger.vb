@@ -183,32 +183,32 @@ Public Class SimpleLogger
     Public Function Debug(ByVal msg As String) As Boolean
         ' Counters go up on every call, even when the message is filtered out, paused or stopped.
         ' GetMessageCount therefore counts calls, not written lines.
-        Me._debugMsgs += 1
+        System.Threading.Interlocked.Increment(Me._debugMsgs)
         Return Me.WriteLogMsg(SimpleLogger.Level.Debug, msg)
     End Function
 
     Public Function Info(ByVal msg As String) As Boolean
-        Me._infoMsgs += 1
+        System.Threading.Interlocked.Increment(Me._infoMsgs)
         Return Me.WriteLogMsg(SimpleLogger.Level.Info, msg)
     End Function
 
     Public Function [Success](ByVal msg As String) As Boolean
-        Me._successMsgs += 1
+        System.Threading.Interlocked.Increment(Me._successMsgs)
         Return Me.WriteLogMsg(SimpleLogger.Level.Success, msg)
     End Function
 
     Public Function Warning(ByVal msg As String) As Boolean
-        Me._warningMsgs += 1
+        System.Threading.Interlocked.Increment(Me._warningMsgs)
         Return Me.WriteLogMsg(SimpleLogger.Level.Warning, msg)
     End Function
 
     Public Function [Error](ByVal msg As String) As Boolean
-        Me._errorMsgs += 1
+        System.Threading.Interlocked.Increment(Me._errorMsgs)
         Return Me.WriteLogMsg(SimpleLogger.Level.Error, msg)
     End Function
 
     Public Function Fatal(ByVal msg As String) As Boolean
-        Me._fatalMsgs += 1
+        System.Threading.Interlocked.Increment(Me._fatalMsgs)
         Return Me.WriteLogMsg(SimpleLogger.Level.Fatal, msg)
     End Function
 
