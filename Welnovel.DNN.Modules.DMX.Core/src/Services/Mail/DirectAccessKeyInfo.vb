@@ -152,6 +152,9 @@ Namespace Services.Mail
             Try
                 ' Parse the file in order
                 Dim tmpStr As String
+                tmpStr = readElement(reader, "PortalId")
+                If Not Int32.TryParse(tmpStr, PortalId) Then PortalId = Null.NullInteger
+                Key = readElement(reader, "Key")
                 tmpStr = readElement(reader, "Downloads")
                 ' A missing or non-numeric value becomes Null.NullInteger.
                 If Not Int32.TryParse(tmpStr, Downloads) Then Downloads = Null.NullInteger
@@ -211,7 +214,7 @@ Namespace Services.Mail
         ''' </summary>
         Private Sub AddAttribute(ByRef xml As StringBuilder, attributeName As String, attributeValue As String)
             xml.Append(" " & attributeName)
-            xml.Append("=""" & attributeValue & """")
+            xml.Append("=""" & System.Security.SecurityElement.Escape(attributeValue) & """")
         End Sub
 #End Region
 
