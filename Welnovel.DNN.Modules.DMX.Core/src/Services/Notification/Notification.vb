@@ -340,35 +340,42 @@ Public Class Notification
         Dim culture As System.Globalization.CultureInfo
 
         culture = System.Threading.Thread.CurrentThread.CurrentCulture
+        Dim originalCulture As System.Globalization.CultureInfo = culture
+        Dim originalUICulture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentUICulture
         ' The recipient's preferred locale wins, and an empty one falls back to the portal default
         ' language. Both thread cultures are set so lookups and token formatting follow it, and
-        ' they stay set after Send returns.
+        ' they are restored once the subject and body are rendered.
         If String.IsNullOrEmpty(_recipient.Profile.PreferredLocale) Then
             culture = New System.Globalization.CultureInfo(_portal.DefaultLanguage)
         Else
             culture = New System.Globalization.CultureInfo(_recipient.Profile.PreferredLocale)
         End If
-        System.Threading.Thread.CurrentThread.CurrentCulture = culture
-        System.Threading.Thread.CurrentThread.CurrentUICulture = culture
+        Try
+            System.Threading.Thread.CurrentThread.CurrentCulture = culture
+            System.Threading.Thread.CurrentThread.CurrentUICulture = culture
 
-        LoadTemplates(culture.Name)
+            LoadTemplates(culture.Name)
 
-        Dim Placeholder As DMXTokenReplace
+            Dim Placeholder As DMXTokenReplace
 
-        ' Index 0 selects the first entry id and first notification. On an empty list the lookup
-        ' throws inside GetTokenReplace and the value is left Nothing.
-        Placeholder = GetTokenReplace(0, 0)
+            ' Index 0 selects the first entry id and first notification. On an empty list the lookup
+            ' throws inside GetTokenReplace and the value is left Nothing.
+            Placeholder = GetTokenReplace(0, 0)
 
-        SubjectTemplate = Placeholder.ReplaceAllTokens(SubjectTemplate)
+            SubjectTemplate = Placeholder.ReplaceAllTokens(SubjectTemplate)
 
-        ' Repeat markers are expanded before the outer tokens, so their output passes through a
-        ' second replacement using the first entry's context.
-        If SendCustom Then
-            BodyTemplate = Regex.Replace(BodyTemplate, Notification.glbRepeatTemplateRegex, New System.Text.RegularExpressions.MatchEvaluator(AddressOf ReplaceRepeatTemplateCustom))
-        Else
-            BodyTemplate = Regex.Replace(BodyTemplate, Notification.glbRepeatTemplateRegex, New System.Text.RegularExpressions.MatchEvaluator(AddressOf ReplaceRepeatTemplate))
-        End If
-        BodyTemplate = Placeholder.ReplaceAllTokens(BodyTemplate)
+            ' Repeat markers are expanded before the outer tokens, so their output passes through a
+            ' second replacement using the first entry's context.
+            If SendCustom Then
+                BodyTemplate = Regex.Replace(BodyTemplate, Notification.glbRepeatTemplateRegex, New System.Text.RegularExpressions.MatchEvaluator(AddressOf ReplaceRepeatTemplateCustom))
+            Else
+                BodyTemplate = Regex.Replace(BodyTemplate, Notification.glbRepeatTemplateRegex, New System.Text.RegularExpressions.MatchEvaluator(AddressOf ReplaceRepeatTemplate))
+            End If
+            BodyTemplate = Placeholder.ReplaceAllTokens(BodyTemplate)
+        Finally
+            System.Threading.Thread.CurrentThread.CurrentCulture = originalCulture
+            System.Threading.Thread.CurrentThread.CurrentUICulture = originalUICulture
+        End Try
 
         ' In debug mode the rendered subject and body go to the portal log folder, one file per
         ' send named by tick count.
@@ -394,7 +401,7 @@ Public Class Notification
                 ' HTML bodies go out as an HTML alternate view, with a plain-text conversion as
                 ' the main body for text-only clients.
                 If HtmlUtils.IsHtml(BodyTemplate) Then
-                    .IsBodyHtml = True
+                    .IsBodyHtml = False
                     Dim alternate As System.Net.Mail.AlternateView = System.Net.Mail.AlternateView.CreateAlternateViewFromString(BodyTemplate, Nothing, System.Net.Mime.MediaTypeNames.Text.Html)
                     .AlternateViews.Add(alternate)
                     Dim plainBody As String = DotNetNuke.Services.Mail.Mail.ConvertToText(BodyTemplate)
@@ -550,8 +557,8 @@ Public Class Notification
                 If String.IsNullOrEmpty(RepeatTemplate) Then
                     RepeatTemplate = String.Format(Localization.GetString(_portal.PortalID, _portal.DefaultLanguage, "ResourceNotFound", "DesktopModules/Welnovel/DMX/App_LocalResources/SharedResources", locale), m.Groups(1).Value & ".RepeatTemplate", ResourceFile)
                 End If
-                ' A body naming the same repeat template twice makes Add throw.
-                _repeatTemplates.Add(m.Groups(1).Value, RepeatTemplate)
+                ' A body naming the same repeat template twice keeps a single entry for it.
+                _repeatTemplates(m.Groups(1).Value) = RepeatTemplate
             End If
         Next
     End Sub
