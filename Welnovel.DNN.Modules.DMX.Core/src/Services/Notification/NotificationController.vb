@@ -375,6 +375,7 @@ Namespace Services.Notification
                     End If
                 Finally
                     message.Dispose()
+                    mailClient.Dispose()
                 End Try
             End If
             Return SendOutCome
@@ -391,9 +392,9 @@ Namespace Services.Notification
             Else
                 'Notify the audit alias
                 Dim SendTo As String = Common.Settings.PortalSettings.GetPortalSettings(PortalId).AuditEmail
-                ' Only addresses whose last label has 2 to 4 letters pass. Anything else skips the
+                ' Only addresses whose last label has at least 2 letters pass. Anything else skips the
                 ' audit without an error.
-                If Not Regex.Match(SendTo, "^(?i)[A-Z0-9._%-]+@[A-Z0-9.-]+\.[A-Z]{2,4}(?-i)$").Success Then
+                If Not Regex.Match(SendTo, "^(?i)[A-Z0-9._%-]+@[A-Z0-9.-]+\.[A-Z]{2,}(?-i)$").Success Then
                     SendOutCome = ""
                 Else
                     Dim objUser As New DMXUser
