@@ -267,11 +267,6 @@ Namespace Services.Notification
             xml.Append(elementName)
             AddAttribute(xml, "PortalId", PortalId.ToString)
             AddAttribute(xml, "LogId", LogId.ToString)
-            AddAttribute(xml, "Sent", Sent.ToString)
-            AddAttribute(xml, "Template", Template)
-            AddAttribute(xml, "UserId", UserId.ToString)
-            AddAttribute(xml, "PortalId", PortalId.ToString)
-            AddAttribute(xml, "LogId", LogId.ToString)
             ' The "u" format writes the time in UTC in a culture-independent pattern ending in
             ' "Z".
             AddAttribute(xml, "Sent", Sent.ToUniversalTime.ToString("u"))
@@ -291,7 +286,7 @@ Namespace Services.Notification
         ''' </summary>
         Private Sub AddAttribute(ByRef xml As StringBuilder, attributeName As String, attributeValue As String)
             xml.Append(" " & attributeName)
-            xml.Append("=""" & attributeValue & """")
+            xml.Append("=""" & System.Security.SecurityElement.Escape(attributeValue) & """")
         End Sub
 
         ''' -----------------------------------------------------------------------------
