@@ -23,7 +23,7 @@ Namespace Services.Schedule
 				ScheduleHistoryItem.AddLogNote(Log.ToString.Replace(vbCrLf, "<br />"))
 				ScheduleHistoryItem.Succeeded = True
 			Catch exc As Exception
-				ScheduleHistoryItem.AddLogNote(Log.ToString & vbCrLf & "Scheduled task failed: " + exc.Message + "(" + exc.StackTrace + ")" + vbCrLf + Log.ToString())
+				ScheduleHistoryItem.AddLogNote(Log.ToString & vbCrLf & "Scheduled task failed: " + exc.Message + "(" + exc.StackTrace + ")")
 				ScheduleHistoryItem.Succeeded = False
 				Errored(exc)
 				Exceptions.LogException(exc)
