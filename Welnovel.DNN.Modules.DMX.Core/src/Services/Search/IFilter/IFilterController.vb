@@ -42,12 +42,17 @@ Public Class IFilterController
         Marshal.Copy(bytes, 0, ip, bytes.Length)
         ' With fDeleteOnRelease True, the stream owns the copied memory and frees it when
         ' released.
-        NativeMethods.CreateStreamOnHGlobal(ip, True, pStream)
-        CType(pFilter, IPersistStream).Load(pStream)
-        pFilter.Init(FilterInit.IFILTER_INIT_INDEXING_ONLY, 0, IntPtr.Zero, pFlags)
-        ReturnedContents = ExtractTextFromIFilter(pFilter)
-        ErrorMessage = ""
-        Return True
+        Try
+            NativeMethods.CreateStreamOnHGlobal(ip, True, pStream)
+            CType(pFilter, IPersistStream).Load(pStream)
+            pFilter.Init(FilterInit.IFILTER_INIT_INDEXING_ONLY, 0, IntPtr.Zero, pFlags)
+            ReturnedContents = ExtractTextFromIFilter(pFilter)
+            ErrorMessage = ""
+            Return True
+        Finally
+            If pFilter IsNot Nothing Then Marshal.ReleaseComObject(pFilter)
+            If pStream IsNot Nothing Then Marshal.ReleaseComObject(pStream)
+        End Try
     End Function
 
     Private Shared Function ExtractTextFromIFilter(ByVal filter As IFilter) As String
