@@ -149,9 +149,9 @@ Namespace Services.Search
 
             'remove all results that did not get selected for all search terms in case we want them to match all search criteria
             Dim minHits As Integer = 1
-            ' This count covers all the terms passed in, including empty ones and phrases handed
-            ' to a child search. It is not limited to the terms searched under this SearchId.
-            If InclusiveJoin Then minHits = SearchTerms.Count
+            ' This count covers only the terms searched under this SearchId, leaving out empty
+            ' ones and phrases handed to a child search.
+            If InclusiveJoin AndAlso sterms.Count > 0 Then minHits = sterms.Count
             Data.DataProvider.Instance().LimitSearch(PortalId, SearchId, CollectionId, CategoryId, OnlyLastVersion, HideDeleted, OnlyApproved, minHits, MaxSearchResults)
         End Sub
 
