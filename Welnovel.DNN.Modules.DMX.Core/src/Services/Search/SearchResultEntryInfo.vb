@@ -50,7 +50,7 @@ Namespace Services.Search
             strPropertyName = strPropertyName.ToLower 'Normalize strPropertyName to lowercase for faster lookups
             Select Case strPropertyName
                 Case "searchid" : Return PropertyAccess.FormatString(SearchId, strFormat)
-                Case "rank" : Return Rank.ToString(OutputFormat, formatProvider)
+                Case "rank" : Return Rank.ToString(If(strFormat = String.Empty, "G", strFormat), formatProvider)
                 Case "extract" : Return PropertyAccess.FormatString(Extract, strFormat)
                 ' With no format given, "D" renders hits as a plain integer, e.g. 42 gives "42".
                 Case "hits" : Return Hits.ToString(OutputFormat, formatProvider)
