@@ -1,5 +1,5 @@
 // Stand-in for Syncfusion.Pdf.Parsing.PdfLoadedDocument and Syncfusion.Pdf.PdfPageBase: opening a PDF
-// file and extracting each page's text, the members the module calls, reading through PdfPig.
+// file, extracting each page's text and closing it, the members the module calls, reading through PdfPig.
 using System.Collections.Generic;
 using UglyToad.PdfPig;
 using UglyToad.PdfPig.Content;
@@ -40,5 +40,8 @@ namespace Syncfusion.Pdf.Parsing
                     yield return new PdfPageBase(page);
             }
         }
+
+        /// <summary>Releases the document and what it holds of the file.</summary>
+        public void Close(bool completely) => document.Dispose();
     }
 }

@@ -10,11 +10,15 @@ Namespace Services.Search
 
             Dim Document As New PdfLoadedDocument(pdfPath)
 
-            Dim StrBuilder As New System.Text.StringBuilder
-            For Each page As Syncfusion.Pdf.PdfPageBase In Document.Pages
-                StrBuilder.AppendLine(page.ExtractText())
-            Next
-            Return StrBuilder.ToString()
+            Try
+                Dim StrBuilder As New System.Text.StringBuilder
+                For Each page As Syncfusion.Pdf.PdfPageBase In Document.Pages
+                    StrBuilder.AppendLine(page.ExtractText())
+                Next
+                Return StrBuilder.ToString()
+            Finally
+                Document.Close(True)
+            End Try
 
         End Function
     End Class
