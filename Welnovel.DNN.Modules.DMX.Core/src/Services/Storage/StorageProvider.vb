@@ -21,6 +21,8 @@ Namespace Services.Storage
     ''' </summary>
     Private Shared objStorageProviders As Dictionary(Of Integer, StorageProvider)
 
+    Private Shared ReadOnly objProvidersLock As New Object()
+
 #Region "Abstract Methods"
 
     Public MustOverride Function VerifyFileLocation(ByVal portalId As Integer, ByVal location As String) As String ' This function is needed after upgrading from 4.22 to 4.23 to check if location field in database is in synch with the actual location of the file in storage.
@@ -284,6 +286,7 @@ Namespace Services.Storage
 
       Dim objProvider As StorageProvider
 
+      SyncLock objProvidersLock
       ' get cached providers
       If objProviders Is Nothing Then
         Try
@@ -322,10 +325,12 @@ Namespace Services.Storage
       End If
 
       Return objProviders(PortalId)
+      End SyncLock
 
     End Function
 
     Public Shared Function InstanceByProviderId(ByVal ProviderId As Integer) As StorageProvider
+      SyncLock objProvidersLock
 
       'read list of storage providers from cache
       If objStorageProviders Is Nothing Then
@@ -356,6 +361,7 @@ Namespace Services.Storage
         Dim objProvider As ProviderInfo = ProvidersController.GetProvider(ProviderId)
         Return CType(DotNetNuke.Framework.Reflection.CreateObject(objProvider.Provider, objProvider.ProviderName), StorageProvider)
       End Try
+      End SyncLock
 
     End Function
 
