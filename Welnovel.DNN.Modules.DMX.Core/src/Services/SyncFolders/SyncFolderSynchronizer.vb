@@ -472,7 +472,7 @@ Public Class SyncFolderSynchronizer
 
                         ' The collection is queued even when the disk folder exists, so its
                         ' contents are still compared.
-                        If Recurse And recurseList.ContainsKey(DMXEntry.EntryId) = False Then
+                        If Recurse And recurseList.ContainsKey(DMXEntry.EntryId) = False AndAlso LongPathDirectory.Exists(Path.Combine(SourceFolder, DMXEntry.Title)) Then
                             ' But we do add the folder to be checked for files
                             recurseList.Add(DMXEntry.EntryId, Path.Combine(SourceFolder, DMXEntry.Title))
                         End If
@@ -705,7 +705,7 @@ Public Class SyncFolderSynchronizer
             Using fs As System.IO.FileStream = LongPathFile.Open(srcFile, FileMode.Open, FileAccess.Read, FileShare.Read)
                 LogMessage("Filestream opened '{0}'", True, Nothing, srcFile)
                 Dim filename As String = LongPathFile.CurrentFileName(srcFile)
-                LogMessage("Filename :" & filename, True, Nothing, srcFile)
+                LogMessage("Filename :{0}", True, Nothing, filename)
                 Dim NewEntryId As Integer = EntriesController.SimplifiedUpload(PortalId, CollectionId, fs, filename, Path.GetFileNameWithoutExtension(filename), Nothing, True)
                 ' Stamped so the new entry is not seen as a DMX change by the next run.
                 SetLastModified(NewEntryId)
@@ -892,7 +892,7 @@ Public Class SyncFolderSynchronizer
             Or LogSchedule) Then
                 ' Feedback to the response also only goes out for schedule-level messages or in
                 ' verbose mode.
-                WriteFeedback(HttpStream, 0, String.Format(messageFormat, args) & "<br />", True)
+                WriteFeedback(HttpStream, 0, HttpUtility.HtmlEncode(String.Format(messageFormat, args)) & "<br />", True)
             End If
         End If
         ' A message with an exception goes to the log at error level, all others at debug level.
