@@ -41,7 +41,7 @@ Namespace Services.SyncFolders
 						Dim entry As EntryInfo = EntriesController.GetEntry(PortalSettings.PortalId, entryid)
 						Dim syncSblingsInfo As New SyncFolderAttSettings(entry.Entry)
 						Dim syncfolder = entry.OriginalFileName
-						Dim sttitle = entry.Title
+						Dim sttitle = HttpUtility.HtmlEncode(entry.Title)
 						If Not entry.IsLocked Then
 							' The lock lasts 12 hours, so a crashed run cannot block the folder
 							' for longer than that.
@@ -173,7 +173,7 @@ Namespace Services.SyncFolders
 				ScheduleHistoryItem.Succeeded = True
 
 			Catch exc As Exception
-				ScheduleHistoryItem.AddLogNote(String.Concat(Log.ToString(), vbCrLf & "Synchronizing folders failed: ", exc.Message, "(", exc.StackTrace, ")" & vbCrLf, Log.ToString()))
+				ScheduleHistoryItem.AddLogNote(String.Concat(Log.ToString(), vbCrLf & "Synchronizing folders failed: ", exc.Message, "(", exc.StackTrace, ")" & vbCrLf))
 				Logging.LoggingController.LogMessage(-1, LogApplications.SYNC, exc, Level.Error, "Synchronization task failed.")
 				ScheduleHistoryItem.Succeeded = False
 				Errored(exc)
