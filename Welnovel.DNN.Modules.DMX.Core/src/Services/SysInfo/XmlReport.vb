@@ -19,7 +19,7 @@ Namespace Services.SysInfo
             Using writer As XmlWriter = XmlWriter.Create(sb, xws)
                 writer.WriteStartDocument()
                 writer.WriteStartElement("Report")
-                writer.WriteAttributeString("Created", Now.ToString("u"))
+                writer.WriteAttributeString("Created", Now.ToUniversalTime().ToString("u"))
                 'server info
                 If settings.ServerInfo Then
                     Common.AddServer(writer)
@@ -109,13 +109,20 @@ Namespace Services.SysInfo
                 For Each desktopModule As DesktopModuleInfo In DesktopModuleController.GetDesktopModules(Null.NullInteger).Values
                     If desktopModule.BusinessControllerClass <> "" Then
                         ' Any failure while creating a module's business controller or running its
-                        ' ProduceInfo is ignored. That module is skipped and the report goes on.
+                        ' ProduceInfo is logged. That module is skipped and the report goes on.
                         Try
                             Dim controller As Object = DotNetNuke.Framework.Reflection.CreateObject(desktopModule.BusinessControllerClass, "")
                             If TypeOf controller Is ISysInfoProducer Then
-                                CType(controller, ISysInfoProducer).ProduceInfo(writer)
+                                Dim producerSb As New StringBuilder()
+                                Dim producerXws As New XmlWriterSettings()
+                                producerXws.ConformanceLevel = ConformanceLevel.Fragment
+                                Using producerWriter As XmlWriter = XmlWriter.Create(producerSb, producerXws)
+                                    CType(controller, ISysInfoProducer).ProduceInfo(producerWriter)
+                                End Using
+                                writer.WriteRaw(producerSb.ToString())
                             End If
                         Catch ex As Exception
+                            DotNetNuke.Services.Exceptions.Exceptions.LogException(ex)
                         End Try
                     End If
                 Next
