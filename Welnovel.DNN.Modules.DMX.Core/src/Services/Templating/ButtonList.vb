@@ -112,9 +112,9 @@ Public Class ButtonList
                             returnValue = FormatBoolean(False, strFormat)
                             Exit Select
                         End If
-                        ' At the top-level root (RootId 0) with no entry, creating is limited to
+                        ' At a root with no entry, creating is limited to
                         ' doc admins.
-                        If _query.RequestedEntry Is Nothing AndAlso _query.RootId = 0 Then
+                        If _query.RequestedEntry Is Nothing Then
                             returnValue = FormatBoolean(_query.IsDocAdmin, strFormat)
                             Exit Select
                         End If
@@ -220,13 +220,13 @@ Public Class ButtonList
                     Case "text"
                         ' Collections get the "download selection" label instead of the
                         ' single-file label.
-                        If _query.RequestedEntry.IsCollection Then
+                        If _query.RequestedEntry IsNot Nothing AndAlso _query.RequestedEntry.IsCollection Then
                             returnValue = DotNetNuke.Services.Localization.Localization.GetString("DownloadSelection.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                         Else
                             returnValue = DotNetNuke.Services.Localization.Localization.GetString("Download.Text", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                         End If
                     Case "tooltip"
-                        If _query.RequestedEntry.IsCollection Then
+                        If _query.RequestedEntry IsNot Nothing AndAlso _query.RequestedEntry.IsCollection Then
                             returnValue = DotNetNuke.Services.Localization.Localization.GetString("DownloadSelection.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
                         Else
                             returnValue = DotNetNuke.Services.Localization.Localization.GetString("Download.ToolTip", "DesktopModules/Welnovel/DMX/App_LocalResources/Menu")
@@ -346,7 +346,7 @@ Public Class ButtonList
                         End If
                         ' The top-level root (RootId 0) never offers Paste. A deeper root still
                         ' can.
-                        If _query.ThisIsTheRoot And _query.RootId = 0 Then
+                        If (_query.ThisIsTheRoot And _query.RootId = 0) OrElse _query.RequestedEntry Is Nothing Then
                             returnValue = FormatBoolean(False, strFormat)
                             Exit Select
                         End If
