@@ -152,6 +152,7 @@ Namespace Services.Thumbnails
 
                 ' The output uses the requested format, not the source's RawFormat.
                 newImage.Save(OutImageStream, format)
+                newImage.Dispose()
 
             Catch ex As Exception
                 Throw New Exception(ex.Message)
