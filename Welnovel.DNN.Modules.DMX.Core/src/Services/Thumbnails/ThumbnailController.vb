@@ -79,7 +79,7 @@ Namespace Services.Thumbnails
                     ' The next batch is requested only after a full page. A shorter page means the
                     ' last entries have been reached.
                     If Not output Is Nothing AndAlso Entries.Count = PageSize Then
-                        Dim NextUrl As String = String.Format(DotNetNuke.Common.Globals.ResolveUrl("~/DesktopModules/Welnovel/DMX/Admin/RunScriptExecute.aspx") & "?PortalId={0}&TabId={1}&ModuleId={2}&Script={3}&StartRec={4}", portalSettings.PortalId, HttpUtility.UrlEncode(parameters("TabId")), HttpUtility.UrlEncode(parameters("ModuleId")), HttpUtility.UrlEncode(parameters("Script")), StartRec + PageSize)
+                        Dim NextUrl As String = String.Format(DotNetNuke.Common.Globals.ResolveUrl("~/DesktopModules/Welnovel/DMX/Admin/RunScriptExecute.aspx") & "?PortalId={0}&TabId={1}&ModuleId={2}&Script={3}&StartRec={4}&Regenerate={5}&PageSize={6}", portalSettings.PortalId, HttpUtility.UrlEncode(parameters("TabId")), HttpUtility.UrlEncode(parameters("ModuleId")), HttpUtility.UrlEncode(parameters("Script")), StartRec + PageSize, Regenerate.ToString, PageSize)
                         WriteFeedbackLine(output, 2, "<b>This page will refresh. Please dont't close the browser</b>")
                         WriteJSRefreshPage(output, 500, NextUrl)
                     End If
@@ -422,9 +422,9 @@ Namespace Services.Thumbnails
                 Case "aftersubmit"
                     Return ""
                 Case "regenerate", "imported"
-                    ' The record is not updated here because RegenerateThumbnail writes the new
-                    ' value straight after.
-                    ThumbnailController.DeleteEntryThumbnail(Entry, False)
+                    ' The record is cleared here, and RegenerateThumbnail writes the new value
+                    ' straight after when it succeeds.
+                    ThumbnailController.DeleteEntryThumbnail(Entry, True)
                     Return ThumbnailController.RegenerateThumbnail(Entry)
 
                 Case "generate"
