@@ -214,9 +214,11 @@ Namespace Services.Upload
 
         ' singleton reference to the instantiated object 
         Private Shared objProviders As Dictionary(Of Integer, UploadProvider) = Nothing
+        Private Shared ReadOnly objProvidersLock As New Object
 
         ' return the provider
         Shared Function Instance(ByVal PortalId As Integer) As UploadProvider
+          SyncLock objProvidersLock
             ' initialize the provider if necessary
             If objProviders Is Nothing Then
                 ' A failed cache read is ignored and a new dictionary is used.
@@ -243,6 +245,7 @@ Namespace Services.Upload
                 DataCache.SetCache("UploadProviders", objProviders)
             End If
             Return objProviders(PortalId)
+          End SyncLock
         End Function
 
         ''' <summary>
