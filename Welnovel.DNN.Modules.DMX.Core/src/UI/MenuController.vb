@@ -22,8 +22,8 @@ Namespace UI
 Public Class MenuController
 
     ''' <summary>
-    ''' The cache key is the file root alone, so PortalId only chooses which file is loaded on a
-    ''' cache miss.
+    ''' The cache key combines the file root and PortalId, so each portal caches the menu compiled
+    ''' from its own file.
     ''' </summary>
     Public Shared Function MenuXsl(ByVal BaseFileRoot As String, ByVal PortalId As Integer, ByVal ModuleId As Integer) As XslCompiledTransform
         Dim _Xsl As XslCompiledTransform = Nothing
@@ -31,7 +31,7 @@ Public Class MenuController
         ' An empty root falls back to the stock menu name.
         If BaseFileRoot = "" Then BaseFileRoot = "DefaultMenu"
 
-        Dim menukey As String = BaseFileRoot
+        Dim menukey As String = BaseFileRoot & "-" & PortalId.ToString
 
         ' A failed cache read is treated as a miss.
         Try
@@ -257,7 +257,11 @@ Public Class MenuController
         ' kept only while their file exists.
         If modified Then
             'Remove references to addons not copied
-            For Each node As XmlNode In dom.SelectNodes("xsl:stylesheet/xsl:include", nsm)
+            Dim currentIncludes As New List(Of XmlNode)
+            For Each includeNode As XmlNode In dom.SelectNodes("xsl:stylesheet/xsl:include", nsm)
+                currentIncludes.Add(includeNode)
+            Next
+            For Each node As XmlNode In currentIncludes
                 Dim href As String = node.Attributes("href").InnerText
                 If Not href.Contains("/") Then
                     Dim path As String = Paths.GetPath(Paths.PathTypes.Menu) & href
@@ -372,7 +376,7 @@ Public Class MenuController
         End If
 
         If template IsNot Nothing Then
-            Dim Node As XmlNode = menu.SelectSingleNode("xsl:call-template[@name='" & identifier & "']", nsm)
+            Dim Node As XmlNode = template.SelectSingleNode("xsl:call-template[@name='" & identifier & "']", nsm)
             If Node Is Nothing Then
                 Node = menu.CreateElement("xsl:call-template", "http://www.w3.org/1999/XSL/Transform")
                 Dim attr As XmlAttribute = menu.CreateAttribute("name")
