@@ -144,9 +144,9 @@ Public MustInherit Class ModuleBase
     End Property
     Public ReadOnly Property XslParams() As Dictionary(Of String, String)
         Get
-            ' The parameters are cached per username, so role or permission changes show only once
+            ' The parameters are cached per portal and username, so role or permission changes show only once
             ' this entry is rebuilt.
-            Dim cacheKey As String = "UserXsl" + User.Username.ToString()
+            Dim cacheKey As String = "UserXsl" + PortalId.ToString + "-" + User.Username.ToString()
             _xslParams = CType(DataCache.GetCache(cacheKey), Dictionary(Of String, String))
             If _xslParams Is Nothing Then
                 _xslParams = New Dictionary(Of String, String)
@@ -168,9 +168,9 @@ Public MustInherit Class ModuleBase
     End Property
     Public ReadOnly Property UserXml() As String
         Get
-            ' The cache key holds only the username, so the XML is reused across requests and
-            ' portals for that name.
-            Dim cacheKey As String = "UserXml" + User.Username.ToString()
+            ' The cache key holds the portal and username, so the XML is reused across requests
+            ' for that name within a portal.
+            Dim cacheKey As String = "UserXml" + PortalId.ToString + "-" + User.Username.ToString()
             _userXml = CType(DataCache.GetCache(cacheKey), String)
             If _userXml Is Nothing Then
                 _userXml = "<UserInfo"
@@ -200,7 +200,7 @@ Public MustInherit Class ModuleBase
                             Dim xml As IRequestXml = DotNetNuke.Framework.Reflection.CreateObject(addon.Controller, addon.Controller)
                             _userXml &= xml.UserXml(User)
                         Catch ex As Exception
-                            _userXml &= "<error controller=""" & addon.Controller & """ message=""" & ex.Message & """ />"
+                            _userXml &= "<error controller=""" & addon.Controller & """ message=""" & Common.Globals.XmlSafeValue(ex.Message) & """ />"
                             LoggingController.LogMessage(PortalId, ex, Services.Logging.SimpleLogger.Level.[Error], "Can't create addon User XML")
                         End Try
                     End If
@@ -217,9 +217,9 @@ Public MustInherit Class ModuleBase
         Get
             If _requestFixedXml Is Nothing Then
 
-                ' The key holds the alias, tab and locale, e.g. alias portal1, tab 56 and locale
-                ' en-US give "FixedXmlportal1-56-en-US".
-                Dim cacheKey As String = "FixedXml" + PortalSettings.PortalAlias.HTTPAlias + "-" + TabId.ToString + "-" + Locale
+                ' The key holds the alias, tab, module, locale, scheme and port, e.g. alias portal1,
+                ' tab 56, module 7, locale en-US, http and port 80 give "FixedXmlportal1-56-7-en-US-http-80".
+                Dim cacheKey As String = "FixedXml" + PortalSettings.PortalAlias.HTTPAlias + "-" + TabId.ToString + "-" + ModuleId.ToString + "-" + Locale + "-" + Request.Url.Scheme + "-" + Request.Url.Port.ToString
                 _requestFixedXml = CType(DataCache.GetCache(cacheKey), String)
                 If _requestFixedXml Is Nothing Then
                     ' First get the XML as defined in the Settings page (done by admins, so cachable)
@@ -233,7 +233,7 @@ Public MustInherit Class ModuleBase
                                 Dim xml As IRequestXml = DotNetNuke.Framework.Reflection.CreateObject(addon.Controller, addon.Controller)
                                 _requestFixedXml &= xml.SettingsXml(PortalId, TabId)
                             Catch ex As Exception
-                                _requestFixedXml &= "<error controller=""" & addon.Controller & """ message=""" & ex.Message & """ />"
+                                _requestFixedXml &= "<error controller=""" & addon.Controller & """ message=""" & Common.Globals.XmlSafeValue(ex.Message) & """ />"
                                 LoggingController.LogMessage(PortalId, ex, Services.Logging.SimpleLogger.Level.[Error], "Can't create addon fixed XML")
                             End Try
                         End If
@@ -279,9 +279,9 @@ Public MustInherit Class ModuleBase
                 End If
             End If
 
-            ' The fixed part is cached per alias, tab and locale and is shared by every user, so
+            ' The fixed part is cached per alias, tab, module, locale, scheme and port and is shared by every user, so
             ' nothing user-specific may be added to it. User data comes only from UserXml, which
-            ' is cached per username and always placed first.
+            ' is cached per portal and username and always placed first.
             Return UserXml & _requestFixedXml
         End Get
     End Property
