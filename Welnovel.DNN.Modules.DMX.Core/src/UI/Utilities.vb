@@ -375,31 +375,37 @@ Namespace UI
 
 #Region "DocType Methods"
 
+        Private Shared ReadOnly _docTypesLock As New Object()
+
         ''' <summary>
         ''' A dictionary of document types per tab id, kept in the DNN data cache under "DocTypes".
         ''' If the cache has no entry, an empty one is created and stored.
         ''' </summary>
         Public Shared Function DocTypes() As Dictionary(Of Integer, String)
             Dim strCacheKey As String = "DocTypes"
-            Dim result As Dictionary(Of Integer, String) = CType(DataCache.GetCache(strCacheKey), Dictionary(Of Integer, String))
+            SyncLock _docTypesLock
+                Dim result As Dictionary(Of Integer, String) = CType(DataCache.GetCache(strCacheKey), Dictionary(Of Integer, String))
 
-            If result Is Nothing Then
-                result = New Dictionary(Of Integer, String)()
-                DataCache.SetCache(strCacheKey, result)
-            End If
+                If result Is Nothing Then
+                    result = New Dictionary(Of Integer, String)()
+                    DataCache.SetCache(strCacheKey, result)
+                End If
 
-            Return result
+                Return result
+            End SyncLock
         End Function
 
         Public Shared Sub SetDocType(ByVal TabId As Integer, ByVal DocType As String)
             ' Changes go to the dictionary DocTypes returns; nothing is written back to the cache
             ' here.
-            Dim types As Dictionary(Of Integer, String) = DocTypes()
-            If types.ContainsKey(TabId) Then
-                types(TabId) = DocType
-            Else
-                types.Add(TabId, DocType)
-            End If
+            SyncLock _docTypesLock
+                Dim types As Dictionary(Of Integer, String) = DocTypes()
+                If types.ContainsKey(TabId) Then
+                    types(TabId) = DocType
+                Else
+                    types.Add(TabId, DocType)
+                End If
+            End SyncLock
         End Sub
 
         Public Shared Function GetDocType(ByVal TabId As Integer) As String
