@@ -56,7 +56,12 @@ Public Class IFilterProcessor
     End Function
 
     Public Shared Function IsParseable(ByVal filename As String) As Boolean
-        Return LoadIFilter(filename) IsNot Nothing
+        Dim filter As IFilter = LoadIFilter(filename)
+        If filter Is Nothing Then
+            Return False
+        End If
+        Marshal.ReleaseComObject(filter)
+        Return True
     End Function
 
     Public Shared Function Extract(ByVal path As String) As String
