@@ -185,8 +185,11 @@ Partial Public Class LuceneSearchProvider
                     End If
                     writer = New IndexWriter(Me.IndexDirectory(Entry.PortalId), New StandardAnalyzer, True)
                 End Try
-                writer.AddDocument(doc)
-                writer.Close()
+                Try
+                    writer.AddDocument(doc)
+                Finally
+                    writer.Close()
+                End Try
             Else
                 Dim writer As IndexWriter
                 Try
@@ -292,16 +295,25 @@ Partial Public Class LuceneSearchProvider
     End Sub
 
     Public Overloads Overrides Sub RemoveDocument(ByVal Entry As EntryInfo)
+        Dim reader As IndexReader
         Try
             ' Opening fails when no index exists yet; the catch then leaves nothing to delete.
             ' Deletions made through the reader are committed by Close.
-            Dim reader As IndexReader = IndexReader.Open(IndexDirectory(Entry.PortalId))
+            reader = IndexReader.Open(IndexDirectory(Entry.PortalId))
+        Catch ex As Exception
+            'We can't open the reader, just return
+            Return
+        End Try
+        Try
             Dim idTerm As New Term("id", DocumentId(Entry))
             Dim numDeleted As Integer
             numDeleted = reader.DeleteDocuments(idTerm)
-            reader.Close()
         Catch ex As Exception
-            'We can't open the reader, just return
+            If Common.Settings.HostSettings.GetHostSettings.Debug Then
+                Services.Logging.LoggingController.SimpleLog("Indexer exception in RemoveDocument", ex.Message)
+            End If
+        Finally
+            reader.Close()
         End Try
     End Sub
 
@@ -345,11 +357,12 @@ Partial Public Class LuceneSearchProvider
     ''' </summary>
     Public Overrides Function Search(ByVal PortalId As Integer, ByVal User As DotNetNuke.Entities.Users.UserInfo, ByVal PermissionKey As String, ByVal SearchTerms As System.Collections.Generic.List(Of SearchTerm), ByVal IncludeAllVersions As Boolean, ByVal CollectionId As Integer, ByVal MaxResults As Integer) As System.Collections.Generic.List(Of SearchResult)
         Dim strSearch As String = ""
+        Dim pathQuery As Query = Nothing
         ' A positive CollectionId limits hits to entries whose path starts with that
         ' collection's path.
         If CollectionId > 0 Then
             Dim strPath As String = Business.EntriesController.GetEntry(PortalId, CollectionId).Path
-            strSearch &= "(path:" & strPath & "*) AND "
+            pathQuery = New PrefixQuery(New Term("path", strPath))
         End If
         Dim strBody As String = ""
         For Each searchItem As SearchTerm In SearchTerms
@@ -383,21 +396,28 @@ Partial Public Class LuceneSearchProvider
         strBody = Mid(strBody, strBody.IndexOf(" ") + 2)
         strSearch &= "(" & strBody & ")"
         Dim sr As New List(Of SearchResult)
+        Dim reader As IndexReader = Nothing
         Try
-            Dim reader As IndexReader = IndexReader.Open(IndexDirectory(PortalId))
+            reader = IndexReader.Open(IndexDirectory(PortalId))
             Dim idxSearcher As Searcher = New IndexSearcher(reader)
             Dim stdAnalyzer As Analyzer = New StandardAnalyzer
             ' Terms without a field name are searched in the title field.
             Dim qp As New QueryParser("title", stdAnalyzer)
             Dim q As Query = qp.Parse(strSearch)
+            If pathQuery IsNot Nothing Then
+                Dim bq As New BooleanQuery
+                bq.Add(pathQuery, BooleanClause.Occur.MUST)
+                bq.Add(q, BooleanClause.Occur.MUST)
+                q = bq
+            End If
             Dim searchHits As Hits = idxSearcher.Search(q)
 
             Dim intReturn As Integer = 0
             Dim i As Integer
             For i = 0 To searchHits.Length() - 1
-                ' The loop stops once MaxResults - 1 results are collected. For example, 10
-                ' allows 9, and 0 or 1 returns none.
-                If intReturn >= MaxResults - 1 Then Exit For
+                ' The loop stops once MaxResults results are collected. For example, 10
+                ' allows 10, and 0 returns none.
+                If intReturn >= MaxResults Then Exit For
                 Dim doc As Document = searchHits.Doc(i)
                 ' These stored fields exist on every document built by CreateIndexDocument. A
                 ' document lacking them throws here, and the catch ends the search with the
@@ -417,6 +437,8 @@ Partial Public Class LuceneSearchProvider
             Next
         Catch e As System.Exception
             'there are no documents, do nothing
+        Finally
+            If reader IsNot Nothing Then reader.Close()
         End Try
         Return sr
     End Function
@@ -427,8 +449,9 @@ Partial Public Class LuceneSearchProvider
     ''' </summary>
     Public Overrides Function Search(ByVal PortalId As Integer, ByVal User As DotNetNuke.Entities.Users.UserInfo, ByVal PermissionKey As String, ByVal RawSearch As String, ByVal IncludeAllVersions As Boolean, ByVal MaxResults As Integer) As System.Collections.Generic.List(Of SearchResult)
         Dim sr As New List(Of SearchResult)
+        Dim reader As IndexReader = Nothing
         Try
-            Dim reader As IndexReader = IndexReader.Open(IndexDirectory(PortalId))
+            reader = IndexReader.Open(IndexDirectory(PortalId))
             Dim idxSearcher As Searcher = New IndexSearcher(reader)
             Dim stdAnalyzer As Analyzer = New StandardAnalyzer
             Dim qp As New QueryParser("title", stdAnalyzer)
@@ -438,7 +461,7 @@ Partial Public Class LuceneSearchProvider
             Dim intReturn As Integer = 0
             Dim i As Integer
             For i = 0 To searchHits.Length() - 1
-                If intReturn >= MaxResults - 1 Then Exit For
+                If intReturn >= MaxResults Then Exit For
                 Dim doc As Document = searchHits.Doc(i)
                 Dim intEntry As Integer = Integer.Parse(doc.Get("entryid"))
                 Dim intLast As Integer = Integer.Parse(doc.Get("lastversionid"))
@@ -453,6 +476,8 @@ Partial Public Class LuceneSearchProvider
             Next
         Catch e As System.Exception
             'there are no documents, do nothing
+        Finally
+            If reader IsNot Nothing Then reader.Close()
         End Try
         Return sr
     End Function
