@@ -104,6 +104,9 @@ Public Class ISRemoteSqlSearchProvider
                     strWhereClause &= "e." & oTerm.Field & " LIKE '%" & CleanSQL(oTerm.SearchString) & "%'"
                 Case "contents"
 
+                    ' Contents matching is done against the catalog, so the SQL condition
+                    ' stays neutral for this term.
+                    strWhereClause &= If(oTerm.Inclusion = IncludeType.Exclude, "1=0", "1=1")
                 Case Else
 
                     ' Any other field name is treated as a custom attribute key in this
@@ -123,7 +126,7 @@ Public Class ISRemoteSqlSearchProvider
 
         Next
 
-        strWhereClause &= ")"
+        strWhereClause &= If(n = 0, "1=1)", ")")
 
         ' The SQL path has no scoring, so every row gets Rank 0.
         strFields &= ", 0 AS Rank"
@@ -217,6 +220,7 @@ Public Class ISRemoteSqlSearchProvider
             Select Case Term.Field.ToLower
                 Case "contents"
                     fullTextTerm = Term
+                    hasFullText = True
             End Select
         Next
 
@@ -245,6 +249,7 @@ Public Class ISRemoteSqlSearchProvider
                 ds.Relations.Add("FullTextRelation", ds.Tables(tableName).Columns("entry"), ds.Tables("SearchResults").Columns("filename"), False)
                 ' Counts the catalog rows that matched this entry.
                 ds.Tables(tableName).Columns.Add("HitFullText", GetType(Integer), "Count(Child(FullTextRelation).filename)")
+                ds.Tables(tableName).Columns.Remove("Rank")
                 ds.Tables(tableName).Columns.Add("Rank", GetType(Integer), "Sum(Child(FullTextRelation).rank)")
 
                 Dim tempStr As String = ""
