@@ -89,6 +89,7 @@ Partial Public Class AddonSettings
                     Catch exc As Exception
                         'log exception but continue
                         DotNetNuke.Services.Exceptions.Exceptions.LogException(exc)
+                        ViewState("FailedSettings") = Convert.ToString(ViewState("FailedSettings")) & "|" & objSettingsBase.ID & "|"
                         ' A panel that fails to load is emptied and the other panels still load.
                         objPageView.Controls.Clear()
                     End Try
@@ -102,7 +103,9 @@ Partial Public Class AddonSettings
         For Each objPageView As PageView In SettingsPages.PageViews
             If TypeOf objPageView.Controls(0) Is ModuleSettingsBase Then
                 objSettingsBase = CType(objPageView.Controls(0), ModuleSettingsBase)
-                objSettingsBase.UpdateSettings()
+                If Not Convert.ToString(ViewState("FailedSettings")).Contains("|" & objSettingsBase.ID & "|") Then
+                    objSettingsBase.UpdateSettings()
+                End If
             End If
         Next
         Common.Configuration.Touch()
