@@ -116,8 +116,8 @@ Namespace Admin
         End Sub
 
         ''' <summary>
-        ''' Every attribute this folder currently sees, except portal-wide ones, is copied under
-        ''' this folder's id. Stored entry values below the folder's path then move from the old id
+        ''' Every attribute this folder currently sees, except portal-wide ones and the folder's own,
+        ''' is copied under this folder's id. Stored entry values below the folder's path then move from the old id
         ''' to the new id. This runs before InheritAttributes is cleared, so the folder's entries
         ''' keep their values.
         ''' </summary>
@@ -129,8 +129,8 @@ Namespace Admin
                 Using dv As New DataView(dt)
 
                     ' Portal-wide attributes (CollectionId -1) apply everywhere, so they are not
-                    ' copied.
-                    dv.RowFilter = "CollectionId>-1"
+                    ' copied. The folder's own attributes already carry its id.
+                    dv.RowFilter = "CollectionId>-1 AND CollectionId<>" & _collectionId.ToString()
 
                     For Each dr As DataRowView In dv
 
