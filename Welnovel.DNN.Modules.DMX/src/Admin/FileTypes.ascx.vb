@@ -118,6 +118,7 @@ Namespace Admin
         Private Sub cmdAdd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdAdd.Click
 
                 hidId.Value = ""
+                txtResourceFile.Text = ""
                 txtType.Text = ""
                 txtExtensions.Text = ""
                 txtMimeType.Text = ""
