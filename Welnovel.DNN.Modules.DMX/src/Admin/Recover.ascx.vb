@@ -236,8 +236,12 @@ Public Class Recover
 
         End If
 
-        ' Children of unchecked or non-checkbox nodes get this node's own id as their parent. For
-        ' an ancestor that still exists, that is its live entry id.
+        ' Children of non-checkbox nodes get this node's own id as their parent. For an ancestor
+        ' that still exists, that is its live entry id. Children of an unchecked deleted entry get
+        ' that entry's parent id instead.
+        If node.ShowCheckBox AndAlso Not node.Checked Then
+            entryId = CollectionId
+        End If
         For Each n As TreeViewNode In node.Nodes
             Call RecoverNode(n, entryId, recoverList)
         Next
