@@ -23,7 +23,11 @@ Namespace Admin
         Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As EventArgs) Handles MyBase.Load
             Try
                 If Query.EntryId < 1 Then
-                    Response.Redirect(Request.UrlReferrer.PathAndQuery)
+                    If Request.UrlReferrer Is Nothing Then
+                        Response.Redirect(DotNetNuke.Common.Globals.NavigateURL())
+                    Else
+                        Response.Redirect(Request.UrlReferrer.PathAndQuery)
+                    End If
                 ElseIf (Not Page.IsPostBack) Then
                     Localization.LocalizeDataGrid(dgApprovers, LocalResourceFile)
                     Localization.LocalizeDataGrid(dgEditors, LocalResourceFile)
