@@ -47,7 +47,7 @@ Namespace Admin
             If Not requestedProvider Is Nothing Then
                 For Each key As String In _providers.Keys
                     If String.Equals(key, requestedProvider, StringComparison.OrdinalIgnoreCase) Then
-                        _providerName = requestedProvider
+                        _providerName = key
                         Exit For
                     End If
                 Next
