@@ -72,6 +72,9 @@ Partial Public Class ViewTemplateEdit
         End If
 
         Request.Params.ReadValue("Type", TemplateTypeName)
+        If Not IsValidFolderName(TemplateTypeName) Then
+            TemplateTypeName = "ViewTemplates"
+        End If
         Select Case TemplateTypeName.ToLower
 
         End Select
@@ -181,6 +184,10 @@ Partial Public Class ViewTemplateEdit
         If templateName = "" Then
             templateName = Path.GetFileNameWithoutExtension(ctlUpload.FileName)
         End If
+        If Not IsValidFolderName(templateName) Then
+            ReturnError("Invalid template name.")
+            Exit Sub
+        End If
         Dim newTemplatePath As String
         newTemplatePath = GetMappedPath(TemplateType) & templateName
 
@@ -216,6 +223,10 @@ Partial Public Class ViewTemplateEdit
         templateName = txtCopy.Text.Trim
         If String.IsNullOrEmpty(templateName) Then
             ReturnError(Localization.GetString("CopyRequired.Error", LocalResourceFile))
+            Exit Sub
+        End If
+        If Not IsValidFolderName(templateName) Then
+            ReturnError("Invalid template name.")
             Exit Sub
         End If
         Dim newTemplatePath As String
@@ -366,6 +377,13 @@ Partial Public Class ViewTemplateEdit
         lblError.Text = message & "<br />"
 
     End Sub
+
+    Private Function IsValidFolderName(ByVal name As String) As Boolean
+        If String.IsNullOrEmpty(name) OrElse name.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0 Then
+            Return False
+        End If
+        Return name = Path.GetFileName(name) AndAlso name <> "." AndAlso name <> ".."
+    End Function
 
     Private Function GetTemplateMappedPath(ByVal templateName As String) As String
 
