@@ -76,7 +76,7 @@ Namespace Admin
                 Dim currentTimeout As String = ExecutionTimeoutStatus()
 
                 If txtExecutionTimeout.Text.Trim() <> currentTimeout Then
-                    timeoutSeconds = Integer.Parse(txtExecutionTimeout.Text.Trim())
+                    If Not Integer.TryParse(txtExecutionTimeout.Text.Trim(), timeoutSeconds) Then Return
                     Dim rtNode As XmlNode = Common.WebConfig.GetOrCreateNode(_webConfig, "configuration/system.web/httpRuntime")
                     Common.WebConfig.SetOrCreateAttribute(rtNode, "executionTimeout", timeoutSeconds.ToString())
                     changed = True
@@ -92,9 +92,9 @@ Namespace Admin
                 ' example, a stored 10000 shows as 9 and is kept as 10000 unless the box is
                 ' changed.
                 If txtMaxUploadIIS6.Text.Trim() <> currentMaxUploadIIS6 Then
-                    maxUploadBytes = Int64.Parse(txtMaxUploadIIS6.Text.Trim())
+                    If Not Int64.TryParse(txtMaxUploadIIS6.Text.Trim(), maxUploadBytes) Then Return
                     ' The box is in megabytes and maxRequestLength is in kilobytes, so 10 is
-                    ' stored as 10240. Int64.Parse throws on text that is not a whole number.
+                    ' stored as 10240. Text that is not a whole number saves nothing.
                     maxUploadBytes = maxUploadBytes * 1024
 
                     Dim rtNode As XmlNode = Common.WebConfig.GetOrCreateNode(_webConfig, "configuration/system.web/httpRuntime")
@@ -112,7 +112,7 @@ Namespace Admin
                 Dim currentMaxUploadIIS7 As String = MaxUploadStatusIIS7()
 
                 If txtMaxUploadIIS7.Text.Trim() <> currentMaxUploadIIS7 Then
-                    maxUploadBytes = Int64.Parse(txtMaxUploadIIS7.Text.Trim())
+                    If Not Int64.TryParse(txtMaxUploadIIS7.Text.Trim(), maxUploadBytes) Then Return
                     ' maxAllowedContentLength is in bytes, so 10 is stored as 10485760.
                     maxUploadBytes = maxUploadBytes * 1024 * 1024
 
