@@ -68,7 +68,7 @@ Partial Public Class Mail
             For Each entryID As Integer In EntryList
                 Dim entry As EntryInfo = EntriesController.GetEntry(PortalId, entryID, Locale, True, False)
                 If entry.CanView() And entry.IsFile Then
-                    lblDocumentList.Text += String.Format("{0}<br />", entry.Title)
+                    lblDocumentList.Text += String.Format("{0}<br />", HttpUtility.HtmlEncode(entry.Title))
                 End If
             Next
 
@@ -219,8 +219,9 @@ Partial Public Class Mail
             docMailer = New Mailer(UserInfo)
         End If
 
-        If EntryUtilities.IsTooBigToZip(PortalId, EntryList) Then
-            Throw New ModuleLoadException("Zip too big")
+        If ddSendMethod.SelectedValue = "ATTACHMENT" AndAlso EntryUtilities.IsTooBigToZip(PortalId, EntryList) Then
+            Report(True, True, "Zip too big")
+            Return
         End If
 
         'Get Entries to send
@@ -305,7 +306,7 @@ Partial Public Class Mail
                 docMailer.SendWithLinks()
         End Select
 
-        Report(True, False, docMailer.SendReport.ToString.Replace("" & vbCrLf, "<br />"))
+        Report(True, False, "{0}", docMailer.SendReport.ToString.Replace("" & vbCrLf, "<br />"))
     End Sub
 
     Private Sub Report(ByVal hideUI As Boolean, ByVal makeRed As Boolean, ByVal format As String, ByVal ParamArray args() As Object)
