@@ -54,7 +54,7 @@ Namespace Controls.Admin
             Try
                 Utilities.WriteFeedback(HttpContext.Current.Response, 1, "Directory to import: ")
                 ImportFolder = Request.Params("d")
-                Utilities.WriteFeedback(HttpContext.Current.Response, ImportFolder)
+                Utilities.WriteFeedback(HttpContext.Current.Response, HttpUtility.HtmlEncode(ImportFolder))
                 Utilities.WriteSuccessError(HttpContext.Current.Response, True)
             Catch ex As Exception
                 Utilities.WriteSuccessError(HttpContext.Current.Response, False)
