@@ -92,7 +92,7 @@ Public Class CategoryDropDownSelect
             Dim CategoryNode As ComponentArt.Web.UI.TreeViewNode = tvCategories.FindNodeById("cat" + SelectedCategoryId.ToString)
             If CategoryNode IsNot Nothing Then
                 tvCategories.SelectedNode = CategoryNode
-                If SelectedCategoryId > 0 Then
+                If CategoryNode.ParentNode IsNot Nothing Then
                     'Expand parent node. This doesn't work on the root node
                     CategoryNode.ParentNode.Expanded = True
                 End If
