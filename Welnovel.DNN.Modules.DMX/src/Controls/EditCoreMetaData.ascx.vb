@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports DotNetNuke
@@ -164,13 +165,13 @@ Namespace Controls
       If hidPublishFrom.Value = "" Then
         EntryToUpdate.PublishFrom = Common.Globals.glbMinDate
       Else
-        EntryToUpdate.PublishFrom = DateTime.Parse(hidPublishFrom.Value)
+        EntryToUpdate.PublishFrom = DateTime.Parse(hidPublishFrom.Value, CultureInfo.CurrentCulture, DateTimeStyles.AdjustToUniversal)
       End If
 
       If hidPublishTo.Value = "" Then
         EntryToUpdate.PublishTo = Common.Globals.glbMaxDate
       Else
-        EntryToUpdate.PublishTo = DateTime.Parse(hidPublishTo.Value)
+        EntryToUpdate.PublishTo = DateTime.Parse(hidPublishTo.Value, CultureInfo.CurrentCulture, DateTimeStyles.AdjustToUniversal)
       End If
 
       ' Unchecking removes the pending upload thumbnails on insert, or deletes the stored
@@ -178,7 +179,7 @@ Namespace Controls
       If Not chkUseThumbnail.Checked Then
         If CurrentEntry.EntryId = -1 Then
           ThumbnailController.RemoveAnyUploadedThumbnails(UploadedFiles)
-        Else
+        ElseIf Settings.PortalSettings.EnableThumbnails Then
           ThumbnailController.DeleteEntryThumbnail(CurrentEntry)
         End If
       End If
