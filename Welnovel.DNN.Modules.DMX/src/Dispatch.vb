@@ -77,7 +77,7 @@ Public Class Dispatch
 
             If strControl.StartsWith("~/") Then
                 url = DotNetNuke.Common.Globals.ResolveUrl(strControl)
-            ElseIf strControl.ToLower.StartsWith("http://") Then
+            ElseIf strControl.ToLower.StartsWith("http://") OrElse strControl.ToLower.StartsWith("https://") Then
                 url = strControl
             Else
                 url = Urls.PortalUrl("DesktopModules/" & strControl)
@@ -96,7 +96,7 @@ Public Class Dispatch
                         'do not include these in the query string, instead use defaults
 
                     Case Else
-                        qs &= "&" & key & "=" & Request.QueryString(key)
+                        qs &= "&" & key & "=" & Server.UrlEncode(Request.QueryString(key))
 
                 End Select
 
