@@ -178,6 +178,7 @@ Public Class DmxRss
                     End If
 
                 Catch ex As Exception
+                    Exceptions.LogException(ex)
                 End Try
 
             End If
@@ -212,7 +213,7 @@ Public Class DmxRss
         ' The guid is the same URL as the link, so it stays unique per entry.
         writer.WriteElementString("guid", _defaultDMXUrl & entryId.ToString())
         ' RSS pubDate uses the RFC 1123 form ("r"). The dmx dates use the sortable "u" form.
-        writer.WriteElementString("pubDate", Globals.GetADate(ir("LastModified")).ToString("r"))
+        writer.WriteElementString("pubDate", Globals.GetADate(ir("LastModified")).ToUniversalTime().ToString("r"))
 
         Using irc = DataProvider.Instance().GetCategoriesByEntry(PortalSettings.PortalId, entryId, "")
 
