@@ -44,9 +44,9 @@ Namespace Services.Storage.S3StorageProvider
 
             Me.ReadValue(SettingPrefix & "Region", tempValue)
             ' An empty stored value keeps the USEast1 default. A name that matches no known
-            ' endpoint makes FirstOrDefault set Region to Nothing.
+            ' endpoint also keeps the default.
             If tempValue <> "" Then
-                Region = Amazon.RegionEndpoint.EnumerableAllRegions.FirstOrDefault(Function(r) r.SystemName = tempValue)
+                Region = If(Amazon.RegionEndpoint.EnumerableAllRegions.FirstOrDefault(Function(r) r.SystemName = tempValue), Region)
             End If
 
         End Sub
@@ -106,6 +106,7 @@ Namespace Services.Storage.S3StorageProvider
             SetSetting("Region", Region.SystemName)
             SetSetting("BucketName", BucketName)
             SetSetting("RedirectionMechanism", RedirectionMechanism)
+            SetSetting("RedirectTimeout", RedirectTimeout.ToString)
             SetSetting("Timeout", Timeout.ToString)
             SetSetting("SSE", SSE.ToString)
             SetSetting("UseAmazon", UseAmazon.ToString)
