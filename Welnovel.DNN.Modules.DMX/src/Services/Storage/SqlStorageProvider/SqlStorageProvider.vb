@@ -397,8 +397,8 @@ Namespace Services.Storage.SqlStorageProvider
         Protected Overrides Function StoreFile(ByVal portalId As Integer, ByVal file As Stream, _
                                                ByVal originalFilename As String) As String
 
-            ' For a stream that cannot seek, streamLen stays -1, so the length check below cannot
-            ' match and the result is an empty string.
+            ' For a stream that cannot seek, streamLen stays -1 until the copy, and is then set to
+            ' the number of bytes written.
             Dim streamLen As Long = -1
             Dim copyLen As Long = 0
             ' Rewinding means the whole stream is copied, so Length matches what is written.
@@ -443,6 +443,9 @@ Namespace Services.Storage.SqlStorageProvider
                             ' Empty input never calls Write, so NewId stays -1 and the method
                             ' returns an empty string.
                             blobId = writer.NewId
+                            If streamLen = -1 Then
+                                streamLen = writer.Position
+                            End If
                         End Using
 
                         ' Leaving this Using block without Commit, for example when a copy throws,
@@ -647,7 +650,7 @@ Namespace Services.Storage.SqlStorageProvider
 
         Public Overrides ReadOnly Property SupportSeeks As Boolean
             Get
-                Return True
+                Return False
             End Get
         End Property
 
