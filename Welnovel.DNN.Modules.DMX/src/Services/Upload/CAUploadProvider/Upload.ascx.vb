@@ -96,7 +96,13 @@ Namespace Services.Upload.CAUploadProvider
                         u.OriginalFilename = IO.Path.GetFileName(file.FileName)
                         ' The 14-digit timestamp and underscore prefix, as in
                         ' "yyyyMMddHHmmss_report.pdf", keeps repeat uploads of a name apart.
-                        u.UploadedFile = Settings.PortalSettings.UploadMapPath & Now.ToString("yyyyMMddHHmmss_") & u.OriginalFilename
+                        Dim stamp As String = Now.ToString("yyyyMMddHHmmss_")
+                        u.UploadedFile = Settings.PortalSettings.UploadMapPath & stamp & u.OriginalFilename
+                        Dim copyNo As Integer = 1
+                        While IO.File.Exists(u.UploadedFile)
+                            u.UploadedFile = Settings.PortalSettings.UploadMapPath & stamp & IO.Path.GetFileNameWithoutExtension(u.OriginalFilename) & "_" & copyNo.ToString() & IO.Path.GetExtension(u.OriginalFilename)
+                            copyNo += 1
+                        End While
                         file.SaveAs(u.UploadedFile)
                         ' The temp copy is removed once the permanent copy is saved.
                         file.Delete()
