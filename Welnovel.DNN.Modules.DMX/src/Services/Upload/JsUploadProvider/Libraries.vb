@@ -279,7 +279,7 @@ Namespace Services.Search.IndexingServiceSearchProvider
 
                     ' Single quotes are doubled because the name sits inside the OPENQUERY string
                     ' literal. "]" is doubled because the catalog is a bracketed identifier.
-                    Using ServerExistReader As IDataReader = DotNetNuke.Data.DataProvider.Instance.ExecuteSQL("SELECT TOP 1 * FROM OPENQUERY([" & sv.Catalog.Replace("]", "]]") & "], 'SELECT Filename, Rank FROM " & ServerName.Replace("'", "''") & "..SCOPE() WHERE FREETEXT(''extra'') ORDER BY Rank DESC') AS Docs")
+                    Using ServerExistReader As IDataReader = DotNetNuke.Data.DataProvider.Instance.ExecuteSQL("SELECT TOP 1 * FROM OPENQUERY([" & sv.Catalog.Replace("]", "]]") & "], 'SELECT Filename, Rank FROM " & (sv.Server & "." & sv.Catalog).Replace("'", "''") & "..SCOPE() WHERE FREETEXT(''extra'') ORDER BY Rank DESC') AS Docs")
                         Return (ServerExistReader IsNot Nothing)
                     End Using
 
