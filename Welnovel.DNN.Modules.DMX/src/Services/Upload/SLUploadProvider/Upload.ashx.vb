@@ -51,7 +51,7 @@ Namespace Services.Upload.SLUploadProvider
             For Each fileName As String In fileNames
                 Dim uploadInfo As New Global.Welnovel.DNN.Modules.DMX.Services.Upload.Upload()
                 uploadInfo.OriginalFilename = Mid(fileName, fileName.IndexOf(","c) + 2)
-                uploadInfo.UploadedFile = Settings.PortalSettings.UploadMapPath & Left(fileName, fileName.IndexOf(","c)) & ".resources"
+                uploadInfo.UploadedFile = Settings.PortalSettings.UploadMapPath & Path.GetFileName(Left(fileName, fileName.IndexOf(","c))) & ".resources"
                 Uploads.Add(uploadInfo)
             Next
             If Uploads.Count > 1 Then
