@@ -329,7 +329,7 @@ Namespace UI.WebControls
                                 .Required = GetABoolean(v.Attribute.Required) And v.Applies
                                 .MaxDate = ComponentArt.Web.UI.Calendar.MaxDateTime
                                 .MinDate = ComponentArt.Web.UI.Calendar.MinDateTime
-                                If v.Attribute.Values.ToLower = "now" Then .SelectedDate = DateAndTime.Now
+                                If GetAString(v.Attribute.Values).ToLower = "now" Then .SelectedDate = DateAndTime.Now
                             End With
                             nc.Controls.Add(myDate)
                         Case AttributeTypes.BOOLEAN.ToLower
@@ -562,7 +562,7 @@ Namespace UI.WebControls
                         Dim scal As SelectDate = CType(c, SelectDate)
 
                         Dim a As EntryAttributeInfo = cd(Integer.Parse(Mid(scal.ID, 5)))
-                        If Not a Is Nothing Then
+                        If Not a Is Nothing AndAlso a.Applies Then
                             Dim selectedDate As DateTime = Null.NullDate
                             Try
                                 selectedDate = scal.SelectedDate
