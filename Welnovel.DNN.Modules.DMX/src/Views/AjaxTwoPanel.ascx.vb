@@ -682,7 +682,9 @@ Partial Class AjaxTwoPanel
 
         ' The node chain tells the providers which branches to expand so the selected node is
         ' present in the tree.
-        If IsNumeric(selectedId) Or selectedId.StartsWith("ent") Then
+        If IsNumeric(selectedId) Then
+            nodesPath = EntryUtils.GetCollectionNodeChain(PortalId, CInt(selectedId))
+        ElseIf selectedId.StartsWith("ent") Then
             nodesPath = EntryUtils.GetCollectionNodeChain(PortalId, Integer.Parse(Mid(selectedId, 4)))
         ElseIf selectedId.StartsWith("cat") Then
             nodesPath = CategoryUtils.GetCategoryNodeChain(PortalId, Integer.Parse(Mid(selectedId, 4)))
