@@ -136,8 +136,8 @@ Namespace Views
         Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
 
             ' xml searchquery overrides search command
-            Request.Params.ReadValue("xsq", _searchQuery)
             Request.Params.ReadValue("Search", _searchQuery)
+            Request.Params.ReadValue("xsq", _searchQuery)
             Request.Params.ReadValue("cat", Me.SelectedCategoryId)
 
             If Not Me.IsPostBack Then
