@@ -100,6 +100,7 @@ Namespace System.Web.WebDAV.Server.Handler
         m_msWriter.WriteElementString("lockdiscovery", c_nsDav, "")
         m_msWriter.WriteEndElement()
         m_msWriter.WriteEndElement()
+        m_msWriter.WriteEndElement()
         EndMultiStatusResponse()
       Else
         SetStatus(response.Code, response.Description)
@@ -134,7 +135,11 @@ Namespace System.Web.WebDAV.Server.Handler
       Dim xdoc As New XmlDocument()
       ' With no resolver, external entities and DTDs in the body are not fetched.
       xdoc.XmlResolver = Nothing
-      xdoc.Load(reader)
+      Try
+        xdoc.Load(reader)
+      Catch ex As XmlException
+        Throw New DavException(400, "Bad Request")
+      End Try
       Dim mgr As New XmlNamespaceManager(xdoc.NameTable)
       mgr.AddNamespace("d", c_nsDav)
 
@@ -201,22 +206,26 @@ Namespace System.Web.WebDAV.Server.Handler
       End If
       Dim dur As Long
       ' Units are converted to seconds: "Minute-5" gives 300, "Hour-2" gives 7200, "Day-1" gives
-      ' 86400. Text after the prefix that is not a number makes Convert.ToInt64 throw.
-      If str.StartsWith("second-") Then
-        dur = Convert.ToInt64(str.Substring(7))
-      ElseIf str.StartsWith("minute-") Then
-        dur = Convert.ToInt64(str.Substring(7)) * 60
-      ElseIf str.StartsWith("hour-") Then
-        dur = Convert.ToInt64(str.Substring(5)) * 60 * 60
-      ElseIf str.StartsWith("day-") Then
-        dur = Convert.ToInt64(str.Substring(4)) * 60 * 60 * 24
-      Else
-        Try
-          dur = CLng(Welnovel.DNN.Modules.DMX.Common.Settings.PortalSettings.GetPortalSettings(Welnovel.DNN.Modules.DMX.WebDAV.Commons.PortalId).LockDuration.TotalSeconds)
-        Catch ex As Exception
-          dur = 20 * 60
-        End Try
-      End If
+      ' 86400. Text after the prefix that is not a number is answered with 400.
+      Try
+        If str.StartsWith("second-") Then
+          dur = Convert.ToInt64(str.Substring(7))
+        ElseIf str.StartsWith("minute-") Then
+          dur = Convert.ToInt64(str.Substring(7)) * 60
+        ElseIf str.StartsWith("hour-") Then
+          dur = Convert.ToInt64(str.Substring(5)) * 60 * 60
+        ElseIf str.StartsWith("day-") Then
+          dur = Convert.ToInt64(str.Substring(4)) * 60 * 60 * 24
+        Else
+          Try
+            dur = CLng(Welnovel.DNN.Modules.DMX.Common.Settings.PortalSettings.GetPortalSettings(Welnovel.DNN.Modules.DMX.WebDAV.Commons.PortalId).LockDuration.TotalSeconds)
+          Catch ex As Exception
+            dur = 20 * 60
+          End Try
+        End If
+      Catch fex As FormatException
+        Throw New DavException(400, "Bad Request")
+      End Try
       Return dur
     End Function
 
@@ -479,6 +488,8 @@ Namespace System.Web.WebDAV.Server.Handler
           _allprop = True
         ElseIf propRequest.SelectSingleNode("/d:propfind/d:propname", mgr) IsNot Nothing Then
           _propname = True
+        ElseIf propRequest.SelectSingleNode("/d:propfind/d:prop", mgr) Is Nothing Then
+          _allprop = True
         End If
       Else
         _allprop = True
