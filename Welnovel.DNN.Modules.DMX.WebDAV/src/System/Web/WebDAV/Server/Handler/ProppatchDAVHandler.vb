@@ -84,7 +84,7 @@ Namespace System.Web.WebDAV.Server.Handler
 				Next
 			End If
 
-			If (setprops Is Nothing AndAlso delprops Is Nothing) Then
+			If (setprops.Count = 0 AndAlso delprops.Count = 0) Then
 				Throw New DavException(400, "Bad Request")
 			End If
 
