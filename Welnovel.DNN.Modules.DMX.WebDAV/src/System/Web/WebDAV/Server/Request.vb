@@ -46,7 +46,11 @@ Namespace System.Web.WebDAV.Server
 						End Try
 						tokens.Add(token)
 						' Resumes the search just after the closing parenthesis.
-						pos = header.IndexOf(")"c, endPos + 1) + 1
+						pos = header.IndexOf(")"c, endPos + 1)
+						If pos = -1 Then
+							Exit Do
+						End If
+						pos += 1
 					Loop
 				End If
 				Return tokens
