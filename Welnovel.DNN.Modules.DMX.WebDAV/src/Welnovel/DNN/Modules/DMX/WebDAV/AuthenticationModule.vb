@@ -173,7 +173,7 @@ Public Class AuthenticationModule
             _app.Response.AddHeader("X-DMXDav-Version", WebDAVVersion)
 
         Catch ex As Exception
-
+            DotNetNuke.Services.Exceptions.Exceptions.LogException(ex)
         End Try
     End Sub
 
