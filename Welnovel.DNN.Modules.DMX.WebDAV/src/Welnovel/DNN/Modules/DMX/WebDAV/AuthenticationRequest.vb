@@ -67,9 +67,9 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
 						If _authorizationMethod = AuthMethod.NotPresent Then
 								If AuthorizationHeader = "" Then
 										_authorizationMethod = AuthMethod.NotPresent
-								ElseIf AuthorizationHeader.Substring(0, 5).ToLower() = "basic" Then
+								ElseIf AuthorizationHeader.StartsWith("basic", StringComparison.OrdinalIgnoreCase) Then
 										_authorizationMethod = AuthMethod.Basic
-								ElseIf AuthorizationHeader.Substring(0, 6).ToLower() = "digest" Then
+								ElseIf AuthorizationHeader.StartsWith("digest", StringComparison.OrdinalIgnoreCase) Then
 										_authorizationMethod = AuthMethod.Digest
 								Else
 										_authorizationMethod = AuthMethod.Unknown
