@@ -63,7 +63,7 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
 						Dim roles = objUserRoles.Select(Function(u) u.RoleName).ToArray()
 
 						_IsValid = True
-						_User = New System.Security.Principal.GenericPrincipal(New System.Security.Principal.GenericIdentity(ServiceLocator(Of IUserController, UserController).Instance.GetCurrentUserInfo().Username, "digest"), roles)
+						_User = New System.Security.Principal.GenericPrincipal(New System.Security.Principal.GenericIdentity(ServiceLocator(Of IUserController, UserController).Instance.GetCurrentUserInfo().Username, "Basic"), roles)
 
 				End If
         End Sub
