@@ -28,7 +28,12 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
 						Dim b64Encoded As String = m.Value.Trim()
 
 						'get decoded auth string
-						Dim authString As String = Text.Encoding.UTF8.GetString(Convert.FromBase64String(b64Encoded))
+						Dim authString As String = ""
+						Try
+								authString = Text.Encoding.UTF8.GetString(Convert.FromBase64String(b64Encoded))
+						Catch ex As FormatException
+								authString = ""
+						End Try
 
 						'parse out username and password
 						If authString.IndexOf(":"c) > 0 Then
