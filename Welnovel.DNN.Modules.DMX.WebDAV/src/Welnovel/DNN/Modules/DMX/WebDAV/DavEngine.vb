@@ -53,7 +53,7 @@ Class DavEngine
                 result = "from QueryString instead of " + path
                 path = davRoot
             End If
-            If String.Compare(path.Trim("/"c), Commons.GetSubdirectory() + "dmxdav.axd", True) = 0 Then
+            If String.Compare(path.Trim("/"c), (Commons.GetSubdirectory() + "dmxdav.axd").Trim("/"c), True) = 0 Then
                 result += " Root"
                 Return New DavFolderItem("dmxdav.axd")
             End If
@@ -76,6 +76,7 @@ Class DavEngine
             Return Nothing
         Catch ex As Exception
             result = "Exception: " & ex.Message
+            DotNetNuke.Services.Exceptions.Exceptions.LogException(ex)
             Return Nothing
         End Try
     End Function
