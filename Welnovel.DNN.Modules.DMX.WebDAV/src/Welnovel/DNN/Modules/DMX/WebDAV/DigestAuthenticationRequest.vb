@@ -83,7 +83,7 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
 
 				Me.HttpMethod = httpMethod
 
-				_rawUserName = RequestParams("username").Replace("\\", "\")
+				_rawUserName = RequestParams("username").StringOrEmpty().Replace("\\", "\")
 				_cleanUserName = _rawUserName
 				If _cleanUserName.LastIndexOf("\") > 0 Then
 						_cleanUserName = Mid(_cleanUserName, _cleanUserName.LastIndexOf("\") + 2)
