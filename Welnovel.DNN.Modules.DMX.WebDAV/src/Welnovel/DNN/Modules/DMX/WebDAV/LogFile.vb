@@ -11,7 +11,7 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
 #Region " Member Variables "
 		Private _fileName As String = Nothing
 		Private _logLevel As Integer = 0
-		Private _mutex As Mutex = Nothing
+		Private _mutex As Mutex = New Mutex
 		''' <summary>
 		''' 1024 * 1024 = 1,048,576 bytes.
 		''' </summary>
@@ -86,7 +86,7 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
 #Region " Private Methods "
 
 		''' <summary>
-		''' Created on first use. An unnamed Mutex orders writers only within this process.
+		''' Created with the instance. An unnamed Mutex orders writers only within this process.
 		''' </summary>
 		Private ReadOnly Property Mutex() As Mutex
 			Get
@@ -107,6 +107,7 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
 					Else
 						If returnValue.Length > MaxSize Then
 							Mutex.WaitOne()
+							Try
 							Dim i = 1
 							Dim backup As FileInfo
 							Do
@@ -119,7 +120,9 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
 							returnValue.MoveTo(backup.FullName)
 							returnValue = New FileInfo(FileName)
 							returnValue.Create().Close()
-							Mutex.ReleaseMutex()
+							Finally
+								Mutex.ReleaseMutex()
+							End Try
 						End If
 					End If
 				Catch
