@@ -215,8 +215,8 @@ Namespace Common
 
         ''' <summary>
         ''' Uses paths from the /configuration root, so sections inside location elements are left
-        ''' alone, unlike the // lookups elsewhere. Every add entry must have type and path
-        ''' attributes, otherwise reading them throws.
+        ''' alone, unlike the // lookups elsewhere. Every add entry must have a path attribute, and
+        ''' one in system.web a type attribute, otherwise reading them throws.
         ''' </summary>
         Public Shared Sub RemoveAllWelnovelHttpHandlers(ByRef xmlDoc As XmlDocument)
 
@@ -231,7 +231,7 @@ Namespace Common
             Next
 
             For Each child As XmlNode In xmlDoc.SelectNodes("/configuration/system.webServer/handlers/add")
-                If child.Attributes("type").InnerText.ToLower.Contains("welnovel") Then
+                If child.Attributes("type") IsNot Nothing AndAlso child.Attributes("type").InnerText.ToLower.Contains("welnovel") Then
                     child.ParentNode.RemoveChild(child)
                 End If
                 If child.Attributes("path").InnerText = "ComponentArtUploadProgress.axd" Then
