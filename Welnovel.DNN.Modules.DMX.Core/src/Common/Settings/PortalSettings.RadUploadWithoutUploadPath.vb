@@ -1108,7 +1108,9 @@ Namespace Common.Settings
 				If _defaultPortalAlias = "" Then
 					Try
 						' This uses the portal settings of the current DotNetNuke request. Without
-						' a request context it throws, and the fallback below runs.
+						' a request context, or for a request to another portal, it throws, and the
+						' fallback below runs.
+						If Globals.GetPortalSettings().PortalId <> PortalId Then Throw New InvalidOperationException()
 						_defaultPortalAlias = Globals.GetPortalSettings().PortalAlias.HTTPAlias
 					Catch ex As Exception
 						' Nothing compares equal to "" in Visual Basic, so if no alias is found
