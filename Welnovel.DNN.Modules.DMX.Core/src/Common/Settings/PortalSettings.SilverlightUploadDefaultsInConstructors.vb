@@ -1044,12 +1044,13 @@ Namespace Common.Settings
         Public Property DefaultPortalAlias() As String
             Get
                 ' The first attempt reads the alias from the current request's portal settings,
-                ' not from the portal named by PortalId. When that fails, the portal's alias list
-                ' is used instead.
+                ' when that request is for the portal named by PortalId. When it is not, or that
+                ' fails, the portal's alias list is used instead.
                 If _DefaultPortalAlias = "" Then
 
 
                     Try
+                        If Globals.GetPortalSettings.PortalId <> PortalId Then Throw New InvalidOperationException()
                         _DefaultPortalAlias = Globals.GetPortalSettings.PortalAlias.HTTPAlias
                     Catch ex As Exception
 
