@@ -887,6 +887,7 @@ Namespace Common.Settings
             Get
                 If _DefaultPortalAlias = "" Then
                     Try
+                        If Globals.GetPortalSettings.PortalId <> PortalId Then Throw New InvalidOperationException()
                         _DefaultPortalAlias = Globals.GetPortalSettings.PortalAlias.HTTPAlias
                     Catch ex As Exception
                         _DefaultPortalAlias = Nothing
