@@ -892,6 +892,7 @@ Public Class PortalSettings
         Get
             If mDefaultPortalAlias = "" Then
                 Try
+                    If Globals.GetPortalSettings.PortalId <> PortalId Then Throw New InvalidOperationException()
                     mDefaultPortalAlias = Globals.GetPortalSettings.PortalAlias.HTTPAlias
                 Catch e As Exception
                     'Use any alias
