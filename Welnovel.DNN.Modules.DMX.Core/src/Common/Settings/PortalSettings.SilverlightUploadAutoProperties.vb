@@ -523,7 +523,8 @@ Namespace Common.Settings
                 If Me._DefaultPortalAlias = "" Then
                     Try
                         ' The first choice is the alias of the site resolved for the current
-                        ' request.
+                        ' request, when that site is this one.
+                        If Globals.GetPortalSettings().PortalId <> Me.PortalId Then Throw New InvalidOperationException()
                         _DefaultPortalAlias = Globals.GetPortalSettings().PortalAlias.HTTPAlias
                     Catch ex As Exception
                         ' If that fails, the site's own alias list is scanned.
