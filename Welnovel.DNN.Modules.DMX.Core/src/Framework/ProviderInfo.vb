@@ -255,7 +255,7 @@ Public Class ProviderInfo
     Private Sub AddAttribute(ByRef xml As StringBuilder, ByVal attributeName As String, ByVal attributeValue As String)
 
         xml.Append(" " & attributeName)
-        xml.Append("=" & Chr(34) & attributeValue & Chr(34))
+        xml.Append("=" & Chr(34) & System.Security.SecurityElement.Escape(attributeValue) & Chr(34))
 
     End Sub
 
