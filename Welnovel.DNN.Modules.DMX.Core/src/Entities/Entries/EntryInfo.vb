@@ -1064,7 +1064,7 @@ Namespace Entities.Entries
                 Case "icon16isclass" : Return Globals.FormatBoolean(Extension.Icon16.IndexOf("/") < 0, strFormat)
                 Case "icon32" : Return DotNetNuke.Services.Tokens.PropertyAccess.FormatString(Extension.Icon32, strFormat)
                 Case "icon32html" : Return Extension.Icon32Html
-                Case "icon32isclass" : Return Globals.FormatBoolean(Extension.Icon32.IndexOf("/") > 0, strFormat)
+                Case "icon32isclass" : Return Globals.FormatBoolean(Extension.Icon32.IndexOf("/") < 0, strFormat)
                 Case "isprivate" : Return Globals.FormatBoolean(Extension.IsPrivate, strFormat)
                 Case "mimetype" : Return DotNetNuke.Services.Tokens.PropertyAccess.FormatString(Extension.MimeType, strFormat)
                 Case "nodepattern" : Return DotNetNuke.Services.Tokens.PropertyAccess.FormatString(Extension.NodePattern, strFormat)
