@@ -554,7 +554,7 @@ Namespace Framework
 
         Public ReadOnly Property Cacheability() As DotNetNuke.Services.Tokens.CacheLevel Implements DotNetNuke.Services.Tokens.IPropertyAccess.Cacheability
             Get
-                Return DotNetNuke.Services.Tokens.CacheLevel.fullyCacheable
+                Return DotNetNuke.Services.Tokens.CacheLevel.notCacheable
             End Get
         End Property
 
