@@ -105,7 +105,7 @@ Namespace Services.Mail
                     .SubjectEncoding = Text.Encoding.UTF8
                     .Subject = DotNetNuke.Common.Utilities.HtmlUtils.StripWhiteSpace(newSubject, True)
                     .BodyEncoding = Text.Encoding.UTF8
-                    .IsBodyHtml = True
+                    .IsBodyHtml = False
                     ' HTML goes as an alternate view and a plain-text conversion as the body, so
                     ' mail clients without HTML still show readable text.
                     Dim htmlView = Net.Mail.AlternateView.CreateAlternateViewFromString(newBody, Nothing, "text/html")
@@ -152,7 +152,7 @@ Namespace Services.Mail
                     .SubjectEncoding = Text.Encoding.UTF8
                     .Subject = DotNetNuke.Common.Utilities.HtmlUtils.StripWhiteSpace(newSubject, True)
                     .BodyEncoding = Text.Encoding.UTF8
-                    .IsBodyHtml = True
+                    .IsBodyHtml = False
                     Dim htmlView = Net.Mail.AlternateView.CreateAlternateViewFromString(newBody, Nothing, "text/html")
                     .AlternateViews.Add(htmlView)
                     Dim plainText = DotNetNuke.Services.Mail.Mail.ConvertToText(newBody)
@@ -238,7 +238,7 @@ Namespace Services.Mail
                     .SubjectEncoding = Text.Encoding.UTF8
                     .Subject = DotNetNuke.Common.Utilities.HtmlUtils.StripWhiteSpace(newSubject, True)
                     .BodyEncoding = Text.Encoding.UTF8
-                    .IsBodyHtml = True
+                    .IsBodyHtml = False
                     Dim htmlView = Net.Mail.AlternateView.CreateAlternateViewFromString(newBody, Nothing, "text/html")
                     .AlternateViews.Add(htmlView)
                     Dim plainText = DotNetNuke.Services.Mail.Mail.ConvertToText(newBody)
@@ -271,7 +271,7 @@ Namespace Services.Mail
                     .SubjectEncoding = Text.Encoding.UTF8
                     .Subject = DotNetNuke.Common.Utilities.HtmlUtils.StripWhiteSpace(newSubject, True)
                     .BodyEncoding = Text.Encoding.UTF8
-                    .IsBodyHtml = True
+                    .IsBodyHtml = False
                     Dim htmlView = Net.Mail.AlternateView.CreateAlternateViewFromString(newBody, Nothing, "text/html")
                     .AlternateViews.Add(htmlView)
                     Dim plainText = DotNetNuke.Services.Mail.Mail.ConvertToText(newBody)
