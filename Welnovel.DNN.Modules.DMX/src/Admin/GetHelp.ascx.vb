@@ -106,7 +106,7 @@ Partial Public Class GetHelp
             .SubjectEncoding = Encoding.UTF8
             .Subject = "Support Call from"
             .BodyEncoding = Encoding.UTF8
-            .IsBodyHtml = True
+            .IsBodyHtml = False
 
             Dim html As AlternateView = AlternateView.CreateAlternateViewFromString(CStr(txtBody.Value), Nothing, System.Net.Mime.MediaTypeNames.Text.Html)
             .AlternateViews.Add(html)
