@@ -395,6 +395,7 @@ Namespace Entities.Categories
                     entryView = New DataView(Entries.EntriesController.GetCategoryContents(Portal, User, Integer.Parse(Mid(NodeId, 4))), "", ModuleSettings.DefaultSortOrder, DataViewRowState.CurrentRows)
                 End If
             Catch ex As Exception
+                Exceptions.LogException(ex)
                 entryView = Nothing
             End Try
             Return entryView
