@@ -2266,6 +2266,7 @@ Namespace Entities.Entries
 					Return New DataView(TmpData, "", ModuleSettings.DefaultSortOrder, DataViewRowState.CurrentRows)
 				End If
 			Catch ex As Exception
+				Exceptions.LogException(ex)
 				Return Nothing
 			End Try
 		End Function
