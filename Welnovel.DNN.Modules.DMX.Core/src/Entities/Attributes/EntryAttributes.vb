@@ -462,7 +462,7 @@ Public Class EntryAttributesCollection
                     Return CDate(Left(_att.Value, 19)).ToString(OutputFormat, formatProvider)
 
                 Case AttributeTypes.Double.ToLower
-                    Return CDbl(_att.Value).ToString(OutputFormat, formatProvider)
+                    Return CDbl(_att.Value).ToString(If(strFormat = String.Empty, "G", strFormat), formatProvider)
 
                 Case AttributeTypes.Integer.ToLower
                     ' CInt rounds halves to even, so "2.5" renders as 2 and "3.5" as 4. A value
