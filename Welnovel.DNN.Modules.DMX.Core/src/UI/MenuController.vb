@@ -329,7 +329,7 @@ Public Class MenuController
             Next
 
             'Ensure all menu references are available
-            For Each subnode As XmlNode In dom.SelectNodes("//xsl:call-template", nsm)
+            For Each subnode As XmlNode In dom.SelectNodes("//xsl:call-template", nsm).Cast(Of XmlNode)().ToList()
                 ' Calls to names that are no longer defined are removed, since XSLT rejects a
                 ' call-template to an unknown template.
                 If Not included.ContainsKey(subnode.Attributes("name").InnerText) Then
