@@ -103,7 +103,7 @@ Namespace Services.Thumbnails
                     ' A full page means more entries may follow. If the last page is exactly full,
                     ' the next link shows an empty page.
                     If Entries.Count >= PageSize Then
-                        NextUrl = String.Format(DotNetNuke.Common.Globals.ResolveUrl("~/DesktopModules/Welnovel/DMX/Admin/RunScriptExecute.aspx") & "?PortalId={0}&TabId={1}&ModuleId={2}&Script={3}&StartRec={4}", portalSettings.PortalId, HttpUtility.UrlEncode(parameters("TabId")), HttpUtility.UrlEncode(parameters("ModuleId")), HttpUtility.UrlEncode(parameters("Script")), StartRec + PageSize)
+                        NextUrl = String.Format(DotNetNuke.Common.Globals.ResolveUrl("~/DesktopModules/Welnovel/DMX/Admin/RunScriptExecute.aspx") & "?PortalId={0}&TabId={1}&ModuleId={2}&Script={3}&StartRec={4}&PageSize={5}", portalSettings.PortalId, HttpUtility.UrlEncode(parameters("TabId")), HttpUtility.UrlEncode(parameters("ModuleId")), HttpUtility.UrlEncode(parameters("Script")), StartRec + PageSize, PageSize)
                     End If
                     For Each entry In Entries
                         If Not entry.Hidden Then
