@@ -69,7 +69,7 @@ Namespace Services.SysInfo
             writer.WriteElementString("Framework", Environment.Version.ToString)
             writer.WriteElementString("Processors", Environment.ProcessorCount.ToString)
             writer.WriteElementString("ApplicationMapPath", DotNetNuke.Common.Globals.ApplicationMapPath)
-            writer.WriteElementString("ServerTime", Now.ToString("u"))
+            writer.WriteElementString("ServerTime", Now.ToUniversalTime().ToString("u"))
             writer.WriteEndElement()
         End Sub
 
@@ -130,7 +130,7 @@ Namespace Services.SysInfo
                     writer.WriteStartElement("File")
                     writer.WriteAttributeString("Name", f.Name)
                     writer.WriteAttributeString("Size", f.Length.ToString)
-                    writer.WriteAttributeString("Modified", f.LastWriteTime.ToString("u"))
+                    writer.WriteAttributeString("Modified", f.LastWriteTimeUtc.ToString("u"))
                     Dim version As String = Diagnostics.FileVersionInfo.GetVersionInfo(f.FullName).FileVersion
                     If Not String.IsNullOrEmpty(version) Then writer.WriteAttributeString("Version", version)
                     writer.WriteEndElement()
