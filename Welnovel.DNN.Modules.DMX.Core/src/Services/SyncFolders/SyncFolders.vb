@@ -167,13 +167,13 @@ Namespace Services.SyncFolders
 				Next
 
 				' Line breaks become <br /> so the note displays in the schedule history page.
-				ScheduleHistoryItem.AddLogNote(Log.ToString().Replace(vbCrLf, "<br />"))
+				ScheduleHistoryItem.AddLogNote(HttpUtility.HtmlEncode(Log.ToString()).Replace(vbCrLf, "<br />"))
 				' Per-folder failures are caught inside the loop, so the task still reports
 				' success when some folders failed.
 				ScheduleHistoryItem.Succeeded = True
 
 			Catch exc As Exception
-				ScheduleHistoryItem.AddLogNote(String.Concat(Log.ToString(), vbCrLf & "Synchronizing folders failed: ", exc.Message, "(", exc.StackTrace, ")" & vbCrLf))
+				ScheduleHistoryItem.AddLogNote(String.Concat(HttpUtility.HtmlEncode(Log.ToString()), vbCrLf & "Synchronizing folders failed: ", exc.Message, "(", exc.StackTrace, ")" & vbCrLf))
 				Logging.LoggingController.LogMessage(-1, LogApplications.SYNC, exc, Level.Error, "Synchronization task failed.")
 				ScheduleHistoryItem.Succeeded = False
 				Errored(exc)
