@@ -112,7 +112,9 @@ Public Class FileStorageProvider
 
                 If Not strPortalPath.EndsWith("/") Then strPortalPath = strPortalPath & "/"
 
-                _fileBasePaths.Add(PortalId, strPortalPath)
+                SyncLock _fileBasePaths.SyncRoot
+                    _fileBasePaths(PortalId) = strPortalPath
+                End SyncLock
 
                 DataCache.SetCache("FileBasePaths", _fileBasePaths)
             End If
