@@ -415,9 +415,9 @@ Namespace Services.Search.IndexingServiceSearchProvider
                     ' replaces.
                     strSQL = String.Format("SELECT e.EntryId, '{1}' AS SearchId, 1 AS Hits FROM {{databaseOwner}}{{objectQualifier}}DMX_Entries e WHERE e.PortalId={0} AND EXISTS(SELECT * FROM OPENQUERY([{2}], 'SELECT Path, Rank FROM SCOPE() WHERE {3}') AS Docs WHERE '{4}' + e.Entry = Docs.Path)", PortalId, CleanLiteral(SearchId), CleanIdentifier(sv.Catalog), CleanLiteral(strFilter), CleanLiteral(filePath))
                 Else
-                    ' Here the linked server is named by LocalAlias, and the scope is qualified
-                    ' with server and catalog.
-                    strSQL = String.Format("SELECT e.EntryId, '{1}' AS SearchId, 1 AS Hits FROM {{databaseOwner}}{{objectQualifier}}DMX_Entries e WHERE e.PortalId={0} AND EXISTS(SELECT * FROM OPENQUERY([{2}], 'SELECT Path, Rank FROM {3}.{4}..SCOPE() WHERE {5}') AS Docs WHERE '{6}' + e.Entry = Docs.Path)", PortalId, CleanLiteral(SearchId), CleanIdentifier(sv.LocalAlias), CleanLiteral(sv.Server), CleanLiteral(sv.Catalog), CleanLiteral(strFilter), CleanLiteral(filePath))
+                    ' Here the linked server is named by the catalog, as LinkServer adds it, and the
+                    ' scope is qualified with server and catalog.
+                    strSQL = String.Format("SELECT e.EntryId, '{1}' AS SearchId, 1 AS Hits FROM {{databaseOwner}}{{objectQualifier}}DMX_Entries e WHERE e.PortalId={0} AND EXISTS(SELECT * FROM OPENQUERY([{2}], 'SELECT Path, Rank FROM {3}.{4}..SCOPE() WHERE {5}') AS Docs WHERE '{6}' + e.Entry = Docs.Path)", PortalId, CleanLiteral(SearchId), CleanIdentifier(sv.Catalog), CleanLiteral(sv.Server), CleanLiteral(sv.Catalog), CleanLiteral(strFilter), CleanLiteral(filePath))
                 End If
 
                 LoggingController.LogMessage(PortalId, LogApplications.SEARCH, Nothing, SimpleLogger.Level.Info, strSQL)
