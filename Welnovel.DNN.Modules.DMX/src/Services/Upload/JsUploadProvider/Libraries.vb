@@ -434,7 +434,7 @@ Namespace Services.Search.IndexingServiceSearchProvider
 
 
 		Private Function CleanSQL(ByVal strSQL As String) As String
-			Return strSQL.Replace("'", "''")
+			Return strSQL.Replace("""", "").Replace("'", "''")
 		End Function
 
 		Private Function CleanLiteral(ByVal value As String) As String
