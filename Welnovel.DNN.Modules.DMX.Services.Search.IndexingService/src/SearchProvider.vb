@@ -184,7 +184,7 @@ Public Class IndexingServiceSearchProvider
             End Select
             i += 1
         Next
-        Statement &= ")"
+        Statement &= If(i = 0, "1=1)", ")")
         SelectStatement &= ", 0 AS Rank"
         Dim FinalSQL As String = "SELECT "
         If MaxResults > 0 Then
