@@ -200,8 +200,11 @@ Partial Public Class LuceneSearchProvider
                     End If
                     writer = New IndexWriter(Me.IndexDirectory(Entry.PortalId), New StandardAnalyzer, True)
                 End Try
-                writer.AddDocument(doc)
-                writer.Close()
+                Try
+                    writer.AddDocument(doc)
+                Finally
+                    writer.Close()
+                End Try
             End If
 
         Catch ex As Exception
@@ -248,8 +251,11 @@ Partial Public Class LuceneSearchProvider
                         End If
                         writer = New IndexWriter(Me.IndexDirectory(Entry.PortalId), New StandardAnalyzer, True)
                     End Try
-                    writer.AddDocument(doc)
-                    writer.Close()
+                    Try
+                        writer.AddDocument(doc)
+                    Finally
+                        writer.Close()
+                    End Try
                 Catch ex As Exception
                     If Common.Settings.HostSettings.GetHostSettings.Debug Then
                         Services.Logging.LoggingController.SimpleLog("Indexer exception in AddDocument", ex.Message)
@@ -269,8 +275,11 @@ Partial Public Class LuceneSearchProvider
                     End If
                     writer = New IndexWriter(Me.IndexDirectory(Entry.PortalId), New StandardAnalyzer, True)
                 End Try
-                writer.AddDocument(doc)
-                writer.Close()
+                Try
+                    writer.AddDocument(doc)
+                Finally
+                    writer.Close()
+                End Try
             End If
 
         Catch ex As Exception
