@@ -269,10 +269,13 @@ Namespace Services.Search.LuceneSearchProvider
       'First remove the document if it exists
       Try
         Dim LocalizedWriter As IndexWriter = GetLocalizedIndexWriter(Entry.PortalId)
-        Dim tid As New Term("id", DocumentId(Entry))
-        LocalizedWriter.DeleteDocuments(tid)
-        LocalizedWriter.Commit()
-        LocalizedWriter.Close()
+        Try
+          Dim tid As New Term("id", DocumentId(Entry))
+          LocalizedWriter.DeleteDocuments(tid)
+          LocalizedWriter.Commit()
+        Finally
+          If LocalizedWriter IsNot Nothing Then LocalizedWriter.Close()
+        End Try
       Catch ex As Exception
 
       End Try
@@ -439,12 +442,15 @@ Namespace Services.Search.LuceneSearchProvider
 
     Private Sub AddDocumentToIndex(ByRef writer As IndexWriter, ByVal doc As Document)
       If writer IsNot Nothing Then
-        'write the document to the index
-        writer.AddDocument(doc)
-        ' Commit makes the document visible to new readers, and Close releases the directory's
-        ' write lock for the next writer.
-        writer.Commit()
-        writer.Close()
+        Try
+          'write the document to the index
+          writer.AddDocument(doc)
+          ' Commit makes the document visible to new readers, and Close releases the directory's
+          ' write lock for the next writer.
+          writer.Commit()
+        Finally
+          writer.Close()
+        End Try
       End If
     End Sub
 
