@@ -32,7 +32,11 @@ Namespace System.Web.WebDAV.Server.Handler
 			' With no resolver, the request body cannot make the parser fetch external entities or
 			' DTDs.
 			propRequest.XmlResolver = Nothing
-			propRequest.Load(instream)
+			Try
+				propRequest.Load(instream)
+			Catch ex As XmlException
+				Throw New DavException(400, "Bad Request")
+			End Try
 
 			Dim ns As New XmlNamespaceManager(propRequest.NameTable)
 			ns.AddNamespace("d", c_nsDav)
