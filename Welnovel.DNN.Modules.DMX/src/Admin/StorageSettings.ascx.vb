@@ -44,12 +44,12 @@ Namespace Admin
             _providers = ProvidersController.GetProviders(ProvidersController.ProviderType.StorageProvider)
 
             ' A Provider query value is used only if it matches a registered key, ignoring case.
-            ' Unknown names fall back to the saved provider. The value keeps the request's casing.
+            ' Unknown names fall back to the saved provider. The key's casing is kept.
             Dim requestedProvider As String = Request.Params("Provider")
             If Not requestedProvider Is Nothing Then
                 For Each key As String In _providers.Keys
                     If String.Equals(key, requestedProvider, StringComparison.OrdinalIgnoreCase) Then
-                        _providerName = requestedProvider
+                        _providerName = key
                         Exit For
                     End If
                 Next
