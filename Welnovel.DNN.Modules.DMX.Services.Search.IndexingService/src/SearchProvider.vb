@@ -31,7 +31,7 @@ Public Class Common
             Else
                 Using dr As IDataReader = DotNetNuke.Data.DataProvider.Instance(). _
                  ExecuteSQL("SELECT TOP 1 * FROM OPENQUERY([" & LinkedServer.Catalog.Replace("]", "]]") & _
-                    "], 'SELECT Filename, Rank FROM " & ServerName.Replace("'", "''") & _
+                    "], 'SELECT Filename, Rank FROM " & (LinkedServer.Server & "." & LinkedServer.Catalog).Replace("'", "''") & _
                     "..SCOPE() WHERE FREETEXT(''extra'') ORDER BY Rank DESC') AS Docs")
                     Return (dr IsNot Nothing)
 
