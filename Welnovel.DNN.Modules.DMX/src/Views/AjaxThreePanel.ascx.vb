@@ -342,7 +342,9 @@ Namespace Views
                 End Select
             End If
 
-            If IsNumeric(selectedId) Or selectedId.StartsWith("ent") Then
+            If IsNumeric(selectedId) Then
+                nodeChain = Common.EntryUtils.GetCollectionNodeChain(PortalId, CInt(selectedId))
+            ElseIf selectedId.StartsWith("ent") Then
                 nodeChain = Common.EntryUtils.GetCollectionNodeChain(PortalId, Integer.Parse(Mid(selectedId, 4)))
             ElseIf selectedId.StartsWith("cat") Then
                 nodeChain = Common.CategoryUtils.GetCategoryNodeChain(PortalId, Integer.Parse(Mid(selectedId, 4)))
