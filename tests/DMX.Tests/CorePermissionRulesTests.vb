@@ -1,4 +1,5 @@
 Imports Welnovel.DNN.Modules.DMX.Common
+Imports Welnovel.DNN.Modules.DMX.Security
 Imports Xunit
 
 Public Class CorePermissionRulesTests
@@ -14,6 +15,17 @@ Public Class CorePermissionRulesTests
         Assert.Equal("True", Globals.ShowOrHideButton("edit", "APPROVE", True))
         Assert.Equal("False", Globals.ShowOrHideButton("edit", "VIEW", True))
         Assert.Equal("False", Globals.ShowOrHideButton("true", "ADMIN", False))
+    End Sub
+
+    ' An anonymous visitor's role filter, as the extensions table's CanExecute column (ExtensionController),
+    ' lets through what is given to Unauthenticated Users.
+    <Fact>
+    Public Sub TheAnonymousVisitorsRoleFilterMatchesUnauthenticatedUsers()
+        Dim table As New DataTable
+        table.Columns.Add("AccessRights", GetType(String))
+        table.Columns.Add("CanExecute", GetType(Boolean), SecurityController.GetRoleFilter(0, -1, "AccessRights"))
+        table.Rows.Add(";-3;")
+        Assert.True(CBool(table.Rows(0)("CanExecute")))
     End Sub
 
 End Class
