@@ -28,6 +28,14 @@ Public Class WebDavTests
         Assert.Contains("<d:href>/dmxdav.axd/Report.pdf</d:href><d:propstat><d:status>HTTP/1.1 200 OK</d:status><d:prop><d:getcontentlength>100</d:getcontentlength>", reply.Text)
     End Sub
 
+    ' A client sends PROPFIND with an empty propfind body: it gets the properties back, as when it asks for all of them.
+    <Fact>
+    Public Sub PropfindWithAnEmptyPropfindBodyListsAllProperties()
+        Dim reply = site.Send("PROPFIND", "/dmxdav.axd/Report.pdf", "<?xml version=""1.0""?><d:propfind xmlns:d=""DAV:""/>", headers:={"Depth", "0"})
+        Assert.Equal(207, reply.Status)
+        Assert.Contains("<d:href>/dmxdav.axd/Report.pdf</d:href><d:propstat><d:status>HTTP/1.1 200 OK</d:status><d:prop><d:getcontentlength>100</d:getcontentlength>", reply.Text)
+    End Sub
+
     <Fact>
     Public Sub MkcolCreatesAFolder()
         Assert.Equal(201, site.Send("MKCOL", "/dmxdav.axd/Shared/Plans").Status)
