@@ -226,6 +226,30 @@ Public Class EditEntryTests
         Assert.Equal(content, _portal.Download(Child(_portal.InboxId, "contract.txt").EntryId, _portal.Admin).Body)
     End Sub
 
+    ' A hard-deleted folder's file ticked on the recover screen, the folder left unticked: the file comes
+    ' back into the folder's parent, listed and downloadable there.
+    <Fact>
+    Public Sub AFileTickedWithoutItsDeletedFolderComesBackIntoTheFoldersParent()
+        Dim content = Encoding.UTF8.GetBytes("archived text")
+        Dim folder = _portal.AddFolder("Archive", _portal.InboxId)
+        Dim id = ApiSite.Site.AddFile(_portal.PortalId, folder, "a.txt", content, _portal.Admin.UserID)
+        Dim headers = _portal.Cookie()
+        headers("Content-Type") = "application/x-www-form-urlencoded"
+        Dim deleted = _portal.Send("POST", "Default.aspx", headers, Encoding.UTF8.GetBytes("__CACALLBACK=Dispatch_AjaxTwoPanel_CommandCallBack&__CAPARAM=harddelete&__CAPARAM=ent" & folder))
+        Assert.True(deleted.Status = 200, deleted.Text)
+        Assert.Null(EntriesController.GetEntry(_portal.PortalId, id))
+
+        Dim screen = "Default.aspx?ctl=Recover&mid=" & _portal.ModuleId
+        Dim page = _portal.Send("GET", screen, _portal.Cookie()).Text
+        Assert.Contains("checker_p_ent" & id, page)
+        Dim tree = "{""nodes"":[{""id"":""ent" & _portal.InboxId & """,""nodes"":[{""id"":""ent" & folder & """,""showCheckBox"":true,""checked"":false," &
+                   """nodes"":[{""id"":""ent" & id & """,""showCheckBox"":true,""checked"":true}]}]}]}"
+        Dim recovered = _portal.PostBack(screen, page, "Recover$cmdImport", New Dictionary(Of String, String) From {{"Recover$tvDocuments", tree}})
+        Assert.True(recovered.Status < 400, recovered.Text)
+        Assert.Contains("a.txt", _portal.Titles(_portal.InboxId))
+        Assert.Equal(content, _portal.Download(Child(_portal.InboxId, "a.txt").EntryId, _portal.Admin).Body)
+    End Sub
+
     ' Where the entry has approvers, a reader gets the last approved version (404 when there is none)
     ' and an approver the newest.
     <Fact>
