@@ -31,7 +31,7 @@ Public Class Common
             Else
                 Using dr As IDataReader = DotNetNuke.Data.DataProvider.Instance(). _
                  ExecuteSQL("SELECT TOP 1 * FROM OPENQUERY([" & LinkedServer.Catalog.Replace("]", "]]") & _
-                    "], 'SELECT Filename, Rank FROM " & ServerName.Replace("'", "''") & _
+                    "], 'SELECT Filename, Rank FROM " & (LinkedServer.Server & "." & LinkedServer.Catalog).Replace("'", "''") & _
                     "..SCOPE() WHERE FREETEXT(''extra'') ORDER BY Rank DESC') AS Docs")
                     Return (dr IsNot Nothing)
 
@@ -162,7 +162,7 @@ Public Class IndexingServiceSearchProvider
                         Next
                         SearchStatement = Mid(SearchStatement, 6)
                     Else
-                        SearchStatement = SearchWord & "(Contents, ''""" & CleanSQL(CleanSQL(t.SearchString)) & """'')"
+                        SearchStatement = SearchWord & "(Contents, ''""" & CleanSQL(CleanSQL(t.SearchString.Replace("""", ""))) & """'')"
                     End If
                     Dim Settings As New ProviderSettings(PortalId)
                     Dim LinkedServer As New Common.LinkedServer(Settings.IndexCatalog)
@@ -170,7 +170,7 @@ Public Class IndexingServiceSearchProvider
                     If LinkedServer.Server = "" Then
                         Statement &= "EXISTS(SELECT * FROM OPENQUERY([" & LinkedServer.Catalog & "], 'SELECT Path, Rank FROM SCOPE() WHERE " & SearchStatement & "') AS Docs"
                     Else
-                        Statement &= "EXISTS(SELECT * FROM OPENQUERY(" & LinkedServer.LocalAlias & ", 'SELECT Path, Rank FROM " & LinkedServer.Server & "." & LinkedServer.Catalog & "..SCOPE() WHERE " & SearchStatement & "') AS Docs"
+                        Statement &= "EXISTS(SELECT * FROM OPENQUERY([" & LinkedServer.Catalog.Replace("]", "]]") & "], 'SELECT Path, Rank FROM " & LinkedServer.Server & "." & LinkedServer.Catalog & "..SCOPE() WHERE " & SearchStatement & "') AS Docs"
                     End If
                     Statement &= " WHERE '" & CleanSQL((New FileStorageProvider).FileBasePath(PortalId).ToLower()) & "' + e.Entry = Docs.Path)"
                     SubTable = True
@@ -184,7 +184,7 @@ Public Class IndexingServiceSearchProvider
             End Select
             i += 1
         Next
-        Statement &= ")"
+        Statement &= If(i = 0, "1=1)", ")")
         SelectStatement &= ", 0 AS Rank"
         Dim FinalSQL As String = "SELECT "
         If MaxResults > 0 Then
@@ -243,6 +243,7 @@ Public Class IndexingServiceSearchProvider
                 End If
             End Using
         Catch ex As Exception
+            Exceptions.LogException(ex)
         End Try
         Return results
     End Function

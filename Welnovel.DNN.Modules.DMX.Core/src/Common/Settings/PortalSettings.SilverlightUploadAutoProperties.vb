@@ -113,6 +113,7 @@ Namespace Common.Settings
             Me.ReadValue(Of Boolean)("UseGraveYard", _UseGraveYard)
             Me.ReadValue(Of Boolean)("UsePageGuide", _UsePageGuide)
             Me.ReadValue(Of Boolean)("MoveKeepOldPermissions", _MoveKeepOldPermissions)
+            Me.ReadValue(Of String)("NotificationsFromAddress", _NotificationsFromAddress)
             Me.ReadValue(Of Integer)("ThumbnailWidth", _ThumbnailWidth)
             Me.ReadValue(Of Integer)("ThumbnailHeight", _ThumbnailHeight)
             ' ThumbnailType is stored by enum name, the same form UpdateSettings writes.
@@ -522,7 +523,8 @@ Namespace Common.Settings
                 If Me._DefaultPortalAlias = "" Then
                     Try
                         ' The first choice is the alias of the site resolved for the current
-                        ' request.
+                        ' request, when that site is this one.
+                        If Globals.GetPortalSettings().PortalId <> Me.PortalId Then Throw New InvalidOperationException()
                         _DefaultPortalAlias = Globals.GetPortalSettings().PortalAlias.HTTPAlias
                     Catch ex As Exception
                         ' If that fails, the site's own alias list is scanned.

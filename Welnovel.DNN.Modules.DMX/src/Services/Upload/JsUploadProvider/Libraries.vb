@@ -279,7 +279,7 @@ Namespace Services.Search.IndexingServiceSearchProvider
 
                     ' Single quotes are doubled because the name sits inside the OPENQUERY string
                     ' literal. "]" is doubled because the catalog is a bracketed identifier.
-                    Using ServerExistReader As IDataReader = DotNetNuke.Data.DataProvider.Instance.ExecuteSQL("SELECT TOP 1 * FROM OPENQUERY([" & sv.Catalog.Replace("]", "]]") & "], 'SELECT Filename, Rank FROM " & ServerName.Replace("'", "''") & "..SCOPE() WHERE FREETEXT(''extra'') ORDER BY Rank DESC') AS Docs")
+                    Using ServerExistReader As IDataReader = DotNetNuke.Data.DataProvider.Instance.ExecuteSQL("SELECT TOP 1 * FROM OPENQUERY([" & sv.Catalog.Replace("]", "]]") & "], 'SELECT Filename, Rank FROM " & (sv.Server & "." & sv.Catalog).Replace("'", "''") & "..SCOPE() WHERE FREETEXT(''extra'') ORDER BY Rank DESC') AS Docs")
                         Return (ServerExistReader IsNot Nothing)
                     End Using
 
@@ -415,9 +415,9 @@ Namespace Services.Search.IndexingServiceSearchProvider
                     ' replaces.
                     strSQL = String.Format("SELECT e.EntryId, '{1}' AS SearchId, 1 AS Hits FROM {{databaseOwner}}{{objectQualifier}}DMX_Entries e WHERE e.PortalId={0} AND EXISTS(SELECT * FROM OPENQUERY([{2}], 'SELECT Path, Rank FROM SCOPE() WHERE {3}') AS Docs WHERE '{4}' + e.Entry = Docs.Path)", PortalId, CleanLiteral(SearchId), CleanIdentifier(sv.Catalog), CleanLiteral(strFilter), CleanLiteral(filePath))
                 Else
-                    ' Here the linked server is named by LocalAlias, and the scope is qualified
-                    ' with server and catalog.
-                    strSQL = String.Format("SELECT e.EntryId, '{1}' AS SearchId, 1 AS Hits FROM {{databaseOwner}}{{objectQualifier}}DMX_Entries e WHERE e.PortalId={0} AND EXISTS(SELECT * FROM OPENQUERY([{2}], 'SELECT Path, Rank FROM {3}.{4}..SCOPE() WHERE {5}') AS Docs WHERE '{6}' + e.Entry = Docs.Path)", PortalId, CleanLiteral(SearchId), CleanIdentifier(sv.LocalAlias), CleanLiteral(sv.Server), CleanLiteral(sv.Catalog), CleanLiteral(strFilter), CleanLiteral(filePath))
+                    ' Here the linked server is named by the catalog, as LinkServer adds it, and the
+                    ' scope is qualified with server and catalog.
+                    strSQL = String.Format("SELECT e.EntryId, '{1}' AS SearchId, 1 AS Hits FROM {{databaseOwner}}{{objectQualifier}}DMX_Entries e WHERE e.PortalId={0} AND EXISTS(SELECT * FROM OPENQUERY([{2}], 'SELECT Path, Rank FROM {3}.{4}..SCOPE() WHERE {5}') AS Docs WHERE '{6}' + e.Entry = Docs.Path)", PortalId, CleanLiteral(SearchId), CleanIdentifier(sv.Catalog), CleanLiteral(sv.Server), CleanLiteral(sv.Catalog), CleanLiteral(strFilter), CleanLiteral(filePath))
                 End If
 
                 LoggingController.LogMessage(PortalId, LogApplications.SEARCH, Nothing, SimpleLogger.Level.Info, strSQL)
@@ -434,7 +434,7 @@ Namespace Services.Search.IndexingServiceSearchProvider
 
 
 		Private Function CleanSQL(ByVal strSQL As String) As String
-			Return strSQL.Replace("'", "''")
+			Return strSQL.Replace("""", "").Replace("'", "''")
 		End Function
 
 		Private Function CleanLiteral(ByVal value As String) As String

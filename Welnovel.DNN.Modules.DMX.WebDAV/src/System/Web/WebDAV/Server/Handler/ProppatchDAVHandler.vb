@@ -32,7 +32,11 @@ Namespace System.Web.WebDAV.Server.Handler
 			' With no resolver, the request body cannot make the parser fetch external entities or
 			' DTDs.
 			propRequest.XmlResolver = Nothing
-			propRequest.Load(instream)
+			Try
+				propRequest.Load(instream)
+			Catch ex As XmlException
+				Throw New DavException(400, "Bad Request")
+			End Try
 
 			Dim ns As New XmlNamespaceManager(propRequest.NameTable)
 			ns.AddNamespace("d", c_nsDav)
@@ -84,7 +88,7 @@ Namespace System.Web.WebDAV.Server.Handler
 				Next
 			End If
 
-			If (setprops Is Nothing AndAlso delprops Is Nothing) Then
+			If (setprops.Count = 0 AndAlso delprops.Count = 0) Then
 				Throw New DavException(400, "Bad Request")
 			End If
 
