@@ -90,9 +90,6 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
 		''' </summary>
 		Private ReadOnly Property Mutex() As Mutex
 			Get
-				If _mutex Is Nothing Then
-					_mutex = New Mutex
-				End If
 				Return _mutex
 			End Get
 		End Property
