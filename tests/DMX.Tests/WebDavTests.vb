@@ -75,6 +75,15 @@ Public Class WebDavTests
         Assert.Equal("Final", Stored(id).Title)
     End Sub
 
+    ' The folder takes additions, but the document itself is only viewable: renaming it is refused.
+    <Fact>
+    Public Sub MoveOfADocumentWithoutEditRightsIsRefused()
+        Dim id = site.AddItem("Contract", "Contract.pdf", site.SharedId, DefaultPermissionTypes.VIEW)
+        Dim reply = site.Send("MOVE", "/dmxdav.axd/Shared/Contract.pdf", headers:={"Destination", "https://localhost:" & site.Port & "/dmxdav.axd/Shared/Void.pdf"})
+        Assert.Equal(401, reply.Status)
+        Assert.Equal("Contract", Stored(id).Title)
+    End Sub
+
     <Fact>
     Public Sub DeleteRemoves()
         Dim id = Document("Obsolete")

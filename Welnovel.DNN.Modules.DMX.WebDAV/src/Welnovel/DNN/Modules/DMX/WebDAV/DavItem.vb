@@ -229,6 +229,8 @@ Friend Class DavItem
             response = New ConflictResponse
         ElseIf Not EntryPermissionController.HasEntryPermission(PortalId, folder.EntryId, DefaultPermissionTypes.ADD, UserId) Then
             response = New AccessDeniedResponse
+        ElseIf Not copy Then
+            response = EditResponse()
         End If
 
         If response Is Nothing Then
