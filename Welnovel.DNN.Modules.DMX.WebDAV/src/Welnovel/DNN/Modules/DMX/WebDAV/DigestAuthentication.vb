@@ -150,7 +150,9 @@ Namespace Welnovel.DNN.Modules.DMX.WebDAV
 				FileLogger.WriteMessage(LogLevel.Debug, String.Format("Back and forth: {0} characters", Text.Encoding.Default.GetString(Text.Encoding.Default.GetBytes(val)).Length))
 
 				'compute the md5 hash
-				hashBytes = md5.ComputeHash(Text.Encoding.Default.GetBytes(val))
+				SyncLock md5
+					hashBytes = md5.ComputeHash(Text.Encoding.Default.GetBytes(val))
+				End SyncLock
 
 				'bytes -> binhex
 				binHex = ""
