@@ -84,6 +84,15 @@ Public Class WebDavTests
         Assert.Equal("Contract", Stored(id).Title)
     End Sub
 
+    ' A rename that changes only the case of the name.
+    <Fact>
+    Public Sub MoveRenamesToANameThatDiffersOnlyInCase()
+        Dim id = Document("Letter")
+        Dim reply = site.Send("MOVE", "/dmxdav.axd/Shared/Letter.pdf", headers:={"Destination", "https://localhost:" & site.Port & "/dmxdav.axd/Shared/letter.pdf"})
+        Assert.Equal(200, reply.Status)
+        Assert.Equal("letter", Stored(id).Title)
+    End Sub
+
     <Fact>
     Public Sub DeleteRemoves()
         Dim id = Document("Obsolete")

@@ -243,7 +243,7 @@ Friend Class DavItem
                         response = New ConflictResponse
                     End If
                 Else
-                    If Not String.IsNullOrEmpty(destName) AndAlso String.Compare(destName, Entry.DavName(False), True) <> 0 Then
+                    If Not String.IsNullOrEmpty(destName) AndAlso String.Compare(destName, Entry.DavName(False), False) <> 0 Then
                         Entry.DavRenameEntry(destName)
                         LoggingController.Log(PortalId, _entry.EntryId, UserId, "Move")
                         EntriesController.UpdateEntry(Entry)
