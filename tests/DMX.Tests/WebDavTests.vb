@@ -75,6 +75,24 @@ Public Class WebDavTests
         Assert.Equal("Final", Stored(id).Title)
     End Sub
 
+    ' The folder takes additions, but the document itself is only viewable: renaming it is refused.
+    <Fact>
+    Public Sub MoveOfADocumentWithoutEditRightsIsRefused()
+        Dim id = site.AddItem("Contract", "Contract.pdf", site.SharedId, DefaultPermissionTypes.VIEW)
+        Dim reply = site.Send("MOVE", "/dmxdav.axd/Shared/Contract.pdf", headers:={"Destination", "https://localhost:" & site.Port & "/dmxdav.axd/Shared/Void.pdf"})
+        Assert.Equal(401, reply.Status)
+        Assert.Equal("Contract", Stored(id).Title)
+    End Sub
+
+    ' A rename that changes only the case of the name.
+    <Fact>
+    Public Sub MoveRenamesToANameThatDiffersOnlyInCase()
+        Dim id = Document("Letter")
+        Dim reply = site.Send("MOVE", "/dmxdav.axd/Shared/Letter.pdf", headers:={"Destination", "https://localhost:" & site.Port & "/dmxdav.axd/Shared/letter.pdf"})
+        Assert.Equal(200, reply.Status)
+        Assert.Equal("letter", Stored(id).Title)
+    End Sub
+
     <Fact>
     Public Sub DeleteRemoves()
         Dim id = Document("Obsolete")

@@ -229,6 +229,8 @@ Friend Class DavItem
             response = New ConflictResponse
         ElseIf Not EntryPermissionController.HasEntryPermission(PortalId, folder.EntryId, DefaultPermissionTypes.ADD, UserId) Then
             response = New AccessDeniedResponse
+        ElseIf Not copy Then
+            response = EditResponse()
         End If
 
         If response Is Nothing Then
@@ -241,7 +243,7 @@ Friend Class DavItem
                         response = New ConflictResponse
                     End If
                 Else
-                    If Not String.IsNullOrEmpty(destName) AndAlso String.Compare(destName, Entry.DavName(False), True) <> 0 Then
+                    If Not String.IsNullOrEmpty(destName) AndAlso String.Compare(destName, Entry.DavName(False), False) <> 0 Then
                         Entry.DavRenameEntry(destName)
                         LoggingController.Log(PortalId, _entry.EntryId, UserId, "Move")
                         EntriesController.UpdateEntry(Entry)
