@@ -142,6 +142,15 @@ Public Class BrowseTests
         Assert.Contains("/DesktopModules/Welnovel/DMX/API/Entries/Download?PortalId=" & _portal.PortalId & "&amp;TabId=" & _portal.ThreePane.TabId & "&amp;EntryId=" & _portal.FileId & """>board-minutes.txt</a>", details.Text)
     End Sub
 
+    ' A node the lookup cannot take (an id beyond Int32) answers with the message alone, encoded, and no stack trace.
+    <Fact>
+    Public Sub TheThreePaneDetailsOfANodeThatFailsShowNoStackTrace()
+        Dim details = _portal.Callback(_portal.ThreePane.TabId, "Dispatch_AjaxThreePanel_DetailsCallBack", "ent99999999999")
+        Assert.Equal(200, details.Status)
+        Assert.Contains("<p>Value was either too large or too small for an Int32.</p>", details.Text)
+        Assert.DoesNotContain("Int32.Parse", details.Text)
+    End Sub
+
     ' The details dialog of the two-pane view shows the details control's tab; "View" only where the type has a view control.
     <Fact>
     Public Sub TheTwoPaneDetailsDialogShowsTheDetailsAndViewIsOfferedOnlyWithAViewControl()

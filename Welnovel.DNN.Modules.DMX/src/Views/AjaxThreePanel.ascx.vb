@@ -728,10 +728,9 @@ Namespace Views
                 plhDetails.RenderControl(e.Output)
 
             Catch ex As Exception
+                LogException(ex)
                 e.Output.Write("<p>")
-                e.Output.Write(ex.Message)
-                e.Output.Write("</p><p>")
-                e.Output.Write(ex.StackTrace)
+                e.Output.Write(HttpUtility.HtmlEncode(ex.Message))
                 e.Output.Write("</p>")
             End Try
 
