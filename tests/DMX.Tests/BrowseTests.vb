@@ -185,6 +185,28 @@ Public Class BrowseTests
         Assert.Contains("name=""Settings$ViewSettings$chkShowCollections""", settings)
     End Sub
 
+    ' A root pattern with a query token lets the request name the root: a folder that exists already is
+    ' taken only when the user may view it and gives him no rights; one that the walk makes is given to him.
+    <Fact>
+    Public Sub ARootThatTheQueryNamesGivesRightsOnlyOnAFolderTheWalkMakes()
+        Dim moduleId = DatabaseFixture.Scalar("INSERT INTO dbo.Modules (PortalID, ModuleDefID, ModuleTitle) SELECT PortalID, ModuleDefID, 'Teams' FROM dbo.Modules WHERE ModuleID = @p0 RETURNING ModuleID", _portal.TwoPane.ModuleId)
+        Dim tabId = DatabaseFixture.Scalar("INSERT INTO dbo.Tabs (PortalID, TabName) VALUES (@p0, 'Teams') RETURNING TabID", _portal.PortalId)
+        DatabaseFixture.Scalar("INSERT INTO dbo.TabModules (TabID, ModuleID) VALUES (@p0, @p1) RETURNING TabModuleID", tabId, moduleId)
+        DatabaseFixture.Scalar("INSERT INTO dbo.ModuleSettings (ModuleID, SettingName, SettingValue) VALUES (@p0, 'RootPattern', '[query:team]') RETURNING ModuleID", moduleId)
+        Dim member As New DotNetNuke.Entities.Users.UserInfo With {.PortalID = _portal.PortalId, .Username = _portal.Name & "-member", .DisplayName = "Member"}
+        member.Membership.Password = Guid.NewGuid.ToString()
+        DotNetNuke.Entities.Users.UserController.CreateUser(member)
+        Dim payroll = DataProvider.Instance().AddEntry(_portal.PortalId, "", 0, Now, False, "", "Collection", 0, False, True, True, "", -1, -1, Now, Guid.Empty, "", "", _portal.AdminId, False, "", "", 0, "", "Payroll", 1, 0, "", Nothing, Nothing)
+        Dim visit = Function(team As String) _portal.Site.Send("GET", "Default.aspx?tabid=" & tabId & "&team=" & team, New Dictionary(Of String, String) From {{"Cookie", _portal.Site.SignIn(member.Username)}}).Status
+
+        Assert.Equal(200, visit("Payroll"))
+        Assert.False(EntryPermissionController.HasEntryPermission(_portal.PortalId, payroll, "VIEW", member.UserID))
+        Assert.False(EntryPermissionController.HasEntryPermission(_portal.PortalId, payroll, "ADD", member.UserID))
+        Assert.Equal(200, visit("Travel"))
+        Dim travel = EntriesController.GetEntryByTitle(_portal.PortalId, 0, "Travel", "", False, False)
+        Assert.True(EntryPermissionController.HasEntryPermission(_portal.PortalId, travel.EntryId, "ADD", member.UserID))
+    End Sub
+
     <Fact>
     Public Sub TheRssFeedListsTheDocumentsWithDownloadLinks()
         Dim reply = _portal.Site.Send("GET", String.Format("DesktopModules/Welnovel/DMX/DmxRss.aspx?PortalId={0}&TabId={1}&ModuleId={2}", _portal.PortalId, _portal.TwoPane.TabId, _portal.TwoPane.ModuleId), _portal.Admin())

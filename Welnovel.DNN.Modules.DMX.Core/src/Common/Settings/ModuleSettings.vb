@@ -746,6 +746,8 @@ Namespace Common.Settings
                                 entryCollectionPermissions = EntryPermissionController.GetAdminCollectionPermissions(portalId)
                             End If
 
+                            ' Set once a segment is created; every segment after it is then new too.
+                            Dim madeRoot As Boolean = False
                             Dim segments() As String = resolvedRootPattern.Split("/"c)
                             For Each segment As String In segments
                                 ' An empty segment returns the stored root at once and caches
@@ -768,6 +770,7 @@ Namespace Common.Settings
                                             Else
                                                 currentRootId = EntriesController.MakeCollection(portalId, currentRootId, segment, Nothing, True, entryCollectionPermissions)
                                             End If
+                                            madeRoot = True
                                         Else
                                             currentRootId = _RootId
                                             Exit For
@@ -777,11 +780,18 @@ Namespace Common.Settings
                                     End If
                                 End If
                             Next
+                            ' A query token lets the request name an entry that already exists. That
+                            ' entry is used only when the user may view it already, and it gets no
+                            ' grants; the grants are for a root this walk made.
+                            Dim namedByQuery As Boolean = containsQuery And Not madeRoot
+                            If namedByQuery AndAlso currentRootId <> _RootId AndAlso Not EntryPermissionController.HasEntryPermission(portalId, currentRootId, DefaultPermissionTypes.VIEW, userId) Then
+                                currentRootId = _RootId
+                            End If
                             ' Grants, subscription and unification run only when the walk ended
                             ' somewhere other than the stored root and the user is signed in. DNN
                             ' gives anonymous users UserID -1.
                             If (currentRootId <> _RootId And userId <> -1) Then
-                                If AutoAddViewPermission Then
+                                If AutoAddViewPermission And Not namedByQuery Then
                                     If Not EntryPermissionController.HasEntryPermission(portalId, currentRootId, DefaultPermissionTypes.VIEW, userId) Then
                                         ' With a resolved group id the grant goes to that role
                                         ' instead of the user. If the pattern has a group token
@@ -793,7 +803,7 @@ Namespace Common.Settings
                                         End If
                                     End If
                                 End If
-                                If AutoAddAddPermission Then
+                                If AutoAddAddPermission And Not namedByQuery Then
                                     If Not EntryPermissionController.HasEntryPermission(portalId, currentRootId, DefaultPermissionTypes.ADD, userId) Then
                                         If tokenReplace.GroupId > -1 Then
                                             EntryPermissionController.AddRolePermission(portalId, currentRootId, DefaultPermissionTypes.ADD, tokenReplace.GroupId)
