@@ -185,6 +185,22 @@ Public Class BrowseTests
         Assert.Contains("name=""Settings$ViewSettings$chkShowCollections""", settings)
     End Sub
 
+    ' The reader only moves forward, so it must ask for the elements in the order WriteXml writes them.
+    <Fact>
+    Public Sub AModulesSettingsWrittenAsXmlReadBackWithTheirTemplateAndSortOrder()
+        Dim source As New Common.Settings.ModuleSettings(_portal.SearchView.ModuleId) With {.Template = "[L]Compact", .DefaultSortOrder = "Title DESC"}
+        Dim written As New StringBuilder
+        Using writer = Xml.XmlWriter.Create(written)
+            source.WriteXml(writer)
+        End Using
+        Dim target As New Common.Settings.ModuleSettings(_portal.SearchView.ModuleId)
+        Using reader = Xml.XmlReader.Create(New StringReader(written.ToString()))
+            target.ReadXml(reader)
+        End Using
+        Assert.Equal("[L]Compact", target.Template)
+        Assert.Equal("Title DESC", target.DefaultSortOrder)
+    End Sub
+
     ' A root pattern with a query token lets the request name the root: a folder that exists already is
     ' taken only when the user may view it and gives him no rights; one that the walk makes is given to him.
     <Fact>

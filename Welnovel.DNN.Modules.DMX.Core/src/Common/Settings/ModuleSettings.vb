@@ -378,6 +378,8 @@ Namespace Common.Settings
                 Boolean.TryParse(boolValue, Me.RssDownloadLinks)
                 boolValue = readElement(reader, "OverrideControlToLoad")
                 Boolean.TryParse(boolValue, Me.OverrideControlToLoad)
+                Me.DefaultSortOrder = readElement(reader, "DefaultSortOrder")
+                Me.Template = readElement(reader, "Template")
                 boolValue = readElement(reader, "LimitCategoriesToCollection")
                 Boolean.TryParse(boolValue, Me.LimitCategoriesToCollection)
                 intValue = readElement(reader, "PageSize")
@@ -398,9 +400,6 @@ Namespace Common.Settings
                 Boolean.TryParse(boolValue, Me.ServeBootstrap)
                 boolValue = readElement(reader, "ShowDeletedInline")
                 Boolean.TryParse(boolValue, Me.ShowDeletedInline)
-                Me.Template = readElement(reader, "Template")
-
-                Me.DefaultSortOrder = readElement(reader, "DefaultSortOrder")
             Catch ex As Exception
                 Exceptions.LogException(ex)
                 ' The error is logged before it is rethrown wrapped, so it reaches the event log
