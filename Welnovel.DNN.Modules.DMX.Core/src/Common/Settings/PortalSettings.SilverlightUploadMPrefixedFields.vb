@@ -1023,6 +1023,7 @@ Public Class PortalSettings
         htSettings.ReadValue("LockDuration", mLockDuration)
         htSettings.ReadValue("PermissionsOnlyByAdmin", mPermissionsOnlyByAdmin)
         htSettings.ReadValue("HidePermissionsWhenNoPermissions", mHidePermissionsWhenNoPermissions)
+        htSettings.ReadValue("EnableWebDAV", mEnableWebDav)
         htSettings.ReadValue("WebDavHardDelete", mWebDavHardDelete)
         htSettings.ReadValue("SearchProvider", mSearchProvider)
         htSettings.ReadValue("StorageProvider", mStorageProvider)
