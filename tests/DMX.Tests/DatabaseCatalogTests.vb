@@ -57,6 +57,16 @@ Public Class DatabaseCatalogTests
         Assert.Equal("audit@example.com", New Common.Settings.PortalSettings(db.PortalId).AuditEmail)
     End Sub
 
+    ' The import (DMXSerializer.ImportModule) reads back what WriteXml exports.
+    <Fact>
+    Public Sub AnImportOfPortalSettingsTakesTheExportedWebDavSwitch()
+        Dim export As New XmlDocument
+        export.LoadXml("<PortalSettings><EnableWebDAV>True</EnableWebDAV></PortalSettings>")
+        Dim settings As New Common.Settings.PortalSettings(db.PortalId) With {.EnableWebDAV = False}
+        settings.ReadXml(export.DocumentElement)
+        Assert.True(settings.EnableWebDAV)
+    End Sub
+
     <Fact>
     Public Sub TheAuditLogKeepsAnAction()
         Dim id = db.Visible("Invoice", "File.Pdf", 0)

@@ -1098,12 +1098,13 @@ Namespace Common.Settings
             For Each setting As XmlNode In settings.ChildNodes
                 settingDict.Add(setting.Name, setting.InnerText)
             Next
-            ' DefaultDMXModuleId, EnableWebDAV, IsInitialized and WebDAVPermissions are not read
-            ' from the import, so those keep this portal's values.
+            ' DefaultDMXModuleId, IsInitialized and WebDAVPermissions are not read from the
+            ' import, so those keep this portal's values.
             settingDict.ReadValue("Versions", _Versions)
             settingDict.ReadValue("LockDuration", _LockDuration)
             settingDict.ReadValue("PermissionsOnlyByAdmin", _PermissionsOnlyByAdmin)
             settingDict.ReadValue("HidePermissionsWhenNoPermissions", _HidePermissionsWhenNoPermissions)
+            settingDict.ReadValue("EnableWebDAV", _EnableWebDAV)
             settingDict.ReadValue("WebDavHardDelete", _WebDavHardDelete)
             settingDict.ReadValue("SearchProvider", _SearchProvider)
             settingDict.ReadValue("StorageProvider", _StorageProvider)
