@@ -1036,7 +1036,7 @@ Namespace Common.Settings
         ''' <summary>
         ''' Builds a name-to-text table from the child elements. Names are matched case-sensitively
         ''' against the keys below. A repeated element name makes Hashtable.Add throw.
-        ''' DefaultDMXModuleId, EnableWebDAV and IsInitialized are not read, so they keep their
+        ''' DefaultDMXModuleId and IsInitialized are not read, so they keep their
         ''' current values. Nothing is persisted here; UpdateSettings must be called to save the
         ''' imported values.
         ''' </summary>
@@ -1051,6 +1051,7 @@ Namespace Common.Settings
             ReadValue(hSettings, "LockDuration", _LockDuration)
             ReadValue(hSettings, "PermissionsOnlyByAdmin", _PermissionsOnlyByAdmin)
             ReadValue(hSettings, "HidePermissionsWhenNoPermissions", _HidePermissionsWhenNoPermissions)
+            ReadValue(hSettings, "EnableWebDAV", _EnableWebDAV)
             ReadValue(hSettings, "WebDavHardDelete", _WebDavHardDelete)
             ReadValue(hSettings, "SearchProvider", _SearchProvider)
             ReadValue(hSettings, "StorageProvider", _StorageProvider)
