@@ -919,7 +919,7 @@ Namespace Common.Settings
         ''' <summary>
         ''' Imports settings from child elements named exactly like the stored keys, for example
         ''' &lt;LockDuration&gt;. The Hashtable keys are case-sensitive, and Add throws on a
-        ''' repeated element name. DefaultDMXModuleId, EnableWebDAV, IsInitialized and
+        ''' repeated element name. DefaultDMXModuleId, IsInitialized and
         ''' WebDAVPermissions are not read. Nothing is saved or re-cached here; UpdateSettings does
         ''' that.
         ''' </summary>
@@ -929,7 +929,7 @@ Namespace Common.Settings
                 newSettings.Add(sNode.Name, sNode.InnerText)
             Next
             ReadValue(newSettings, "Versions", _versions)
-            ReadValue(newSettings, "LockDuration", _LockDuration) : ReadValue(newSettings, "PermissionsOnlyByAdmin", _PermissionsOnlyByAdmin) : ReadValue(newSettings, "HidePermissionsWhenNoPermissions", _HidePermissionsWhenNoPermissions) : ReadValue(newSettings, "WebDavHardDelete", _WebDavHardDelete)
+            ReadValue(newSettings, "LockDuration", _LockDuration) : ReadValue(newSettings, "PermissionsOnlyByAdmin", _PermissionsOnlyByAdmin) : ReadValue(newSettings, "HidePermissionsWhenNoPermissions", _HidePermissionsWhenNoPermissions) : ReadValue(newSettings, "EnableWebDAV", _EnableWebDAV) : ReadValue(newSettings, "WebDavHardDelete", _WebDavHardDelete)
             ReadValue(newSettings, "SearchProvider", _SearchProvider) : ReadValue(newSettings, "StorageProvider", _StorageProvider) : ReadValue(newSettings, "UploadProvider", _UploadProvider)
             ReadValue(newSettings, "RemarksAsHtml", _RemarksAsHtml) : ReadValue(newSettings, "ShowEarlyFinish", _ShowEarlyFinish) : ReadValue(newSettings, "EmailInterval", _EmailInterval) : ReadValue(newSettings, "Notifications", _Notifications) : ReadValue(newSettings, "AuditEmail", _AuditEmail) : ReadValue(newSettings, "QuickSearchTitleOnly", _QuickSearchTitleOnly) : ReadValue(newSettings, "DefaultPortalAlias", _defaultPortalAlias) : ReadValue(newSettings, "MaxSearchResults", _MaxSearchResults) : ReadValue(newSettings, "AllowAdminSyncFolder", _AllowAdminSyncFolder) : ReadValue(newSettings, "AllowEmailMe", _AllowEmailMe) : ReadValue(newSettings, "UseGraveYard", _UseGraveYard) : ReadValue(newSettings, "UsePageGuide", _UsePageGuide) : ReadValue(newSettings, "MoveKeepOldPermissions", _MoveKeepOldPermissions) : ReadValue(newSettings, "NotificationsFromAddress", _NotificationsFromAddress) : ReadValue(newSettings, "ThumbnailWidth", _ThumbnailWidth) : ReadValue(newSettings, "ThumbnailHeight", _ThumbnailHeight)
             If newSettings.ContainsKey("ThumbnailType") Then
