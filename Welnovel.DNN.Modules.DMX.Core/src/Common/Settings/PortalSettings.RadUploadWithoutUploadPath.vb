@@ -1347,7 +1347,7 @@ Namespace Common.Settings
 
 		''' <summary>
 		''' Only values in memory change here; they are persisted only by a later UpdateSettings.
-		''' DefaultDMXModuleId, EnableWebDAV and IsInitialized are not read from the Xml.
+		''' DefaultDMXModuleId and IsInitialized are not read from the Xml.
 		''' </summary>
 		Public Sub ReadXml(ByVal settings As System.Xml.XmlNode)
 
@@ -1365,6 +1365,7 @@ Namespace Common.Settings
 			xmlSettings.ReadValue("LockDuration", _LockDuration)
 			xmlSettings.ReadValue("PermissionsOnlyByAdmin", _PermissionsOnlyByAdmin)
 			xmlSettings.ReadValue("HidePermissionsWhenNoPermissions", _HidePermissionsWhenNoPermissions)
+			xmlSettings.ReadValue("EnableWebDAV", _EnableWebDAV)
 			xmlSettings.ReadValue("WebDavHardDelete", _WebDavHardDelete)
 			xmlSettings.ReadValue("SearchProvider", _SearchProvider)
 			xmlSettings.ReadValue("StorageProvider", _StorageProvider)
