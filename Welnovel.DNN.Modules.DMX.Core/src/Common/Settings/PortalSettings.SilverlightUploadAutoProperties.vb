@@ -659,6 +659,7 @@ Namespace Common.Settings
             values.ReadValue(Of Integer)("Versions", Me._Versions)
             values.ReadValue(Of TimeSpan)("LockDuration", Me._LockDuration)
             values.ReadValue(Of Boolean)("PermissionsOnlyByAdmin", Me._PermissionsOnlyByAdmin)
+            values.ReadValue(Of Boolean)("EnableWebDAV", Me._EnableWebDAV)
             values.ReadValue(Of Boolean)("WebDavHardDelete", Me._WebDavHardDelete)
             values.ReadValue(Of String)("SearchProvider", Me._SearchProvider)
             values.ReadValue(Of String)("StorageProvider", Me._StorageProvider)
