@@ -1223,7 +1223,7 @@ Namespace Common.Settings
         ''' <summary>
         ''' Child elements are keyed into a Hashtable by their exact, case-sensitive names. Two
         ''' children with the same name make Hashtable.Add throw. Nothing is saved or cached here,
-        ''' so UpdateSettings has to follow. EnableWebDAV, DefaultDMXModuleId, IsInitialized and
+        ''' so UpdateSettings has to follow. DefaultDMXModuleId, IsInitialized and
         ''' WebDAVPermissions are not read and keep their current values.
         ''' </summary>
         Public Sub ReadXml(ByVal settings As System.Xml.XmlNode)
@@ -1238,6 +1238,7 @@ Namespace Common.Settings
             ReadValue(options, "LockDuration", LockDuration)
             ReadValue(options, "PermissionsOnlyByAdmin", PermissionsOnlyByAdmin)
             ReadValue(options, "HidePermissionsWhenNoPermissions", HidePermissionsWhenNoPermissions)
+            ReadValue(options, "EnableWebDAV", EnableWebDAV)
             ReadValue(options, "WebDavHardDelete", WebDavHardDelete)
             ReadValue(options, "SearchProvider", SearchProvider)
             ReadValue(options, "StorageProvider", StorageProvider)
