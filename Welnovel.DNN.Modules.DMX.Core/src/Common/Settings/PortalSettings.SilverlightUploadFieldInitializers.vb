@@ -1005,7 +1005,7 @@ Namespace Common.Settings
         ''' <summary>
         ''' Child element names become Hashtable keys, so they must match the casing used below, for
         ''' example "Versions". A duplicate element name makes Hashtable.Add throw.
-        ''' DefaultDMXModuleId, EnableWebDAV, IsInitialized and WebDAVPermissions are not read and
+        ''' DefaultDMXModuleId, IsInitialized and WebDAVPermissions are not read and
         ''' keep their current values. Nothing is saved here; UpdateSettings must follow to persist,
         ''' and the Xml snapshots are not refreshed.
         ''' </summary>
@@ -1019,6 +1019,7 @@ Namespace Common.Settings
             ReadValue(objOptionSettings, "LockDuration", _lockDuration)
             ReadValue(objOptionSettings, "PermissionsOnlyByAdmin", _permissionsOnlyByAdmin)
             ReadValue(objOptionSettings, "HidePermissionsWhenNoPermissions", _hidePermissionsWhenNoPermissions)
+            ReadValue(objOptionSettings, "EnableWebDAV", _enableWebDAV)
             ReadValue(objOptionSettings, "WebDavHardDelete", _webDavHardDelete)
             ReadValue(objOptionSettings, "SearchProvider", _searchProvider)
             ReadValue(objOptionSettings, "StorageProvider", _storageProvider)
