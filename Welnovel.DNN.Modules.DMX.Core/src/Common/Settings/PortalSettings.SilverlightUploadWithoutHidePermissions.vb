@@ -1137,7 +1137,7 @@ Namespace Common.Settings
         ''' text as the value. The Hashtable is case-sensitive, so names must match exactly, such as
         ''' "LockDuration". A repeated element name makes Add throw. Only fields change: nothing is
         ''' saved, the cache is not touched, and the XML snapshots stay as built. IsInitialized,
-        ''' DefaultDMXModuleId, EnableWebDAV and WebDAVPermissions are not read.
+        ''' DefaultDMXModuleId and WebDAVPermissions are not read.
         ''' </summary>
         Public Sub ReadXml(ByVal settings As System.Xml.XmlNode)
             Dim dctSettings As New Hashtable
@@ -1150,6 +1150,7 @@ Namespace Common.Settings
             dctSettings.ReadValue("Versions", _versions)
             dctSettings.ReadValue("LockDuration", _lockDuration)
             dctSettings.ReadValue("PermissionsOnlyByAdmin", _permissionsOnlyByAdmin)
+            dctSettings.ReadValue("EnableWebDAV", _enableWebDAV)
             dctSettings.ReadValue("WebDavHardDelete", _webDavHardDelete)
             dctSettings.ReadValue("SearchProvider", _searchProvider)
             dctSettings.ReadValue("StorageProvider", _storageProvider)
