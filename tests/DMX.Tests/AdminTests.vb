@@ -157,6 +157,13 @@ Public Class AdminTests
             request.Method = "PUT"
             request.GetResponse().Close()
         Next
+        Dim report = CheckS3()
+        Assert.Contains("Found 1 items in bucket", report)
+        Assert.Contains("Item orphan.txt has no entry in DMX. Deleting: ", report)
+    End Sub
+
+    ' The report of CheckS3 with DeleteOrphans on the portal's bucket dmx-check-tests.
+    Private Function CheckS3() As String
         Dim settings = Storage.S3StorageProvider.ProviderSettings.GetProviderSettings(_adminSite.PortalId)
         settings.UseAmazon = False
         settings.ServiceUrl = "http://127.0.0.1:5055"
@@ -165,10 +172,33 @@ Public Class AdminTests
         settings.SecretAccessKey = "testing"
         settings.BucketName = "dmx-check-tests"
         settings.UpdateSettings()
-        Dim report = _adminSite.Send(String.Format("DesktopModules/Welnovel/DMX/Admin/RunScriptExecute.aspx?PortalId={0}&TabId={1}&ModuleId={2}&Script=CheckS3&DeleteOrphans=True",
-                                           _adminSite.PortalId, _adminSite.TabId, _adminSite.ModuleId), _adminSite.Administrator).Text
-        Assert.Contains("Found 1 items in bucket", report)
-        Assert.Contains("Item orphan.txt has no entry in DMX. Deleting: ", report)
+        Return _adminSite.Send(String.Format("DesktopModules/Welnovel/DMX/Admin/RunScriptExecute.aspx?PortalId={0}&TabId={1}&ModuleId={2}&Script=CheckS3&DeleteOrphans=True",
+                                     _adminSite.PortalId, _adminSite.TabId, _adminSite.ModuleId), _adminSite.Administrator).Text
+    End Function
+
+    ' An entry whose object still has its older (decoded) key is repaired by a copy; when the copy fails (an
+    ' archived object can't be copied) the object stays the entry's, no orphan. The stand-in lets only a
+    ' signed request (any signature) replace an object.
+    <Fact>
+    Public Sub CheckS3KeepsALegacyObjectWhoseRepairFailed()
+        For Each address In {"", "/a%20b.txt"}
+            Dim request = WebRequest.Create("http://127.0.0.1:5055/dmx-check-tests" & address)
+            request.Method = "PUT"
+            request.Headers("Authorization") = "AWS testing:any"
+            If address <> "" Then request.Headers("x-amz-storage-class") = "GLACIER"
+            request.GetResponse().Close()
+        Next
+        Dim owner = UserController.GetUserByName(_adminSite.PortalId, _adminSite.Administrator).UserID
+        Dim id = _adminSite.Site.AddFile(_adminSite.PortalId, 0, "a b.txt", Encoding.UTF8.GetBytes("a b"), owner)
+        DatabaseFixture.Scalar("UPDATE dbo.dmx_entries SET entry = 'dmx-check-tests|a%20b.txt', storageproviderid =" &
+                               " (SELECT providerid FROM dbo.dmx_providers WHERE providername = 'S3StorageProvider') WHERE entryid = @p0 RETURNING 0", id)
+
+        Dim report = CheckS3()
+        Assert.Contains("But it is stored as a b.txt", report)
+        Assert.DoesNotContain("Item a b.txt has no entry in DMX", report)
+        ' Without its entry the object is an orphan, and goes.
+        DatabaseFixture.Scalar("DELETE FROM dbo.dmx_entries WHERE entryid = @p0 RETURNING 0", id)
+        Assert.Contains("Item a b.txt has no entry in DMX", CheckS3())
     End Sub
 
     ' The command editor offers every control of the modules' folders.

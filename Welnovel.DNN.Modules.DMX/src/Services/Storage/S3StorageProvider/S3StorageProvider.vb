@@ -576,6 +576,7 @@ Public Class S3StorageProvider
                             Catch ex As Exception
                                 UI.Utilities.WriteSuccessError(output, False)
                                 UI.Utilities.WriteFeedback(output, 1, ex)
+                                foundInDMX.Add(legacyKey)
                             End Try
                             UI.Utilities.WriteSuccessError(output, True)
                         End If
@@ -604,16 +605,17 @@ Public Class S3StorageProvider
                             Catch ex As Exception
                                 UI.Utilities.WriteSuccessError(output, False)
                                 UI.Utilities.WriteFeedback(output, 1, ex)
+                                foundInDMX.Add(legacyKey)
                             End Try
                             UI.Utilities.WriteSuccessError(output, True)
                         End If
 
 
                     Else
-                        ' Only keys found as stored are recorded as known. The listing was taken
-                        ' before any repair, so a repaired copy is not in allItems and cannot be
-                        ' deleted as an orphan. The old key it lists was already deleted by the
-                        ' repair.
+                        ' Keys found as stored are recorded as known, as is an old key whose
+                        ' repair failed above. The listing was taken before any repair, so a
+                        ' repaired copy is not in allItems and cannot be deleted as an orphan. The
+                        ' old key it lists was already deleted by the repair.
                         foundInDMX.Add(item.Key)
                     End If
 
