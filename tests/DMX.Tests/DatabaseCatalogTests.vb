@@ -97,4 +97,15 @@ Public Class DatabaseCatalogTests
         Assert.Empty(SearchController.GetSearchResults(db.PortalId, DMXUser.GetUser(db.PortalId, db.OutsiderId), "VIEW", searchId, "", -1, "e.Title"))
     End Sub
 
+    <Fact>
+    Public Sub ANewSearchKeepsTheResultsOfAnotherSessionOfToday()
+        Dim wanted = db.Visible("Board minutes", "File.Pdf", 0)
+        Dim terms As New List(Of SearchTerm) From {New SearchTerm With {.Field = "title", .SearchString = "minutes", .Inclusion = IncludeType.Any}}
+        Dim earlier = Now.ToString("yyyyMMdd") & Guid.NewGuid().ToString("N")
+
+        SearchController.Search(db.PortalId, "", earlier, terms, True, 0, -1, True, True, False, 100)
+        SearchController.Search(db.PortalId, "", Now.ToString("yyyyMMdd") & Guid.NewGuid().ToString("N"), terms, True, 0, -1, True, True, False, 100)
+        Assert.Equal({wanted}, SearchController.GetSearchResultsEntryIdList(db.PortalId, DMXUser.GetUser(db.PortalId, db.ReaderId), "VIEW", earlier, "", -1, "e.Title").ToArray())
+    End Sub
+
 End Class

@@ -1573,7 +1573,7 @@ Public Class SqlDataProvider
 
     Public Overrides Sub ClearOldSearchResults(searchId As String)
         'The second condition deletes everything with the search id
-        Dim sql As String = "DELETE FROM {databaseOwner}{objectQualifier}DMX_SearchResults WHERE (NOT SearchId = '" & DateTime.Now.ToString("yyyyMMdd") & "%') OR (SearchId = @SearchId)"
+        Dim sql As String = "DELETE FROM {databaseOwner}{objectQualifier}DMX_SearchResults WHERE (NOT SearchId LIKE '" & DateTime.Now.ToString("yyyyMMdd") & "%') OR (SearchId = @SearchId)"
         Call ExecuteSQL(sql, GetInputParameter("SearchId", searchId))
     End Sub
 
