@@ -108,4 +108,16 @@ Public Class DatabaseCatalogTests
         Assert.Equal({wanted}, SearchController.GetSearchResultsEntryIdList(db.PortalId, DMXUser.GetUser(db.PortalId, db.ReaderId), "VIEW", earlier, "", -1, "e.Title").ToArray())
     End Sub
 
+    <Fact>
+    Public Sub APhraseWithAnOperatorFindsWhatEitherHalfFinds()
+        Dim budget = db.Visible("Budget plan", "File.Pdf", 0)
+        Dim travel = db.Visible("Travel policy", "File.Pdf", 0)
+        db.Visible("Budget plan draft", "File.Pdf", 0)
+        Dim searchId = Now.ToString("yyyyMMdd") & Guid.NewGuid().ToString("N")
+        Dim terms As New List(Of SearchTerm) From {New SearchTerm With {.Field = "title", .SearchString = "Budget plan or Travel policy", .Inclusion = IncludeType.Phrase}}
+
+        SearchController.Search(db.PortalId, "", searchId, terms, True, 0, -1, True, True, False, 100)
+        Assert.Equal({budget, travel}, SearchController.GetSearchResultsEntryIdList(db.PortalId, DMXUser.GetUser(db.PortalId, db.ReaderId), "VIEW", searchId, "", -1, "e.Title").ToArray())
+    End Sub
+
 End Class

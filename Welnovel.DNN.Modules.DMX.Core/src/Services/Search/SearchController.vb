@@ -96,10 +96,8 @@ Namespace Services.Search
                     If st.Inclusion = IncludeType.Phrase Then
                         Dim match As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(st.SearchString, pattern)
                         If match.Success Then
-                            ' i counts every input term, including ones that end up empty. A split
-                            ' phrase in the second position therefore gets SearchId-2, whether or
-                            ' not the first term was kept.
-                            Dim newSearchId As String = SearchId & "-" & i.ToString
+                            ' The child search stores its results under the caller's SearchId.
+                            Dim newSearchId As String = SearchId
                             Dim childSearchTerms As List(Of SearchTerm) = New List(Of SearchTerm)
                             Dim childInclusive As Boolean = True
                             ' Operators that are not "or" or the localized "or" are treated as
@@ -112,8 +110,7 @@ Namespace Services.Search
                             ' This goes through the overload that takes CategoryId as -1 and reads
                             ' MaxSearchResults from portal settings, so the caller's CategoryId
                             ' and MaxSearchResults are not passed to the child search. The child's
-                            ' results are stored under newSearchId, and the LimitSearch below does
-                            ' not fold them into SearchId.
+                            ' results, stored under SearchId, are kept by the LimitSearch below.
                             Search(PortalId, Locale, newSearchId, childSearchTerms, childInclusive, CollectionId, OnlyLastVersion, HideDeleted, OnlyApproved)
                         Else
                             ' A phrase with no operator is searched as a single exact string.
@@ -149,8 +146,8 @@ Namespace Services.Search
 
             'remove all results that did not get selected for all search terms in case we want them to match all search criteria
             Dim minHits As Integer = 1
-            ' This count covers only the terms searched under this SearchId, leaving out empty
-            ' ones and phrases handed to a child search.
+            ' This count covers only the terms searched here, leaving out empty ones and phrases
+            ' handed to a child search.
             If InclusiveJoin AndAlso sterms.Count > 0 Then minHits = sterms.Count
             Data.DataProvider.Instance().LimitSearch(PortalId, SearchId, CollectionId, CategoryId, OnlyLastVersion, HideDeleted, OnlyApproved, minHits, MaxSearchResults)
         End Sub
