@@ -120,4 +120,15 @@ Public Class DatabaseCatalogTests
         Assert.Equal({budget, travel}, SearchController.GetSearchResultsEntryIdList(db.PortalId, DMXUser.GetUser(db.PortalId, db.ReaderId), "VIEW", searchId, "", -1, "e.Title").ToArray())
     End Sub
 
+    <Fact>
+    Public Sub APhraseTakesAQuotedSecondHalfWhole()
+        Dim audit = db.Visible("Safety audit", "File.Pdf", 0)
+        Dim survey = db.Visible("Site survey", "File.Pdf", 0)
+        Dim searchId = Now.ToString("yyyyMMdd") & Guid.NewGuid().ToString("N")
+        Dim terms As New List(Of SearchTerm) From {New SearchTerm With {.Field = "title", .SearchString = """Site survey"" or ""Safety audit""", .Inclusion = IncludeType.Phrase}}
+
+        SearchController.Search(db.PortalId, "", searchId, terms, True, 0, -1, True, True, False, 100)
+        Assert.Equal({audit, survey}, SearchController.GetSearchResultsEntryIdList(db.PortalId, DMXUser.GetUser(db.PortalId, db.ReaderId), "VIEW", searchId, "", -1, "e.Title").ToArray())
+    End Sub
+
 End Class

@@ -85,7 +85,7 @@ Namespace Services.Search
             ' the operator must have whitespace on both sides. Because the unquoted group is
             ' greedy, the split falls on the last operator: a and b or c gives first "a and b",
             ' operator "or", second "c". The (?i) makes the operator match regardless of case.
-            Dim pattern As String = "(?i)(?<first>[^""]*|""[^""]*"")\s+(?<operator>" & operators & ")\s+(?<second>[^""]*|""[^""]*"")(?-i)"
+            Dim pattern As String = "(?i)(?<first>[^""]*|""[^""]*"")\s+(?<operator>" & operators & ")\s+(?<second>""[^""]*""|[^""]*)(?-i)"
 
             For Each st As SearchTerm In SearchTerms
                 i += 1
