@@ -494,12 +494,13 @@ Namespace Common
         End Function
 
         Public Sub DumpRequestForm(ByVal Request As HttpRequest)
-            Dim dump As String = DotNetNuke.Common.Globals.ApplicationMapPath & "\DesktopModules\Welnovel\DMX\Dump.txt"
+            Dim dump As String = Paths.GetMappedPath(Paths.PathTypes.Log) & "Dump.resources"
             Dim f As New StreamWriter(dump, False)
 
             ' Params holds query string, form, cookie and server variables. Each key is written,
             ' then its value after a tab, then a blank line, and the fixed file is overwritten on
-            ' every call.
+            ' every call. It lies in the portal's log folder as .resources, which the web server
+            ' does not serve.
             For Each key As String In Request.Params.Keys
                 f.WriteLine(key)
                 f.WriteLine(ChrW(9) & Request.Params(key))
