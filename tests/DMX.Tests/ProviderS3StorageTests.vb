@@ -72,6 +72,22 @@ Public Class ProviderS3StorageTests
     End Sub
 
     <Fact>
+    Public Sub LinksAFileInTheBucketItWasStoredIn()
+        For Each bucket In {"/dmx-provider-tests", "/dmx-provider-other"}
+            Dim request As WebRequest = WebRequest.Create(Endpoint & bucket)
+            request.Method = "PUT"
+            request.GetResponse().Close()
+        Next
+        UseBucket("dmx-provider-tests")
+        Dim entry As EntryInfo = Store("stored before the bucket changed")
+        UseBucket("dmx-provider-other")
+
+        Dim link As String = StorageProvider.Instance(_portalId).RetrieveDirectLink(_portalId, entry.Entry, "notes.txt", "text/plain")
+        Assert.Equal("stored before the bucket changed", New WebClient().DownloadString(link))
+        StorageProvider.Instance(_portalId).DeleteFile(_portalId, entry)
+    End Sub
+
+    <Fact>
     Public Sub FallsBackToTheFileProviderWhenTheBucketRefusesTheFile()
         UseBucket("dmx-no-such-bucket")
         Dim upload As String = Path.GetTempFileName()

@@ -370,9 +370,9 @@ Public Class S3StorageProvider
                 responseOverrides.ContentType = mimeType
 
                 ' The URL is valid for RedirectTimeout minutes; a setting of 10 gives a link that
-                ' expires ten minutes after it is created. The bucket is the configured one, while
-                ' the key comes from the composite key.
-                Dim s3Request As New GetPreSignedUrlRequest With {.BucketName = s3Config.BucketName, .Expires = Now.AddMinutes(s3Config.RedirectTimeout), .Key = ba.FileKey, .Protocol = If(Not s3Config.UseAmazon AndAlso s3Config.ServiceUrl.StartsWith("http://", StringComparison.OrdinalIgnoreCase), S3.Protocol.HTTP, S3.Protocol.HTTPS), .ResponseHeaderOverrides = responseOverrides, .Verb = S3.HttpVerb.GET}
+                ' expires ten minutes after it is created. The bucket and the key come from the
+                ' composite key, as in RetrieveFile.
+                Dim s3Request As New GetPreSignedUrlRequest With {.BucketName = ba.BucketName, .Expires = Now.AddMinutes(s3Config.RedirectTimeout), .Key = ba.FileKey, .Protocol = If(Not s3Config.UseAmazon AndAlso s3Config.ServiceUrl.StartsWith("http://", StringComparison.OrdinalIgnoreCase), S3.Protocol.HTTP, S3.Protocol.HTTPS), .ResponseHeaderOverrides = responseOverrides, .Verb = S3.HttpVerb.GET}
 
                 Return GetService(portalId).GetPreSignedURL(s3Request)
             Case Else
