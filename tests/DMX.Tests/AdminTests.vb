@@ -196,6 +196,8 @@ Public Class AdminTests
         Dim report = CheckS3()
         Assert.Contains("But it is stored as a b.txt", report)
         Assert.DoesNotContain("Item a b.txt has no entry in DMX", report)
+        Dim repair = report.Substring(report.IndexOf("But it is stored as a b.txt"))
+        Assert.DoesNotContain("Success", repair.Substring(0, repair.IndexOf("Finished comparing")))
         ' Without its entry the object is an orphan, and goes.
         DatabaseFixture.Scalar("DELETE FROM dbo.dmx_entries WHERE entryid = @p0 RETURNING 0", id)
         Assert.Contains("Item a b.txt has no entry in DMX", CheckS3())

@@ -573,12 +573,12 @@ Public Class S3StorageProvider
                                 ' delete old version
                                 Dim delReq As New DeleteObjectRequest() With {.BucketName = item.Bucket, .Key = legacyKey}
                                 service.DeleteObject(delReq)
+                                UI.Utilities.WriteSuccessError(output, True)
                             Catch ex As Exception
                                 UI.Utilities.WriteSuccessError(output, False)
                                 UI.Utilities.WriteFeedback(output, 1, ex)
                                 foundInDMX.Add(legacyKey)
                             End Try
-                            UI.Utilities.WriteSuccessError(output, True)
                         End If
 
 
@@ -602,12 +602,12 @@ Public Class S3StorageProvider
                                 ' delete old version
                                 Dim delReq As New DeleteObjectRequest() With {.BucketName = item.Bucket, .Key = legacyKey}
                                 service.DeleteObject(delReq)
+                                UI.Utilities.WriteSuccessError(output, True)
                             Catch ex As Exception
                                 UI.Utilities.WriteSuccessError(output, False)
                                 UI.Utilities.WriteFeedback(output, 1, ex)
                                 foundInDMX.Add(legacyKey)
                             End Try
-                            UI.Utilities.WriteSuccessError(output, True)
                         End If
 
 
