@@ -107,4 +107,38 @@ Public Class DatabaseCatalogTests
         Assert.Empty(SearchController.GetSearchResults(db.PortalId, DMXUser.GetUser(db.PortalId, db.OutsiderId), "VIEW", searchId, "", -1, "e.Title"))
     End Sub
 
+    <Fact>
+    Public Sub ANewSearchKeepsTheResultsOfAnotherSessionOfToday()
+        Dim wanted = db.Visible("Board minutes", "File.Pdf", 0)
+        Dim terms As New List(Of SearchTerm) From {New SearchTerm With {.Field = "title", .SearchString = "minutes", .Inclusion = IncludeType.Any}}
+        Dim earlier = Now.ToString("yyyyMMdd") & Guid.NewGuid().ToString("N")
+
+        SearchController.Search(db.PortalId, "", earlier, terms, True, 0, -1, True, True, False, 100)
+        SearchController.Search(db.PortalId, "", Now.ToString("yyyyMMdd") & Guid.NewGuid().ToString("N"), terms, True, 0, -1, True, True, False, 100)
+        Assert.Equal({wanted}, SearchController.GetSearchResultsEntryIdList(db.PortalId, DMXUser.GetUser(db.PortalId, db.ReaderId), "VIEW", earlier, "", -1, "e.Title").ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub APhraseWithAnOperatorFindsWhatEitherHalfFinds()
+        Dim budget = db.Visible("Budget plan", "File.Pdf", 0)
+        Dim travel = db.Visible("Travel policy", "File.Pdf", 0)
+        db.Visible("Budget plan draft", "File.Pdf", 0)
+        Dim searchId = Now.ToString("yyyyMMdd") & Guid.NewGuid().ToString("N")
+        Dim terms As New List(Of SearchTerm) From {New SearchTerm With {.Field = "title", .SearchString = "Budget plan or Travel policy", .Inclusion = IncludeType.Phrase}}
+
+        SearchController.Search(db.PortalId, "", searchId, terms, True, 0, -1, True, True, False, 100)
+        Assert.Equal({budget, travel}, SearchController.GetSearchResultsEntryIdList(db.PortalId, DMXUser.GetUser(db.PortalId, db.ReaderId), "VIEW", searchId, "", -1, "e.Title").ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub APhraseTakesAQuotedSecondHalfWhole()
+        Dim audit = db.Visible("Safety audit", "File.Pdf", 0)
+        Dim survey = db.Visible("Site survey", "File.Pdf", 0)
+        Dim searchId = Now.ToString("yyyyMMdd") & Guid.NewGuid().ToString("N")
+        Dim terms As New List(Of SearchTerm) From {New SearchTerm With {.Field = "title", .SearchString = """Site survey"" or ""Safety audit""", .Inclusion = IncludeType.Phrase}}
+
+        SearchController.Search(db.PortalId, "", searchId, terms, True, 0, -1, True, True, False, 100)
+        Assert.Equal({audit, survey}, SearchController.GetSearchResultsEntryIdList(db.PortalId, DMXUser.GetUser(db.PortalId, db.ReaderId), "VIEW", searchId, "", -1, "e.Title").ToArray())
+    End Sub
+
 End Class

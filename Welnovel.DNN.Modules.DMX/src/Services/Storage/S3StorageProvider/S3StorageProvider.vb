@@ -370,9 +370,9 @@ Public Class S3StorageProvider
                 responseOverrides.ContentType = mimeType
 
                 ' The URL is valid for RedirectTimeout minutes; a setting of 10 gives a link that
-                ' expires ten minutes after it is created. The bucket is the configured one, while
-                ' the key comes from the composite key.
-                Dim s3Request As New GetPreSignedUrlRequest With {.BucketName = s3Config.BucketName, .Expires = Now.AddMinutes(s3Config.RedirectTimeout), .Key = ba.FileKey, .Protocol = If(Not s3Config.UseAmazon AndAlso s3Config.ServiceUrl.StartsWith("http://", StringComparison.OrdinalIgnoreCase), S3.Protocol.HTTP, S3.Protocol.HTTPS), .ResponseHeaderOverrides = responseOverrides, .Verb = S3.HttpVerb.GET}
+                ' expires ten minutes after it is created. The bucket and the key come from the
+                ' composite key, as in RetrieveFile.
+                Dim s3Request As New GetPreSignedUrlRequest With {.BucketName = ba.BucketName, .Expires = Now.AddMinutes(s3Config.RedirectTimeout), .Key = ba.FileKey, .Protocol = If(Not s3Config.UseAmazon AndAlso s3Config.ServiceUrl.StartsWith("http://", StringComparison.OrdinalIgnoreCase), S3.Protocol.HTTP, S3.Protocol.HTTPS), .ResponseHeaderOverrides = responseOverrides, .Verb = S3.HttpVerb.GET}
 
                 Return GetService(portalId).GetPreSignedURL(s3Request)
             Case Else
@@ -573,11 +573,12 @@ Public Class S3StorageProvider
                                 ' delete old version
                                 Dim delReq As New DeleteObjectRequest() With {.BucketName = item.Bucket, .Key = legacyKey}
                                 service.DeleteObject(delReq)
+                                UI.Utilities.WriteSuccessError(output, True)
                             Catch ex As Exception
                                 UI.Utilities.WriteSuccessError(output, False)
                                 UI.Utilities.WriteFeedback(output, 1, ex)
+                                foundInDMX.Add(legacyKey)
                             End Try
-                            UI.Utilities.WriteSuccessError(output, True)
                         End If
 
 
@@ -601,19 +602,20 @@ Public Class S3StorageProvider
                                 ' delete old version
                                 Dim delReq As New DeleteObjectRequest() With {.BucketName = item.Bucket, .Key = legacyKey}
                                 service.DeleteObject(delReq)
+                                UI.Utilities.WriteSuccessError(output, True)
                             Catch ex As Exception
                                 UI.Utilities.WriteSuccessError(output, False)
                                 UI.Utilities.WriteFeedback(output, 1, ex)
+                                foundInDMX.Add(legacyKey)
                             End Try
-                            UI.Utilities.WriteSuccessError(output, True)
                         End If
 
 
                     Else
-                        ' Only keys found as stored are recorded as known. The listing was taken
-                        ' before any repair, so a repaired copy is not in allItems and cannot be
-                        ' deleted as an orphan. The old key it lists was already deleted by the
-                        ' repair.
+                        ' Keys found as stored are recorded as known, as is an old key whose
+                        ' repair failed above. The listing was taken before any repair, so a
+                        ' repaired copy is not in allItems and cannot be deleted as an orphan. The
+                        ' old key it lists was already deleted by the repair.
                         foundInDMX.Add(item.Key)
                     End If
 
