@@ -82,6 +82,18 @@ Public Class DatabaseCatalogTests
         Assert.True(ProvidersController.GetProviders(ProvidersController.ProviderType.UploadProvider).ContainsKey("aspnetuploadprovider"))
     End Sub
 
+    ' What an export writes (WriteXml) and an import reads back (ReadXml), through the XML serializer.
+    Private Shared Function RoundTrip(Of T)(record As T) As T
+        Dim serializer As New System.Xml.Serialization.XmlSerializer(GetType(T)), xml As New IO.StringWriter()
+        serializer.Serialize(xml, record)
+        Return CType(serializer.Deserialize(New IO.StringReader(xml.ToString())), T)
+    End Function
+
+    <Fact>
+    Public Sub AnAddonWrittenAsXmlIsReadBackWithItsKey()
+        Assert.Equal("Core", RoundTrip(AddonsController.GetAddon("Core")).AddonKey)
+    End Sub
+
     <Fact>
     Public Sub ATitleSearchFindsWhatTheUserMayView()
         Dim folder = db.Visible("Reports", "Collection", 0)

@@ -203,9 +203,8 @@ Namespace Framework
 
         Public Sub ReadXml(ByVal reader As XmlReader) Implements IXmlSerializable.ReadXml
 
-            ' Reading starts at Availability, so an AddonKey element ahead of it is passed over
-            ' and AddonKey keeps its value.
             Try
+                AddonKey = readElement(reader, "AddonKey")
                 Availability = readElement(reader, "Availability")
                 Controller = readElement(reader, "Controller")
                 Description = readElement(reader, "Description")
