@@ -95,6 +95,12 @@ Public Class DatabaseCatalogTests
     End Sub
 
     <Fact>
+    Public Sub AnExtensionWrittenAsXmlIsReadBackWithItsKeyAndPortal()
+        Dim copy = RoundTrip(ExtensionController.GetExtension("File.Pdf", db.PortalId))
+        Assert.Equal(("File.Pdf", db.PortalId), (copy.ExtensionKey, copy.PortalId))
+    End Sub
+
+    <Fact>
     Public Sub ATitleSearchFindsWhatTheUserMayView()
         Dim folder = db.Visible("Reports", "Collection", 0)
         Dim wanted = db.Visible("Quarterly report", "File.Pdf", folder)

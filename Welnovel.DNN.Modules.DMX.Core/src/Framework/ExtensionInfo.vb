@@ -167,9 +167,9 @@ Namespace Framework
                 ' Reads are forward-only, so these calls must follow the element order WriteXml
                 ' uses. If an element is missing, the scan runs to the end of the input and every
                 ' later field also becomes "". If several Extension elements follow one another,
-                ' the scan can take the value from the next one. The ExtensionKey and PortalId
-                ' elements are passed over by the scan, so those properties keep their current
-                ' values.
+                ' the scan can take the value from the next one.
+                ExtensionKey = readElement(reader, "ExtensionKey")
+                If Not Integer.TryParse(readElement(reader, "PortalId"), PortalId) Then PortalId = Null.NullInteger
                 AccessRights = readElement(reader, "AccessRights")
                 Addon = readElement(reader, "Addon")
                 ControlToLoad = readElement(reader, "ControlToLoad")
