@@ -104,6 +104,15 @@ Public Class BrowseTests
         Assert.Equal("Final drafts", EntriesController.GetEntry(_portal.PortalId, folder).Title)
     End Sub
 
+    ' A query built from an entry id alone (no request) takes the current user: here no one signed in, whom the file's VIEW for all users reaches.
+    <Fact>
+    Public Sub AQueryForAnEntryIdResolvesItForTheCurrentUser()
+        Dim settings = Common.Settings.ModuleSettings.GetModuleSettings(_portal.TwoPane.ModuleId)
+        Dim query As New Framework.Query(_portal.FileId, _portal.PortalId, settings)
+        Assert.Equal(_portal.FileId, query.RequestedEntry.EntryId)
+        Assert.Contains("VIEW", query.Permissions)
+    End Sub
+
     ' The client runs the result as script: a message with quotes or line breaks (an exception's text) must stay one string.
     <Fact>
     Public Sub ACommandResultCarriesAMessageWithQuotesAndLineBreaksAsOneString()

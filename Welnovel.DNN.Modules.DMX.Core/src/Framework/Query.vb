@@ -76,6 +76,7 @@ Namespace Framework
         ''' </summary>
         Public Sub New(ByVal EntryId As Integer, ByVal PortalId As Integer, ByRef DmxModuleSettings As ModuleSettings)
             ' sets the query "self" to the specified entry and sets its view type
+            _user = Security.DMXUser.GetCurrentUser()
             SetEntryId(PortalId, DmxModuleSettings.RootId, EntryId)
 
             _settings = DmxModuleSettings
