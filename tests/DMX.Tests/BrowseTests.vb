@@ -113,6 +113,13 @@ Public Class BrowseTests
         Assert.Contains("VIEW", query.Permissions)
     End Sub
 
+    <Fact>
+    Public Sub AQueryForParametersResolvesThePermissionsOfTheCurrentUser()
+        Dim settings = Common.Settings.ModuleSettings.GetModuleSettings(_portal.TwoPane.ModuleId)
+        Dim query As New Framework.Query(New Specialized.NameValueCollection From {{"EntryId", "ent" & _portal.FileId}}, _portal.PortalId, settings)
+        Assert.Contains("VIEW", query.Permissions)
+    End Sub
+
     ' The client runs the result as script: a message with quotes or line breaks (an exception's text) must stay one string.
     <Fact>
     Public Sub ACommandResultCarriesAMessageWithQuotesAndLineBreaksAsOneString()

@@ -102,6 +102,7 @@ Namespace Framework
 
         Public Sub New(ByVal Parameters As Collections.Specialized.NameValueCollection, ByVal PortalId As Integer, ByRef DmxModuleSettings As ModuleSettings)
             ' initializes the queries "self", the current entry and sets its view type
+            _user = Security.DMXUser.GetCurrentUser()
             Try
                 _settings = DmxModuleSettings
                 ReadQuery(Parameters, PortalId, DmxModuleSettings.RootId, DmxModuleSettings.DefaultViewPane)
