@@ -81,8 +81,8 @@ Namespace Entities.Attributes
         End Function
 
         ''' <summary>
-        ''' Results are keyed by AttributeId. A second row with the same AttributeId makes Add
-        ''' throw, which is logged and ends the read.
+        ''' Results are keyed by AttributeId. A second row with the same AttributeId is passed
+        ''' over, so the row of the first entry found is kept.
         ''' </summary>
         Public Shared Function GetEntryAttributesByKeyAndValue(ByVal PortalID As Integer, ByVal AttributeKey As String, ByVal AttributeValue As String, ByVal Locale As String) As Dictionary(Of Integer, EntryAttributeInfo)
             Return FillEntryAttributeInfoDictionaryIntegerIndexed(DataProvider.Instance.GetEntryAttributesByKeyAndValue(PortalID, AttributeKey, AttributeValue, Locale))
@@ -156,14 +156,14 @@ Namespace Entities.Attributes
 
         ''' <summary>
         ''' A row is stored under its AttributeId, so attribute 12 is found at objCol(12). A
-        ''' duplicate id throws from Add, and only the rows read before it are returned.
+        ''' later row with the same id is passed over, and the read goes on.
         ''' </summary>
         Private Shared Function FillEntryAttributeInfoDictionaryIntegerIndexed(ByVal dr As IDataReader) As Dictionary(Of Integer, EntryAttributeInfo)
             Dim objCol As New Dictionary(Of Integer, EntryAttributeInfo)
             Try
                 While dr.Read()
                     Dim objEntryAttribute As EntryAttributeInfo = FillEntryAttributeInfo(dr, False, False)
-                    objCol.Add(objEntryAttribute.AttributeId, objEntryAttribute)
+                    If Not objCol.ContainsKey(objEntryAttribute.AttributeId) Then objCol.Add(objEntryAttribute.AttributeId, objEntryAttribute)
                 End While
             Catch exc As Exception
                 DotNetNuke.Services.Exceptions.Exceptions.LogException(exc)
