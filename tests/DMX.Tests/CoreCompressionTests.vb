@@ -53,4 +53,28 @@ Public Class CoreCompressionTests
         Assert.True(File.Exists(zipFile))
     End Sub
 
+    ' Checked against the host's allowed extensions (txt among them, as the example's seed and ServicePortal
+    ' set them), a folder and a .txt file unzip, a file whose extension only begins one (.tx) is refused.
+    <Fact>
+    Public Sub AnExtensionThatOnlyBeginsAnAllowedOneIsRefused()
+        DatabaseFixture.Scalar("INSERT INTO dbo.HostSettings (SettingName, SettingValue) VALUES ('FileExtensions', 'txt,zip,pdf,png') ON CONFLICT DO NOTHING RETURNING 0")
+        Dim target As String = NewFolder()
+        For Each name In {"agenda.txt", "agenda.tx"}
+            Dim zipFile As String = Path.Combine(NewFolder(), "papers.zip")
+            Using zip As New ZipArchive(File.Create(zipFile), ZipArchiveMode.Create)
+                zip.CreateEntry("papers/")
+                Using w As New StreamWriter(zip.CreateEntry("papers/" & name).Open())
+                    w.Write("x")
+                End Using
+            End Using
+            If name = "agenda.txt" Then
+                Compression.UnzipFile(zipFile, target, True, True)
+            Else
+                Assert.ThrowsAny(Of Exception)(Sub() Compression.UnzipFile(zipFile, target, True, True))
+            End If
+        Next
+        Assert.True(File.Exists(Path.Combine(target, "papers", "agenda.txt")))
+        Assert.False(File.Exists(Path.Combine(target, "papers", "agenda.tx")))
+    End Sub
+
 End Class

@@ -267,9 +267,10 @@ Public Class Compression
 
                     If checkExtensions Then
                         Dim fileExt As String = System.IO.Path.GetExtension(targetName).Replace(".", "")
-                        ' The leading comma anchors each match to the start of a list item. For
-                        ' example, with "JPG,PDF", ",JPG,PDF" contains ",PDF".
-                        If allowed <> "" AndAlso InStr(1, "," & allowed, "," & fileExt.ToUpper) = 0 Then
+                        ' The commas on both sides anchor each match to a whole list item. For
+                        ' example, with "JPG,PDF", ",JPG,PDF," contains ",PDF," but not ",PD,".
+                        ' Folder entries have no extension and are not checked.
+                        If allowed <> "" AndAlso entry.Name <> "" AndAlso InStr(1, "," & allowed & ",", "," & fileExt.ToUpper & ",") = 0 Then
                             Throw New Exception(String.Format("{0} files are not allowed", fileExt))
                         End If
                     End If
