@@ -52,16 +52,18 @@ Public Class EditEntryTests
         Return form
     End Function
 
-    ' The jQuery uploader's request: the file to API/BlueImp/UploadFile under the upload id, for the folder;
-    ' a chunk of it names its byte range ("bytes 0-5/12") and the file.
-    Private Sub UploadToTheApi(uploadId As String, fileName As String, content As Byte(), Optional range As String = Nothing)
+    ' The jQuery uploader's request: the file to API/BlueImp/UploadFile under the upload id, for the folder
+    ' (Inbox unless given), as the user (the administrator unless given); a chunk of it names its byte range
+    ' ("bytes 0-5/12") and the file.
+    Private Sub UploadToTheApi(uploadId As String, fileName As String, content As Byte(), Optional range As String = Nothing,
+                               Optional user As DotNetNuke.Entities.Users.UserInfo = Nothing, Optional folder As Integer = -1)
         Dim token = Guid.NewGuid().ToString("N"), boundary = "----" & token
         Dim head = Encoding.UTF8.GetBytes("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""files[]""; filename=""" & fileName & """" & vbCrLf &
                                           "Content-Type: application/octet-stream" & vbCrLf & vbCrLf)
-        Dim headers = _portal.Cookie()
+        Dim headers = _portal.Cookie(user)
         headers("Cookie") &= "; __RequestVerificationToken=" & token
         For Each h In {"Content-Type=multipart/form-data; boundary=" & boundary, "RequestVerificationToken=" & token, "uploadid=" & uploadId,
-                       "collectionId=" & _portal.InboxId, "ModuleId=" & _portal.ModuleId}
+                       "collectionId=" & If(folder = -1, _portal.InboxId, folder), "ModuleId=" & _portal.ModuleId}
             headers(h.Split("="c)(0)) = h.Substring(h.IndexOf("="c) + 1)
         Next
         If range IsNot Nothing Then
@@ -79,9 +81,10 @@ Public Class EditEntryTests
         Return NextStep(uploadId)
     End Function
 
-    Private Function NextStep(uploadId As String) As String
-        Dim first = _portal.Send("GET", Wizard & _portal.InboxId, _portal.Cookie()).Text
-        Dim second = _portal.PostBack(Wizard & _portal.InboxId, first, "Dispatch$EditEntryPB$cmdNext", New Dictionary(Of String, String) From {{"uploadid", uploadId}})
+    Private Function NextStep(uploadId As String, Optional user As DotNetNuke.Entities.Users.UserInfo = Nothing, Optional folder As Integer = -1) As String
+        If folder = -1 Then folder = _portal.InboxId
+        Dim first = _portal.Send("GET", Wizard & folder, _portal.Cookie(user)).Text
+        Dim second = _portal.PostBack(Wizard & folder, first, "Dispatch$EditEntryPB$cmdNext", New Dictionary(Of String, String) From {{"uploadid", uploadId}}, user)
         Assert.True(second.Status = 200 AndAlso second.Text.Contains("ctlCoreMetaData$steTitle"), second.Text)
         Return second.Text
     End Function
@@ -128,6 +131,33 @@ Public Class EditEntryTests
         Assert.True(folder.IsCollection)
         Assert.Equal("contents of agenda.txt", _portal.Download(Child(folder.EntryId, "agenda").EntryId, _portal.Admin).Text)
         Assert.Equal("contents of annex/budget.txt", _portal.Download(Child(Child(folder.EntryId, "annex").EntryId, "budget").EntryId, _portal.Admin).Text)
+    End Sub
+
+    ' A user who may add to a folder unzips a zip there whose sub-folder is a folder he may not add to: the
+    ' file beside the sub-folder comes in, the sub-folder's file is skipped.
+    <Fact>
+    Public Sub AnUnzippedFileOfAFolderTheUserMayNotAddToIsSkipped()
+        Dim folder = _portal.AddFolder("Drop", _portal.InboxId)
+        For Each permission In {"VIEW", "ADD"}
+            EntryPermissionController.AddUserPermission(_portal.PortalId, folder, permission, _portal.Member.UserID)
+        Next
+        _portal.AddFolder("Closed", folder)
+        Dim zip As New MemoryStream
+        Using archive As New ZipArchive(zip, ZipArchiveMode.Create, True)
+            For Each item In {"agenda.txt", "Closed/minutes.txt"}
+                Using w As New StreamWriter(archive.CreateEntry(item).Open())
+                    w.Write("contents of " & item)
+                End Using
+            Next
+        End Using
+        Dim uploadId = "upl" & Guid.NewGuid().ToString("N")
+        UploadToTheApi(uploadId, "papers.zip", zip.ToArray(), user:=_portal.Member, folder:=folder)
+        Dim saved = _portal.PostBack(Wizard & folder, NextStep(uploadId, _portal.Member, folder), "Dispatch$EditEntryPB$cmdUpdate",
+                                     New Dictionary(Of String, String) From {{"Dispatch$EditEntryPB$ctlCoreMetaData$chkUnzip", "on"}}, _portal.Member)
+        Assert.True(saved.Status = 302, saved.Text)
+
+        Assert.Equal("agenda", Child(folder, "agenda").Title)
+        Assert.Equal(0, DatabaseFixture.Scalar("SELECT count(*) FROM dbo.DMX_Entries WHERE PortalId = @p0 AND OriginalFileName = 'minutes.txt'", _portal.PortalId))
     End Sub
 
     ' A file the uploader sends in chunks keeps its bytes when a chunk is sent again (as a resumed upload does).

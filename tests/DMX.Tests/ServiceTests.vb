@@ -68,14 +68,14 @@ Public Class ServicePortal
         Return Send("GET", "DesktopModules/Welnovel/DMX/API/Entries/Download?PortalId=" & PortalId & "&EntryId=" & entryId, If(user Is Nothing, Nothing, Cookie(user)))
     End Function
 
-    ''' <summary>A postback of the page's form (EditEntryTests.FormOf) as the administrator, from the control target, with the fields changed.</summary>
-    Public Function PostBack(url As String, page As String, target As String, Optional fields As Dictionary(Of String, String) = Nothing) As SiteReply
+    ''' <summary>A postback of the page's form (EditEntryTests.FormOf) as the user (the administrator unless given), from the control target, with the fields changed.</summary>
+    Public Function PostBack(url As String, page As String, target As String, Optional fields As Dictionary(Of String, String) = Nothing, Optional user As UserInfo = Nothing) As SiteReply
         Dim form = EditEntryTests.FormOf(page)
         For Each f In If(fields, New Dictionary(Of String, String))
             form(f.Key) = f.Value
         Next
         form("__EVENTTARGET") = target
-        Dim headers = Cookie()
+        Dim headers = Cookie(user)
         headers("Content-Type") = "application/x-www-form-urlencoded"
         Return Send("POST", url, headers, Encoding.UTF8.GetBytes(String.Join("&", form.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value)))))
     End Function

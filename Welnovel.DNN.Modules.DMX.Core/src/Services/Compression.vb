@@ -370,7 +370,8 @@ Public Class Compression
                                 Else
                                     If Not ecol.CanAdd(userId) Then
                                         ' A segment without add rights is not cached, so it is
-                                        ' checked again for each entry below it.
+                                        ' checked again for each entry below it, and the files
+                                        ' below it are skipped.
                                         targetCollectionId = -1
                                         Exit For
                                     Else
@@ -384,7 +385,7 @@ Public Class Compression
                         End If
                     End If
 
-                    If Not fileName = "" Then
+                    If Not fileName = "" AndAlso targetCollectionId > -1 Then
 
                         Dim action As String = "Add"
                         Dim searchEntryId As Integer = -1
