@@ -1,12 +1,22 @@
 Imports System.IO
 Imports System.IO.Compression
+Imports Welnovel.DNN.Modules.DMX.Data
+Imports Welnovel.DNN.Modules.DMX.Entities.Entries
+Imports Welnovel.DNN.Modules.DMX.Security.Permissions
 Imports Welnovel.DNN.Modules.DMX.Services
+Imports Welnovel.DNN.Modules.DMX.Services.Storage
 Imports Xunit
 
+<Collection("Database")>
 Public Class CoreCompressionTests
     Implements IDisposable
 
     Private ReadOnly _folders As New List(Of String)
+    Private ReadOnly db As DatabaseFixture
+
+    Public Sub New(fixture As DatabaseFixture)
+        db = fixture
+    End Sub
 
     Private Function NewFolder() As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), "dmxcore-" & Guid.NewGuid.ToString("N"))
@@ -75,6 +85,25 @@ Public Class CoreCompressionTests
         Next
         Assert.True(File.Exists(Path.Combine(target, "papers", "agenda.txt")))
         Assert.False(File.Exists(Path.Combine(target, "papers", "agenda.tx")))
+    End Sub
+
+    ' A list zipped with user id -2 (no per-entry permission check) holds the file, here for the current
+    ' user of no request (a visitor) and a file given to All Users.
+    <Fact>
+    Public Sub AListZippedWithoutThePermissionCheckHoldsTheFile()
+        Dim e As New EntryInfo With {.PortalId = db.PortalId, .Title = "agenda", .OriginalFileName = "agenda.txt", .EntryType = "File", .Owner = db.OwnerId,
+                                     .IsApproved = True, .Version = 1, .Created = Now, .LockedBy = -1, .LockedUntil = Now}
+        Assert.True(StorageProvider.Instance(db.PortalId).StoreFile(e, New MemoryStream(Text.Encoding.UTF8.GetBytes("items")), "agenda.txt"))
+        Dim id = DataProvider.Instance().AddEntry(e.PortalId, e.Author, 0, e.Created, e.Deleted, e.Entry, e.EntryType, e.FileSize, e.Hidden, e.InheritAttributes, e.IsApproved, e.Keywords, -1, e.LockedBy, e.LockedUntil,
+                                                  e.LockKey, e.MD5Hash, e.OriginalFileName, e.Owner, e.PermissionsOnlyByAdmin, e.Remarks, e.State, e.StorageProviderID, e.Thumbnail, e.Title, e.Version, e.VersionsToKeep, e.WorkflowId, e.PublishFrom, e.PublishTo)
+        EntryPermissionController.AddRolePermission(db.PortalId, id, "VIEW", -1)
+        Dim zip As Stream = New MemoryStream
+
+        Compression.ZipUp(db.PortalId, -2, New List(Of Integer) From {id}, False, zip)
+
+        Using archive As New ZipArchive(New MemoryStream(CType(zip, MemoryStream).ToArray()))
+            Assert.Equal("items", New StreamReader(archive.GetEntry("agenda.txt").Open()).ReadToEnd())
+        End Using
     End Sub
 
 End Class

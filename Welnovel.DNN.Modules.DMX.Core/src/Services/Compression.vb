@@ -86,6 +86,7 @@ Public Class Compression
 
             If userId = -2 Then
                 permCheck = False
+                u = DMXUser.GetCurrentUser
             ElseIf userId = -1 Then
                 u = DMXUser.GetCurrentUser
             Else
