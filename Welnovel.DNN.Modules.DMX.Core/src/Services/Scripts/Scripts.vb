@@ -77,6 +77,7 @@ Partial Public Class Scripts
 			Utilities.WriteFeedbackLine(output, 1, "Unhandled error in script.")
 			Utilities.WriteFeedbackLine(output, 1, ex.Message)
 			Utilities.WriteFeedbackLine(output, 1, ex.StackTrace)
+			Throw
 		End Try
 	End Sub
 
