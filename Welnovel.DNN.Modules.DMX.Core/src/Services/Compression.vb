@@ -86,6 +86,7 @@ Public Class Compression
 
             If userId = -2 Then
                 permCheck = False
+                u = DMXUser.GetCurrentUser
             ElseIf userId = -1 Then
                 u = DMXUser.GetCurrentUser
             Else
@@ -267,9 +268,10 @@ Public Class Compression
 
                     If checkExtensions Then
                         Dim fileExt As String = System.IO.Path.GetExtension(targetName).Replace(".", "")
-                        ' The leading comma anchors each match to the start of a list item. For
-                        ' example, with "JPG,PDF", ",JPG,PDF" contains ",PDF".
-                        If allowed <> "" AndAlso InStr(1, "," & allowed, "," & fileExt.ToUpper) = 0 Then
+                        ' The commas on both sides anchor each match to a whole list item. For
+                        ' example, with "JPG,PDF", ",JPG,PDF," contains ",PDF," but not ",PD,".
+                        ' Folder entries have no extension and are not checked.
+                        If allowed <> "" AndAlso entry.Name <> "" AndAlso InStr(1, "," & allowed & ",", "," & fileExt.ToUpper & ",") = 0 Then
                             Throw New Exception(String.Format("{0} files are not allowed", fileExt))
                         End If
                     End If
@@ -369,7 +371,8 @@ Public Class Compression
                                 Else
                                     If Not ecol.CanAdd(userId) Then
                                         ' A segment without add rights is not cached, so it is
-                                        ' checked again for each entry below it.
+                                        ' checked again for each entry below it, and the files
+                                        ' below it are skipped.
                                         targetCollectionId = -1
                                         Exit For
                                     Else
@@ -383,7 +386,7 @@ Public Class Compression
                         End If
                     End If
 
-                    If Not fileName = "" Then
+                    If Not fileName = "" AndAlso targetCollectionId > -1 Then
 
                         Dim action As String = "Add"
                         Dim searchEntryId As Integer = -1
