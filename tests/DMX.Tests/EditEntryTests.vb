@@ -111,7 +111,7 @@ Public Class EditEntryTests
     End Sub
 
     ' A zip uploaded with the jQuery uploader and unzipped into a folder of its name: its files become
-    ' entries of that folder and its sub-folder, with their bytes.
+    ' entries of that folder and its sub-folder, with their bytes, owned by the uploader.
     <Fact>
     Public Sub AnUploadedZipUnzipsIntoAFolderOfItsName()
         Dim zip As New MemoryStream
@@ -131,6 +131,7 @@ Public Class EditEntryTests
         Assert.True(folder.IsCollection)
         Assert.Equal("contents of agenda.txt", _portal.Download(Child(folder.EntryId, "agenda").EntryId, _portal.Admin).Text)
         Assert.Equal("contents of annex/budget.txt", _portal.Download(Child(Child(folder.EntryId, "annex").EntryId, "budget").EntryId, _portal.Admin).Text)
+        Assert.Equal(_portal.Admin.UserID, Child(folder.EntryId, "agenda").Owner)
     End Sub
 
     ' A user who may add to a folder unzips a zip there whose sub-folder is a folder he may not add to: the

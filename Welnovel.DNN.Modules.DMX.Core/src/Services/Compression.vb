@@ -424,7 +424,8 @@ Public Class Compression
                                 Dim newEntry As New EntryInfo With {
                                     .PortalId = portalId,
                                     .CollectionId = targetCollectionId,
-                                    .Created = DateAndTime.Now
+                                    .Created = DateAndTime.Now,
+                                    .Owner = userId
                                     }
                                 newEntry.Permissions = e.Permissions
                                 newEntry.Deleted = False
