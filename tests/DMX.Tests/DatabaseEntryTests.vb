@@ -78,6 +78,14 @@ Public Class DatabaseEntryTests
         Assert.Equal({2, 1}, versions.Select(Function(e) e.Version).ToArray())
         Assert.Equal({live, backup}, versions.Select(Function(e) e.EntryId).ToArray())
         Assert.Equal(live, EntriesController.GetCollectionContents(db.PortalId, folder, db.ReaderId, False, "").Single().EntryId)
+        ' All versions, with no filter of the caller's, list the backup beside the live entry.
+        Dim ids As New List(Of Integer)
+        Using all = DataProvider.Instance().GetEntriesByPortal(db.PortalId, db.OwnerId, True, -1, False, False, False, False, False, True, "", "", "")
+            While all.Read()
+                If CInt(all("CollectionId")) = folder Then ids.Add(CInt(all("EntryId")))
+            End While
+        End Using
+        Assert.Equal({live, backup}, ids.OrderBy(Function(i) i).ToArray())
     End Sub
 
     <Fact>

@@ -654,11 +654,11 @@ Public Class SqlDataProvider
                         End If
                         If Categories <> "" Then
                             Dim csql As New StringBuilder
+                            csql.AppendLine("DELETE FROM {databaseOwner}{objectQualifier}DMX_EntryCategories WHERE EntryId=" & EntryId.ToString)
+                            csql.AppendLine("GO")
+                            csql.AppendLine("")
                             For Each Category As String In Categories.Split(";"c)
                                 If Category <> "" Then
-                                    csql.AppendLine("DELETE FROM {databaseOwner}{objectQualifier}DMX_EntryCategories WHERE EntryId=" & EntryId.ToString)
-                                    csql.AppendLine("GO")
-                                    csql.AppendLine("")
                                     csql.AppendLine("INSERT INTO {databaseOwner}{objectQualifier}DMX_EntryCategories ([CategoryId], [EntryId])")
                                     csql.AppendLine("VALUES (" & Category & ", " & EntryId.ToString & ")")
                                     csql.AppendLine("GO")
@@ -778,7 +778,12 @@ Public Class SqlDataProvider
     End Function
 
     Public Overrides Function GetCategoryTreeAsXml(portalId As Integer, parentId As Integer, locale As String) As System.Xml.XmlReader
-        Return SqlHelper.ExecuteXmlReader(New SqlConnection(ConnectionString), DatabaseOwner & ObjectQualifier & "DMX_GetCategoryTreeAsXml", New Object() {portalId, parentId, locale})
+        ' The tree is read whole before its connection is closed, so the caller's reader holds none.
+        Using connection As New SqlConnection(ConnectionString)
+            Dim tree As New System.Xml.XmlDocument
+            tree.Load(SqlHelper.ExecuteXmlReader(connection, DatabaseOwner & ObjectQualifier & "DMX_GetCategoryTreeAsXml", New Object() {portalId, parentId, locale}))
+            Return New System.Xml.XmlNodeReader(tree)
+        End Using
     End Function
 
     Public Overrides Function GetCategoryLocalizations(CategoryId As Integer) As IDataReader
@@ -1356,6 +1361,8 @@ Public Class SqlDataProvider
         If WhereClause.Trim = "" Then
             If Not AllVersions Then
                 sql &= " WHERE " & GetLatestVersionWhereClause()
+            Else
+                sql &= " WHERE 1=1"
             End If
         Else
             sql &= " " & WhereClause
