@@ -72,7 +72,7 @@ Public Class ProviderS3StorageTests
     End Sub
 
     <Fact>
-    Public Sub LinksAFileInTheBucketItWasStoredIn()
+    Public Sub LinksAndCopiesAFileInTheBucketItWasStoredIn()
         For Each bucket In {"/dmx-provider-tests", "/dmx-provider-other"}
             Dim request As WebRequest = WebRequest.Create(Endpoint & bucket)
             request.Method = "PUT"
@@ -84,6 +84,12 @@ Public Class ProviderS3StorageTests
 
         Dim link As String = StorageProvider.Instance(_portalId).RetrieveDirectLink(_portalId, entry.Entry, "notes.txt", "text/plain")
         Assert.Equal("stored before the bucket changed", New WebClient().DownloadString(link))
+        ' The copy is written beside the file, and its key names that bucket.
+        Dim copy As String = StorageProvider.Instance(_portalId).CopyFile(_portalId, entry.Entry)
+        Assert.StartsWith("dmx-provider-tests|", copy)
+        Using reader As New StreamReader(StorageProvider.Instance(_portalId).RetrieveFile(_portalId, copy))
+            Assert.Equal("stored before the bucket changed", reader.ReadToEnd())
+        End Using
         StorageProvider.Instance(_portalId).DeleteFile(_portalId, entry)
     End Sub
 

@@ -159,8 +159,9 @@ Public Class S3StorageProvider
                                 .SourceKey = ba.FileKey, .DestinationBucket = ba.BucketName, .DestinationKey = newKey}
             GetService(portalId).CopyObject(s3CopyObjectRequest)
 
-            ' The returned value has the same "bucket|key" form that BucketAccess splits.
-            Return ProviderSettings.GetProviderSettings(portalId).BucketName & "|" & newKey
+            ' The returned value has the same "bucket|key" form that BucketAccess splits, naming
+            ' the source's bucket that the copy is written to.
+            Return ba.BucketName & "|" & newKey
         Catch ex As Exception
             Exceptions.LogException(ex)
             LoggingController.LogMessage(portalId, ex, SimpleLogger.Level.ERROR, "File Copy Failed for file {0} in bucket {1}", fileKey, ProviderSettings.GetProviderSettings(portalId).BucketName)
