@@ -190,6 +190,26 @@ Public Class EditEntryTests
         Assert.Equal("L-42", EntryAttributesController.GetEntryAttributesByEntry(letter.EntryId, "").Cast(Of EntryAttributeInfo)().Single(Function(a) a.AttributeId = attributeId).Value)
     End Sub
 
+    ' Two attributes of a folder that load the same editor control each get their own control: a folder made
+    ' in it is saved (on a portal of its own, without categories for the control to list).
+    <Fact>
+    Public Sub TwoAttributesWithTheSameEditorControlBothShowInTheWizard()
+        Dim portal As New ServicePortal
+        Dim folder = portal.AddFolder("Ledgers", 0)
+        For Each name In {"Topic", "Region"}
+            Dim attributeId = AttributesController.AddAttribute(New AttributeInfo With {.PortalId = portal.PortalId, .Addon = "Core", .AttributeName = name, .CollectionId = folder,
+                                                           .Key = name, .ShowInUI = True, .ValueType = "String", .ControlToLoad = "Welnovel/DMX/Controls/EditCategories.ascx"})
+            DatabaseFixture.Scalar("INSERT INTO dbo.DMX_AttributeEntryTypes (AttributeId, EntryType) VALUES (@p0, 'Collection') RETURNING AttributeId", attributeId)
+        Next
+        Dim first = portal.Send("GET", Wizard & folder, portal.Cookie()).Text
+        Dim second = portal.PostBack(Wizard & folder, first, "Dispatch$EditEntryPB$cmdNext",
+                          New Dictionary(Of String, String) From {{"Dispatch_EditEntryPB_ctlUpload_tsUpload_SelectedNode", "p_Collection"}})
+        Dim saved = portal.PostBack(Wizard & folder, second.Text, "Dispatch$EditEntryPB$cmdUpdate",
+                         New Dictionary(Of String, String) From {{"Dispatch$EditEntryPB$ctlCoreMetaData$steTitle", "Ledger 2024"}})
+        Assert.True(saved.Status = 302, saved.Text)
+        Assert.Equal({"Ledger 2024"}, portal.Titles(folder))
+    End Sub
+
     ' Two categories ticked in the wizard are both stored; the edit screen with one of them unticked keeps the other only.
     <Fact>
     Public Sub TheWizardStoresTheTickedCategoriesAndAnEditKeepsTheOneLeftTicked()

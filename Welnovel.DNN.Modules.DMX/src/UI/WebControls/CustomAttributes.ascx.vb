@@ -378,7 +378,7 @@ Namespace UI.WebControls
                     e.ModuleConfiguration = Me.ModuleConfiguration
                     With e
                         .ModuleContext.Configuration = Me.ModuleConfiguration
-                        .ID = IO.Path.GetFileNameWithoutExtension(v.Attribute.ControlToLoad)
+                        .ID = IO.Path.GetFileNameWithoutExtension(v.Attribute.ControlToLoad) & k
                         ' Called only after CurrentEntry and the module configuration are
                         ' assigned, so LoadSettings can use them.
                         .LoadSettings()
