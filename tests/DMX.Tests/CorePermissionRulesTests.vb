@@ -28,4 +28,16 @@ Public Class CorePermissionRulesTests
         Assert.True(CBool(table.Rows(0)("CanExecute")))
     End Sub
 
+    ' A permission set by its key is listed in Keys and Values, in the collection's fixed order.
+    <Fact>
+    Public Sub APermissionSetByItsKeyIsListedInItsPlace()
+        Dim permissions As New Permissions.PermissionCollection
+        permissions.Add("EDIT", New Permissions.PermissionInfo)
+        Assert.Equal({"EDIT"}, permissions.Keys.ToArray())
+        Dim view As New Permissions.PermissionInfo
+        permissions("VIEW") = view
+        Assert.Equal({"VIEW", "EDIT"}, permissions.Keys.ToArray())
+        Assert.Same(view, permissions.Values.First())
+    End Sub
+
 End Class

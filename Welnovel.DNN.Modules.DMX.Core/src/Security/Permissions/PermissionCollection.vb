@@ -10,7 +10,7 @@ Namespace Security.Permissions
 
     Private _permissions As New Dictionary(Of String, PermissionInfo)
     ''' <summary>
-    ''' Set by Add, Remove and Clear. Keys and Values rebuild the order lazily when they see it set.
+    ''' Set by Add, Remove, Clear and the key indexer's setter. Keys and Values rebuild the order lazily when they see it set.
     ''' </summary>
     Private _isDirty As Boolean = False
     Private _keys As New SortedDictionary(Of Integer, String)
@@ -103,9 +103,8 @@ Namespace Security.Permissions
         Return _permissions(key)
       End Get
       Set(ByVal value As PermissionInfo)
-        ' This setter does not mark the order stale. Values keeps the previous instance until the
-        ' next Add, Remove or Clear followed by a read of Keys or Values.
         _permissions(key) = value
+        _isDirty = True
       End Set
     End Property
 
