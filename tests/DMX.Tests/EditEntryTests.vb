@@ -89,6 +89,19 @@ Public Class EditEntryTests
         Return second.Text
     End Function
 
+    ' A zip of the named files, each holding "contents of " and its name.
+    Private Shared Function ZipOf(ParamArray items As String()) As Byte()
+        Dim zip As New MemoryStream
+        Using archive As New ZipArchive(zip, ZipArchiveMode.Create, True)
+            For Each item In items
+                Using w As New StreamWriter(archive.CreateEntry(item).Open())
+                    w.Write("contents of " & item)
+                End Using
+            Next
+        End Using
+        Return zip.ToArray()
+    End Function
+
     Private Function Child(collectionId As Integer, title As String) As EntryInfo
         Return EntriesController.GetCollectionContents(_portal.PortalId, collectionId, -1, True, "", False, False, False, False, "").Single(Function(e) e.Title = title)
     End Function
@@ -114,15 +127,7 @@ Public Class EditEntryTests
     ' entries of that folder and its sub-folder, with their bytes, owned by the uploader.
     <Fact>
     Public Sub AnUploadedZipUnzipsIntoAFolderOfItsName()
-        Dim zip As New MemoryStream
-        Using archive As New ZipArchive(zip, ZipArchiveMode.Create, True)
-            For Each item In {"agenda.txt", "annex/budget.txt"}
-                Using w As New StreamWriter(archive.CreateEntry(item).Open())
-                    w.Write("contents of " & item)
-                End Using
-            Next
-        End Using
-        Dim second = UploadedStep("papers.zip", zip.ToArray())
+        Dim second = UploadedStep("papers.zip", ZipOf("agenda.txt", "annex/budget.txt"))
         Dim saved = _portal.PostBack(Wizard & _portal.InboxId, second, "Dispatch$EditEntryPB$cmdUpdate", New Dictionary(Of String, String) From {
                          {"Dispatch$EditEntryPB$ctlCoreMetaData$chkUnzip", "on"}, {"Dispatch$EditEntryPB$ctlCoreMetaData$chkUseNameAsFolder", "on"}})
         Assert.True(saved.Status = 302, saved.Text)
@@ -143,16 +148,8 @@ Public Class EditEntryTests
             EntryPermissionController.AddUserPermission(_portal.PortalId, folder, permission, _portal.Member.UserID)
         Next
         _portal.AddFolder("Closed", folder)
-        Dim zip As New MemoryStream
-        Using archive As New ZipArchive(zip, ZipArchiveMode.Create, True)
-            For Each item In {"agenda.txt", "Closed/minutes.txt"}
-                Using w As New StreamWriter(archive.CreateEntry(item).Open())
-                    w.Write("contents of " & item)
-                End Using
-            Next
-        End Using
         Dim uploadId = "upl" & Guid.NewGuid().ToString("N")
-        UploadToTheApi(uploadId, "papers.zip", zip.ToArray(), user:=_portal.Member, folder:=folder)
+        UploadToTheApi(uploadId, "papers.zip", ZipOf("agenda.txt", "Closed/minutes.txt"), user:=_portal.Member, folder:=folder)
         Dim saved = _portal.PostBack(Wizard & folder, NextStep(uploadId, _portal.Member, folder), "Dispatch$EditEntryPB$cmdUpdate",
                                      New Dictionary(Of String, String) From {{"Dispatch$EditEntryPB$ctlCoreMetaData$chkUnzip", "on"}}, _portal.Member)
         Assert.True(saved.Status = 302, saved.Text)

@@ -73,6 +73,9 @@ Public Class WebDavTests
         Dim reply = site.Send("MOVE", "/dmxdav.axd/Shared/Draft.pdf", headers:={"Destination", "https://localhost:" & site.Port & "/dmxdav.axd/Shared/Final.pdf"})
         Assert.Equal(200, reply.Status)
         Assert.Equal("Final", Stored(id).Title)
+        ' A rename that changes only the case of the name.
+        Assert.Equal(200, site.Send("MOVE", "/dmxdav.axd/Shared/Final.pdf", headers:={"Destination", "https://localhost:" & site.Port & "/dmxdav.axd/Shared/final.pdf"}).Status)
+        Assert.Equal("final", Stored(id).Title)
     End Sub
 
     ' The folder takes additions, but the document itself is only viewable: renaming it is refused.
@@ -82,15 +85,6 @@ Public Class WebDavTests
         Dim reply = site.Send("MOVE", "/dmxdav.axd/Shared/Contract.pdf", headers:={"Destination", "https://localhost:" & site.Port & "/dmxdav.axd/Shared/Void.pdf"})
         Assert.Equal(401, reply.Status)
         Assert.Equal("Contract", Stored(id).Title)
-    End Sub
-
-    ' A rename that changes only the case of the name.
-    <Fact>
-    Public Sub MoveRenamesToANameThatDiffersOnlyInCase()
-        Dim id = Document("Letter")
-        Dim reply = site.Send("MOVE", "/dmxdav.axd/Shared/Letter.pdf", headers:={"Destination", "https://localhost:" & site.Port & "/dmxdav.axd/Shared/letter.pdf"})
-        Assert.Equal(200, reply.Status)
-        Assert.Equal("letter", Stored(id).Title)
     End Sub
 
     <Fact>
